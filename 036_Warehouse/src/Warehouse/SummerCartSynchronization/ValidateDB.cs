@@ -1,0 +1,10 @@
+namespace Warehouse.SummerCartSynchronization
+{
+    internal enum ValidateDB
+    {
+        Unknown,
+        DifferentVersion,
+        DifferentProduct,
+        Correct
+    }
+}
