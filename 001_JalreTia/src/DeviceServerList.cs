@@ -2,7 +2,6 @@ using System;
 using System.ComponentModel;
 using JalreTia.PropertyGridExt;
 using System.Drawing.Design;
-using Common;
 namespace JalreTia
 {
     [TypeConverter(typeof(PropertiesDeluxeTypeConverter))]

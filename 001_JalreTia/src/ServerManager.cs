@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Configuration;
 using System.Windows.Forms;
 using System.Reflection;
-using Common;
 
 namespace JalreTia
 {

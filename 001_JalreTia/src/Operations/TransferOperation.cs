@@ -116,6 +116,16 @@ namespace JalreTia.Operations
             whPro.transfer.ClearOperation();
         }
 
+        public override bool Payment(TPaymentType paymentType, double value)
+        {
+            return false;
+        }
+
+        protected override void AddRow(TGood item, double qtty, double price)
+        {
+            AddRow(item, qtty, price, 0);
+        }
+
         protected override void AddRow(TGood item, double qtty, double price, double discount)
         {
 

@@ -268,5 +268,10 @@ namespace JalreTia.Operations
         {
             whPro.waste.ClearOperation();
         }
+
+        public override bool Payment(TPaymentType paymentType, double value)
+        {
+            return false;
+        }
     }
 }
