@@ -410,7 +410,7 @@ namespace JalreTia
 						{
 							dbApp = new Database(config.DatabasePath);
 
-							dbApp = dbApp;
+							dbRepl = dbApp;
 						} break;
 					case TDBAccessType.SQLServer:
 					case TDBAccessType.SQLNetwAuthentif:
@@ -419,9 +419,9 @@ namespace JalreTia
 														config.DatabaseName, Database.DatabaseTypes.SQLServer);
 
 							if (config.ReplicationServerName.Trim() == string.Empty)
-								dbApp = dbApp;
+								dbRepl = dbApp;
 							else
-								dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
+								dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
 														config.DatabaseName, Database.DatabaseTypes.SQLServer);
 						} break;
 					case TDBAccessType.SQLLocallyInstalled:
@@ -430,9 +430,9 @@ namespace JalreTia
 														config.DatabaseName, Database.DatabaseTypes.SQLLocallyInstalled);
 
 							if (config.ReplicationServerName.Trim() == string.Empty)
-								dbApp = dbApp;
+								dbRepl = dbApp;
 							else
-								dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
+								dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
 														config.DatabaseName, Database.DatabaseTypes.SQLLocallyInstalled);
 						} break;
 					case TDBAccessType.Oracle:
@@ -444,9 +444,9 @@ namespace JalreTia
 								config.DatabaseName, Database.DatabaseTypes.Oracle, config.OracleSID);
 
 							if (config.ReplicationServerName.Trim() == string.Empty)
-								dbApp = dbApp;
+								dbRepl = dbApp;
 							else
-								dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
+								dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword,
 								config.DatabaseName, Database.DatabaseTypes.Oracle, config.OracleSID);
 						} break;
 				}
@@ -456,7 +456,7 @@ namespace JalreTia
 				{
 					if (config.DatabaseType != TDBAccessType.Access && config.ReplicationServerName.Trim() != string.Empty)
 					{
-						code = dbApp.TestConnection();
+						code = dbRepl.TestConnection();
 					}
 				}
 

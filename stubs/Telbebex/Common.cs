@@ -27,7 +27,7 @@ namespace Telbebex.Common
 	/// <summary>
 	/// Symmetric encryption of short texts (AES-256, fixed key, random IV, Base64 text).
 	/// </summary>
-	public static class Crypto
+	public static partial class Crypto
 	{
 		private static readonly byte[] key = new Rfc2898DeriveBytes("Telbebex stand-in key", Encoding.ASCII.GetBytes("stand-in salt"), 1000).GetBytes(32);
 
@@ -78,7 +78,7 @@ namespace Telbebex.Common
 	/// Licence numbers. The stand-in accepts none: CheckNumber never gives back the serial,
 	/// bLogSqr leaves its value as it is, Extended is false.
 	/// </summary>
-	public class Licensing
+	public partial class Licensing
 	{
 		public bool Extended
 		{
@@ -122,7 +122,7 @@ namespace Telbebex.Common
 	/// <summary>
 	/// Values kept encrypted in configuration files.
 	/// </summary>
-	public static class Encryption
+	public static partial class Encryption
 	{
 		public static string DecryptConfigurationValue(string value)
 		{
@@ -137,7 +137,7 @@ namespace Telbebex.CommonLibrary
 	/// The parts import this namespace (GlobalData.cs, StringListEditor.cs) but use none of its members;
 	/// this type only makes the namespace exist.
 	/// </summary>
-	public static class CommonLibraryNamespace
+	public static partial class CommonLibraryNamespace
 	{
 	}
 }

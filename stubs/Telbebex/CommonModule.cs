@@ -63,7 +63,19 @@ namespace Telbebex.Common.CommonModule
 		ptRefund = 34
 	}
 
-	public struct TUser
+	/// <summary>
+	/// Partners.Type.
+	/// </summary>
+	public enum PartnerType
+	{
+		Client = 0, Customer = 0, Клиент = 0,
+		Supplier = 1,
+		Both = 2, ptCustomerSupplier = 2,
+		Company = 3,
+		ptProduction = 4
+	}
+
+	public partial struct TUser
 	{
 		public int ID;
 		public string Code;
@@ -77,7 +89,7 @@ namespace Telbebex.Common.CommonModule
 		public int Deleted;
 	}
 
-	public struct TObject
+	public partial struct TObject
 	{
 		public int ID;
 		public string Code;
@@ -89,7 +101,7 @@ namespace Telbebex.Common.CommonModule
 		public int Deleted;
 	}
 
-	public struct TPartner
+	public partial struct TPartner
 	{
 		public int ID;
 		public string Code;
@@ -115,7 +127,7 @@ namespace Telbebex.Common.CommonModule
 		public string BankVATAcct;
 		public GoodPriceGroup PriceGroup;
 		public double Discount;
-		public int Type;
+		public PartnerType Type;
 		public int IsVeryUsed;
 		public int UserID;
 		public int GroupID;
@@ -129,7 +141,7 @@ namespace Telbebex.Common.CommonModule
 		public string DisplayAddress { get { return Address; } }
 	}
 
-	public struct TGood
+	public partial struct TGood
 	{
 		public int ID;
 		public string Code;
@@ -175,7 +187,7 @@ namespace Telbebex.Common.CommonModule
 		public string DisplayName { get { return Name; } }
 	}
 
-	public struct TVATGroup
+	public partial struct TVATGroup
 	{
 		public int ID;
 		public string Code;
@@ -186,7 +198,7 @@ namespace Telbebex.Common.CommonModule
 	/// <summary>
 	/// Why a document failed to validate.
 	/// </summary>
-	public struct TInvalidData
+	public partial struct TInvalidData
 	{
 		public int RowIndex;
 		public string ColumnName;

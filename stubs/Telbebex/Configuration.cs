@@ -17,7 +17,7 @@ namespace Telbebex.Setup
 {
 	using Database = Telbebex.Data.Database;
 
-	public class Configuration
+	public partial class Configuration
 	{
 		public enum TNumericPrecision
 		{

@@ -29,7 +29,7 @@ using Mono.Data.Sqlite;
 
 namespace Telbebex.Data
 {
-	public class Database
+	public partial class Database
 	{
 		/// <summary>
 		/// Engine of the connection. The spellings differ between the parts; members naming the same
@@ -50,6 +50,11 @@ namespace Telbebex.Data
 		/// Folder of the App.config last read by a Configuration; relative database names are looked up there.
 		/// </summary>
 		internal static string DefaultFolder;
+
+		/// <summary>
+		/// Seconds a command waits for a locked database.
+		/// </summary>
+		public static int CommandTimeOut { get; set; } = 30;
 
 		private readonly object sync = new object();
 		private readonly string fileName;
@@ -122,7 +127,7 @@ namespace Telbebex.Data
 					c.Open();
 					using (SqliteCommand cmd = c.CreateCommand())
 					{
-						cmd.CommandText = "PRAGMA busy_timeout = 10000";
+						cmd.CommandText = "PRAGMA busy_timeout = " + (CommandTimeOut * 1000);
 						cmd.ExecuteNonQuery();
 					}
 					connection = c;
@@ -710,7 +715,7 @@ namespace Telbebex.Database
 	/// The parts import this namespace (SaleOperation.cs) but use none of its members; this type only
 	/// makes the namespace exist. The database class is Telbebex.Data.Database.
 	/// </summary>
-	public static class DatabaseNamespace
+	public static partial class DatabaseNamespace
 	{
 	}
 }

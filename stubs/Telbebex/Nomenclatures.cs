@@ -11,7 +11,7 @@ namespace Telbebex.Nomenclatures
 	using Configuration = Telbebex.Setup.Configuration;
 	using Database = Telbebex.Data.Database;
 
-	public static class INomenclature
+	public static partial class INomenclature
 	{
 		/// <summary>
 		/// Result of a Find. The spellings differ between the parts; all "found" spellings share a value.
@@ -27,7 +27,7 @@ namespace Telbebex.Nomenclatures
 	/// <summary>
 	/// What the nomenclatures share: the database, the settings and the loaded list.
 	/// </summary>
-	public abstract class Nomenclature
+	public abstract partial class Nomenclature
 	{
 		protected readonly Database db;
 		protected readonly Configuration config;
@@ -74,7 +74,7 @@ namespace Telbebex.Nomenclatures
 		}
 	}
 
-	public class Goods : Nomenclature
+	public partial class Goods : Nomenclature
 	{
 		private const string columns = "ID, IFNULL(Code,'') AS Code, IFNULL(BarCode1,'') AS BarCode1, IFNULL(BarCode2,'') AS BarCode2, " +
 			"IFNULL(BarCode3,'') AS BarCode3, IFNULL(Catalog1,'') AS Catalog1, IFNULL(Catalog2,'') AS Catalog2, IFNULL(Catalog3,'') AS Catalog3, " +
@@ -232,7 +232,7 @@ namespace Telbebex.Nomenclatures
 		}
 	}
 
-	public class Partners : Nomenclature
+	public partial class Partners : Nomenclature
 	{
 		private TPartner partner;
 
@@ -301,7 +301,7 @@ namespace Telbebex.Nomenclatures
 			p.BankVATAcct = Str(row, "BankVATAcct");
 			p.PriceGroup = row["PriceGroup"] == DBNull.Value ? GoodPriceGroup.Pg2 : (GoodPriceGroup)Int(row, "PriceGroup");
 			p.Discount = Dbl(row, "Discount");
-			p.Type = Int(row, "Type");
+			p.Type = (PartnerType)Int(row, "Type");
 			p.IsVeryUsed = Int(row, "IsVeryUsed");
 			p.UserID = Int(row, "UserID");
 			p.GroupID = Int(row, "GroupID");
@@ -320,7 +320,7 @@ namespace Telbebex.Nomenclatures
 			return new object[] { p.Code ?? "", p.Company ?? "", p.Company2 ?? p.Company ?? "", p.MOL ?? "", p.MOL2 ?? "", p.City ?? "", p.City2 ?? "",
 				p.Address ?? "", p.Address2 ?? "", p.Phone ?? "", p.Phone2 ?? "", p.Fax ?? "", p.email ?? "", p.TaxNo ?? "", p.Bulstat ?? "",
 				p.BankName ?? "", p.BankCode ?? "", p.BankAcct ?? "", p.BankVATName ?? "", p.BankVATCode ?? "", p.BankVATAcct ?? "",
-				p.PriceGroup == 0 ? (int)GoodPriceGroup.Pg2 : (int)p.PriceGroup, p.Discount, p.Type, p.IsVeryUsed, config == null ? 1 : config.ActiveUserID,
+				p.PriceGroup == 0 ? (int)GoodPriceGroup.Pg2 : (int)p.PriceGroup, p.Discount, (int)p.Type, p.IsVeryUsed, config == null ? 1 : config.ActiveUserID,
 				p.GroupID == 0 ? 1 : p.GroupID, DateTime.Now, p.Deleted, p.CardNumber ?? "", p.Note1 ?? "", p.Note2 ?? "", p.PaymentDays };
 		}
 
@@ -357,7 +357,7 @@ namespace Telbebex.Nomenclatures
 		}
 	}
 
-	public class Objects : Nomenclature
+	public partial class Objects : Nomenclature
 	{
 		private TObject obj;
 
@@ -435,7 +435,7 @@ namespace Telbebex.Nomenclatures
 		}
 	}
 
-	public class Users : Nomenclature
+	public partial class Users : Nomenclature
 	{
 		private TUser user;
 
@@ -502,7 +502,7 @@ namespace Telbebex.Nomenclatures
 	/// VAT groups. The record property VATGroup has the name of the class that the callers use, which C#
 	/// allows only for an inherited member: it is declared here and VATGroup derives from this class.
 	/// </summary>
-	public abstract class VATGroupNomenclature : Nomenclature
+	public abstract partial class VATGroupNomenclature : Nomenclature
 	{
 		private TVATGroup vatGroup;
 
@@ -551,7 +551,7 @@ namespace Telbebex.Nomenclatures
 		}
 	}
 
-	public class VATGroup : VATGroupNomenclature
+	public partial class VATGroup : VATGroupNomenclature
 	{
 		public VATGroup(Database db, Database dbRepl, ref Configuration config) : base(db, config)
 		{
@@ -562,7 +562,7 @@ namespace Telbebex.Nomenclatures
 	/// Groups of a nomenclature (e.g. table "goodsgroups" for "goods"). Group codes are paths of
 	/// three-digit steps: "001", "001002"...
 	/// </summary>
-	public class Groups : Nomenclature
+	public partial class Groups : Nomenclature
 	{
 		private readonly string table;
 

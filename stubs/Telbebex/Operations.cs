@@ -1,5 +1,6 @@
 // Stand-in for the warehouse program's data library: the namespace Telbebex.Operations (the
 // documents - sale, order, refund, delivery, transfer, write-off, waste, revision, production,
+// request, offer, proforma invoice, consignment, debit and credit notes,
 // payments). A document collects its rows in OperationTable and Save() writes them to the
 // warehouse database: one `operations` row per good (OperType, Acct = DocNumber, Sign), the store
 // quantities of the object, and for documents with payments the amount due (Mode -1) and the
@@ -7,8 +8,9 @@
 // unique), so that two saves of one new number end in a ConcurrencyException.
 //
 // Operation types (Operations.OperType): 1 delivery, 2 sale, 3 waste, 4 revision, 7/8 transfer
-// (out of the source object / into the target object, same Acct), 11 write-off, 19 order,
-// 21 production (products), 34 refund.
+// (out of the source object / into the target object, same Acct), 11 write-off,
+// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 21 production (products),
+// 26/27 debit/credit note (37/38 from a supplier), 34 refund.
 using System;
 using System.Data;
 using Telbebex.Common.CommonModule;
@@ -21,7 +23,7 @@ namespace Telbebex.Operations
 	/// <summary>
 	/// One row of a document, as the callers fill it.
 	/// </summary>
-	public class OperationData
+	public partial class OperationData
 	{
 		public int GoodID;
 		public string Code = "";
@@ -46,14 +48,14 @@ namespace Telbebex.Operations
 	/// <summary>
 	/// Another user saved a document under the same number first.
 	/// </summary>
-	public class ConcurrencyException : Exception
+	public partial class ConcurrencyException : Exception
 	{
 		public ConcurrencyException(string message) : base(message)
 		{
 		}
 	}
 
-	public class OperationOptions
+	public partial class OperationOptions
 	{
 		public bool HasPayment { get; set; }
 	}
@@ -61,7 +63,7 @@ namespace Telbebex.Operations
 	/// <summary>
 	/// Common part of the documents.
 	/// </summary>
-	public abstract class operations
+	public abstract partial class operations
 	{
 		protected readonly Database db;
 		protected readonly Configuration config;
@@ -444,7 +446,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Sale (OperType 2): goods leave the object; the partner owes the sum.</summary>
-	public class Sale : operations
+	public partial class Sale : operations
 	{
 		public Sale(Database db, Database dbRepl, Configuration config, TOperType type)
 			: base(db, dbRepl, config, (int)type, -1, true)
@@ -453,7 +455,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Refund (OperType 34): goods come back to the object; the sum is owed to the partner.</summary>
-	public class Refund : operations
+	public partial class Refund : operations
 	{
 		public Refund(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 34, 1, true)
 		{
@@ -462,7 +464,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Delivery (OperType 1): goods come into the object; the sum is owed to the partner.</summary>
-	public class Delivery : operations
+	public partial class Delivery : operations
 	{
 		public Delivery(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 1, 1, true)
 		{
@@ -471,7 +473,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Order (OperType 19): a customer's order; the store does not change.</summary>
-	public class Order : operations
+	public partial class Order : operations
 	{
 		public Order(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 19, 0, false)
 		{
@@ -479,7 +481,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Waste (OperType 3): goods leave the object.</summary>
-	public class Waste : operations
+	public partial class Waste : operations
 	{
 		public Waste(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 3, -1, false)
 		{
@@ -489,7 +491,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Write-off (OperType 11): goods leave the object.</summary>
-	public class WriteOff : operations
+	public partial class WriteOff : operations
 	{
 		public WriteOff(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 11, -1, false)
 		{
@@ -499,7 +501,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Revision (OperType 4): the counted quantities become the store quantities of the object.</summary>
-	public class Revision : operations
+	public partial class Revision : operations
 	{
 		public Revision(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 4, 0, false)
 		{
@@ -516,7 +518,7 @@ namespace Telbebex.Operations
 	}
 
 	/// <summary>Production (OperType 21): the products come into the object.</summary>
-	public class ProductionStandard : operations
+	public partial class ProductionStandard : operations
 	{
 		public ProductionStandard(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 21, 1, false)
 		{
@@ -525,10 +527,60 @@ namespace Telbebex.Operations
 		protected override bool NeedsPartner { get { return false; } }
 	}
 
+	/// <summary>Request (OperType 12): the store does not change.</summary>
+	public partial class Request : operations
+	{
+		public Request(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 12, 0, false)
+		{
+		}
+	}
+
+	/// <summary>Offer (OperType 13): the store does not change.</summary>
+	public partial class Offer : operations
+	{
+		public Offer(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 13, 0, false)
+		{
+		}
+	}
+
+	/// <summary>Proforma invoice (OperType 14): the store does not change.</summary>
+	public partial class ProformInvoice : operations
+	{
+		public ProformInvoice(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 14, 0, false)
+		{
+		}
+	}
+
+	/// <summary>Consignment (OperType 15): goods leave the object for the partner.</summary>
+	public partial class Consign : operations
+	{
+		public Consign(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 15, -1, false)
+		{
+		}
+	}
+
+	/// <summary>Debit note (OperType 26): the partner owes more; the store does not change.</summary>
+	public partial class DebitNote : operations
+	{
+		public DebitNote(Database db, Database dbRepl, Configuration config, bool fromSupplier) : base(db, dbRepl, config, fromSupplier ? 37 : 26, 0, true)
+		{
+			paymentSign = fromSupplier ? -1 : 1;
+		}
+	}
+
+	/// <summary>Credit note (OperType 27): the partner owes less; the store does not change.</summary>
+	public partial class CreditNote : operations
+	{
+		public CreditNote(Database db, Database dbRepl, Configuration config, bool fromSupplier) : base(db, dbRepl, config, fromSupplier ? 38 : 27, 0, true)
+		{
+			paymentSign = fromSupplier ? 1 : -1;
+		}
+	}
+
 	/// <summary>
 	/// Transfer between two objects: OperType 7 rows leave ObjectID, OperType 8 rows (same Acct) enter ObjectToID.
 	/// </summary>
-	public class Transfer : operations
+	public partial class Transfer : operations
 	{
 		public Transfer(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 7, -1, false)
 		{
@@ -573,7 +625,7 @@ namespace Telbebex.Operations
 	/// <summary>
 	/// Payments of a document: PaymentTable holds the `payments` rows (Qtty, Type, Mode 1 = paid) that Save() writes.
 	/// </summary>
-	public class Payments
+	public partial class Payments
 	{
 		private readonly Database db;
 		private readonly Configuration config;

@@ -21,7 +21,7 @@ namespace JalreTia.Operations
 
         public override operations baseOperation
         {
-            get { return whPro.transfer; }
+            get { return whPro.production; }
         }
 
         public SimpleProductionOperation(WarehousePro WhProInstance)
@@ -32,7 +32,7 @@ namespace JalreTia.Operations
 
         public bool Init(TObject ObjSrc, TObject ObjDest)
         {
-            if (whPro.transfer == null)
+            if (whPro.production == null)
                 return false;
 
             objSrc = ObjSrc;
@@ -51,6 +51,7 @@ namespace JalreTia.Operations
 
         protected override void AddRow(TGood item, double qtty, double price)
         {
+            AddRow(item, qtty, price, 0);
         }
 
         protected override void AddRow(TGood item, double qtty)

@@ -337,7 +337,7 @@ namespace JalreTia.Operations
             }
             else if (whPro.goods.Find(1) == INomenclature.SearchResultsType.Found)
             {
-                AddRow(whPro.goods.Good, qtty);
+                AddRow(whPro.goods.Good, qtty, price);
                 return true;
             }
             else

@@ -1,0 +1,66 @@
+using System;
+using System.IO;
+using System.Reflection;
+using JalreTia;
+using MakeDatabase;
+using Xunit;
+
+// The tests share the host's static state (GlobalData), so they run one after another.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Enterprise.Tests
+{
+    // Test set-up: the host's GlobalData, a temporary warehouse database made from the stand-in's schema
+    // and registered as the host looks for it, and plug-ins loaded from out/DeviceDrivers as GlobalData loads them.
+    public static class TestHost
+    {
+        public static string Out
+        {
+            get
+            {
+                string dir = AppDomain.CurrentDomain.BaseDirectory;
+                while (dir != null && !File.Exists(Path.Combine(dir, "out", "UtilityCenter.exe")))
+                    dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar));
+                return Path.Combine(dir, "out");
+            }
+        }
+
+        public static void Start()
+        {
+            if (GlobalData.Config == null) GlobalData.Instance(new string[0]);
+        }
+
+        // A new database, registered and opened through GlobalData.WHProInit; returns its file.
+        public static string NewDatabase()
+        {
+            Start();
+            string folder = Path.Combine(Path.GetTempPath(), "wh" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            string file = Path.Combine(folder, "warehouse.db");
+            WarehouseDatabase.Create(file, Path.Combine(Out, "schema.sql"));
+            WarehouseDatabase.WriteAppConfig(folder, "warehouse", "SQLServer");
+            WarehouseDatabase.Register(folder);
+            typeof(GlobalData).GetField("_whproInitComplete", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, false);
+            GlobalData.WHProInit(false);
+            return file;
+        }
+
+        // A new instance of the plug-in type named serverType in out/DeviceDrivers/<dll>, registered in ServerDictionary.
+        public static DeviceServer Plugin(string dll, string serverType)
+        {
+            Start();
+            Assembly lib = Assembly.LoadFrom(Path.Combine(Out, "DeviceDrivers", dll));
+            foreach (Type t in lib.GetTypes())
+            {
+                FieldInfo name = t.GetField("SERVER_TYPE_NAME");
+                if (name == null || name.GetValue(t).ToString() != serverType) continue;
+                if (!GlobalData.GlobalTranslateManager.ContainsKey(serverType))
+                    GlobalData.GlobalTranslateManager.Add(serverType, new DictionaryResource());
+                DeviceServer server = (DeviceServer)Activator.CreateInstance(t);
+                GlobalData.ServerDictionary[server.ToString()] = t;
+                return server;
+            }
+            throw new ArgumentException(serverType + " is not in " + dll);
+        }
+    }
+}
