@@ -360,7 +360,7 @@ namespace JalreTia
             EncodingInfo[] encodings = Encoding.GetEncodings();
             foreach (EncodingInfo ei in encodings)
             {
-                EncodingDictionary.Add(ei.DisplayName + " (" + ei.Name + ", " + ei.CodePage.ToString() + ")", ei.CodePage);
+                EncodingDictionary.Add(ei.GetEncoding().EncodingName + " (" + ei.Name + ", " + ei.CodePage.ToString() + ")", ei.CodePage);
             }
         }
         #endregion

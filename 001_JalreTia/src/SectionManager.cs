@@ -64,7 +64,8 @@ namespace JalreTia
     public void DeleteSection(string sectionId)
     {
       _config.Sections.Remove(sectionId);
-      UpdateInfo(sectionId);
+      _config.Save(ConfigurationSaveMode.Full);
+      ConfigurationManager.RefreshSection(sectionId);
     }
     public ConfigurationSection SectionHandle(string sectionId)
     {

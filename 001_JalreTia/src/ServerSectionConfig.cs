@@ -349,7 +349,7 @@ namespace JalreTia
         [DefaultValue(false)]
         [ReadOnly(true)]
         [PropertyOrder(90)]
-        [ConfigurationProperty("started")]
+        [ConfigurationProperty("started", DefaultValue = false)]
         public bool Started
         {
             get
@@ -368,7 +368,7 @@ namespace JalreTia
         [Category("General")]
         [DisplayName("AutoStart")]
         [DefaultValue(false)]
-        [ConfigurationProperty("autoStart")]
+        [ConfigurationProperty("autoStart", DefaultValue = false)]
         [PropertyOrder(50)]
         public bool AutoStart
         {
@@ -426,7 +426,7 @@ namespace JalreTia
             get { return (int)this["driverHidden"]; }
             set { this["driverHidden"] = value; }
         }
-        [ConfigurationProperty("driverHidden")]
+        [ConfigurationProperty("driverHidden", DefaultValue = 0)]
         [DefaultValue(0)]
         private int DriverHidden { get; set; }
 
@@ -435,7 +435,7 @@ namespace JalreTia
         [Category("Serial")]
         [DisplayName("UseExtraSymbols")]
         [DefaultValue(true)]
-        [ConfigurationProperty("useExtraSymbols")]
+        [ConfigurationProperty("useExtraSymbols", DefaultValue = true)]
         [PropertyOrder(70)]
         public bool UseExtraSymbols
         {
@@ -449,7 +449,7 @@ namespace JalreTia
         [DisplayName("PortNumber")]
         [DefaultValue("1")]
         [PropertyOrder(10)]
-        [ConfigurationProperty("portNumber")]
+        [ConfigurationProperty("portNumber", DefaultValue = "1")]
         public string PortNumber
         {
             get { return (String)this["portNumber"]; }
@@ -471,7 +471,7 @@ namespace JalreTia
             set { this["baudRateData"] = value; }
         }
 
-        [ConfigurationProperty("dataBits")]
+        [ConfigurationProperty("dataBits", DefaultValue = 8)]
         [DisplayName("DataBits")]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [PropertyOrder(30)]
@@ -483,7 +483,7 @@ namespace JalreTia
             set { this["dataBits"] = value; }
         }
 
-        [ConfigurationProperty("parity")]
+        [ConfigurationProperty("parity", DefaultValue = Parity.None)]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [DisplayName("Parity")]
         [PropertyOrder(40)]
@@ -495,7 +495,7 @@ namespace JalreTia
             set { this["parity"] = value; }
         }
 
-        [ConfigurationProperty("stopBit")]
+        [ConfigurationProperty("stopBit", DefaultValue = StopBits.One)]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [DisplayName("StopBit")]
         [PropertyOrder(50)]
@@ -513,7 +513,7 @@ namespace JalreTia
         [PropertyOrder(10)]
         [Category("Network")]
         [DefaultValue("localhost")]
-        [ConfigurationProperty("ipAddress")]
+        [ConfigurationProperty("ipAddress", DefaultValue = "localhost")]
         public string IPAddress
         {
             get { return (string)this["ipAddress"]; }
@@ -557,7 +557,7 @@ namespace JalreTia
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("HTTP")]
         [DefaultValue("0")]
-        [ConfigurationProperty("httpPort")]
+        [ConfigurationProperty("httpPort", DefaultValue = "0")]
         [PropertyOrder(134)]
         public int HTTPPort
         {
@@ -569,7 +569,7 @@ namespace JalreTia
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("HTTP")]
         [DefaultValue("mailto@none.none")]
-        [ConfigurationProperty("mailTo")]
+        [ConfigurationProperty("mailTo", DefaultValue = "mailto@none.none")]
         [PropertyOrder(135)]
         public string MailTo
         {
@@ -581,7 +581,7 @@ namespace JalreTia
         [DisplayName("MailFrom")]
         [Category("HTTP")]
         [DefaultValue("mailfrom@none.none")]
-        [ConfigurationProperty("mailFrom")]
+        [ConfigurationProperty("mailFrom", DefaultValue = "mailfrom@none.none")]
         [PropertyOrder(135)]
         public string MailFrom
         {
@@ -612,7 +612,7 @@ namespace JalreTia
         [PropertyOrder(110)]
         [DefaultValue(false)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("usePrefixes")]
+        [ConfigurationProperty("usePrefixes", DefaultValue = false)]
         public bool UsePrefixes
         {
             get { return (bool)this["usePrefixes"]; }
@@ -626,7 +626,7 @@ namespace JalreTia
         [PropertyOrder(120)]
         [DefaultValue("<Default>")]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("prefix")]
+        [ConfigurationProperty("prefix", DefaultValue = "<Default>")]
         public string Prefix
         {
             get { return (string)this["prefix"]; }
@@ -640,7 +640,7 @@ namespace JalreTia
         [PropertyOrder(300)]
         [DefaultValue("<Default>")]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("replacementString")]
+        [ConfigurationProperty("replacementString", DefaultValue = "<Default>")]
         public string ReplacementString
         {
             get { return (string)this["replacementString"]; }
@@ -654,7 +654,7 @@ namespace JalreTia
         [PropertyOrder(300)]
         [DefaultValue("<Default>")]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("replacingString")]
+        [ConfigurationProperty("replacingString", DefaultValue = "<Default>")]
         public string ReplacingString
         {
             get { return (string)this["replacingString"]; }
@@ -667,7 +667,7 @@ namespace JalreTia
         [PropertyOrder(130)]
         [DefaultValue(false)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("useSuffixes")]
+        [ConfigurationProperty("useSuffixes", DefaultValue = false)]
         public bool UseSuffixes
         {
             get { return (bool)this["useSuffixes"]; }
@@ -681,7 +681,7 @@ namespace JalreTia
         [PropertyOrder(140)]
         [DefaultValue("<Default>")]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("suffix")]
+        [ConfigurationProperty("suffix", DefaultValue = "<Default>")]
         public string Suffix
         {
             get { return (string)this["suffix"]; }
@@ -694,7 +694,7 @@ namespace JalreTia
         [PropertyOrder(150)]
         [DefaultValue(false)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("useTerminatorKey")]
+        [ConfigurationProperty("useTerminatorKey", DefaultValue = false)]
         public bool UseTerminatorKey
         {
             get { return (bool)this["useTerminatorKey"]; }
@@ -707,7 +707,7 @@ namespace JalreTia
         [PropertyOrder(105)]
         [DefaultValue(false)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("usePredictorKey")]
+        [ConfigurationProperty("usePredictorKey", DefaultValue = false)]
         public bool UsePredictorKey
         {
             get { return (bool)this["usePredictorKey"]; }
@@ -719,7 +719,7 @@ namespace JalreTia
         [PropertyOrder(160)]
         [DefaultValue(Keys.None)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("terminatorKey")]
+        [ConfigurationProperty("terminatorKey", DefaultValue = Keys.None)]
         public Keys TerminatorKey
         {
             get { return (Keys)this["terminatorKey"]; }
@@ -731,7 +731,7 @@ namespace JalreTia
         [PropertyOrder(161)]
         [DefaultValue(1)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("terminatorKeyCount")]
+        [ConfigurationProperty("terminatorKeyCount", DefaultValue = 1)]
         public int TerminatorKeyCount
         {
             get { return (int)this["terminatorKeyCount"]; }
@@ -743,7 +743,7 @@ namespace JalreTia
         [PropertyOrder(106)]
         [DefaultValue(Keys.None)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("predictorKey")]
+        [ConfigurationProperty("predictorKey", DefaultValue = Keys.None)]
         public Keys PredictorKey
         {
             get { return (Keys)this["predictorKey"]; }
@@ -755,7 +755,7 @@ namespace JalreTia
         [PropertyOrder(107)]
         [DefaultValue(1)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("predictorKeyCount")]
+        [ConfigurationProperty("predictorKeyCount", DefaultValue = 1)]
         public int PredictorKeyCount
         {
             get { return (int)this["predictorKeyCount"]; }
@@ -768,7 +768,7 @@ namespace JalreTia
         [PropertyOrder(170)]
         [DefaultValue(true)]
         [Category("ExtraSymbols")]
-        [ConfigurationProperty("useEnter")]
+        [ConfigurationProperty("useEnter", DefaultValue = true)]
         public bool UseEnter
         {
             get { return (bool)this["useEnter"]; }
@@ -780,7 +780,7 @@ namespace JalreTia
         [PropertyOrder(171)]
         [Category("ExtraSymbols")]
         [DefaultValue("1")]
-        [ConfigurationProperty("stringStartIndex")]
+        [ConfigurationProperty("stringStartIndex", DefaultValue = "1")]
         public string StringStartIndex
         {
             get { return (string)this["stringStartIndex"]; }
@@ -792,7 +792,7 @@ namespace JalreTia
         [PropertyOrder(172)]
         [Category("ExtraSymbols")]
         [DefaultValue("0")]
-        [ConfigurationProperty("stringLengthOut")]
+        [ConfigurationProperty("stringLengthOut", DefaultValue = "0")]
         public string StringLengthOut
         {
             get { return (string)this["stringLengthOut"]; }
@@ -806,7 +806,7 @@ namespace JalreTia
         [PropertyOrder(59)]
         [DefaultValue("")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("optionList")]
+        [ConfigurationProperty("optionList", DefaultValue = "")]
         [Editor(typeof(StringListEditor), typeof(UITypeEditor))]
         public string OptionList
         {
@@ -820,7 +820,7 @@ namespace JalreTia
         [Editor(typeof(StringListEditor), typeof(UITypeEditor))]
         [PropertyOrder(59)]
         [DefaultValue("")]
-        [ConfigurationProperty("optionList1")]
+        [ConfigurationProperty("optionList1", DefaultValue = "")]
         public string OptionList1
         {
             get { return (string)this["optionList1"]; }
@@ -831,7 +831,7 @@ namespace JalreTia
         [PropertyOrder(59)]
         [DefaultValue("")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("optionList2")]
+        [ConfigurationProperty("optionList2", DefaultValue = "")]
         [DisplayName("OptionList2")]
         [Editor(typeof(StringListEditor), typeof(UITypeEditor))]
         public string OptionList2
@@ -844,7 +844,7 @@ namespace JalreTia
         [PropertyOrder(60)]
         [DefaultValue("")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("idString")]
+        [ConfigurationProperty("idString", DefaultValue = "")]
         public string IDString
         {
             get { return (string)this["idString"]; }
@@ -856,7 +856,7 @@ namespace JalreTia
         [PropertyOrder(60)]
         [DefaultValue(30)]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("requestInterval")]
+        [ConfigurationProperty("requestInterval", DefaultValue = 30)]
         public int RequestInterval
         {
             get { return (int)this["requestInterval"]; }
@@ -898,7 +898,7 @@ namespace JalreTia
 
         [DefaultValue(FileTypes.XML)]
         [Browsable(false)]
-        [ConfigurationProperty("fileType")]
+        [ConfigurationProperty("fileType", DefaultValue = FileTypes.XML)]
         private FileTypes fileType { get; set; }
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
@@ -914,7 +914,7 @@ namespace JalreTia
         }
 
         [Browsable(false)]
-        [ConfigurationProperty("documentType")]
+        [ConfigurationProperty("documentType", DefaultValue = MIOperation.Sale)]
         [DefaultValue(MIOperation.Sale)]
         private MIOperation documentType { get; set; }
 
@@ -966,7 +966,7 @@ namespace JalreTia
         [PropertyOrder(110)]
         [DefaultValue("12:00:00")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("onlyTimeToSendData")]
+        [ConfigurationProperty("onlyTimeToSendData", DefaultValue = "12:00:00")]
         public TimeSpan OnlyTimeToSendData
         {
             get
@@ -1025,7 +1025,7 @@ namespace JalreTia
         [PropertyOrder(130)]
         [DefaultValue("12:00:00")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("onlyTimeToGetData")]
+        [ConfigurationProperty("onlyTimeToGetData", DefaultValue = "12:00:00")]
         public TimeSpan OnlyTimeToGetData
         {
             get
@@ -1141,7 +1141,7 @@ namespace JalreTia
         }
 
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("startDate")]
+        [ConfigurationProperty("startDate", DefaultValue = "2000-01-01")]
         [DefaultValue("2000-01-01")]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [DisplayName("StartDate")]
@@ -1155,7 +1155,7 @@ namespace JalreTia
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [DisplayName("EndDate")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("endDate")]
+        [ConfigurationProperty("endDate", DefaultValue = "2000-01-01")]
         [DefaultValue("2000-01-01")]
         [PropertyOrder(137)]
         public DateTime EndDate
@@ -1167,7 +1167,7 @@ namespace JalreTia
         [Category("InfoExchangeRules")]
         [Editor(typeof(GroupsEditor), typeof(UITypeEditor))]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
-        [ConfigurationProperty("goodsGroupList")]
+        [ConfigurationProperty("goodsGroupList", DefaultValue = "")]
         [DefaultValue("")]
         [DisplayName("GoodsGroupList")]
         [PropertyOrder(138)]
@@ -1181,7 +1181,7 @@ namespace JalreTia
         [DefaultValue("")]
         [Editor(typeof(PartnersGroupsEditor), typeof(UITypeEditor))]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("partnersGroupsList")]
+        [ConfigurationProperty("partnersGroupsList", DefaultValue = "")]
         [DisplayName("PartnersGroupsList")]
         [PropertyOrder(138)]
         public string PartnersGroupsList
@@ -1202,7 +1202,7 @@ namespace JalreTia
             set { this["documentTypesList"] = value; }
         }
 
-        [ConfigurationProperty("decimalPlaces")]
+        [ConfigurationProperty("decimalPlaces", DefaultValue = 2)]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
         [DefaultValue(2)]
@@ -1227,7 +1227,7 @@ namespace JalreTia
         }
 
         [TypeConverter(typeof(BooleanTypeConverter))]
-        [ConfigurationProperty("useInternalID")]
+        [ConfigurationProperty("useInternalID", DefaultValue = false)]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
         [DefaultValue(false)]
@@ -1299,7 +1299,7 @@ namespace JalreTia
             set { this["textFolder"] = value; }
         }
 
-        [ConfigurationProperty("miPriceHidden")]
+        [ConfigurationProperty("miPriceHidden", DefaultValue = MIPrices.PriceOut2)]
         [DefaultValue(MIPrices.PriceOut2)]
         private MIPrices MIPriceHidden { get; set; }
 
@@ -1317,7 +1317,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("usePricesWithVAT")]
+        [ConfigurationProperty("usePricesWithVAT", DefaultValue = true)]
         [DefaultValue(true)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [PropertyOrder(904)]
@@ -1330,7 +1330,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("alternativeUnload")]
+        [ConfigurationProperty("alternativeUnload", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("AlternativeUnload")]
@@ -1341,7 +1341,7 @@ namespace JalreTia
             set { this["alternativeUnload"] = value; }
         }
 
-        [ConfigurationProperty("usabilityHidden")]
+        [ConfigurationProperty("usabilityHidden", DefaultValue = Usability.AllProducts)]
         [DefaultValue(Usability.AllProducts)]
         private Usability UsabilityHidden { get; set; }
 
@@ -1372,7 +1372,7 @@ namespace JalreTia
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [DefaultValue("0")]
         [Category("SFTP")]
-        [ConfigurationProperty("ftpServerPort")]
+        [ConfigurationProperty("ftpServerPort", DefaultValue = "0")]
         [PropertyOrder(134)]
         public string FTPServerPort
         {
@@ -1559,7 +1559,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption0")]
+        [ConfigurationProperty("boolOption0", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption0")]
@@ -1572,7 +1572,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption1")]
+        [ConfigurationProperty("boolOption1", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption1")]
@@ -1585,7 +1585,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption2")]
+        [ConfigurationProperty("boolOption2", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption2")]
@@ -1598,7 +1598,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption3")]
+        [ConfigurationProperty("boolOption3", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption3")]
@@ -1611,7 +1611,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption4")]
+        [ConfigurationProperty("boolOption4", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption4")]
@@ -1624,7 +1624,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption5")]
+        [ConfigurationProperty("boolOption5", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption5")]
@@ -1637,7 +1637,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption6")]
+        [ConfigurationProperty("boolOption6", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption6")]
@@ -1650,7 +1650,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption7")]
+        [ConfigurationProperty("boolOption7", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption7")]
@@ -1663,7 +1663,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption8")]
+        [ConfigurationProperty("boolOption8", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption8")]
@@ -1676,7 +1676,7 @@ namespace JalreTia
 
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("InfoExchangeRules")]
-        [ConfigurationProperty("boolOption9")]
+        [ConfigurationProperty("boolOption9", DefaultValue = false)]
         [DefaultValue(false)]
         [TypeConverter(typeof(BooleanTypeConverter))]
         [DisplayName("BoolOption9")]
@@ -1690,7 +1690,7 @@ namespace JalreTia
         [DisplayName("MifareAuthorizationKey")]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("Mifare")]
-        [ConfigurationProperty("mifareAuthorizationKey")]
+        [ConfigurationProperty("mifareAuthorizationKey", DefaultValue = "FFFFFFFFFFFF")]
         [PropertyOrder(135)]
         [DefaultValue("FFFFFFFFFFFF")]
         public string MifareAuthorizationKey
@@ -1702,7 +1702,7 @@ namespace JalreTia
         [DisplayName("MifareBlockNumber")]
         [PropertyAttributesProvider("DynamicPropertyAttributesProvider")]
         [Category("Mifare")]
-        [ConfigurationProperty("mifareBlockNumber")]
+        [ConfigurationProperty("mifareBlockNumber", DefaultValue = "0")]
         [DefaultValue("0")]
         [PropertyOrder(135)]
         public string MifareBlockNumber

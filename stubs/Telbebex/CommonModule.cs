@@ -184,7 +184,7 @@ namespace Telbebex.Common.CommonModule
 		/// <summary>Price of the goods' display price group (Goods.DisplayPriceOut).</summary>
 		public double PriceOut;
 
-		public string DisplayName { get { return Name; } }
+		public string DisplayName { get { return Name; } set { Name = value; } }
 	}
 
 	public partial struct TVATGroup

@@ -15,6 +15,7 @@
 //   'text' + x (a + beside a string literal or a text function in the same term) -> 'text' || x
 //   CONVERT(type, x)                -> CAST(x AS type)   (CONVERT(datetime, x) -> (x): dates are ISO text)
 //   CONVERT(type, x, style)         -> strftime(format of the style, x)  (styles 23, 101-105, 108, 112, 120, 121)
+//   INSERT INTO t VALUES (...)      -> INSERT INTO t (every column but the identity key) VALUES (...)
 // SQLite functions added: LEN(x), YEAR(d), MONTH(d), DAY(d).
 // Values are bound to '?' placeholders in order. Integer results come back as Int32 (as from SQL Server's int).
 using System;
@@ -37,13 +38,12 @@ namespace Telbebex.Data
 		/// </summary>
 		public enum DatabaseTypes
 		{
-			SQLServer = 0, MSSQL = 0,
-			SQLLocallyInstalled = 1,
+			msAccess = 0,
+			SQLServer = 1, MSSQL = 1, SQLLocallyInstalled = 1,
 			Oracle = 2,
 			Postgre = 3,
 			MySQLServer = 4, MyQSL = 4,
-			Sybase = 5,
-			msAccess = 6
+			Sybase = 5
 		}
 
 		/// <summary>
@@ -282,7 +282,7 @@ namespace Telbebex.Data
 		private SqliteCommand CreateCommand(string sql, object[] parameters)
 		{
 			SqliteCommand cmd = Connection.CreateCommand();
-			cmd.CommandText = Rewrite(sql);
+			cmd.CommandText = NameInsertColumns(Rewrite(sql));
 			cmd.Transaction = transaction;
 			if (parameters != null)
 			{
@@ -399,6 +399,27 @@ namespace Telbebex.Data
 			{ "104", "%d.%m.%Y" }, { "105", "%d-%m-%Y" }, { "108", "%H:%M:%S" }, { "112", "%Y%m%d" },
 			{ "120", "%Y-%m-%d %H:%M:%S" }, { "121", "%Y-%m-%d %H:%M:%S" }
 		};
+
+		private static readonly Regex insertValuesRegex = new Regex(@"^\s*INSERT\s+INTO\s+\[?(\w+)\]?\s+(?=VALUES\s*\()", RegexOptions.IgnoreCase);
+
+		/// <summary>
+		/// An INSERT without a column list: SQL Server leaves the identity column out, SQLite wants the others named.
+		/// </summary>
+		private string NameInsertColumns(string sql)
+		{
+			Match m = insertValuesRegex.Match(sql);
+			if (!m.Success) return sql;
+			List<string> columns = new List<string>();
+			using (SqliteCommand info = Connection.CreateCommand())
+			{
+				info.CommandText = "PRAGMA table_info([" + m.Groups[1].Value + "])";
+				using (SqliteDataReader reader = info.ExecuteReader())
+					while (reader.Read())
+						if (!(Convert.ToInt32(reader["pk"]) == 1 && string.Equals(reader["type"].ToString(), "INTEGER", StringComparison.OrdinalIgnoreCase)))
+							columns.Add("[" + reader["name"] + "]");
+			}
+			return m.Value + "(" + string.Join(", ", columns) + ") " + sql.Substring(m.Length);
+		}
 
 		/// <summary>
 		/// Rewrites the SQL Server forms that SQLite lacks (see the top of the file).

@@ -1,6 +1,8 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
+using System.Windows.Forms;
 using JalreTia;
 using MakeDatabase;
 using Xunit;
@@ -61,6 +63,27 @@ namespace Enterprise.Tests
                 return server;
             }
             throw new ArgumentException(serverType + " is not in " + dll);
+        }
+    
+        // Runs action and answers each modal dialog (message box) it opens; gives the captions of the dialogs seen.
+        public static List<string> Answer(DialogResult answer, Action action)
+        {
+            List<string> seen = new List<string>();
+            Timer timer = new Timer { Interval = 100 };
+            timer.Tick += delegate
+            {
+                foreach (Form f in new List<Form>(EnumerateForms()))
+                    if (f.Modal && f.Visible) { seen.Add(f.Text); f.DialogResult = answer; }
+            };
+            timer.Start();
+            try { action(); }
+            finally { timer.Dispose(); }
+            return seen;
+        }
+
+        static IEnumerable<Form> EnumerateForms()
+        {
+            foreach (Form f in Application.OpenForms) yield return f;
         }
     }
 }
