@@ -16,6 +16,12 @@
 //   CONVERT(type, x)                -> CAST(x AS type)   (CONVERT(datetime, x) -> (x): dates are ISO text)
 //   CONVERT(type, x, style)         -> strftime(format of the style, x)  (styles 23, 101-105, 108, 112, 120, 121)
 //   INSERT INTO t VALUES (...)      -> INSERT INTO t (every column but the identity key) VALUES (...)
+//   LEFT(x, n) -> substr(x, 1, n);  RIGHT(x, n) -> substr(x, -(n))
+//   a batch with #t/##t temp tables: IF OBJECT_ID('tempdb..##t') IS NOT NULL BEGIN DROP TABLE ##t END ->
+//   DROP TABLE IF EXISTS temp."##t"; CREATE TABLE ##t -> CREATE TEMP TABLE "##t"; its statements get ';' between them
+//   UPDATE t SET t.c = x FROM t JOIN ... WHERE w -> UPDATE t SET c = x WHERE rowid IN (SELECT t.rowid FROM t JOIN ... WHERE w)
+//   GETDATE() - n                   -> datetime('now','localtime','-n days')
+//   ALTER TABLE t NOCHECK CONSTRAINT ALL, SET IDENTITY_INSERT t ON|OFF -> dropped (SQLite takes explicit identity values)
 // SQLite functions added: LEN(x), YEAR(d), MONTH(d), DAY(d).
 // Values are bound to '?' placeholders in order. Integer results come back as Int32 (as from SQL Server's int).
 using System;
@@ -293,6 +299,8 @@ namespace Telbebex.Data
 						value = Convert.ToInt32(value);
 					else if (value is bool)
 						value = (bool)value ? 1 : 0;
+					else if (value is DateTime && ((DateTime)value).TimeOfDay == TimeSpan.Zero)
+						value = ((DateTime)value).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
 					SqliteParameter parameter = cmd.CreateParameter();
 					parameter.Value = value;
 					cmd.Parameters.Add(parameter);
@@ -427,10 +435,15 @@ namespace Telbebex.Data
 		internal static string Rewrite(string sql)
 		{
 			if (string.IsNullOrEmpty(sql)) return sql;
+			sql = RewriteUpdateFrom(sql);
+			sql = noCheckRegex.Replace(sql, " ");
+			sql = ReplaceOutsideLiterals(sql, getDateMinusRegex, "datetime('now','localtime','-$1 days')");
 			sql = ReplaceOutsideLiterals(sql, getDateRegex, "datetime('now','localtime')");
 			sql = ReplaceOutsideLiterals(sql, isNullRegex, "IFNULL(");
 			sql = RewriteTop(sql);
 			sql = RewriteConvert(sql);
+			sql = RewriteLeftRight(sql);
+			sql = RewriteTempTables(sql);
 			sql = RewriteConcatenation(sql);
 			return sql;
 		}
@@ -463,7 +476,23 @@ namespace Telbebex.Data
 		private static string ReplaceOutsideLiterals(string sql, Regex regex, string replacement)
 		{
 			bool[] mask = QuotedMask(sql);
-			return regex.Replace(sql, m => mask[m.Index] ? m.Value : replacement);
+			return regex.Replace(sql, m => mask[m.Index] ? m.Value : m.Result(replacement));
+		}
+
+		private static readonly Regex getDateMinusRegex = new Regex(@"\bGETDATE\s*\(\s*\)\s*-\s*(\d+)\b", RegexOptions.IgnoreCase);
+		private static readonly Regex noCheckRegex = new Regex(@"\bALTER\s+TABLE\s+\[?\w+\]?\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\[?\w+\]?\s+(ON|OFF)\b", RegexOptions.IgnoreCase);
+		private static readonly Regex updateFromRegex = new Regex(@"^\s*UPDATE\s+(\w+)\s+SET\s+(.+?)\s+FROM\s+(\1\b.+?)\s+WHERE\s+(.+)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+
+		/// <summary>
+		/// UPDATE t SET t.c = x FROM t JOIN ... WHERE w -> UPDATE t SET c = x WHERE rowid IN (SELECT t.rowid FROM t JOIN ... WHERE w)
+		/// </summary>
+		private static string RewriteUpdateFrom(string sql)
+		{
+			Match m = updateFromRegex.Match(sql);
+			if (!m.Success) return sql;
+			string table = m.Groups[1].Value;
+			string set = Regex.Replace(m.Groups[2].Value, @"(^|,)\s*" + table + @"\.(\w+)\s*=", "$1 $2 =", RegexOptions.IgnoreCase);
+			return "UPDATE " + table + " SET " + set + " WHERE rowid IN (SELECT " + table + ".rowid FROM " + m.Groups[3].Value + " WHERE " + m.Groups[4].Value + ")";
 		}
 
 		/// <summary>
@@ -670,6 +699,78 @@ namespace Telbebex.Data
 				Token t = tokens[order[k]];
 				sb.Remove(t.Start, 1).Insert(t.Start, "||");
 			}
+			return sb.ToString();
+		}
+		private static readonly Regex leftRightRegex = new Regex(@"\b(LEFT|RIGHT)\s*\(", RegexOptions.IgnoreCase);
+
+		/// <summary>
+		/// LEFT(x, n) -> substr(x, 1, n); RIGHT(x, n) -> substr(x, -(n)).
+		/// </summary>
+		private static string RewriteLeftRight(string sql)
+		{
+			while (true)
+			{
+				bool[] mask = QuotedMask(sql);
+				Match last = null;
+				foreach (Match m in leftRightRegex.Matches(sql))
+					if (!mask[m.Index]) last = m;
+				if (last == null) return sql;
+				int argsStart = last.Index + last.Length;
+				int comma = EndOfLevel(sql, mask, argsStart, true);
+				if (comma >= sql.Length || sql[comma] != ',') return sql;
+				int close = EndOfLevel(sql, mask, comma + 1, false);
+				if (close >= sql.Length || sql[close] != ')') return sql;
+				string x = sql.Substring(argsStart, comma - argsStart).Trim();
+				string n = sql.Substring(comma + 1, close - comma - 1).Trim();
+				string replacement = last.Groups[1].Value.Equals("LEFT", StringComparison.OrdinalIgnoreCase)
+					? "substr(" + x + ", 1, " + n + ")" : "substr(" + x + ", -(" + n + "))";
+				sql = sql.Substring(0, last.Index) + replacement + sql.Substring(close + 1);
+			}
+		}
+
+		private static readonly Regex ifDropTempRegex = new Regex(@"\bIF\s+OBJECT_ID\s*\(\s*'tempdb\.\.(#{1,2}\w+)'\s*\)\s+IS\s+NOT\s+NULL\s+(?:BEGIN\s+)?DROP\s+TABLE\s+#{1,2}\w+(?:\s+END\b)?", RegexOptions.IgnoreCase);
+		private static readonly Regex tempNameRegex = new Regex(@"(?<![\w""\[.])#{1,2}[A-Za-z_]\w*");
+		private static readonly Regex createTempRegex = new Regex(@"\bCREATE\s+TABLE\s+(?="")", RegexOptions.IgnoreCase);
+		private static readonly Regex statementRegex = new Regex(@"\b(CREATE|INSERT|DROP|UPDATE|DELETE)\b", RegexOptions.IgnoreCase);
+
+		/// <summary>
+		/// A batch with temporary tables (#t, ##t): IF OBJECT_ID('tempdb..##t') IS NOT NULL [BEGIN] DROP TABLE ##t [END]
+		/// -> DROP TABLE IF EXISTS temp."##t"; CREATE TABLE ##t -> CREATE TEMP TABLE "##t"; other #t names quoted;
+		/// the statements of the batch, written without ';', are separated before each top-level
+		/// CREATE, INSERT, DROP, UPDATE and DELETE.
+		/// </summary>
+		private static string RewriteTempTables(string sql)
+		{
+			bool[] mask = QuotedMask(sql);
+			bool any = false;
+			foreach (Match m in tempNameRegex.Matches(sql))
+				if (!mask[m.Index]) { any = true; break; }
+			if (!any) return sql;
+			mask = QuotedMask(sql);
+			sql = ifDropTempRegex.Replace(sql, m => mask[m.Index] ? m.Value : "DROP TABLE IF EXISTS temp.\"" + m.Groups[1].Value + "\";");
+			mask = QuotedMask(sql);
+			sql = tempNameRegex.Replace(sql, m => mask[m.Index] ? m.Value : "\"" + m.Value + "\"");
+			sql = ReplaceOutsideLiterals(sql, createTempRegex, "CREATE TEMP TABLE ");
+
+			mask = QuotedMask(sql);
+			int[] depth = new int[sql.Length];
+			for (int i = 0, d = 0; i < sql.Length; i++)
+			{
+				if (!mask[i] && sql[i] == '(') d++;
+				depth[i] = d;
+				if (!mask[i] && sql[i] == ')') d--;
+			}
+			StringBuilder sb = new StringBuilder(sql);
+			List<int> cuts = new List<int>();
+			foreach (Match m in statementRegex.Matches(sql))
+			{
+				if (mask[m.Index] || depth[m.Index] != 0) continue;
+				int j = m.Index - 1;
+				while (j >= 0 && char.IsWhiteSpace(sql[j])) j--;
+				if (j >= 0 && sql[j] != ';') cuts.Add(m.Index);
+			}
+			for (int k = cuts.Count - 1; k >= 0; k--)
+				sb.Insert(cuts[k], "; ");
 			return sb.ToString();
 		}
 		#endregion

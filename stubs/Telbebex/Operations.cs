@@ -9,7 +9,7 @@
 //
 // Operation types (Operations.OperType): 1 delivery, 2 sale, 3 waste, 4 revision, 7/8 transfer
 // (out of the source object / into the target object, same Acct), 11 write-off,
-// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 21 production (products),
+// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 23 production (products; 20/21 hold a recipe),
 // 26/27 debit/credit note (37/38 from a supplier), 34 refund.
 using System;
 using System.Data;
@@ -517,10 +517,10 @@ namespace Telbebex.Operations
 		}
 	}
 
-	/// <summary>Production (OperType 21): the products come into the object.</summary>
+	/// <summary>Production (OperType 23): the products come into the object.</summary>
 	public partial class ProductionStandard : operations
 	{
-		public ProductionStandard(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 21, 1, false)
+		public ProductionStandard(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 23, 1, false)
 		{
 		}
 
@@ -600,8 +600,8 @@ namespace Telbebex.Operations
 
 		protected override void SaveRow(DataRow row)
 		{
-			InsertOperation(row, 7, ObjectID, 0, -1);
-			InsertOperation(row, 8, ObjectToID, 0, 1);
+			InsertOperation(row, 7, ObjectID, PartnerID > 0 ? PartnerID : 1, -1);
+			InsertOperation(row, 8, ObjectToID, PartnerID > 0 ? PartnerID : 1, 1);
 			ChangeStore(ObjectID, (int)row["GoodID"], -(double)row["Quantity"], (double)row["PriceIn"]);
 			ChangeStore(ObjectToID, (int)row["GoodID"], (double)row["Quantity"], (double)row["PriceIn"]);
 		}

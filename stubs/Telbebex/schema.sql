@@ -331,6 +331,12 @@ CREATE TABLE [ApplicationLog] (
 	[UserRealtime] datetime,
 	[MessageSource] nvarchar(50) COLLATE NOCASE
 );
+CREATE TABLE [ObjectsAlko] (
+	[ID] INTEGER PRIMARY KEY AUTOINCREMENT,
+	[ObjectID] int,
+	[Address] nvarchar(255) COLLATE NOCASE,
+	[KPP] nvarchar(255) COLLATE NOCASE
+);
 
 -- Rows a new database starts with.
 INSERT INTO [System] ([Version], [ProductID], [LastBackup]) VALUES ('3.07', 16, NULL);

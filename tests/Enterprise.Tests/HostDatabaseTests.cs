@@ -44,7 +44,7 @@ namespace Enterprise.Tests
         [InlineData("Transfer", 7)]
         [InlineData("Waste", 3)]
         [InlineData("WriteOff", 11)]
-        [InlineData("SimpleProduction", 21)]
+        [InlineData("SimpleProduction", 23)]
         public void DocumentsAreSavedWithTheNextNumber(string kind, int operType)
         {
             TestHost.NewDatabase();
