@@ -95,6 +95,7 @@ namespace JalreTia
         public int StringStartIndex { get; set; }
         public int StringLengthOut { get; set; }
         public string AssemblyVersion { get; set; }
+        public string FileFilter { get; set; }
         public string ServerName { get; set; }
         public string ServerId { get; set; }
         public string ServerType { get; set; }

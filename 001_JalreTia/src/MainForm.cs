@@ -13,7 +13,6 @@ namespace JalreTia
         private readonly PropertyGrid propertyGrid = new PropertyGrid();
         private readonly MenuStrip menu = new MenuStrip();
         private readonly List<DeviceServer> subscribed = new List<DeviceServer>();
-        private static readonly string[] Cultures = { "ru", "en", "bg", "ro" };
 
         public MainForm()
         {
@@ -74,7 +73,7 @@ namespace JalreTia
                 Item("Exit", delegate { Close(); }) });
 
             ToolStripMenuItem language = Item("Language", null);
-            foreach (string culture in Cultures)
+            foreach (string culture in GlobalData.TranslateManager.supportedCultures.Keys)
             {
                 string c = culture;
                 language.DropDownItems.Add(new ToolStripMenuItem(c, null, delegate { SetCulture(c); }) { Name = c });
@@ -93,7 +92,7 @@ namespace JalreTia
 
         public void SetCulture(string culture)
         {
-            GlobalData.UpdateProperty("Culture", culture);
+            GlobalData.UpdateProperty("Culture", GlobalData.TranslateManager.supportedCultures[culture].Name);
             Translate();
             RefreshList();
         }

@@ -24,7 +24,7 @@ namespace Enterprise.Tests
             Directory.CreateDirectory(drivers);
             File.Copy(Path.Combine(TestHost.Out, "DeviceDrivers", PluginDll), Path.Combine(drivers, PluginDll), true);
             GlobalData.Instance(new string[0]);
-            GlobalData.UpdateProperty("Culture", "en");
+            GlobalData.UpdateProperty("Culture", "en-US");
             MainForm form = new MainForm();
             form.Show();
             return form;
@@ -46,7 +46,7 @@ namespace Enterprise.Tests
                 Assert.Contains(PluginType, GlobalData.ServerDictionary.Keys);
                 Assert.Equal("Start all", Caption(form, "StartAll"));
                 form.SetCulture("ru");
-                Assert.Equal("ru", GlobalData.GetApplicationProperty("Culture", "en"));
+                Assert.Equal("ru-RU", GlobalData.GetApplicationProperty("Culture", "en"));
                 Assert.Equal(GlobalData.TranslateManager.Localize("StartAll"), Caption(form, "StartAll"));
                 Assert.NotEqual("Start all", Caption(form, "StartAll"));
                 form.SetCulture("en");
@@ -139,7 +139,7 @@ namespace Enterprise.Tests
             Assert.Equal("StartAll", tr.Localize("Start all"));
             GlobalData.UpdateProperty("Culture", "de");
             Assert.Equal("Start all", tr.Localize("StartAll"));
-            GlobalData.UpdateProperty("Culture", "en");
+            GlobalData.UpdateProperty("Culture", "en-US");
         }
     }
 }
