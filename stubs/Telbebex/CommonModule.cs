@@ -96,7 +96,7 @@ namespace Telbebex.Common.CommonModule
 		public string Name;
 		public string Name2;
 		public GoodPriceGroup PriceGroup;
-		public int IsVeryUsed;
+		public bool IsVeryUsed;
 		public int GroupID;
 		public int Deleted;
 	}
@@ -128,7 +128,7 @@ namespace Telbebex.Common.CommonModule
 		public GoodPriceGroup PriceGroup;
 		public double Discount;
 		public PartnerType Type;
-		public int IsVeryUsed;
+		public bool IsVeryUsed;
 		public int UserID;
 		public int GroupID;
 		public int Deleted;
@@ -137,8 +137,8 @@ namespace Telbebex.Common.CommonModule
 		public string Note2;
 		public int PaymentDays;
 
-		public string DisplayCompany { get { return Company; } }
-		public string DisplayAddress { get { return Address; } }
+		public string DisplayCompany { get { return Company; } set { Company2 = value; } }
+		public string DisplayAddress { get { return Address; } set { Address2 = value; } }
 	}
 
 	public partial struct TGood
@@ -176,7 +176,7 @@ namespace Telbebex.Common.CommonModule
 		public int VATGroupID;
 		/// <summary>VAT percentage of the good's VAT group.</summary>
 		public double VATValue;
-		public int IsVeryUsed;
+		public bool IsVeryUsed;
 		public int GroupID;
 		public int Deleted;
 		/// <summary>Quantity in store of the object the goods were loaded for.</summary>

@@ -180,7 +180,7 @@ namespace Telbebex.Nomenclatures
 			g.IsRecipe = Int(row, "IsRecipe") != 0;
 			g.VATGroupID = Int(row, "TaxGroup");
 			g.VATValue = Dbl(row, "VATValue");
-			g.IsVeryUsed = Int(row, "IsVeryUsed");
+			g.IsVeryUsed = Int(row, "IsVeryUsed") != 0;
 			g.GroupID = Int(row, "GroupID");
 			g.Deleted = Int(row, "Deleted");
 			g.Qtty = Dbl(row, "Qtty");
@@ -302,7 +302,7 @@ namespace Telbebex.Nomenclatures
 			p.PriceGroup = row["PriceGroup"] == DBNull.Value ? GoodPriceGroup.Pg2 : (GoodPriceGroup)Int(row, "PriceGroup");
 			p.Discount = Dbl(row, "Discount");
 			p.Type = (PartnerType)Int(row, "Type");
-			p.IsVeryUsed = Int(row, "IsVeryUsed");
+			p.IsVeryUsed = Int(row, "IsVeryUsed") != 0;
 			p.UserID = Int(row, "UserID");
 			p.GroupID = Int(row, "GroupID");
 			p.Deleted = Int(row, "Deleted");
@@ -407,7 +407,7 @@ namespace Telbebex.Nomenclatures
 			o.Name = Str(row, "Name");
 			o.Name2 = Str(row, "Name2");
 			o.PriceGroup = row["PriceGroup"] == DBNull.Value ? GoodPriceGroup.Pg2 : (GoodPriceGroup)Int(row, "PriceGroup");
-			o.IsVeryUsed = Int(row, "IsVeryUsed");
+			o.IsVeryUsed = Int(row, "IsVeryUsed") != 0;
 			o.GroupID = Int(row, "GroupID");
 			o.Deleted = Int(row, "Deleted");
 			obj = o;
