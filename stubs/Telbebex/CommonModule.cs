@@ -18,6 +18,13 @@ namespace Telbebex.Common.CommonModule
 		Primary = 2, Trade = 2, Discex = 2
 	}
 
+	/// <summary>Users.UserLevel.</summary>
+	public enum UserLevel
+	{
+		Guest = 0,
+		Administrator = 3
+	}
+
 	/// <summary>
 	/// Goods.Type.
 	/// </summary>
@@ -83,9 +90,9 @@ namespace Telbebex.Common.CommonModule
 		public string Name2;
 		public int GroupID;
 		public string Password;
-		public int UserLevel;
+		public UserLevel UserLevel;
 		public string CardNumber;
-		public int IsVeryUsed;
+		public bool IsVeryUsed;
 		public int Deleted;
 	}
 

@@ -481,9 +481,9 @@ namespace Telbebex.Nomenclatures
 			u.Name2 = Str(row, "Name2");
 			u.GroupID = Int(row, "GroupID");
 			u.Password = Str(row, "Password");
-			u.UserLevel = Int(row, "UserLevel");
+			u.UserLevel = (UserLevel)Int(row, "UserLevel");
 			u.CardNumber = Str(row, "CardNumber");
-			u.IsVeryUsed = Int(row, "IsVeryUsed");
+			u.IsVeryUsed = Int(row, "IsVeryUsed") != 0;
 			u.Deleted = Int(row, "Deleted");
 			user = u;
 			return INomenclature.SearchResultsType.Found;
@@ -493,7 +493,7 @@ namespace Telbebex.Nomenclatures
 		{
 			user.ID = Insert("INSERT INTO users (Code, Name, Name2, IsVeryUsed, GroupID, Password, UserLevel, Deleted, CardNumber) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?)",
 				user.Code ?? "", user.Name ?? "", user.Name2 ?? user.Name ?? "", user.IsVeryUsed, user.GroupID == 0 ? 1 : user.GroupID,
-				user.Password ?? "", user.UserLevel, user.Deleted, user.CardNumber ?? "");
+				user.Password ?? "", (int)user.UserLevel, user.Deleted, user.CardNumber ?? "");
 			return user.ID > 0;
 		}
 	}

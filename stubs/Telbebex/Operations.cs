@@ -120,7 +120,7 @@ namespace Telbebex.Operations
 		public TInvalidData InvalidData { get { return invalidData; } }
 
 		/// <summary>
-		/// Total of the rows: quantity × price less discount, with VAT when prices are without it.
+		/// Total of the rows: quantity × price (purchase price for a delivery) less discount, with VAT when prices are without it.
 		/// </summary>
 		public double SumToPay
 		{
@@ -130,7 +130,8 @@ namespace Telbebex.Operations
 				foreach (DataRow row in OperationTable.Rows)
 				{
 					if ((int)row["GoodID"] == 0) continue;
-					double value = (double)row["Quantity"] * (double)row["PriceOut"] * (1 - (double)row["Discount"] / 100);
+					double price = operType == 1 ? (double)row["PriceIn"] : (double)row["PriceOut"];
+					double value = (double)row["Quantity"] * price * (1 - (double)row["Discount"] / 100);
 					if (!config.VATPrice)
 						value *= 1 + (double)row["VATValue"] / 100;
 					sum += value;
