@@ -20,6 +20,7 @@
 //   a batch with #t/##t temp tables: IF OBJECT_ID('tempdb..##t') IS NOT NULL BEGIN DROP TABLE ##t END ->
 //   DROP TABLE IF EXISTS temp."##t"; CREATE TABLE ##t -> CREATE TEMP TABLE "##t"; its statements get ';' between them
 //   UPDATE t SET t.c = x FROM t JOIN ... WHERE w -> UPDATE t SET c = x WHERE rowid IN (SELECT t.rowid FROM t JOIN ... WHERE w)
+//   UPDATE t SET t.c = x WHERE w    -> UPDATE t SET c = x WHERE w
 //   GETDATE() - n                   -> datetime('now','localtime','-n days')
 //   ALTER TABLE t NOCHECK CONSTRAINT ALL, SET IDENTITY_INSERT t ON|OFF -> dropped (SQLite takes explicit identity values)
 // SQLite functions added: LEN(x), YEAR(d), MONTH(d), DAY(d).
@@ -481,6 +482,7 @@ namespace Telbebex.Data
 
 		private static readonly Regex getDateMinusRegex = new Regex(@"\bGETDATE\s*\(\s*\)\s*-\s*(\d+)\b", RegexOptions.IgnoreCase);
 		private static readonly Regex noCheckRegex = new Regex(@"\bALTER\s+TABLE\s+\[?\w+\]?\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\[?\w+\]?\s+(ON|OFF)\b", RegexOptions.IgnoreCase);
+		private static readonly Regex updateSetRegex = new Regex(@"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s+", RegexOptions.IgnoreCase);
 		private static readonly Regex updateFromRegex = new Regex(@"^\s*UPDATE\s+(\w+)\s+SET\s+(.+?)\s+FROM\s+(\1\b.+?)\s+WHERE\s+(.+)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 
 		/// <summary>
@@ -489,7 +491,13 @@ namespace Telbebex.Data
 		private static string RewriteUpdateFrom(string sql)
 		{
 			Match m = updateFromRegex.Match(sql);
-			if (!m.Success) return sql;
+			if (!m.Success)
+			{
+				Match u = updateSetRegex.Match(sql);
+				if (u.Success)
+					sql = u.Value + Regex.Replace(sql.Substring(u.Length), @"(^|,)\s*\[?" + u.Groups[1].Value + @"\]?\.(\w+)\s*=", "$1 $2 =", RegexOptions.IgnoreCase);
+				return sql;
+			}
 			string table = m.Groups[1].Value;
 			string set = Regex.Replace(m.Groups[2].Value, @"(^|,)\s*" + table + @"\.(\w+)\s*=", "$1 $2 =", RegexOptions.IgnoreCase);
 			return "UPDATE " + table + " SET " + set + " WHERE rowid IN (SELECT " + table + ".rowid FROM " + m.Groups[3].Value + " WHERE " + m.Groups[4].Value + ")";
