@@ -29,6 +29,15 @@ namespace JalreTia
         MegaCloud = 15, // Облако Мега 
         GoogleDrive = 16, // Облако Google Drive
         Dropbox = 17, // Облако Dropbox
+        CommandPrompt,
+        None,
+        WarehousePro,
+        SQLInterfaceDB,
+        SOFTPOSITIVE,
+        MI_BOX_NET,
+        UDB,
+        FolderOrTCPIP,
+        FolderExchange,
     }
 
     /// <summary>
@@ -55,6 +64,14 @@ namespace JalreTia
         CSV = 1,
         DBF = 2,
         TXT = 3,
+        Encoder,
+        Off,
+        HTTP,
+        DB,
+        BACKUP,
+        Documents,
+        RichText,
+        Any,
     }
 
     /// <summary>
@@ -75,6 +92,7 @@ namespace JalreTia
         Stopped = 10,
         FTPConnecting = 11,
         FTPDisconnecting = 12,
+        NotConfigured,
     }
 
     /// <summary>
@@ -151,6 +169,13 @@ namespace JalreTia
         ComplexInvoiceSale = 1008,     // Комплексный документ Продажа
         SyncCustomers = 1009, // Синхронизация с покупателями
         SyncSuppliers = 1010, // Синхронизация с поставщиками
+        PAYMENT,
+        MIO_EXPORT_BILL_ITEMS,
+        MIO_EXPORT_BILL_KIND_ITEMS,
+        Price,
+        SaleRations,
+        DiscountPercent,
+        Cost,
     }
 
     /// <summary>

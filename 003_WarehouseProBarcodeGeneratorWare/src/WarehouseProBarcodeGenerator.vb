@@ -90,23 +90,23 @@ Public Class WarehouseProBarcodeGenerator
         Try
 
             Select Case MyBase.StartTypeSendData
-                Case StartTypes.StartAndClose
+                Case StartTypes.WithServerStart
                     GenerateBarcodes()
 
-                    ' StartAndClose runs once and then shuts the server down.
-                    MyBase.ServerActiveState = ServerActiveState.StopWork
+                    ' WithServerStart runs once and then shuts the server down.
+                    MyBase.ServerActiveState = ServerActiveState.Stopped
                     myTimer.Stop()
                     StopWorking()
 
-                Case StartTypes.StartOnly
+                Case StartTypes.Cycle
                     GenerateBarcodes()
-                Case StartTypes.StartByTime
-                    ' Compared to the second. This works because every mode except StartOnly ticks
+                Case StartTypes.EveryDayAtExactTime
+                    ' Compared to the second. This works because every mode except Cycle ticks
                     ' once a second.
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         GenerateBarcodes()
                     End If
-                Case StartTypes.StartByDateAndTime
+                Case StartTypes.ExactDateTime
                     If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
                         GenerateBarcodes()
                     End If
@@ -117,7 +117,7 @@ Public Class WarehouseProBarcodeGenerator
             StopWorking()
             myTimer.Stop()
             MyBase.ServerMessage = Errormsg & vbCrLf & ex.Message
-            MyBase.ServerActiveState = ServerActiveState.StopWork
+            MyBase.ServerActiveState = ServerActiveState.Stopped
         End Try
     End Sub
 
@@ -229,7 +229,7 @@ Public Class WarehouseProBarcodeGenerator
             Case Else
                 MyBase.StopWorking()
                 Me.StopWorking()
-                Me.ServerActiveState = ServerActiveState.StopWork
+                Me.ServerActiveState = ServerActiveState.Stopped
                 Exit Sub
         End Select
 
@@ -287,8 +287,8 @@ Public Class WarehouseProBarcodeGenerator
             If (Not MyBase.Started) Then
                 MyBase.Started = True
                 GlobalData.WHProInit(True)
-                If MyBase.StartTypeSendData = StartTypes.StartOnly Then
-                    ' StartOnly repeats every SendDataInterval minutes, for example 5 gives 300000
+                If MyBase.StartTypeSendData = StartTypes.Cycle Then
+                    ' Cycle repeats every SendDataInterval minutes, for example 5 gives 300000
                     ' ms. The other modes poll each second to catch the set time.
                     myTimer.Interval = MyBase.SendDataInterval * 60000
                 Else
@@ -320,7 +320,7 @@ Public Class WarehouseProBarcodeGenerator
                 GC.Collect()
                 MyBase.StopWorking()
                 Managers.Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = ServerActiveState.StopWork
+                Me.ServerActiveState = ServerActiveState.Stopped
 			End If
 
 		Catch ex As Exception

@@ -102,13 +102,13 @@ Public Class WarehouseProImportExportRecipes
         Dim now As DateTime
         Try
             Select Case StartTypeSendData
-                Case StartTypes.Disabled
-                Case StartTypes.Interval
-                Case StartTypes.OnceForDay
+                Case StartTypes.DoNotStart
+                Case StartTypes.Cycle
+                Case StartTypes.EveryDayAtExactTime
                     now = DateTime.Now
                     If now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                     End If
-                Case StartTypes.OnceForPeriod
+                Case StartTypes.ExactDateTime
                     now = DateTime.Now
                     If now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
                     End If
@@ -174,7 +174,7 @@ Public Class WarehouseProImportExportRecipes
 
             FileArray = IO.Directory.GetFiles(GlobalExchangeFolder & "\IN\", "ExportRecipes_*.xml")
             For Each ImportFileName In FileArray
-                ServerActiveState = ServerActiveState.synchronizing
+                ServerActiveState = ServerActiveState.DataExchange
                 ImportDataSet.Clear()
                 ExistingGoodsDataset.Clear()
                 ExistingRecipesDataset.Clear()
@@ -310,6 +310,7 @@ NextGood:
                         ' row keeps the ID from the file.
                         If ImportDataset.Tables("Operations").Rows(K)("GoodID") = ImportDataset.Tables("Goods").Rows(L)("ID") Then
                             ImportDataset.Tables("Operations").Rows(K)("GoodID") = ImportDataset.Tables("Goods").Rows(L)("NewGoodID")
+                            Exit For
                         End If
                     Next
                 Next
@@ -440,7 +441,7 @@ DoWeNeedExport:
     ''' Writes every recipe header and component, and the goods they use, to one XML file.
     ''' </summary>
     Private Sub ExportRecipes()
-        ServerActiveState = ServerActiveState.exporting
+        ServerActiveState = ServerActiveState.DataExchange
         Dim exportfname As String
         Dim Day, Month, Year As String
         Dim ExportDataSet As System.Data.DataSet = New System.Data.DataSet()
@@ -548,11 +549,11 @@ DoWeNeedExport:
                 End If
             Next
             GlobalData.WHPro.dbApp.ExecuteDataset("Delete From Operations where ID in (" & AllIDs & ")")
+            DublicatedRecipes = DublicatedRecipes + AllData.Tables(0).Rows.Count - 1
         Next
 
         ' The message is shown only when this value is above zero, and the field is reset
         ' before returning.
-        DublicatedRecipes = CInt(PresentData.Tables(0).Rows.Count - 1)
 
         If DublicatedRecipes > 0 Then
             ServerMessage = DublicatedRecipes.ToString & Me.MsgDublicatedRecipesFixed

@@ -95,7 +95,7 @@ Public Class WarehouseProDeletedDocumentsTrace
 
         ' Only file exchange is offered, although StartWorking never exchanges files and only
         ' installs database objects.
-        SupportedInterfaces = New List(Of Interfaces)({Interfaces.FileExchange})
+        SupportedInterfaces = New List(Of Interfaces)({Interfaces.File})
 
         ' Relabels the OptionList field as "Operations" in each of the four languages. The
         ' entry is removed before it is added again.
@@ -115,7 +115,7 @@ Public Class WarehouseProDeletedDocumentsTrace
         GlobalData.WHProInit(True)
         AssemblyVersion = Reflection.Assembly.GetExecutingAssembly().GetName.ToString
 
-        FileTypes = New List(Of FileTypes)({FileTypes.DBF})
+        FileTypes = New List(Of FileTypes)({JalreTia.FileTypes.DBF})
 
     End Sub
     Public Overrides  Sub Initialize()
@@ -233,14 +233,14 @@ Public Class WarehouseProDeletedDocumentsTrace
         Try
 
             Select Case Me.StartTypeSendData
-                Case StartTypes.Never
+                Case StartTypes.DoNotStart
 
-                Case StartTypes.Interval
-                Case StartTypes.TimeOfDay
+                Case StartTypes.Cycle
+                Case StartTypes.EveryDayAtExactTime
                     If Date.Now.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss") Then
 
                     End If
-                Case StartTypes.DateTime
+                Case StartTypes.ExactDateTime
                     If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
 
                     End If
@@ -652,7 +652,7 @@ Public Class WarehouseProDeletedDocumentsTrace
 
                 GlobalData.WHProInit(True)
                 Managers.Logger.RegisterMessage(Me, "Started")
-                ServerActiveState = ServerActiveState.Active
+                ServerActiveState = ServerActiveState.Working
 
 
 
@@ -851,7 +851,7 @@ EndOFSrverWorking:
                 MyBase.StopWorking()
                 Managers.Logger.RegisterMessage(Me, "Stopped")
 
-                ServerActiveState = ServerActiveState.Disabled
+                ServerActiveState = ServerActiveState.Stopped
 
             End If
         Catch ex As Exception

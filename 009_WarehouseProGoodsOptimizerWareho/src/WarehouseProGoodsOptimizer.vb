@@ -140,7 +140,7 @@ Public Class WarehouseProGoodsOptimizer
 
       GlobalData.WHProInit(True)
       Me.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-      Me.FileTypes = New List(Of FileTypes) From {FileTypes.Off}
+      Me.FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.Off}
     End With
 
     ' Initialize server
@@ -225,7 +225,7 @@ Public Class WarehouseProGoodsOptimizer
       ' interval can overlap the next tick.
       Select Case StartTypeSendData
 
-        Case StartTypes.StartAtTime
+        Case StartTypes.EveryDayAtExactTime
           ' Check the current time before starting 
           If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
 
@@ -233,10 +233,10 @@ Public Class WarehouseProGoodsOptimizer
             Optimize()
 
           End If
-        Case StartTypes.StartRepeat
+        Case StartTypes.Cycle
           CheckForOpertypesFromList()
           Optimize()
-        Case StartTypes.StartAtDateTime
+        Case StartTypes.ExactDateTime
           ' Check the current time and current date before starting
           If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
 
@@ -284,6 +284,7 @@ Public Class WarehouseProGoodsOptimizer
         StopWorking()
         Exit Sub
       End If
+      FindGoodsGroups()
 
       Select Case GlobalOpertype
         ' Option 1 has no body on purpose. It falls out of the Select and runs the stock-based
@@ -449,7 +450,7 @@ Public Class WarehouseProGoodsOptimizer
     ' The filter text ends in "and " so it can sit directly before the "1=1" or "id not in"
     ' condition the queries append. When GoodsGroupList is empty it stays "" and the queries
     ' read "where 1=1".
-    GlobalGoodsGroupsIDs = " and goods.groupid in ("
+    GlobalGoodsGroupsIDs = " goods.groupid in ("
     ' The loop stops at Length - 2 and skips the last split element, so the list is expected to
     ' end with ';'. For example, "A;B;" splits into A, B and an empty string, and only A and B
     ' are looked up.
@@ -540,14 +541,14 @@ Public Class WarehouseProGoodsOptimizer
         End If
 
         ' Repeat mode ticks every SendDataInterval minutes, so 15 gives 900000 ms. The timed
-        ' modes poll once a minute and compare the clock on each tick.
-        myTimer.Interval = If(Me.StartTypeSendData = JalreTia.StartTypes.StartRepeat, Me.SendDataInterval * 60000, 1000 * 60)
+        ' modes poll once a second and compare the clock on each tick.
+        myTimer.Interval = If(Me.StartTypeSendData = JalreTia.StartTypes.Cycle, Me.SendDataInterval * 60000, 1000)
         myTimer.Enabled = True
         myTimer.Start()
 
         Select Case Me.StartTypeSendData
-          ' StartNow runs once and stops immediately, which also stops the timer started above.
-          Case StartTypes.StartNow
+          ' WithServerStart runs once and stops immediately, which also stops the timer started above.
+          Case StartTypes.WithServerStart
             CheckForOpertypesFromList()
             Optimize()
 
@@ -575,7 +576,7 @@ Public Class WarehouseProGoodsOptimizer
         System.GC.Collect()
         MyBase.StopWorking()
         Logger.RegisterMessage(Me, "Stopped")
-        Me.ServerActiveState = ServerActiveState.Closed
+        Me.ServerActiveState = ServerActiveState.Stopped
       End If
     Catch ex As Exception
       Logger.RegisterMessage(Me, ex)

@@ -259,11 +259,11 @@ Public Class WarehouseProMergeOperations
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case StartTypeSendData
-                Case StartTypes.Interval
+                Case StartTypes.Cycle
                     CheckForOpertypesFromList()
                     CheckDates()
                     MergeOperations()
-                Case StartTypes.Time
+                Case StartTypes.EveryDayAtExactTime
                     ' Time and DateTime modes run only when the formatted current time equals the
                     ' configured one to the second.
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
@@ -271,7 +271,7 @@ Public Class WarehouseProMergeOperations
                         CheckDates()
                         MergeOperations()
                     End If
-                Case StartTypes.DateTime
+                Case StartTypes.ExactDateTime
                     If (DateTime.Now).ToString("dd/MM/yyyy HH:mm:ss") = (TimeToSendData).ToString("dd/MM/yyyy HH:mm:ss") Then
                         CheckForOpertypesFromList()
                         CheckDates()
@@ -292,8 +292,8 @@ Public Class WarehouseProMergeOperations
     Private Sub CheckForOpertypesFromList()
         ' OptionList holds the checked captions separated by ";", in any of the four languages.
         ' They must match the captions added in Initialize character for character. The flags are
-        ' only set to 1 here and never cleared, so a type unchecked later stays active until the
-        ' instance is created again.
+        ' cleared first, so a type unchecked later no longer runs.
+        Opertype = 0 : Opertype1 = 0 : Opertype2 = 0
         For Each item In Me.OptionList.Split(";")
             Select Case item
                 Case "Продажба", "Sale", "Продажа", "Vănzare"
@@ -354,12 +354,12 @@ Public Class WarehouseProMergeOperations
                 ' the wrong field is read.
                 Dim mstr = st(1)
                 Dim minMaxDate() As String = (mstr).Split(">")
-                ' The end of every logged period is converted from text with the current culture,
-                ' and the latest one wins. If the last logged period ends on day D, the new window
-                ' runs from D to D plus 7 days.
-                If DateTime.Compare(minMaxDate(1), minfromdate) > 0 Then
-                    Dim min = CDate(minMaxDate(0))
-                    minfromdate = CDate(minMaxDate(1))
+                ' The end of every logged period is read back from its dd.MM.yyyy text, and the
+                ' latest one wins. If the last logged period ends on day D, the new window runs
+                ' from D to D plus 7 days.
+                If DateTime.Compare(Date.ParseExact(minMaxDate(1), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture), minfromdate) > 0 Then
+                    Dim min = Date.ParseExact(minMaxDate(0), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture)
+                    minfromdate = Date.ParseExact(minMaxDate(1), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture)
                 End If
             Next
             If DateFound Then
@@ -384,13 +384,13 @@ Public Class WarehouseProMergeOperations
                 ' partner among them starts the first window. The cash book alone plays no part in
                 ' this choice.
                 datesTable = GlobalData.WHPro.dbApp.ExecuteDataset("select min(date) from operations where partnerid<>0 and opertype in (" & str1 & ")").Tables(0)
-                If datesTable.Rows.Count > 0 Then
+                If Not IsDBNull(datesTable.Rows(0).Item(0)) Then
                     StartDate = CDate(datesTable.Rows(0).Item(0))
                     EndDate = DateAdd(DateInterval.Day, 7, StartDate)
                 Else
                     Merge = False
                     ServerMessage = "Няма операции за избраните типове данни..."
-                    Me.ServerActiveState = ServerActiveState.ServerOffline
+                    Me.ServerActiveState = ServerActiveState.Stopped
                     Me.StopWorking()
                     Exit Sub
                 End If
@@ -416,7 +416,7 @@ Public Class WarehouseProMergeOperations
             ' System.Timers.Timer raises Elapsed on pool threads, so the timer is stopped while
             ' the window is processed to keep a long run from overlapping the next tick.
             myTimer.Stop()
-            Me.ServerActiveState = ServerActiveState.Connecting
+            Me.ServerActiveState = ServerActiveState.DataProcessing
             Dim backgroundworker1 As New System.ComponentModel.BackgroundWorker()
             backgroundworker1.WorkerReportsProgress = True
             backgroundworker1.WorkerSupportsCancellation = True
@@ -472,14 +472,14 @@ Public Class WarehouseProMergeOperations
 
             For Each dr As DataRow In cashbook.Rows
                 ' A positive total becomes one OperType 7 row with Sign 1. A zero or negative
-                ' total becomes OperType 5 with Sign -1. In both cases the signed total is stored
-                ' as Profit.
+                ' total becomes OperType 5 with Sign -1 and the amount as Profit, so that
+                ' Profit*Sign keeps the day's total.
                 If CDbl(dr("sum")) > 0 Then
                     db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & _
                                     MsgDescription & "',7,1," & CDbl(dr("sum")).ToString & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
                 Else
                     db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & _
-                                    MsgDescription & "',5,-1," & CDbl(dr("sum")).ToString & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
+                                    MsgDescription & "',5,-1," & (-CDbl(dr("sum"))).ToString & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
 
                 End If
             Next
@@ -607,7 +607,7 @@ Public Class WarehouseProMergeOperations
                 ' Вмъкване на новите записи
                 For Each realSale In mergedSale.SaleItemsList
                     sqlStr = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, [Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToShortDateString & "', ?, ?, ?, ?, ?, GETDATE())"
+                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
                     Dim parameter() As Object = {6, mergedSale.MaxDocNumber, realSale.CustomerID, realSale.LocationID, cfg.ActiveUserID, realSale.ItemID, realSale.Quantity, _
                                                  1, realSale.PriceIn, realSale.PriceOut, realSale.VATIn, realSale.VATOut, realSale.Discount, 1, 1, realSale.LotName, realSale.LotID, " ", 0, cfg.ActiveUserID}
                     db.ExecuteNonQuerySpecial(sqlStr, parameter)
@@ -742,7 +742,7 @@ Public Class WarehouseProMergeOperations
                 ' Вмъкване на новите записи
                 For Each realSale In mergedSale.SaleItemsList
                     sqlStr = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, [Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToShortDateString & "', ?, ?, ?, ?, ?, GETDATE())"
+                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
                     Dim parameter() As Object = {5, mergedSale.MaxDocNumber, realSale.CustomerID, realSale.LocationID, cfg.ActiveUserID, realSale.ItemID, realSale.Quantity, _
                                                  -1, realSale.PriceIn, realSale.PriceOut, realSale.VATIn, realSale.VATOut, realSale.Discount, 1, 1, realSale.LotName, realSale.LotID, " ", 0, cfg.ActiveUserID}
                     db.ExecuteNonQuerySpecial(sqlStr, parameter)
@@ -913,7 +913,7 @@ Public Class WarehouseProMergeOperations
                                 Dim dbDebt As Double = CDbl(drDebt.Item("DebtAmount"))
 
                                 sqlStr = "INSERT INTO payments (Acct, OperType, PartnerID, Qtty, [Mode], [Sign], [Date], UserID, ObjectID, [Type], TransactionNumber, EndDate, UserRealTime) " & _
-                                         "VALUES  (?, ?, ?, ?, ?, ?, '" & mergedSale.SaleItemsList.Item(0).Date.ToShortDateString & "' , ?, ?, ?, ?, ?, GETDATE())"
+                                         "VALUES  (?, ?, ?, ?, ?, ?, '" & mergedSale.SaleItemsList.Item(0).Date.ToString("yyyy-MM-dd") & "' , ?, ?, ?, ?, ?, GETDATE())"
                                 Dim parameter() As Object = {mergedSale.MaxDocNumber, 2, mergedSale.SaleItemsList.Item(0).CustomerID, dbDebt, -1, 1, cfg.ActiveUserID, mergedSale.SaleItemsList.Item(0).LocationID, 1, String.Empty, CDate(drDebt.Item("EndDate"))}
                                 db.ExecuteNonQuerySpecial(sqlStr, parameter)
                             End If
@@ -921,7 +921,7 @@ Public Class WarehouseProMergeOperations
 
                         For Each drPayment As DataRow In dtPayments.Rows
                             sqlStr = "INSERT INTO payments (Acct, OperType, PartnerID, Qtty, [Mode], [Sign], [Date], UserID, ObjectID, [Type], TransactionNumber, EndDate, UserRealTime) " & _
-                                     "VALUES  (?, ?, ?, ?, ?, ?, '" & mergedSale.SaleItemsList.Item(0).Date.ToShortDateString & "' , ?, ?, ?, ?, ?, GETDATE())"
+                                     "VALUES  (?, ?, ?, ?, ?, ?, '" & mergedSale.SaleItemsList.Item(0).Date.ToString("yyyy-MM-dd") & "' , ?, ?, ?, ?, ?, GETDATE())"
                             Dim parameter() As Object = {mergedSale.MaxDocNumber, 2, CInt(drPayment.Item("PartnerID")), CDbl(drPayment.Item("PaidAmount")), 1, 1, cfg.ActiveUserID, mergedSale.SaleItemsList.Item(0).LocationID, CInt(drPayment.Item("Type")), String.Empty, CDate(drPayment.Item("EndDate"))}
                             db.ExecuteNonQuerySpecial(sqlStr, parameter)
                         Next
@@ -943,7 +943,7 @@ Public Class WarehouseProMergeOperations
                 ' Вмъкване на новите записи
                 For Each realSale In mergedSale.SaleItemsList
                     sqlStr = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, [Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToShortDateString & "', ?, ?, ?, ?, ?, GETDATE())"
+                             " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & realSale.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
                     ' Sales are written back with Sign -1, CurrencyID and CurrencyRate 1, a
                     ' single-space note and SrcDocID 0.
                     Dim parameter() As Object = {2, mergedSale.MaxDocNumber, realSale.CustomerID, realSale.LocationID, cfg.ActiveUserID, realSale.ItemID, realSale.Quantity, _
@@ -1254,14 +1254,14 @@ Public Class WarehouseProMergeOperations
                 GlobalData.WHProInit(True)
 
                 ' SendDataInterval is in minutes, e.g. 5 gives 300000 ms. In the other modes the
-                ' timer ticks every minute.
-                myTimer.Interval = If(StartTypeSendData = StartTypes.Interval, SendDataInterval * 60000, 60000)
+                ' timer ticks every second.
+                myTimer.Interval = If(StartTypeSendData = StartTypes.Cycle, SendDataInterval * 60000, 1000)
                 myTimer.Enabled = True
                 myTimer.Start()
 
 
-                ' AfterStartTime does one run straight away and then stops the server.
-                If StartTypeSendData = StartTypes.AfterStartTime Then
+                ' WithServerStart does one run straight away and then stops the server.
+                If StartTypeSendData = StartTypes.WithServerStart Then
                     CheckForOpertypesFromList()
                     CheckDates()
                     MergeOperations()
@@ -1292,7 +1292,7 @@ Public Class WarehouseProMergeOperations
                 MyBase.StopWorking()
 
                 Managers.Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = ServerActiveState.ServerOffline
+                Me.ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Managers.Logger.RegisterMessage(Me, ex)

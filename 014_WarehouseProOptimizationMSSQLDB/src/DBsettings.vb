@@ -188,6 +188,9 @@ Partial Public Class DBsettings
             Me.Text = "Настройки"
         End If
         
+        ' Any DatabaseType other than 1 gets the same version message and the form closes without
+        ' listing databases.
+        If DatabaseType = 1 Then
             Dim myConn4 As New SqlConnection("Data Source=" & Server & ";" & "Initial Catalog=master;User ID=" & Login & ";Password=" & Password)
             Dim myCmd4 As SqlCommand = myConn4.CreateCommand
             myConn4.Open()
@@ -240,9 +243,6 @@ Partial Public Class DBsettings
                 ' below still run after a low-space message.
                 Me.Close()
             End If
-        ' Any DatabaseType other than 1 gets the same version message and the form closes without
-        ' listing databases.
-        If DatabaseType = 1 Then
             Dim myConn3 As New SqlConnection("Data Source=" & Server & ";" & _
             "Initial Catalog=master;" & _
             "Persist Security Info=True;" & _

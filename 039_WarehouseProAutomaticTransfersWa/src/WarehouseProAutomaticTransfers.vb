@@ -146,7 +146,7 @@ Public Class WarehouseProAutomaticTransfers
         End If
 
         ' Only orders and supplier requests can be chosen as the document type to scan.
-        Me.DocumentTypes = New List(Of MIOperation)() From {MIOperation.MI_ORDER, MIOperation.MI_REQUEST}
+        Me.DocumentTypes = New List(Of MIOperation)() From {MIOperation.Order, MIOperation.Request}
         Me.SupportedInterfaces = New List(Of Interfaces)() From {JalreTia.Interfaces.FILE}
         MyBase.SetCulture()
 
@@ -159,16 +159,16 @@ Public Class WarehouseProAutomaticTransfers
     Private Sub myTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case Me.StartTypeSendData
-                Case StartTypes.BY_TIME_INTERVAL
+                Case StartTypes.Cycle
                     WorkWithOrders()
-                Case StartTypes.BY_TIME_PER_DAY
+                Case StartTypes.EveryDayAtExactTime
                     ' Both sides use the same format string, so the match is exact to the
                     ' second. The one-second interval set in StartWorking gives each second a
                     ' tick to match on.
                     If Date.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         WorkWithOrders()
                     End If
-                Case StartTypes.BY_TIME_PER_DATE
+                Case StartTypes.ExactDateTime
                     ' The separators come from the culture, but both sides are formatted
                     ' alike, so the comparison holds in any culture.
                     If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
@@ -183,7 +183,7 @@ Public Class WarehouseProAutomaticTransfers
             ServerMessage = "Error:" & vbNewLine & ex.Message
             myTimer.Stop()
             MyBase.StopWorking()
-            ServerActiveState = ServerActiveState.OFFLINE
+            ServerActiveState = ServerActiveState.Stopped
         End Try
         GC.Collect()
     End Sub
@@ -198,15 +198,15 @@ Public Class WarehouseProAutomaticTransfers
             If System.IO.Directory.Exists(Environment.CurrentDirectory & "\Documents") = False Then
                 System.IO.Directory.CreateDirectory(Environment.CurrentDirectory & "\Documents")
             End If
-            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocBG.ToString & ".rpt") = False Then
+            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & "PrintDocBG.rpt") = False Then
                 Dim fileByteArray() As Byte = My.Resources.RptPrintDocBG
                 System.IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocBG.rpt", fileByteArray)
             End If
-            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocEN.ToString & ".rpt") = False Then
+            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & "PrintDocEN.rpt") = False Then
                 Dim fileByteArray() As Byte = My.Resources.RptPrintDocEN
                 System.IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocEN.rpt", fileByteArray)
             End If
-            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocRU.ToString & ".rpt") = False Then
+            If System.IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & "PrintDocRU.rpt") = False Then
                 Dim fileByteArray() As Byte = My.Resources.RptPrintDocRU
                 System.IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocRU.rpt", fileByteArray)
             End If
@@ -232,42 +232,42 @@ Public Class WarehouseProAutomaticTransfers
             ' on another thread-pool tick.
             myTimer.Stop()
             If Me.Culture = "BG" Then
-                If Me.DocumentType = MIOperation.MI_REQUEST Then
+                If Me.DocumentType = MIOperation.Request Then
                     StrOpertype = " заявка "
                 End If
-                If Me.DocumentType = MIOperation.MI_ORDER Then
+                If Me.DocumentType = MIOperation.Order Then
                     StrOpertype = " поръчка "
                 End If
             End If
 
             If Me.Culture = "EN" Then
-                If Me.DocumentType = MIOperation.MI_REQUEST Then
+                If Me.DocumentType = MIOperation.Request Then
                     StrOpertype = " request "
                 End If
-                If Me.DocumentType = MIOperation.MI_ORDER Then
+                If Me.DocumentType = MIOperation.Order Then
                     StrOpertype = " order "
                 End If
             End If
 
             If Me.Culture = "RU" Then
-                If Me.DocumentType = MIOperation.MI_REQUEST Then
+                If Me.DocumentType = MIOperation.Request Then
                     StrOpertype = " заказ поставщику "
                 End If
-                If Me.DocumentType = MIOperation.MI_ORDER Then
+                If Me.DocumentType = MIOperation.Order Then
                     StrOpertype = " клиентский заказ "
                 End If
             End If
 
             If Me.Culture = "RO" Then
-                If Me.DocumentType = MIOperation.MI_REQUEST Then
+                If Me.DocumentType = MIOperation.Request Then
                     StrOpertype = " request "
                 End If
-                If Me.DocumentType = MIOperation.MI_ORDER Then
+                If Me.DocumentType = MIOperation.Order Then
                     StrOpertype = " order "
                 End If
             End If
 
-            ServerActiveState = ServerActiveState.LOADING
+            ServerActiveState = ServerActiveState.Working
             ' 0 is refused. 1 takes the SQL Server query forms (getdate, ISNULL, brackets) and
             ' 2 the MySQL forms (CURDATE, IFNULL, backticks). Any other value runs no query.
             Dim typ As Integer = GlobalData.WHPro.dbApp.DatabaseType
@@ -298,10 +298,10 @@ Public Class WarehouseProAutomaticTransfers
             Dim RPTdoc As String = ""
             ' This is the OperType used by both the scan and the marking update. It stays 0 if
             ' DocumentType is neither option.
-            If Me.DocumentType = MIOperation.MI_REQUEST Then
+            If Me.DocumentType = MIOperation.Request Then
                 operationType = 12
             End If
-            If Me.DocumentType = MIOperation.MI_ORDER Then
+            If Me.DocumentType = MIOperation.Order Then
                 operationType = 19
             End If
             ' Romanian has no template of its own and prints with the English one. With no
@@ -383,21 +383,20 @@ Public Class WarehouseProAutomaticTransfers
                     ' ordering object.
                     Dim Transfer As New TransferOperation(GlobalData.WHPro)
                     Dim Objname As String = dsw.Tables(0).Rows(0).Item(3).ToString
-                    If Not GlobalData.WHPro.Objects.Find(Objname) = False Then
+                    If GlobalData.WHPro.Objects.Find(Objname) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjTo As TObject = GlobalData.WHPro.Objects.Object
-                    If Not GlobalData.WHPro.Objects.Find(ServerObject) = False Then
+                    If GlobalData.WHPro.Objects.Find(ServerObject) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjFrom As TObject = GlobalData.WHPro.Objects.Object
                     Transfer.Init(ObjFrom, ObjTo)
                     Dim counterT As Integer = 0
-                    ' When the ordering site is the central site there is nothing to move.
-                    ' Exit For ends the scan of all remaining documents in this run, not just
-                    ' this one, and none of them is marked, so they come up again next run.
+                    ' When the ordering site is the central site there is nothing to move: the
+                    ' document is skipped, unmarked, and the scan goes on with the next one.
                     If ObjFrom.Name = ObjTo.Name Then
-                        Exit For
+                        GoTo skop
                     End If
                     For Each dr1 As DataRow In dsw.Tables(0).Rows
                         If AlternativeUnload Then
@@ -583,7 +582,7 @@ skop:
                 GC.Collect()
                 Exit Sub
             End Try
-            ServerActiveState = ServerActiveState.ONLINE
+            ServerActiveState = ServerActiveState.Idle
             GC.Collect()
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
@@ -608,28 +607,28 @@ skop:
                         Select Case Me.StartTypeSendData
                             ' This runs one pass at start and then goes offline. No timer is
                             ' left running.
-                            Case StartTypes.START
+                            Case StartTypes.WithServerStart
                                 WorkWithOrders()
                                 myTimer.Stop()
                                 MyBase.StopWorking()
                                 Me.StopWorking()
-                                ServerActiveState = ServerActiveState.OFFLINE
+                                ServerActiveState = ServerActiveState.Stopped
                                 Exit Sub
-                            Case StartTypes.BY_TIME_INTERVAL
+                            Case StartTypes.Cycle
                                 ' The interval follows GetDataInterval in minutes only when
                                 ' the get-data start type is also interval based. For example,
                                 ' 5 gives 300000 ms. Otherwise it ticks every minute.
-                                myTimer.Interval = If(Me.StartTypeGetData = StartTypes.BY_TIME_INTERVAL, Me.GetDataInterval * 60000, 60000)
+                                myTimer.Interval = If(Me.StartTypeGetData = StartTypes.Cycle, Me.GetDataInterval * 60000, 60000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
 
-                            Case StartTypes.BY_TIME_PER_DAY
+                            Case StartTypes.EveryDayAtExactTime
                                 ' A one-second tick lets the clock-time comparison in
                                 ' myTimer_Tick see every second.
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.BY_TIME_PER_DATE
+                            Case StartTypes.ExactDateTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
@@ -642,16 +641,16 @@ skop:
                         ServerMessage = "Error:" & vbNewLine & ex.Message
                         myTimer.Stop()
                         MyBase.StopWorking()
-                        ServerActiveState = ServerActiveState.OFFLINE
+                        ServerActiveState = ServerActiveState.Stopped
                         Me.Started = False
                         Exit Sub
                     End Try
 
-                    ServerActiveState = ServerActiveState.ONLINE
+                    ServerActiveState = ServerActiveState.Idle
                 End If
             Catch ex As Exception
                 Logger.RegisterMessage(Me, ex)
-                ServerActiveState = ServerActiveState.OFFLINE
+                ServerActiveState = ServerActiveState.Stopped
                 StopWorking()
                 Me.Started = False
             End Try
@@ -669,7 +668,7 @@ skop:
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = ServerActiveState.OFFLINE
+                ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)

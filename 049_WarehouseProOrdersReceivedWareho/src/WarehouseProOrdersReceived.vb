@@ -129,7 +129,7 @@ Public Class WarehouseProOrdersReceived
             ErrorCopyFile = "Refuzat accesul la sistemul de fișiere."
         End If
 
-        DocumentTypes = New List(Of MIOperation) From {MIOperation.NewProviderOrder, MIOperation.NewCustomerOrder, MIOperation.SaleGoods, MIOperation.Incomming}
+        DocumentTypes = New List(Of MIOperation) From {MIOperation.Order, MIOperation.Request, MIOperation.Sale, MIOperation.Transfer}
         SupportedInterfaces = New List(Of Interfaces) From {Interfaces.SQLInterfaceDB}
         SetCulture()
         GlobalData.WHProInit(True)
@@ -214,7 +214,7 @@ Public Class WarehouseProOrdersReceived
         Dim dir As String = ""
         Try
             ' Program Files is tried before Program Files (x86). If neither install folder exists,
-            ' nothing is copied.
+            ' the template goes to Documents under the working folder, where printing reads it.
             If System.IO.Directory.Exists("C:\Program Files\Telbebex\Utility Center\") Then
                 If Not System.IO.Directory.Exists("C:\Program Files\Telbebex\Utility Center\Documents") Then
                     System.IO.Directory.CreateDirectory("C:\Program Files\Telbebex\Utility Center\Documents")
@@ -226,9 +226,8 @@ Public Class WarehouseProOrdersReceived
                 End If
                 dir = "C:\Program files (x86)\Telbebex\Utility Center\Documents"
             Else
-                If dir = "" Then
-                    Exit Sub
-                End If
+                dir = Environment.CurrentDirectory & "\Documents"
+                System.IO.Directory.CreateDirectory(dir)
             End If
 
             ' An existing PrintDoc.rpt is never overwritten, so an edited report survives restarts
@@ -274,11 +273,11 @@ Public Class WarehouseProOrdersReceived
         Try
 
             Select Case StartTypeSendData
-                Case StartTypes.OnStart
+                Case StartTypes.WithServerStart
                     WorkWithOrders()
-                Case StartTypes.Interval
+                Case StartTypes.Cycle
                     WorkWithOrders()
-                Case StartTypes.OnlyTime
+                Case StartTypes.EveryDayAtExactTime
                     Dim dt As Date = Date.Now
                     ' The timer ticks every 60 seconds, so this fires only when a tick lands in
                     ' the same second as TimeToSendData. A tick at 09:30:17 does not match
@@ -286,7 +285,7 @@ Public Class WarehouseProOrdersReceived
                     If dt.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         WorkWithOrders()
                     End If
-                Case StartTypes.TimeDate
+                Case StartTypes.ExactDateTime
                     Dim dt As Date = Date.Now
                     ' This is the same exact-second match, but it includes the date, so it runs at
                     ' most once, on that one day.
@@ -302,7 +301,7 @@ Public Class WarehouseProOrdersReceived
             ServerMessage = Errormsg & vbNewLine & ex.Message
             myTimer.Stop()
             MyBase.StopWorking()
-            Me.ServerActiveState = ServerActiveState.NOT_ACTIVE_STATUS
+            Me.ServerActiveState = ServerActiveState.Stopped
 
         End Try
         GC.Collect()
@@ -371,55 +370,55 @@ Public Class WarehouseProOrdersReceived
             Exit Sub
         End If
 
-        Me.ServerActiveState = ServerActiveState.WORKING_STATUS
+        Me.ServerActiveState = ServerActiveState.Working
         If Culture = "bg" Then
 
 
-            If DocumentType = JalreTia.MIOperation.NewCustomerOrder Then OrderNumString = "Получена заявка №"
+            If DocumentType = JalreTia.MIOperation.Request Then OrderNumString = "Получена заявка №"
 
-            If DocumentType = JalreTia.MIOperation.NewProviderOrder Then OrderNumString = "Получена поръчка №"
+            If DocumentType = JalreTia.MIOperation.Order Then OrderNumString = "Получена поръчка №"
 
-            If DocumentType = JalreTia.MIOperation.SaleGoods Then OrderNumString = "Издадена стокова разписка за продажба №"
-            If DocumentType = JalreTia.MIOperation.Incomming Then OrderNumString = "Получен трансфер №"
+            If DocumentType = JalreTia.MIOperation.Sale Then OrderNumString = "Издадена стокова разписка за продажба №"
+            If DocumentType = JalreTia.MIOperation.Transfer Then OrderNumString = "Получен трансфер №"
 
         End If
         If Culture = "en" Then
 
-            If DocumentType = JalreTia.MIOperation.NewCustomerOrder Then OrderNumString = "Received request №"
+            If DocumentType = JalreTia.MIOperation.Request Then OrderNumString = "Received request №"
 
-            If DocumentType = JalreTia.MIOperation.NewProviderOrder Then OrderNumString = "Received order №"
+            If DocumentType = JalreTia.MIOperation.Order Then OrderNumString = "Received order №"
 
-            If DocumentType = JalreTia.MIOperation.SaleGoods Then OrderNumString = "Issued sale receipt №"
-            If DocumentType = JalreTia.MIOperation.Incomming Then OrderNumString = "Received transfer №"
+            If DocumentType = JalreTia.MIOperation.Sale Then OrderNumString = "Issued sale receipt №"
+            If DocumentType = JalreTia.MIOperation.Transfer Then OrderNumString = "Received transfer №"
         End If
 
         If Culture = "ru" Then
 
-            If DocumentType = JalreTia.MIOperation.NewCustomerOrder Then OrderNumString = "Получен клиентский заказ №"
+            If DocumentType = JalreTia.MIOperation.Request Then OrderNumString = "Получен клиентский заказ №"
 
-            If DocumentType = JalreTia.MIOperation.NewProviderOrder Then OrderNumString = "Получен клиентский заказ №"
+            If DocumentType = JalreTia.MIOperation.Order Then OrderNumString = "Получен клиентский заказ №"
 
-            If DocumentType = JalreTia.MIOperation.SaleGoods Then OrderNumString = "Выдана товарная накладная №"
-            If DocumentType = JalreTia.MIOperation.Incomming Then OrderNumString = "Получено перемещение №"
+            If DocumentType = JalreTia.MIOperation.Sale Then OrderNumString = "Выдана товарная накладная №"
+            If DocumentType = JalreTia.MIOperation.Transfer Then OrderNumString = "Получено перемещение №"
 
         End If
 
         If Culture = "ro" Then
 
-            If DocumentType = JalreTia.MIOperation.NewCustomerOrder Then OrderNumString = "Primit solicitarea №"
+            If DocumentType = JalreTia.MIOperation.Request Then OrderNumString = "Primit solicitarea №"
 
-            If DocumentType = JalreTia.MIOperation.NewProviderOrder Then OrderNumString = "Primit comanda №"
+            If DocumentType = JalreTia.MIOperation.Order Then OrderNumString = "Primit comanda №"
 
-            If DocumentType = JalreTia.MIOperation.SaleGoods Then OrderNumString = "Eliberat de vânzare primirea №"
-            If DocumentType = JalreTia.MIOperation.Incomming Then OrderNumString = "Primite de transfer №"
+            If DocumentType = JalreTia.MIOperation.Sale Then OrderNumString = "Eliberat de vânzare primirea №"
+            If DocumentType = JalreTia.MIOperation.Transfer Then OrderNumString = "Primite de transfer №"
         End If
 
         ' These are the OperType values that the listing, detail and marking queries filter on. A
         ' DocumentType outside these four leaves operation at 0.
-        If DocumentType = JalreTia.MIOperation.NewCustomerOrder Then operation = 12
-        If DocumentType = JalreTia.MIOperation.NewProviderOrder Then operation = 19
-        If DocumentType = JalreTia.MIOperation.SaleGoods Then operation = 2
-        If DocumentType = JalreTia.MIOperation.Incomming Then operation = 7
+        If DocumentType = JalreTia.MIOperation.Request Then operation = 12
+        If DocumentType = JalreTia.MIOperation.Order Then operation = 19
+        If DocumentType = JalreTia.MIOperation.Sale Then operation = 2
+        If DocumentType = JalreTia.MIOperation.Transfer Then operation = 7
 
 
         Dim ReportFileName As String
@@ -500,10 +499,8 @@ Public Class WarehouseProOrdersReceived
                     End If
 
                     Dim vals() As String = OptionList.Split(";")
-                    ' The report is read from the process working directory, while
-                    ' CheckForCrystalDocuments writes to the Program Files folder. Printing finds
-                    ' PrintDoc.rpt only when the service runs with the install folder as its
-                    ' working directory.
+                    ' The report is read from the process working directory, which the host sets
+                    ' to its install folder, where CheckForCrystalDocuments writes it.
                     Dim fileName As String = System.Environment.CurrentDirectory & ReportFileName
                     Dim report As New ReportDocument
                     ' OptionList holds printer names each followed by ";", so the last element
@@ -542,7 +539,7 @@ Public Class WarehouseProOrdersReceived
             Next
             myTimer.Start()
 
-            Me.ServerActiveState = ServerActiveState.OK_STATUS
+            Me.ServerActiveState = ServerActiveState.Idle
             GC.Collect()
 
         Catch ex As Exception
@@ -571,7 +568,7 @@ Public Class WarehouseProOrdersReceived
             If Me.Started = False Then
                 Me.Started = True
                 GlobalData.WHProInit(True)
-                If StartTypeSendData = StartTypes.Interval Then
+                If StartTypeSendData = StartTypes.Cycle Then
                     ' SendDataInterval is in minutes; 5 gives 300000 ms. All other modes tick
                     ' every minute, and the Elapsed handler decides whether to run.
                     myTimer.Interval = SendDataInterval * 60000
@@ -582,13 +579,13 @@ Public Class WarehouseProOrdersReceived
                 myTimer.Start()
                 Logger.RegisterMessage(Me, "Started")
                 Select Case StartTypeSendData
-                    Case StartTypes.OnStart
+                    Case StartTypes.WithServerStart
                         ' OnStart does one pass right away and then stops, so the timer restarted
                         ' inside WorkWithOrders does not keep running.
                         WorkWithOrders()
                         StopWorking()
                     Case Else
-                        Me.ServerActiveState = ServerActiveState.OK_STATUS
+                        Me.ServerActiveState = ServerActiveState.Idle
                 End Select
             End If
         Catch ex As Exception
@@ -610,7 +607,7 @@ Public Class WarehouseProOrdersReceived
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = ServerActiveState.NOT_ACTIVE_STATUS
+                Me.ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)

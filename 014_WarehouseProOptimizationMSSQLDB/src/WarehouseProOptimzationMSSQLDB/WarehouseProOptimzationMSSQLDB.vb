@@ -52,7 +52,7 @@ Public Class WarehouseProOptimzationMSSQLDB
         ' False.
         _UserLogin = False
         _UserPassword = False
-        SupportedInterfaces = New List(Of Interfaces) From {JalreTia.Interfaces.DatabaseOptimization}
+        SupportedInterfaces = New List(Of Interfaces) From {JalreTia.Interfaces.SQLInterfaceDB}
         SetCulture()
         WHProInit(True)
         AssemblyVersion = Reflection.Assembly.GetExecutingAssembly.GetName.ToString
@@ -61,18 +61,18 @@ Public Class WarehouseProOptimzationMSSQLDB
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case StartTypeSendData
-                Case StartTypes.Manually
-                    ServerActiveState = JalreTia.ServerActiveState.Error
+                Case StartTypes.WithServerStart
+                    ServerActiveState = JalreTia.ServerActiveState.ServerError
 
                     myTimer.Stop()
                     StopWorking()
-                Case StartTypes.TimeOfDayInterval
+                Case StartTypes.EveryDayAtExactTime
                     ' The match is to the whole second, so a tick must land inside that exact
                     ' second.
                     If (Date.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss")) Then
 
                     End If
-                Case StartTypes.DateAndTimeInterval
+                Case StartTypes.ExactDateTime
                     If (Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss")) Then
 
                     End If
@@ -83,7 +83,7 @@ Public Class WarehouseProOptimzationMSSQLDB
             StopWorking()
             myTimer.Stop()
             ServerMessage = "Error while Optimazing Database. Description: " & vbNewLine & ex.Message
-            ServerActiveState = JalreTia.ServerActiveState.Error
+            ServerActiveState = JalreTia.ServerActiveState.ServerError
         End Try
     End Sub
 
@@ -101,7 +101,7 @@ Public Class WarehouseProOptimzationMSSQLDB
                 startprocedure()
                 Application.DoEvents()
                 JalreTia.Managers.Logger.RegisterMessage(Me, "Started")
-                ServerActiveState = JalreTia.ServerActiveState.Running
+                ServerActiveState = JalreTia.ServerActiveState.Working
                 ' The window opened by Show does not block, so the plug-in stops again right away.
                 ' This resets Started so it can be started again, and leaves ServerActiveState at
                 ' Error rather than Running.
@@ -125,7 +125,7 @@ Public Class WarehouseProOptimzationMSSQLDB
 
                 MyBase.StopWorking()
                 JalreTia.Managers.Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = JalreTia.ServerActiveState.Error
+                Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
             End If
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex)

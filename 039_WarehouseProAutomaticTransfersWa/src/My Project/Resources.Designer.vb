@@ -1,0 +1,47 @@
+' My.Resources of this part: the report templates it installs (blank placeholders in Resources.resx).
+
+Namespace My.Resources
+
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("WarehouseProAutomaticTransfers.WarehouseProAutomaticTransfers.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend ReadOnly Property RptPrintDocBG() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("RptPrintDocBG", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+
+        Friend ReadOnly Property RptPrintDocEN() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("RptPrintDocEN", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+
+        Friend ReadOnly Property RptPrintDocRU() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("RptPrintDocRU", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,0 +1,54 @@
+' My.Resources of this part: the report templates it installs (blank placeholders in Resources.resx).
+
+Namespace My.Resources
+
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("WarehouseProOrdersReceived.WarehouseProOrdersReceived.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend ReadOnly Property PrintDocBG() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("PrintDocBG", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+
+        Friend ReadOnly Property PrintDocRU() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("PrintDocRU", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+
+        Friend ReadOnly Property PrintDocEN() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("PrintDocEN", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+
+        Friend ReadOnly Property PrintDocRO() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("PrintDocRO", resourceCulture)
+                Return CType(obj, Byte())
+            End Get
+        End Property
+    End Module
+End Namespace
