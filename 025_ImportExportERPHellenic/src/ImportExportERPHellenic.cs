@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using System.IO;
 using System.Security.Cryptography;
 using SharpSsh;
+using Zip = Ionic.Zip;
 using JalreTia;
 using Telbebex.Data;
 using Telbebex.Common;
@@ -228,7 +229,7 @@ namespace ImportExportERPHellenic
             this.LicenseRequired = true;
             this.ExtendedLicenseRequired = true;
             this.MultiDevice = false;
-            this.SupportedInterfaces = new List<Interfaces> { Interfaces.LocalNetwork };
+            this.SupportedInterfaces = new List<Interfaces> { Interfaces.File };
             defaultEncoding = System.Text.Encoding.GetEncoding("utf-8");
             this.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
         }
@@ -325,19 +326,19 @@ namespace ImportExportERPHellenic
 
         private void InitializeSendTimer()
         {
-            SendDataTimer = new Timer() { Interval = (StartTypeSendData == StartTypes.OneDay) ? SendDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeSendData == StartTypes.OnChange) SendDataTimer.Interval = 1000;
+            SendDataTimer = new Timer() { Interval = (StartTypeSendData == StartTypes.Cycle) ? SendDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
-            if (StartTypeSendData != StartTypes.NoLoad) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
         private void InitializeGetTimer()
         {
-            GetDataTimer = new Timer() { Interval = (StartTypeGetData == StartTypes.OneDay) ? GetDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeGetData == StartTypes.OnChange) GetDataTimer.Interval = 1000;
+            GetDataTimer = new Timer() { Interval = (StartTypeGetData == StartTypes.Cycle) ? GetDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += new EventHandler(GetDataTimerTick);
-            if (StartTypeGetData != StartTypes.NoLoad) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -351,15 +352,15 @@ namespace ImportExportERPHellenic
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.OnChange:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.OneDay:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (System.DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                         {
                             if (!(bool)SendDataTimer.Tag)
@@ -374,7 +375,7 @@ namespace ImportExportERPHellenic
                         }
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnddMMyyyyHHmm:
+                    case StartTypes.ExactDateTime:
                         if (System.DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -403,15 +404,15 @@ namespace ImportExportERPHellenic
                 GetDataTimer.Stop();
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.OnChange:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.OneDay:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (System.DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                         {
                             if (!(bool)GetDataTimer.Tag)
@@ -426,7 +427,7 @@ namespace ImportExportERPHellenic
                         }
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnddMMyyyyHHmm:
+                    case StartTypes.ExactDateTime:
                         if (System.DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -644,7 +645,7 @@ namespace ImportExportERPHellenic
             SelectGoods();
             SelectCustomers();
             SelectOperations();            
-            ServerActiveState = ServerActiveState.WaitForus;
+            ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nПродажби {0}", despatchCount);      
 
         }
@@ -934,7 +935,7 @@ namespace ImportExportERPHellenic
             {
                 System.Reflection.FieldInfo fi = obj.GetType().GetFields()[index];                
                 _xmlWriter.WriteRaw("<" +fi.Name + ">");
-                _xmlWriter.WriteRaw((fi.GetValue(obj) == null) ? "" : fi.GetValue(obj).ToString());
+                _xmlWriter.WriteString((fi.GetValue(obj) == null) ? "" : fi.GetValue(obj).ToString());
                 _xmlWriter.WriteRaw("</" + fi.Name + ">");
             }
             _xmlWriter.WriteEndElement();
@@ -977,7 +978,7 @@ namespace ImportExportERPHellenic
                 }
             }
             MakeArchive("IN", true);
-            ServerActiveState = ServerActiveState.WaitForus;
+            ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nПоръчки {0}", ordersCount);      
         }
 

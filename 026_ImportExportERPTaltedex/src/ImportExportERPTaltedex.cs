@@ -13,8 +13,9 @@ using JalreTia.Managers;
 using JalreTia.Operations;
 using Ssh;
 using SharpSsh;
-using Zip;
+using Ionic.Zip;
 using Telbebex.Common;
+using CommonModule = Telbebex.Common.CommonModule;
 using Telbebex.Data;
 using Telbebex.Nomenclatures;
 using Telbebex.Operations;
@@ -635,7 +636,7 @@ namespace ImportExportERPTaltedex
             LicenseRequired = true;
             ExtendedLicenseRequired = true;                       
             MultiDevice = false;
-            SupportedInterfaces = new List<Interfaces> { Interfaces.FTPDirectory, Interfaces.FTP };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.File, Interfaces.SFTP };
             DefaultPort = "22";  
 
             defaultEncoding = Encoding.GetEncoding("utf-8");
@@ -652,7 +653,7 @@ namespace ImportExportERPTaltedex
             {
                 if (!Started)
                 {
-                    if (Interface == Interfaces.FTP)
+                    if (Interface == Interfaces.SFTP)
                     {
                         GlobalExchangeFolder = GlobalData.AppWorkingFolder + "Exchange";
                         if (!Directory.Exists(GlobalExchangeFolder)) Directory.CreateDirectory(GlobalExchangeFolder);
@@ -737,12 +738,12 @@ namespace ImportExportERPTaltedex
         {
             SendDataTimer = new System.Windows.Forms.Timer
                                 {
-                                    Interval = StartTypeSendData == StartTypes.Interval ? SendDataInterval*60000 : 60000,
+                                    Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval*60000 : 60000,
                                     Tag = false
                                 };
-            if (StartTypeSendData == StartTypes.OnStart) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.Manual) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true;
         }
@@ -751,12 +752,12 @@ namespace ImportExportERPTaltedex
         {
             GetDataTimer = new System.Windows.Forms.Timer
                                {
-                                   Interval = StartTypeGetData == StartTypes.Interval ? GetDataInterval*60000 : 60000,
+                                   Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval*60000 : 60000,
                                    Tag = false
                                };
-            if (StartTypeGetData == StartTypes.OnStart) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.Manual) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -769,19 +770,19 @@ namespace ImportExportERPTaltedex
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.OnStart:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();                        
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.Interval:                        
+                    case StartTypes.Cycle:                        
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.Daily:                       
+                    case StartTypes.EveryDayAtExactTime:                       
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm")) SendDataToERP();                        
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnceADay:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -807,19 +808,19 @@ namespace ImportExportERPTaltedex
                 GetDataTimer.Stop();
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.OnStart:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.Daily:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm")) GetDataFromERP();                        
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnceADay:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -1012,7 +1013,7 @@ namespace ImportExportERPTaltedex
             if (!sshCp.Connected) sshCp.Connect(Convert.ToInt32(FTPServerPort));
             for (int i = 0; i < 1000; i++)
             {
-                ServerActiveState = ServerActiveState.WaitingForConnection;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshCp.Connected) return true;
                 Thread.Sleep(10);
@@ -1059,7 +1060,7 @@ namespace ImportExportERPTaltedex
             SelectPrices();
             SelectSales();
             ExportOrdersData();
-            ServerActiveState = ServerActiveState.NoObjectForExchange;           
+            ServerActiveState = ServerActiveState.Idle;           
         }
 
         private string folderToWrite;        
@@ -1075,6 +1076,7 @@ namespace ImportExportERPTaltedex
 
         private void SelectPrices()
         {
+            prices = new List<Prices>();
             DataSet depotId = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT TOP 1 operations.ObjectID FROM operations WHERE (operations.OperType = 19 OR operations.OperType = 2)", "operations");
             if (depotId.Tables[0].Rows.Count < 1) return;
             GlobalData.WHPro.objects.Find((long)(int)depotId.Tables[0].Rows[0]["ObjectID"]);
@@ -1089,7 +1091,6 @@ namespace ImportExportERPTaltedex
             string selectedGroups = GoodsGroupsIDList.Substring(1, GoodsGroupsIDList.Length - 2);
             DataSet goodsSelection = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM goods WHERE GroupID IN (" + selectedGroups + ")", "goods");
 
-            prices = new List<Prices>();
             if (goodsSelection.Tables[0].Rows.Count < 1) return;
             foreach (DataRow selectedRow in goodsSelection.Tables[0].Rows)
             {
@@ -1099,11 +1100,11 @@ namespace ImportExportERPTaltedex
                 temp.CompanyCode = COMPANY_CODE;
                 temp.DepotLinkID = depotCode;                
                 GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good);
-                if (MeasureUnit == GoodsUnits.Main)
+                if (MeasureUnit == GoodsUnits.Trade)
                 {
                     temp.Price = (GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good) * GlobalData.WHPro.goods.Good.Ratio).ToString("0.000000");
                 }
-                else if (MeasureUnit == GoodsUnits.Secondary)
+                else if (MeasureUnit == GoodsUnits.Consumer)
                 {
                     temp.Price = GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good).ToString("0.000000");
                 }
@@ -1184,11 +1185,11 @@ namespace ImportExportERPTaltedex
                         posNum--;
                         continue;
                     }                    
-                    if (MeasureUnit == GoodsUnits.Secondary)
+                    if (MeasureUnit == GoodsUnits.Consumer)
                     {
                         valueRatio = GetRatio(dr["GoodID"].ToString());
                     }
-                    else if (MeasureUnit == GoodsUnits.Main)
+                    else if (MeasureUnit == GoodsUnits.Trade)
                     {
                         valueRatio = GlobalData.WHPro.goods.Good.Ratio;
                     }
@@ -1311,9 +1312,9 @@ namespace ImportExportERPTaltedex
                 }       
             }
             GetPreviosStatus();
-            MakeArchive("in");
+            MakeArchive("IN");
 
-            if (Interface == Interfaces.FTP && CheckSFTP())
+            if (Interface == Interfaces.SFTP && CheckSFTP())
             {
                 string[] localStatusFiles = Directory.GetFiles(folderToWrite, "*.status");
                 foreach (string localFile in localStatusFiles)
@@ -1340,15 +1341,15 @@ namespace ImportExportERPTaltedex
 
         private void GetPreviosStatus()
         {
-            if (Interface == Interfaces.FTP && CheckSFTP())
+            if (Interface == Interfaces.SFTP && CheckSFTP())
             {
                 ArrayList lstFiles = sshCp.GetFileList("in");
                 foreach (object fileName in lstFiles)
                 {
                     if (fileName.ToString().Contains("status"))
                     {
-                        if (!Directory.Exists(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\in")) Directory.CreateDirectory(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\in");
-                        sshCp.Get("in/" + fileName, GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\in");
+                        if (!Directory.Exists(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\IN")) Directory.CreateDirectory(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\IN");
+                        sshCp.Get("in/" + fileName, GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\IN");
                         Application.DoEvents();
                     }
                 }
@@ -1379,7 +1380,7 @@ namespace ImportExportERPTaltedex
 
         private bool DataExist()
         {
-            if (Interface == Interfaces.FTP && PreProcessFTP() == false) return false;
+            if (Interface == Interfaces.SFTP && PreProcessFTP() == false) return false;
             if (Directory.Exists(folderToWatch))
             {
                 string[] files = Directory.GetFiles(folderToWatch, "*.export");
@@ -1413,7 +1414,7 @@ namespace ImportExportERPTaltedex
                     MakeStatusFile();
                 }
             }
-            if (Interface == Interfaces.FTP && PostProcessFTP() == false) return false;            
+            if (Interface == Interfaces.SFTP && PostProcessFTP() == false) return false;            
             return true;
         }
 
@@ -1425,7 +1426,7 @@ namespace ImportExportERPTaltedex
         private void GetDataFromERP()
         {
             DataExist();
-            ServerActiveState = ServerActiveState.NoObjectForExchange;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void ProcessOrders()
@@ -1454,12 +1455,12 @@ namespace ImportExportERPTaltedex
                 {
                     Application.DoEvents();
                     int goodId = GetGoodID(odr.SKULinkId);
-                    if (MeasureUnit == GoodsUnits.Secondary)
+                    if (MeasureUnit == GoodsUnits.Consumer)
                     {
                         Operation.AddByID(goodId, odr.ConsumerQuantity, GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good),
                                   odr.Discount * 100, odr.ConsumerBasicPrice, odr.VAT);
                     }
-                    else if (MeasureUnit == GoodsUnits.Main)
+                    else if (MeasureUnit == GoodsUnits.Trade)
                     {
                         Operation.AddByID(goodId, odr.WSQuantity * GlobalData.WHPro.goods.Good.Ratio, GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good),
                                   odr.Discount * 100, odr.WSBasicPrice / GlobalData.WHPro.goods.Good.Ratio, odr.VAT);
@@ -1472,7 +1473,7 @@ namespace ImportExportERPTaltedex
 
         private bool OrderExist(int id)
         {
-            DataSet orderSelection = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = 19 AND a.Note = 'Electronic Order " + id + "'", "operations");
+            DataSet orderSelection = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = 19 AND a.Note LIKE 'Electronic Order " + id + "\r\n%'", "operations");
             return orderSelection.Tables[0].Rows.Count > 0;
         }
 
@@ -1668,13 +1669,13 @@ namespace ImportExportERPTaltedex
                     case GoodIDFields.Code:
                         tGood.Code = orderDetailRecord.SKULinkId;
                         break;
-                    case GoodIDFields.Barcode1:
+                    case GoodIDFields.BarCode1:
                         tGood.BarCode1 = orderDetailRecord.SKULinkId;
                         break;
-                    case GoodIDFields.Barcode2:
+                    case GoodIDFields.BarCode2:
                         tGood.BarCode2 = orderDetailRecord.SKULinkId;
                         break;
-                    case GoodIDFields.Barcode3:
+                    case GoodIDFields.BarCode3:
                         tGood.BarCode3 = orderDetailRecord.SKULinkId;
                         break;
                     case GoodIDFields.Catalog1:
@@ -1692,7 +1693,7 @@ namespace ImportExportERPTaltedex
                     case GoodIDFields.Name:
                         tGood.Name = orderDetailRecord.SKULinkId;
                         break;
-                    case GoodIDFields.DisplayName:
+                    case GoodIDFields.Name2:
                         tGood.DisplayName = orderDetailRecord.SKULinkId;
                         break;
                     default:
@@ -1888,7 +1889,7 @@ namespace ImportExportERPTaltedex
                 tw.Close();
             }
             filesList.Add(Path.GetFileName(fileName));
-            MakeArchive("out");
+            MakeArchive("OUT");
         }
 
         /// <summary>

@@ -8,20 +8,20 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Windows.Forms;
 using System.Xml;
-using Microinvest.Common;
-using Microinvest.CommonLibrary;
-using Microinvest.Nomenclatures;
-using Microinvest.Operations.Settings;
+using Telbebex.Common;
+using Telbebex.CommonLibrary;
+using Telbebex.Nomenclatures;
+using Telbebex.Operations.Settings;
 using JalreTia;
 using JalreTia.Managers;
 using JalreTia.Operations;
 using Control = System.Windows.Forms.Control;
-using Microinvest.Data;
+using Telbebex.Data;
 
 using ExcelExport;
 using System.IO;
-using WarehouseDataExchange;
 using SharpSsh;
+using Zip = Ionic.Zip;
 using ImportExportMirotra.CSVHelper;
 
 
@@ -329,7 +329,7 @@ namespace ImportExportDMSTelnevex
             LicenseRequired = true;
             ExtendedLicenseRequired = true;
             MultiDevice = false;
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.Files };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.File };
 
             defaultEncoding = Encoding.GetEncoding("utf-8");
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
@@ -372,7 +372,7 @@ namespace ImportExportDMSTelnevex
             Regions.Add("силистра", "19");
             Regions.Add("сливен", "20");
             Regions.Add("смолян", "21");
-            Regions.Add("софия Област", "22");
+            Regions.Add("софия област", "22");
             Regions.Add("софия", "23");
             Regions.Add("стара загора", "24");
             Regions.Add("търговище", "25");
@@ -473,20 +473,20 @@ namespace ImportExportDMSTelnevex
 
         private void InitializeSendTimer()
         {
-            SendDataTimer = new Timer() { Interval = StartTypeSendData == StartTypes.OnInterval ? SendDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeSendData == StartTypes.AtOnce) SendDataTimer.Interval = 1000;
+            SendDataTimer = new Timer() { Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.Manually) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
         private void InitializeGetTimer()
         {
-            GetDataTimer = new Timer() { Interval = StartTypeGetData == StartTypes.OnInterval ? GetDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeGetData == StartTypes.AtOnce) GetDataTimer.Interval = 1000;
+            GetDataTimer = new Timer() { Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
            
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.Manually) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -500,15 +500,15 @@ namespace ImportExportDMSTelnevex
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.AtOnce:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.OnInterval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                         {
                             if (!(bool)SendDataTimer.Tag)
@@ -523,7 +523,7 @@ namespace ImportExportDMSTelnevex
                         }
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnTimeOnce:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -552,15 +552,15 @@ namespace ImportExportDMSTelnevex
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.AtOnce:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.OnInterval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                         {
                             if (!(bool)GetDataTimer.Tag)
@@ -575,7 +575,7 @@ namespace ImportExportDMSTelnevex
                         }
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnTimeOnce:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -759,7 +759,7 @@ namespace ImportExportDMSTelnevex
             if (!sshCp.Connected) sshCp.Connect(Convert.ToInt32(FTPServerPort));
             for (int i = 0; i < 1000; i++)
             {
-                ServerActiveState = ServerActiveState.Inactive;
+                ServerActiveState = ServerActiveState.Idle;
                 Application.DoEvents();
                 if (sshCp.Connected) return true;
                 System.Threading.Thread.Sleep(10);
@@ -817,7 +817,7 @@ namespace ImportExportDMSTelnevex
             SelectObjects();
             SelectAgents();
            
-            ServerActiveState = ServerActiveState.Active;
+            ServerActiveState = ServerActiveState.Working;
             ServerMessage += string.Format("\r\nПродажби {0}", despatchCount);
         }       
 
@@ -846,7 +846,7 @@ namespace ImportExportDMSTelnevex
             
             
 
-            string sql = "SELECT DISTINCT '" + registerFirm + "', partners.Code AS PartnerCode, partners.Code AS OperationType, users.Code AS AgentCode, operations.Acct AS DocumentNumber, partners.Code AS DocumentDate, goods.Code AS ProductCode, Round(Qtty,3) AS ProductQuantity, goods.Measure1 AS Measure, 0 AS ProductSum, 0 AS ProductPrice, 0 AS ProductDiscountSum, partners.Code AS RowNumber, operations.PartnerID, operations.GoodID, operations.OperType, operations.Discount, operations.Acct, [Date], " + sqlUpdateID + " AS ID "
+            string sql = "SELECT DISTINCT '" + registerFirm + "', partners.Code AS PartnerCode, partners.Code AS OperationType, users.Code AS AgentCode, operations.Acct AS DocumentNumber, partners.Code AS DocumentDate, goods.Code AS ProductCode, Round(Qtty,3) AS ProductQuantity, goods.Measure1 AS Measure, operations.PriceOut AS ProductSum, operations.PriceOut AS ProductPrice, Round(operations.PriceOut*operations.Qtty*operations.Discount/100,2) AS ProductDiscountSum, partners.Code AS RowNumber, operations.PartnerID, operations.GoodID, operations.OperType, operations.Discount, operations.Acct, [Date], " + sqlUpdateID + " AS ID "
             + " FROM operations, goods, partners, users"
             + " WHERE goods.[GroupID] IN (" + objectIDs + ")"
             + " AND operations.[OperType] IN (" + operTypes + ")"
@@ -1022,6 +1022,7 @@ namespace ImportExportDMSTelnevex
             for (int ctr = 0; ctr < ds.Tables[0].Rows.Count; ctr++)
             {
                 DataRow row = ds.Tables[0].Rows[ctr];
+                string partnerCode = row["Code"].ToString();
 
                 string[] arrCity = row["City"].ToString().Split(',');
 
@@ -1073,7 +1074,7 @@ namespace ImportExportDMSTelnevex
                         break;
                 }
 
-                object result = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 Date FROM operations, partners WHERE partners.ID = operations.PartnerID AND partners.Code = ? ORDER BY operations.Date ASC", new object[1] { row["Code"].ToString() });
+                object result = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 Date FROM operations, partners WHERE partners.ID = operations.PartnerID AND partners.Code = ? ORDER BY operations.Date ASC", new object[1] { partnerCode });
                 row["StartDate"] = (result == null) ? DateTime.Now.ToString("yyyyMMdd") : DateTime.Parse(result.ToString()).ToString("yyyyMMdd");
 
 
@@ -1241,9 +1242,17 @@ namespace ImportExportDMSTelnevex
         private void GetDataFromERP()
         {
             GlobalData.WHProInit(true);
+            foreach (string workingFile in Directory.GetFiles(folderToWatch, "*.xml"))
+            {
+                XmlDocument xmlDoc = new XmlDocument();
+                xmlDoc.Load(workingFile);
+                orders = null; ordersDetails = null;
+                foreach (XmlNode node in xmlDoc.DocumentElement.ChildNodes) ParseNode(node);
+                if (orders != null) ProcessOrders();
+            }
             MakeArchive("IN", true);
 
-            ServerActiveState = ServerActiveState.Active;
+            ServerActiveState = ServerActiveState.Working;
             ServerMessage += string.Format("\r\nПоръчки {0}", ordersCount);
         }
 
