@@ -87,7 +87,7 @@ Public Class WarehouseProClearObligations
             CustomServerMessageFor = " documente pentru suma:"
         End If
 
-        Me.SupportedInterfaces = New List(Of Interfaces) From {Interfaces.Warehouse_Pro}
+        Me.SupportedInterfaces = New List(Of Interfaces) From {Interfaces.WarehousePro}
 
         SetCulture()
         GlobalData.WHProInit(True)
@@ -121,7 +121,7 @@ Public Class WarehouseProClearObligations
             Logger.RegisterMessage(Me, exp.Message)
             ServerMessage = "Error:" & vbCrLf & exp.Message
             MyBase.StopWorking()
-            ServerActiveState = ServerActiveState.Disabled
+            ServerActiveState = ServerActiveState.Stopped
         End Try
     End Sub
 
@@ -142,14 +142,14 @@ Public Class WarehouseProClearObligations
         If Len(Umovi) > 1 Then Umovi = Umovi.Remove(Umovi.Length - 1, 1)
         Umovi = New String(Umovi.Where(Function(ch) Char.IsDigit(ch) OrElse ch = ","c OrElse ch = "-"c).ToArray())
 
-        ServerActiveState = ServerActiveState.Work
+        ServerActiveState = ServerActiveState.Working
 
         SumPays = 0.0
         NewCode = 0
 
         WHProNomenclature = New Objects(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
 
-        If GlobalData.WHPro.objects.Find(ServerObject) <> INomenclature.SearchResultsType.NotFound Then
+        If GlobalData.WHPro.objects.Find(ServerObject) = INomenclature.SearchResultsType.NotFound Then
             GlobalData.WHPro.objects.Find(1)
         End If
 
@@ -190,7 +190,7 @@ Public Class WarehouseProClearObligations
         ' No message is set when nothing was settled. "#.##" rounds to two decimals, so 1234.567
         ' shows as "1234.57".
         If NewCode > 0 Then Me.ServerMessage = CustomServerMessagePayed & NewCode.ToString() & CustomServerMessageFor & Format(SumPays, "#.##").ToString()
-        ServerActiveState = ServerActiveState.Sleep
+        ServerActiveState = ServerActiveState.Idle
 
         myTimer.Start()
         System.GC.Collect()
@@ -212,14 +212,14 @@ Public Class WarehouseProClearObligations
 
                 ' The interval setting is in minutes, so 5 gives 300000 ms. Other modes poll every
                 ' 500 ms, which lets the per-second time comparisons catch the target second.
-                myTimer.Interval = If(Me.StartTypeSendData = StartTypes.START_INTERVAL, Me.SendDataInterval * 60000, 500)
+                myTimer.Interval = If(Me.StartTypeSendData = StartTypes.Cycle, Me.SendDataInterval * 60000, 500)
 
                 myTimer.Enabled = True
 
                 myTimer.Start()
 
                 Logger.RegisterMessage(Me, "Started")
-                Me.ServerActiveState = ServerActiveState.Sleep
+                Me.ServerActiveState = ServerActiveState.Idle
             End If
         Catch exp As Exception
             Logger.RegisterMessage(Me, exp)
@@ -236,7 +236,7 @@ Public Class WarehouseProClearObligations
                 MyBase.StopWorking()
                 myTimer.Stop()
                 Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = ServerActiveState.Disabled
+                Me.ServerActiveState = ServerActiveState.Stopped
             End If
         Catch exp As Exception
             Logger.RegisterMessage(Me, exp)

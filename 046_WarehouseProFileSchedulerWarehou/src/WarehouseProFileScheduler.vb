@@ -130,7 +130,7 @@ Public Class WarehouseProFileScheduler
         End If
 
         DocumentTypes = New List(Of MIOperation) From {MIOperation.MIO_EXPORT_BILL_ITEMS, MIOperation.MIO_EXPORT_BILL_KIND_ITEMS}
-        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.FTP_CLIENT, Interfaces.EMAIL, Interfaces.YANDEXDISK, Interfaces.SOFTPOSITIVE}
+        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.FTP, Interfaces.SMTP, Interfaces.YANDEXDISK, Interfaces.SOFTPOSITIVE}
 
         MyBase.SetCulture()
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString()
@@ -156,12 +156,12 @@ Public Class WarehouseProFileScheduler
             End Select
             GC.Collect()
         Catch ex As Exception
-            ' Any exception on a tick stops the timer and the server and leaves it in SAS_ERROR.
+            ' Any exception on a tick stops the timer and the server and leaves it in ServerError.
             Logger.RegisterMessage(Me, ex.Message)
             ServerMessage = Errormsg & vbNewLine & ex.Message
             myTimer.Stop()
             MyBase.StopWorking()
-            ServerActiveState = ServerActiveState.SAS_ERROR
+            ServerActiveState = ServerActiveState.ServerError
         End Try
         GC.Collect()
     End Sub
@@ -216,7 +216,7 @@ Public Class WarehouseProFileScheduler
             ' restarted only at the end of a run that reaches the end; the early exits leave it
             ' stopped.
             myTimer.Stop()
-            ServerActiveState = ServerActiveState.SAS_RUNNING
+            ServerActiveState = ServerActiveState.Working
             CheckFolders()
 
             Dim SeachString = ""
@@ -241,7 +241,7 @@ Public Class WarehouseProFileScheduler
 #Region "EMAIL"
 
 
-            If [Interface] = Interfaces.EMAIL Then
+            If [Interface] = Interfaces.SMTP Then
                 Dim SmtpMail As New SmtpClient(HTTPAddress, HTTPPort)
 
                 SmtpMail.Credentials = New System.Net.NetworkCredential(UserLogin, UserPassword)
@@ -254,6 +254,8 @@ Public Class WarehouseProFileScheduler
                 ' For example, "Send from file scheduler - 05.03.2024"; the subject carries no
                 ' time of day.
                 mailMessage.Subject = "Send from file scheduler - " & Now.ToString("dd.MM.yyyy")
+                ' No text: empty, as .NET reads a body never set (Mono's SmtpClient fails on Nothing).
+                mailMessage.Body = ""
 
                 ' All files go as attachments of one message, so a single failed Send affects all
                 ' of them.
@@ -266,6 +268,10 @@ Public Class WarehouseProFileScheduler
 
                 Try
                     SmtpMail.Send(mailMessage)
+                    mailMessage.Dispose()
+                    For Each FilePath As String In pathlist
+                        BackupFile(FilePath)
+                    Next
                 Catch ex As Exception
                     ServerMessage = "Error:" & vbNewLine & ex.Message
                     Logger.RegisterMessage(Me, ex)
@@ -275,7 +281,7 @@ Public Class WarehouseProFileScheduler
 
 #Region "FTPCLIENT"
 
-            If [Interface] = Interfaces.FTP_CLIENT Then
+            If [Interface] = Interfaces.FTP Then
                 For Each FilePath As String In pathlist
                     ' Only the file name is kept, so the file lands at the root of
                     ' FTPServerAddress and a same-named remote file is overwritten.
@@ -308,8 +314,8 @@ Public Class WarehouseProFileScheduler
                     Dim fiFileLength As Long
                     fiFileLength = My.Computer.FileSystem.GetFileInfo(fiFileName).Length
 
-                    Dim URI As String = "https://webdav.yandex.ru/"
-                    Dim Port As String = "443"
+                    Dim URI As String = GlobalData.GetApplicationProperty("FileSchedulerYandexDiskAddress", "https://webdav.yandex.ru/")
+                    Dim Port As String = GlobalData.GetApplicationProperty("FileSchedulerYandexDiskPort", "443")
                     If Port <> "" Then
                         Dim FileUri As New Uri(URI)
                         Dim uriHost As String = FileUri.Host
@@ -403,8 +409,8 @@ Public Class WarehouseProFileScheduler
                     Dim fiFileLength As Long
                     fiFileLength = My.Computer.FileSystem.GetFileInfo(fiFileName).Length
 
-                    Dim URI As String = "https://dav-pocket.appspot.com/docso/"
-                    Dim Port As String = "443"
+                    Dim URI As String = GlobalData.GetApplicationProperty("FileSchedulerSoftPositiveAddress", "https://dav-pocket.appspot.com/docso/")
+                    Dim Port As String = GlobalData.GetApplicationProperty("FileSchedulerSoftPositivePort", "443")
                     If Port <> "" Then
                         Dim FileUri As New Uri(URI)
                         Dim uriHost As String = FileUri.Host
@@ -487,8 +493,8 @@ Public Class WarehouseProFileScheduler
                     fiFileName = FilePath
                     Dim fiFileLength As Long
                     fiFileLength = My.Computer.FileSystem.GetFileInfo(fiFileName).Length
-                    Dim URI As String = "https://www.box.com/dav"
-                    Dim Port As String = "443"
+                    Dim URI As String = GlobalData.GetApplicationProperty("FileSchedulerBoxNetAddress", "https://www.box.com/dav")
+                    Dim Port As String = GlobalData.GetApplicationProperty("FileSchedulerBoxNetPort", "443")
                     If Port <> "" Then
                         Dim FileUri As New Uri(URI)
                         Dim uriHost As String = FileUri.Host
@@ -553,7 +559,7 @@ Public Class WarehouseProFileScheduler
 
 #End Region
 
-            ServerActiveState = ServerActiveState.SAS_READY
+            ServerActiveState = ServerActiveState.Idle
             myTimer.Start()
             GC.Collect()
         Catch ex As Exception
@@ -580,10 +586,10 @@ Public Class WarehouseProFileScheduler
                     GlobalData.WHProInit(True)
 
                     Try
-                        ' StartTypeGetData picks the timer: 0 runs once and then stops in
-                        ' SAS_ERROR; 2 repeats every GetDataInterval minutes; 1 and 3 poll each
+                        ' StartTypeSendData picks the timer: 0 runs once and then stops in
+                        ' ServerError; 2 repeats every SendDataInterval minutes; 1 and 3 poll each
                         ' second for the send-time checks.
-                        Select Case StartTypeGetData
+                        Select Case StartTypeSendData
                             Case 0
 
 
@@ -592,12 +598,12 @@ Public Class WarehouseProFileScheduler
                                 myTimer.Stop()
                                 MyBase.StopWorking()
                                 StopWorking()
-                                ServerActiveState = ServerActiveState.SAS_ERROR
+                                ServerActiveState = ServerActiveState.ServerError
                                 Exit Sub
                             Case 2
                                 ' Inside Case 2 the If always takes the first branch, e.g.
-                                ' GetDataInterval 5 gives 300,000 ms.
-                                myTimer.Interval = If(StartTypeGetData = 2, GetDataInterval * 60000, 60000)
+                                ' SendDataInterval 5 gives 300,000 ms.
+                                myTimer.Interval = If(StartTypeSendData = 2, SendDataInterval * 60000, 60000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case 1
@@ -620,17 +626,17 @@ Public Class WarehouseProFileScheduler
                         ServerMessage = Errormsg & vbNewLine & ex.Message
                         myTimer.Stop()
                         MyBase.StopWorking()
-                        ServerActiveState = ServerActiveState.SAS_ERROR
+                        ServerActiveState = ServerActiveState.ServerError
                         Started = False
                         Exit Sub
                     End Try
 
-                    ServerActiveState = ServerActiveState.SAS_READY
+                    ServerActiveState = ServerActiveState.Idle
 
                 End If
             Catch ex1 As Exception
                 Logger.RegisterMessage(Me, ex1)
-                ServerActiveState = ServerActiveState.SAS_ERROR
+                ServerActiveState = ServerActiveState.ServerError
                 StopWorking()
                 Started = False
             End Try
@@ -650,8 +656,8 @@ Public Class WarehouseProFileScheduler
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                ' A stopped server is reported as SAS_ERROR, not as a separate idle state.
-                ServerActiveState = ServerActiveState.SAS_ERROR
+                ' A stopped server is reported as ServerError, not as a separate idle state.
+                ServerActiveState = ServerActiveState.ServerError
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)

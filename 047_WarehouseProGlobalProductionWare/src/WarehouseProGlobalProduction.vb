@@ -36,7 +36,7 @@ Public Class WarehouseProGlobalProduction
     Private MsgDublicatedGroups As String = ""
 
     'Filter groups
-    Private GlobalGoodsGroupsIDs As String = ""
+    Private GlobalGoodsGroupsIDs As String = " and "
 #End Region
 
 #Region "ServerTypes"
@@ -101,7 +101,7 @@ Public Class WarehouseProGlobalProduction
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
 
         'Server Supported File Types
-        FileTypes = New List(Of FileTypes) From {FileTypes.Any}
+        FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.Any}
 
         'Filter ShortcutKeys to translate
         GlobalData.GlobalTranslateManager(ToString).en.Remove("AlternativeUnload")
@@ -139,18 +139,18 @@ Public Class WarehouseProGlobalProduction
         Try
             Dim _Now As Date
             Select Case StartTypeSendData
-                Case StartTypes.None
+                Case StartTypes.WithServerStart
 
-                Case StartTypes.BySchedule
+                Case StartTypes.EveryDayAtExactTime
                     _Now = Date.Now
                     ' Only the time of day is compared, so this fires once a day, on the first
                     ' tick whose second matches TimeToSendData.
                     If _Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         GlobalProduction()
                     End If
-                Case StartTypes.ByInterval
+                Case StartTypes.Cycle
                     GlobalProduction()
-                Case StartTypes.ByDateTime
+                Case StartTypes.ExactDateTime
                     _Now = Date.Now
                     ' Date and time are both compared, so this matches one second only and the
                     ' run happens once.
@@ -173,7 +173,7 @@ Public Class WarehouseProGlobalProduction
     ''' timer to waiting.
     ''' </summary>
     Private Sub GlobalProduction()
-        ServerActiveState = ServerActiveState.Processing
+        ServerActiveState = ServerActiveState.DataProcessing
 
         ' The timer stays stopped while documents are made so Elapsed cannot start a second
         ' overlapping run. It is restarted only on the normal exit at the end of the loop.
@@ -206,13 +206,13 @@ Public Class WarehouseProGlobalProduction
             FindGoodsGroups()
 
             Dim toDate As Date
-            Dim WHPro_dbproduction = New Microinvest.Operations.ProductionStandard(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
+            Dim WHPro_dbproduction = New Telbebex.Operations.ProductionStandard(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
             Dim List_dbproduction As New ArrayList
             toDate = Date.Today
             Dim ObjectID As Integer = 0
             Dim WHPro_dbobj = New DataTable("Objects")
             WHPro_dbobj = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM objects").Tables(0)
-            ' GlobalGoodsGroupsIDs is either empty or a fragment ending in "and" from
+            ' GlobalGoodsGroupsIDs is either " and " or a fragment ending in "and" from
             ' FindGoodsGroups. The query picks recipe goods with negative stock in the object
             ' passed as the parameter.
             Dim strexp_prod As String = "SELECT goods.ID AS GoodID, store.Qtty AS Qtty, store.Price AS PriceIn, store.Lot AS Lot,goods.Priceout2 as PriceOut" &
@@ -229,12 +229,12 @@ Public Class WarehouseProGlobalProduction
                 QueryObjectsParams = New Object() {ObjectID}
 
                 ' A new production per object gives each object its own document.
-                WHPro_dbproduction = New Microinvest.Operations.ProductionStandard(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
+                WHPro_dbproduction = New Telbebex.Operations.ProductionStandard(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
                 WHPro_dbproduction.ObjectID = ObjectID
                 WHPro_dbproduction.OperatorID = GlobalData.WHPro.config.ActiveUserID
                 Dim WHPro_dbdata_prod As DataTable
                 WHPro_dbdata_prod = GlobalData.WHPro.dbApp.ExecuteDataset(strexp_prod, QueryObjectsParams).Tables(0)
-                Dim OperationRow As New Microinvest.Operations.OperationData
+                Dim OperationRow As New Telbebex.Operations.OperationData
                 For Each r As DataRow In WHPro_dbdata_prod.Rows
                     GoodID = r("GoodID")
                     ' Stock is negative, so its absolute value is the amount to produce; -4
@@ -248,8 +248,8 @@ Public Class WarehouseProGlobalProduction
                     ' the recipe is left out of this pass so the ingredient can be covered
                     ' first. ExecuteScalar returns Nothing when the query yields no row.
                     Dim strsql As String = "SELECT operations.GoodID FROM operations, store" &
-                                           " WHERE Acct IN (SELECT Acct FROM operations WHERE GoodID = " & GoodID & " AND OperType = " & Microinvest.Common.CommonModule.TOperType.Fixing & " GROUP BY Acct)" &
-                                           " AND OperType = " & Microinvest.Common.CommonModule.TOperType.ProductionInput & " AND operations.GoodID = store.GoodID" &
+                                           " WHERE Acct IN (SELECT Acct FROM operations WHERE GoodID = " & GoodID & " AND OperType = " & Telbebex.Common.CommonModule.TOperType.Fixing & " GROUP BY Acct)" &
+                                           " AND OperType = " & Telbebex.Common.CommonModule.TOperType.ProductionInput & " AND operations.GoodID = store.GoodID" &
                                            " AND store.ObjectID = " & ObjectID & " AND store.Qtty < 0 "
                     Dim result_dbsql As Object = GlobalData.WHPro.dbApp.ExecuteScalar(strsql)
                     If result_dbsql Is Nothing Then
@@ -285,10 +285,10 @@ Public Class WarehouseProGlobalProduction
 
             ' Purchase prices are recalculated only for the without-lots method, once for each
             ' saved document number.
-            If GlobalData.WHPro.config.WorkMethod = Microinvest.Setup.Configuration.TWorkMethod.WithoutLots Then
-                Dim RecalcPrIn As Microinvest.Operations.RecalculatePriceIn = New Microinvest.Operations.RecalculatePriceIn(GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
+            If GlobalData.WHPro.config.WorkMethod = Telbebex.Setup.Configuration.TWorkMethod.WithoutLots Then
+                Dim RecalcPrIn As Telbebex.Operations.RecalculatePriceIn = New Telbebex.Operations.RecalculatePriceIn(GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
                 For Each gragID As Integer In List_dbproduction
-                    RecalcPrIn.Recalculate(Microinvest.Common.CommonModule.TOperType.ProductionOutput, gragID)
+                    RecalcPrIn.Recalculate(Telbebex.Common.CommonModule.TOperType.ProductionOutput, gragID)
                 Next
             End If
 
@@ -308,7 +308,7 @@ Public Class WarehouseProGlobalProduction
             End If
 
             myTimer.Start()
-            ServerActiveState = ServerActiveState.Wait
+            ServerActiveState = ServerActiveState.Idle
             Exit Do
         Loop
 
@@ -397,20 +397,20 @@ Public Class WarehouseProGlobalProduction
                 ' Every other start type polls every 500 ms so that at least one tick falls
                 ' inside the target second that the string comparisons in the tick handler
                 ' look for.
-                myTimer.Interval = If(StartTypeSendData = StartTypes.ByInterval, SendDataInterval * 60000, 500)
+                myTimer.Interval = If(StartTypeSendData = StartTypes.Cycle, SendDataInterval * 60000, 500)
                 myTimer.Enabled = True
                 myTimer.Start()
 
                 Select Case StartTypeSendData
-                    Case StartTypes.None
+                    Case StartTypes.WithServerStart
                         ' With no start type, production runs once immediately and the server
                         ' then stops itself.
                         GlobalProduction()
                         StopWorking()
 
-                    Case StartTypes.BySchedule
+                    Case StartTypes.EveryDayAtExactTime
 
-                    Case StartTypes.ByInterval
+                    Case StartTypes.Cycle
 
                 End Select
 

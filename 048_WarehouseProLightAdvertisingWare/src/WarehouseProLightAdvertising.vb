@@ -2,7 +2,6 @@
 
 Imports JalreTia.ServerActiveState
 Imports JalreTia.FileTypes
-Imports JalreTia.Interfaces
 Imports JalreTia
 Imports System.IO
 Imports Telbebex.Data
@@ -348,14 +347,14 @@ Public Class WarehouseProLightAdvertising
         New List(Of MIOperation) From {
             MIOperation.Price, MIOperation.SaleRations
         }
-        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.Networked}
+        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.Network}
 
         MyBase.SetCulture()
 
         GlobalData.WHProInit(True)
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
         FileTypes = New List(Of FileTypes) From {
-                    FileTypes.TXT}
+                    JalreTia.FileTypes.TXT}
     End Sub
     Public Overrides Sub Initialize()
 
@@ -486,13 +485,13 @@ Public Class WarehouseProLightAdvertising
                     ' Both sides are formatted to the second, so the export runs only on a
                     ' tick that falls inside that second; this relies on ticks no more than
                     ' 1000 ms apart.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
                         ExportData()
                     End If
                 Case 3
                     ' Same match to the second, but the date must match too, so this fires at
                     ' most once.
-                    If TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    If TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") Then
                         ExportData()
                     End If
             End Select
@@ -597,7 +596,7 @@ Public Class WarehouseProLightAdvertising
             ' Only an empty string or a single space counts as no folder; other blank values
             ' go on to the file writes.
             If (GlobalExchangeFolder = "" Or GlobalExchangeFolder = " ") Then
-                ServerMessage = "Няма избран път за местоположение на файловете..."
+                ServerMessage = MsgNoChoosenFilePath
                 StopWorking()
                 Exit Sub
             End If
@@ -668,7 +667,7 @@ Public Class WarehouseProLightAdvertising
                 sw.WriteLine(CheckScripts(NewStringOption7, dtrows, cnt))
             End Using
             myTimer.Start()
-            ServerActiveState = Ready
+            ServerActiveState = Idle
             GC.Collect()
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex)
@@ -828,7 +827,7 @@ Public Class WarehouseProLightAdvertising
                     Select Case StartTypeGetData
                         ' OnTime runs a single export on this thread and then stops the server
                         ' at once.
-                        Case StartTypes.OnTime
+                        Case StartTypes.WithServerStart
 
                             ExportData()
                             myTimer.Stop()
@@ -838,16 +837,16 @@ Public Class WarehouseProLightAdvertising
                             ServerActiveState = Stopped
                             Exit Sub
 
-                        Case StartTypes.Timer
+                        Case StartTypes.Cycle
 
                             ' Minutes to milliseconds: a GetDataInterval of 5 gives 300000. A
                             ' value of 0 or less makes the Interval setter throw, and the
                             ' catch below stops the server.
-                            myTimer.Interval = If(StartTypeGetData = StartTypes.Timer, GetDataInterval * 60000, 60000)
+                            myTimer.Interval = If(StartTypeGetData = StartTypes.Cycle, GetDataInterval * 60000, 60000)
                             myTimer.Enabled = True
                             myTimer.Start()
 
-                        Case StartTypes.WhenChanged
+                        Case StartTypes.ExactDateTime
 
                             ' One-second polling; the tick handler decides from the clock
                             ' whether to export.
@@ -856,7 +855,7 @@ Public Class WarehouseProLightAdvertising
                             myTimer.Start()
 
 
-                        Case StartTypes.TimeOfDay
+                        Case StartTypes.EveryDayAtExactTime
 
                             myTimer.Interval = 1000
                             myTimer.Enabled = True
@@ -877,7 +876,7 @@ Public Class WarehouseProLightAdvertising
 
                 End Try
 
-                ServerActiveState = Ready
+                ServerActiveState = Idle
 
             Catch ex As Exception
                 JalreTia.Managers.Logger.RegisterMessage(Me, ex)

@@ -338,7 +338,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString
         'Initialize file types is supported by the server
         FileTypes = New List(Of FileTypes) _
-         ({FileTypes.RichText})
+         ({JalreTia.FileTypes.RichText})
 
 
         Initialize()
@@ -424,22 +424,22 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
     End Sub
 
     ''' <summary>
-    ''' StartTypeSendData is zero-based, hence each StartTypes value minus 1. Any exception
-    ''' stops the timer and marks the server WorkingWithError.
+    ''' Dispatches on StartTypeSendData. Any exception
+    ''' stops the timer and marks the server ServerError.
     ''' </summary>
     Private Sub myTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case StartTypeSendData
-                Case StartTypes.Interval - 1
+                Case StartTypes.Cycle
                     AddAdvancePayments()
-                Case StartTypes.AtSpecifiedTime - 1
+                Case StartTypes.EveryDayAtExactTime
                     ' Times are compared to the second, and StartWorking sets a one-second
                     ' interval for this mode, so a tick must land inside the matching second
                     ' for a run to happen.
                     If System.DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         AddAdvancePayments()
                     End If
-                Case StartTypes.AtSpecifiedDateTime - 1
+                Case StartTypes.ExactDateTime
                     If System.DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
                         AddAdvancePayments()
                     End If
@@ -450,7 +450,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
             ServerMessage = MsgError & vbCrLf & ex.Message
             myTimer.Stop()
             MyBase.StopWorking()
-            ServerActiveState = ServerActiveState.WorkingWithError
+            ServerActiveState = ServerActiveState.ServerError
         End Try
         System.GC.Collect()
     End Sub
@@ -562,7 +562,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                     ' Only partners with a positive bonus are written and paid. Partners
                     ' matching no tier keep the 0.0 placeholder.
                     If dr.Item(3) > 0 Then
-                        sr.WriteLine(dr.Item(0).ToString + "," + dr.Item(1).ToString + "," + dr.Item(3).ToString + "," + dr.Item(4).ToString)
+                        sr.WriteLine(dr.Item(0).ToString + "," + dr.Item(1).ToString + "," + dr.Item(4).ToString + "," + dr.Item(3).ToString)
                         ' One payment row per partner, with OperType 36, the bonus as Qtty and
                         ' today's date as EndDate. Each insert runs on its own, so an
                         ' exception part way leaves the earlier payments recorded.
@@ -611,25 +611,24 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                         Select Case StartTypeSendData
                             ' At-start mode runs once immediately and then stops the server.
                             ' There is no timer.
-                            Case StartTypes.AtStart - 1
+                            Case StartTypes.WithServerStart
                                 AddAdvancePayments()
                                 myTimer.Stop()
                                 MyBase.StopWorking()
                                 Me.StopWorking()
-                                ServerActiveState = ServerActiveState.WorkingWithError
+                                ServerActiveState = ServerActiveState.ServerError
                                 Exit Sub
-                            Case StartTypes.Interval - 1
-                                ' The interval is in minutes only when StartTypeGetData is
-                                ' also Interval (e.g. 15 gives 900000 ms). Otherwise it is one
-                                ' minute.
-                                myTimer.Interval = If(StartTypeGetData = StartTypes.Interval - 1, Me.GetDataInterval * 60000, 60000)
+                            Case StartTypes.Cycle
+                                ' The interval is SendDataInterval in minutes (e.g. 15 gives
+                                ' 900000 ms).
+                                myTimer.Interval = If(StartTypeSendData = StartTypes.Cycle, Me.SendDataInterval * 60000, 60000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.AtSpecifiedTime - 1
+                            Case StartTypes.EveryDayAtExactTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.AtSpecifiedDateTime - 1
+                            Case StartTypes.ExactDateTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
@@ -641,7 +640,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                         ServerMessage = MsgError + vbCrLf + InnerEx.Message
                         myTimer.Stop()
                         MyBase.StopWorking()
-                        ServerActiveState = ServerActiveState.WorkingWithError
+                        ServerActiveState = ServerActiveState.ServerError
                         Started = False
                         Exit Sub
                     End Try
@@ -649,7 +648,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                 End If
             Catch InnerEx As Exception
                 Managers.Logger.RegisterMessage(Me, InnerEx)
-                ServerActiveState = ServerActiveState.WorkingWithError
+                ServerActiveState = ServerActiveState.ServerError
                 Me.StopWorking()
                 Started = False
             End Try
@@ -671,7 +670,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                 System.GC.Collect()
                 MyBase.StopWorking()
                 Managers.Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = ServerActiveState.WorkingWithError
+                ServerActiveState = ServerActiveState.ServerError
             End If
         Catch Ex As Exception
             Managers.Logger.RegisterMessage(Me, Ex)

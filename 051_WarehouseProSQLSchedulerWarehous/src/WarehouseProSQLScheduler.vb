@@ -24,17 +24,17 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
     ''' </summary>
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Select Case StartTypeSendData
-            Case StartTypes.StartByRestart
+            Case StartTypes.WithServerStart
                 Maintaince()
-            Case StartTypes.StartByInterval
+            Case StartTypes.Cycle
                 Maintaince()
-            Case StartTypes.StartByTime
+            Case StartTypes.EveryDayAtExactTime
                 ' Only the time of day to the second is compared and the date is ignored, so
                 ' this mode fires once a day at that second for as long as the server runs.
                 If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                     Maintaince()
                 End If
-            Case StartTypes.StartByFullTime
+            Case StartTypes.ExactDateTime
                 ' The date is part of the comparison, so this mode can fire only during one
                 ' second in total. Both sides use the same format and culture, so the date
                 ' separator cannot cause a mismatch.
@@ -48,7 +48,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         ' with ticks that fall due meanwhile. It is started again only at the end, for modes
         ' other than StartByRestart.
         myTimer.Stop()
-        ServerActiveState = ServerActiveState.Work
+        ServerActiveState = ServerActiveState.Working
         ' Each query has its own Try, so one failing statement does not stop the later ones.
         ' Queries always run in order 0 to 9.
         Try
@@ -180,7 +180,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Dim EndByLastFile As Boolean = False
         Select Case StartTypeSendData
-            Case StartTypes.StartByRestart
+            Case StartTypes.WithServerStart
                 EndByLastFile = True
         End Select
         ' Only StartByRestart ends here without restarting the timer and leaves the state at
@@ -188,7 +188,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         ' re-arms the timer for the next tick.
         If EndByLastFile Then
         Else
-            ServerActiveState = ServerActiveState.Wait
+            ServerActiveState = ServerActiveState.Idle
             myTimer.Start()
             GC.Collect()
         End If
@@ -199,9 +199,9 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         Dim I As Integer
 
         ' The file goes to the process's current directory, named after the slot and today's
-        ' short date in the current culture. That gives one file per slot per day, and a
+        ' date as dd.MM.yyyy, the program's date format. That gives one file per slot per day, and a
         ' second run on the same day overwrites it because append is False.
-        Dim FileName As String = Environment.CurrentDirectory.ToString & "\" & FromQuery.ToString & "_" & Today.ToShortDateString & ".csv"
+        Dim FileName As String = Environment.CurrentDirectory.ToString & "\" & FromQuery.ToString & "_" & Today.ToString("dd.MM.yyyy") & ".csv"
         ' Code page 1251 is the Windows Cyrillic encoding. The output is written in it
         ' whatever ServerEncoding is set to.
         Dim sw As StreamWriter = New StreamWriter(FileName, False, Encoding.GetEncoding(1251))
@@ -249,7 +249,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 GlobalData.WHProInit(True)
                 Started = True
                 Select Case StartTypeSendData
-                    Case StartTypes.StartByRestart
+                    Case StartTypes.WithServerStart
                         myTimer.Stop()
                         ' Restart mode runs the whole batch once, synchronously, inside
                         ' StartWorking, then stops the server. The timer is never started in
@@ -261,11 +261,11 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 ' In interval mode SendDataInterval is taken as minutes: 15 gives 900000 ms
                 ' between runs. The other modes poll every 500 ms, which gives about two
                 ' chances to match each second in the clock comparisons of myTimer_Tick.
-                myTimer.Interval = If(StartTypeSendData = StartTypes.StartByInterval, SendDataInterval * 60000, 500)
+                myTimer.Interval = If(StartTypeSendData = StartTypes.Cycle, SendDataInterval * 60000, 500)
                 myTimer.Enabled = True
                 myTimer.Start()
                 Logger.RegisterMessage(Me, "Started")
-                ServerActiveState = ServerActiveState.Wait
+                ServerActiveState = ServerActiveState.Idle
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
@@ -397,48 +397,48 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         SetCulture()
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
         FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.XML}
-    End Sub
 #Region "Параметры сервера"
-    Property AutoStart As Boolean = True
-    ReadOnly Property Enabled As Boolean = True
-    ReadOnly Property [Interface] As Boolean = False
-    ReadOnly Property Prefix As Boolean = True
-    ReadOnly Property ServerId As Boolean = True
-    ReadOnly Property ServerName As Boolean = True
-    ReadOnly Property ServerType As Boolean = True
-    Property Started As Boolean = True
-    Property StartTypeSendData As StartTypes
-    ReadOnly Property StartTypeGetData As StartTypes
-    ReadOnly Property TimeToGetData As DateTime
-    Property TimeToSendData As DateTime
-    Property SendDataInterval As Integer = True
-    ReadOnly Property GetDataInterval As Integer = True
-    ReadOnly Property GlobalExchangeFolder As Boolean = False
-    ReadOnly Property HTTPAddress As Boolean = True
-    ReadOnly Property GoodsGroupList As Boolean = False
-    ReadOnly Property UserLogin As Boolean = False
-    ReadOnly Property UserPassword As Boolean = False
-    ReadOnly Property OnlyTimeToGetData As Boolean = False
-    Property OnlyTimeToSendData As Boolean = True
-    ReadOnly Property MIPrice As Boolean = False
-    ReadOnly Property ServerObject As Boolean = False
-    ReadOnly Property UsePricesWithVAT As Boolean = False
-    ReadOnly Property ImageFolder As Boolean = False
-    ReadOnly Property StartDate As Boolean = False
-    ReadOnly Property EndDate As Boolean = False
-    ReadOnly Property FileType As Boolean = False
-    ReadOnly Property AlternativeUnload As Boolean = False
-    Property StringOption0 As String = True
-    Property StringOption1 As String = True
-    Property StringOption2 As String = True
-    Property StringOption3 As String = True
-    Property StringOption4 As String = True
-    Property StringOption5 As String = True
-    Property StringOption6 As String = True
-    Property StringOption7 As String = True
-    Property StringOption8 As String = True
-    Property StringOption9 As String = True
+        _AutoStart = True
+        _Enabled = True
+        _Interface = False
+        _Prefix = True
+        _ServerId = True
+        _ServerName = True
+        _ServerType = True
+        _Started = True
+        _StartTypeSendData = True
+        _StartTypeGetData = False
+        _TimeToGetData = False
+        _TimeToSendData = True
+        _SendDataInterval = True
+        _GetDataInterval = True
+        _GlobalExchangeFolder = False
+        _HTTPAddress = True
+        _GoodsGroupList = False
+        _UserLogin = False
+        _UserPassword = False
+        _OnlyTimeToGetData = False
+        _OnlyTimeToSendData = True
+        _MIPrice = False
+        _ServerObject = False
+        _UsePricesWithVAT = False
+        _ImageFolder = False
+        _StartDate = False
+        _EndDate = False
+        _FileType = False
+        _AlternativeUnload = False
+        _StringOption0 = True
+        _StringOption1 = True
+        _StringOption2 = True
+        _StringOption3 = True
+        _StringOption4 = True
+        _StringOption5 = True
+        _StringOption6 = True
+        _StringOption7 = True
+        _StringOption8 = True
+        _StringOption9 = True
 
+    End Sub
 #End Region
 
 End Class
