@@ -21,6 +21,7 @@
 //   DROP TABLE IF EXISTS temp."##t"; CREATE TABLE ##t -> CREATE TEMP TABLE "##t"; its statements get ';' between them
 //   UPDATE t SET t.c = x FROM t JOIN ... WHERE w -> UPDATE t SET c = x WHERE rowid IN (SELECT t.rowid FROM t JOIN ... WHERE w)
 //   UPDATE t SET t.c = x WHERE w    -> UPDATE t SET c = x WHERE w
+//   'yyyy.MM.dd' (a date literal with dots) -> 'yyyy-MM-dd'
 //   GETDATE() - n                   -> datetime('now','localtime','-n days')
 //   ALTER TABLE t NOCHECK CONSTRAINT ALL, SET IDENTITY_INSERT t ON|OFF -> dropped (SQLite takes explicit identity values)
 // SQLite functions added: LEN(x), YEAR(d), MONTH(d), DAY(d).
@@ -436,6 +437,7 @@ namespace Telbebex.Data
 		internal static string Rewrite(string sql)
 		{
 			if (string.IsNullOrEmpty(sql)) return sql;
+			sql = dottedDateRegex.Replace(sql, "'$1-$2-$3'");
 			sql = RewriteUpdateFrom(sql);
 			sql = noCheckRegex.Replace(sql, " ");
 			sql = ReplaceOutsideLiterals(sql, getDateMinusRegex, "datetime('now','localtime','-$1 days')");
@@ -480,6 +482,7 @@ namespace Telbebex.Data
 			return regex.Replace(sql, m => mask[m.Index] ? m.Value : m.Result(replacement));
 		}
 
+		private static readonly Regex dottedDateRegex = new Regex(@"'(\d{4})\.(\d{2})\.(\d{2})'");
 		private static readonly Regex getDateMinusRegex = new Regex(@"\bGETDATE\s*\(\s*\)\s*-\s*(\d+)\b", RegexOptions.IgnoreCase);
 		private static readonly Regex noCheckRegex = new Regex(@"\bALTER\s+TABLE\s+\[?\w+\]?\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\[?\w+\]?\s+(ON|OFF)\b", RegexOptions.IgnoreCase);
 		private static readonly Regex updateSetRegex = new Regex(@"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s+", RegexOptions.IgnoreCase);
