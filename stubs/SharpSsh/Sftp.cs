@@ -1,5 +1,5 @@
 // Stand-in for the SharpSsh SFTP library, which is not served as a package. Only the members the parts call
-// (005, 020-026 and 029 hold an Sftp; 026 transfers files with it), handing on to SSH.NET's SftpClient:
+// (005, 020-026 and 029-031 hold an Sftp; 026 transfers files with it), handing on to SSH.NET's SftpClient:
 // a password login to host:port, listing a remote folder, downloading remote files into a local folder and
 // uploading local files into a remote folder (a file keeps its name; remote paths are taken from the login's
 // home folder, as a plain "in" or "out/name").
@@ -77,6 +77,11 @@ namespace SharpSsh
         {
             foreach (string localFile in localFiles)
                 Put(localFile, remoteDir);
+        }
+
+        public void Mkdir(string remoteDir)
+        {
+            client.CreateDirectory(remoteDir);
         }
     }
 }
