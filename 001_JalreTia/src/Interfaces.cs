@@ -93,6 +93,7 @@ namespace JalreTia
         FTPConnecting = 11,
         FTPDisconnecting = 12,
         NotConfigured,
+        NoDeviceFound,
     }
 
     /// <summary>
@@ -176,6 +177,9 @@ namespace JalreTia
         SaleRations,
         DiscountPercent,
         Cost,
+        DespatchAdvice,
+        ReceivingAdvice,
+        ReceivedInvoice,
     }
 
     /// <summary>

@@ -15,7 +15,7 @@ using Telbebex.Nomenclatures;
 using JalreTia;
 using JalreTia.Managers;
 using JalreTia.Operations;
-using static Telbebex.Common.CommonModule;
+using Telbebex.Common.CommonModule;
 
 namespace DatecsDP500Plus
 {
@@ -874,7 +874,7 @@ namespace DatecsDP500Plus
 			LicenseRequired = true;
 			SupportedInterfaces = new List<Interfaces>
 			                      	{
-			                      		Interfaces.IPProtocol,
+			                      		Interfaces.Network,
 			                      		Interfaces.File
 			                      	};
 			SetCulture();
@@ -901,7 +901,7 @@ namespace DatecsDP500Plus
 			{
 				#region IP
 
-				case Interfaces.IPProtocol:
+				case Interfaces.Network:
 					{
 						_scanPacket = new System.Windows.Forms.Timer();
 
@@ -943,7 +943,8 @@ namespace DatecsDP500Plus
 				case Interfaces.File:
 					{
 						Started = true;
-						ServerActiveState = ServerActiveState.Started;
+						ServerActiveState = ServerActiveState.Working;
+						defString = Encoding.GetEncoding(GlobalData.EncodingDictionary[ServerEncoding]);
 						GetDataFromFiles();
 						StopWorking();
 					}
@@ -962,7 +963,7 @@ namespace DatecsDP500Plus
 				{
 					switch (Interface)
 					{
-						case Interfaces.IPProtocol:
+						case Interfaces.Network:
 							{
 								_scanPacket.Stop();
 								_scanPacket.Dispose();
@@ -1270,7 +1271,7 @@ namespace DatecsDP500Plus
 		{
 			if (socket != null && socket.Connected)
 				return socket;
-			ServerActiveState = ServerActiveState.Starting;
+			ServerActiveState = ServerActiveState.DeviceConnecting;
 			var sc = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
 
 			sc.ExclusiveAddressUse = false;
@@ -1297,7 +1298,7 @@ namespace DatecsDP500Plus
 				}
 			}
 
-			ServerActiveState = ServerActiveState.Running;
+			ServerActiveState = ServerActiveState.Working;
 			return sc;
 		}
 
@@ -1464,8 +1465,8 @@ namespace DatecsDP500Plus
 						receipt.Number = _packet.ReceiptNumber;
 						receipt.POSNumber = _packet.ECRID;
 						receipt.Date = DateTime.Now;
-						receipt.whOperation = MIOperation.SALE;
-						receipt.whReceipt = MIReceiptType.CheсkOut;
+						receipt.whOperation = MIOperation.Sale;
+						receipt.whReceipt = MIReceiptType.Sale;
 
 						receipt.Add(stock);
 					}
@@ -1474,7 +1475,7 @@ namespace DatecsDP500Plus
 					{
 						_packet.ParseFreeSumInfo();
 
-						var stock = new ItemStruct("-1");
+						var stock = new ItemStruct("-1", (byte) _packet.ItemVAT);
 						stock.Section = (byte) _packet.ItemVAT;
 						stock.Price = _packet.ItemPrice;
 						stock.Qtty = _packet.ItemQtty;
@@ -1488,8 +1489,8 @@ namespace DatecsDP500Plus
 						receipt.Number = _packet.ReceiptNumber;
 						receipt.POSNumber = _packet.ECRID;
 						receipt.Date = DateTime.Now;
-						receipt.whOperation = MIOperation.SALE;
-						receipt.whReceipt = MIReceiptType.CheсkOut;
+						receipt.whOperation = MIOperation.Sale;
+						receipt.whReceipt = MIReceiptType.Sale;
 
 						receipt.Add(stock);
 					}
@@ -1595,7 +1596,7 @@ namespace DatecsDP500Plus
 							receipt.IsRefund = _packet.IsRefund;							
 							if (receipt.IsRefund)
 							{
-								receipt.whOperation = MIOperation.REFUND;
+								receipt.whOperation = MIOperation.Refund;
 								receipt.whReceipt = MIReceiptType.Refund;
 							}
 						}
@@ -1626,7 +1627,7 @@ namespace DatecsDP500Plus
 						receipt.Date = DateTime.Now;
 						receipt.whOperation = MIOperation.PAYMENT;
                         receipt.Sum = _packet.ReceiptSum;
-						receipt.whReceipt = _packet.ReceiptSum > 0 ? MIReceiptType.CashIn : MIReceiptType.CashOut;
+						receipt.whReceipt = _packet.ReceiptSum > 0 ? MIReceiptType.PayIn : MIReceiptType.PayOut;
 						if (receipt.Number == _packet.ReceiptNumber && receipt.POSNumber == _packet.ECRID)
 						{
 							receipt.POSNumber = GetECRID();
@@ -1716,8 +1717,8 @@ namespace DatecsDP500Plus
 						stock.Price = record.sell.prc;
 						stock.Qtty = record.sell.qty;
 
-						receipt.whOperation = MIOperation.SALE;
-						receipt.whReceipt = MIReceiptType.CheсkOut;
+						receipt.whOperation = MIOperation.Sale;
+						receipt.whReceipt = MIReceiptType.Sale;
 
 						receipt.Add(stock);
 					}
@@ -1732,8 +1733,8 @@ namespace DatecsDP500Plus
 						stock.Price = record.sell.prc;
 						stock.Qtty = record.sell.qty;
 
-						receipt.whOperation = MIOperation.SALE;
-						receipt.whReceipt = MIReceiptType.CheсkOut;
+						receipt.whOperation = MIOperation.Sale;
+						receipt.whReceipt = MIReceiptType.Sale;
 
 						receipt.Add(stock);
 					}
@@ -1767,8 +1768,8 @@ namespace DatecsDP500Plus
 							receipt = new Receipt();
 
 						receipt.whReceipt = record.rapo.sInput > 0
-							? MIReceiptType.CashIn
-							: MIReceiptType.CashOut;
+							? MIReceiptType.PayIn
+							: MIReceiptType.PayOut;
 						receipt.whOperation = MIOperation.PAYMENT;
 						receipt.Sum = record.rapo.sInput;
 					}
@@ -2050,7 +2051,7 @@ namespace DatecsDP500Plus
 			}
 
 			if (operation.RowCount != 0 && operation.Save())
-				InsertReceiptData(_receipt, _receipt.IsRefund ? MIOperation.REFUND : MIOperation.SALE);
+				InsertReceiptData(_receipt, _receipt.IsRefund ? MIOperation.Refund : MIOperation.Sale);
 			operation.Clear();
 			operation = null;
 
@@ -2074,7 +2075,7 @@ namespace DatecsDP500Plus
 				}
 
 				if (operation.RowCount != 0 && operation.Save())
-					InsertReceiptData(_receipt, MIOperation.REFUND);
+					InsertReceiptData(_receipt, MIOperation.Refund);
 				operation.Clear();
 				operation = null;
 			}
@@ -2082,12 +2083,12 @@ namespace DatecsDP500Plus
 
 		private void InsertReceiptData(Receipt _receipt, MIOperation miOperation)
 		{
-			if (Interface == Interfaces.IPProtocol)
+			if (Interface == Interfaces.Network)
 				RefreshLastArchiveRecord();
 			if(Interface == Interfaces.File)
 				SetLastRecordRegistered(journalDictionary[currentRecord]);
 
-			if (miOperation == MIOperation.SALE && OperationExists(_receipt))
+			if (miOperation == MIOperation.Sale && OperationExists(_receipt))
 			{
 				return;
 			}
@@ -2100,10 +2101,10 @@ namespace DatecsDP500Plus
 			{
 				switch (_receipt.whOperation)
 				{
-					case MIOperation.SALE:
-						_receipt.whReceipt = MIReceiptType.CheсkOut;
+					case MIOperation.Sale:
+						_receipt.whReceipt = MIReceiptType.Sale;
 						break;
-					case MIOperation.REFUND:
+					case MIOperation.Refund:
 						_receipt.whReceipt = MIReceiptType.Refund;
 						break;
 				}
@@ -2117,7 +2118,7 @@ namespace DatecsDP500Plus
 				_receipt.Number, _receipt.Date, (int) _receipt.whReceipt,
 				_receipt.POSNumber,
 				"Description",
-				miOperation == MIOperation.SALE || miOperation == MIOperation.PAYMENT
+				miOperation == MIOperation.Sale || miOperation == MIOperation.PAYMENT
 					? _receipt.Sum + _receipt.RefundSum
 					: _receipt.RefundSum,
 				GlobalData.WHPro.activeUser.ID, DateTime.Now);
@@ -2152,7 +2153,7 @@ namespace DatecsDP500Plus
 		{
 			try
 			{
-				ServerActiveState = ServerActiveState.Collecting;
+				ServerActiveState = ServerActiveState.DataCollection;
 				socket.Send(new PacketObject(Set.Program, Cop.GetTableRow, ECRLogicNumber, defString.GetBytes("90;1;")).GetBytes());
 				string lastJournalRecordData = ReceiveFromECR(socket);
 				
@@ -2188,12 +2189,12 @@ namespace DatecsDP500Plus
 			{
 				Logger.RegisterMessage(this, ex.Message);
 			}
-			ServerActiveState = ServerActiveState.Running;
+			ServerActiveState = ServerActiveState.Working;
 		}
 
 		private void GetArchiveFromFile(string fileName)
 		{
-			ServerActiveState = ServerActiveState.Importing;
+			ServerActiveState = ServerActiveState.DataProcessing;
 			journalDictionary = new Dictionary<int, int>();
 			List<string> operations = new List<string>();
 			using (StreamReader strReader = new StreamReader(fileName))
@@ -2264,6 +2265,7 @@ namespace DatecsDP500Plus
 		private void SetLastRecordRegistered(int number)
 		{
 			string filename = GlobalData.AppWorkingFolder + @"Logs\" + ServerName + @"\dp500lastRecord.num";
+			Directory.CreateDirectory(Path.GetDirectoryName(filename));
 			File.WriteAllText(filename, number.ToString());
 		}
 
@@ -2293,7 +2295,7 @@ namespace DatecsDP500Plus
 			socket.Send(new PacketObject(Set.Program, Cop.RefuseItemInfo, ECRLogicNumber, defString.GetBytes(validData)).GetBytes());
 			ReceiveFromECR(socket);
 			ClearECRItems();
-			ServerActiveState = ServerActiveState.TransferringGoods;
+			ServerActiveState = ServerActiveState.LoadDataToDevice;
 			GlobalData.WHPro.LoadGoods();
 			int i = 0;
 			while (i < set.Tables[0].Rows.Count)
@@ -2315,7 +2317,7 @@ namespace DatecsDP500Plus
 			socket.Send(new PacketObject(Set.Program, Cop.RefuseItemInfo, ECRLogicNumber, defString.GetBytes(validData)).GetBytes());
 			ReceiveFromECR(socket);
 			DisconnectECR();
-			ServerActiveState = ServerActiveState.Running;
+			ServerActiveState = ServerActiveState.Working;
 		}
 
 		private void ClearECRItems()
@@ -2334,7 +2336,7 @@ namespace DatecsDP500Plus
 				string filename = allFileNames[i];
 				GetArchiveFromFile(filename);
 			}
-			ServerActiveState = ServerActiveState.Running;
+			ServerActiveState = ServerActiveState.Working;
 		}
 		#endregion
 

@@ -82,7 +82,7 @@ namespace UnisystemMiniOffline
             _ServerPartner = true;
             MultiDevice = true;
 
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.COMmodem};
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.Serial};
             Encoding Codepage = Encoding.GetEncoding(866);
 
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
@@ -144,7 +144,7 @@ namespace UnisystemMiniOffline
                     ThreadTimer = null;
                     SendDataTimer = null;
                     GetDataTimer = null;
-                    ServerActiveState = ServerActiveState.Error;
+                    ServerActiveState = ServerActiveState.Stopped;
                     Started = false;
 
                     Logger.RegisterMessage(this, "Stopped");
@@ -153,7 +153,7 @@ namespace UnisystemMiniOffline
             catch (Exception ex)
             {
                 Logger.RegisterMessage(this, ex);
-                ServerActiveState = ServerActiveState.Error;
+                ServerActiveState = ServerActiveState.ServerError;
             }
             GC.Collect();
 
@@ -173,11 +173,11 @@ namespace UnisystemMiniOffline
         private void InitializeSendTimer()
         {
             // Timer for sending goods to ECR
-            SendDataTimer = new Timer() { Interval = StartTypeSendData == StartTypes.Repeatedly ? this.SendDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeSendData == StartTypes.OnStart)
+            SendDataTimer = new Timer() { Interval = StartTypeSendData == StartTypes.Cycle ? this.SendDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeSendData == StartTypes.WithServerStart)
                 SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.Never)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true;
@@ -186,11 +186,11 @@ namespace UnisystemMiniOffline
         private void InitializeGetTimer()
         {
             // Timer for getting from ECR
-            GetDataTimer = new Timer() { Interval = StartTypeGetData == StartTypes.Repeatedly ? this.GetDataInterval * 60000 : 60000, Tag = false };
-            if (StartTypeGetData == StartTypes.OnStart)
+            GetDataTimer = new Timer() { Interval = StartTypeGetData == StartTypes.Cycle ? this.GetDataInterval * 60000 : 60000, Tag = false };
+            if (StartTypeGetData == StartTypes.WithServerStart)
                 GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.Never)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
                 GetDataTimer.Tag = true;
@@ -205,20 +205,20 @@ namespace UnisystemMiniOffline
 
             switch (StartTypeSendData)
             {
-                case StartTypes.OnStart:
+                case StartTypes.WithServerStart:
                     SendItems();
                     SendDataTimer.Tag = true;
                     break;
-                case StartTypes.Repeatedly:
+                case StartTypes.Cycle:
                     SendItems();
                     SendDataTimer.Start();
                     break;
-                case StartTypes.OnTime:
+                case StartTypes.EveryDayAtExactTime:
                     if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                         SendItems();
                     SendDataTimer.Start();
                     break;
-                case StartTypes.Once:
+                case StartTypes.ExactDateTime:
                     if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                     {
                         SendItems();
@@ -238,20 +238,20 @@ namespace UnisystemMiniOffline
 
             switch (StartTypeGetData)
             {
-                case StartTypes.OnStart:
+                case StartTypes.WithServerStart:
                     GetOperations();
                     GetDataTimer.Tag = true;
                     break;
-                case StartTypes.Repeatedly:
+                case StartTypes.Cycle:
                     GetOperations();
                     GetDataTimer.Start();
                     break;
-                case StartTypes.OnTime:
+                case StartTypes.EveryDayAtExactTime:
                     if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                         GetOperations();
                     GetDataTimer.Start();
                     break;
-                case StartTypes.Once:
+                case StartTypes.ExactDateTime:
                     if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                     {
                         GetOperations();

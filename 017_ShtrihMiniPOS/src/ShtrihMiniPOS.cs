@@ -10,7 +10,7 @@ using System.Text;
 using mmDatabase = Telbebex.Data;
 using Operations = JalreTia.Operations;
 using SharpSsh;
-using Zip;
+using Ionic.Zip;
 using System.Security.Cryptography;
 using System.Threading;
 using Telbebex.Common.CommonModule;
@@ -51,7 +51,7 @@ namespace ShtrihMiniPOS
             MultiDevice = true;
             LicenseRequired = true;
 
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.Com };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.Serial };
 
             defaultEncoding = System.Text.Encoding.GetEncoding(1251);
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
@@ -66,7 +66,7 @@ namespace ShtrihMiniPOS
             {
                 if (!Started)
                 {
-                    if (Interface == Interfaces.FileExchange)
+                    if (Interface == Interfaces.File)
                     {
                         GlobalExchangeFolder = GlobalData.AppWorkingFolder + "Exchange";
                         if (!Directory.Exists(GlobalExchangeFolder)) Directory.CreateDirectory(GlobalExchangeFolder);
@@ -155,12 +155,12 @@ namespace ShtrihMiniPOS
         {
             SendDataTimer = new Timer()
             {
-                Interval = StartTypeSendData == StartTypes.EveryNMinutes ? SendDataInterval*60000 : 60000,
+                Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval*60000 : 60000,
                 Tag = false
             };
-            if (StartTypeSendData == StartTypes.Always) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.NotStart) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
@@ -168,12 +168,12 @@ namespace ShtrihMiniPOS
         {
             GetDataTimer = new Timer()
             {
-                Interval = StartTypeGetData == StartTypes.EveryNMinutes ? GetDataInterval*60000 : 60000,
+                Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval*60000 : 60000,
                 Tag = false
             };
-            if (StartTypeGetData == StartTypes.Always) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.NotStart) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -186,20 +186,20 @@ namespace ShtrihMiniPOS
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Always:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.EveryNMinutes:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.EveryDayAtDate:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -228,20 +228,20 @@ namespace ShtrihMiniPOS
                 GetDataTimer.Stop();
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.Always:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.EveryNMinutes:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.EveryDayAtDate:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -417,7 +417,7 @@ namespace ShtrihMiniPOS
             if (!sshCp.Connected) (sshCp).Connect(Convert.ToInt32(FTPServerPort));
             for (int i = 0; i < 1000; i++)
             {
-                ServerActiveState = ServerActiveState.FTPSessionStarted;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshCp.Connected) return true;
                 Thread.Sleep(10);
@@ -460,7 +460,7 @@ namespace ShtrihMiniPOS
         private void SendDataToERP()
         {
             SelectGoods();
-            ServerActiveState = ServerActiveState.Ready;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         string Left(string str, int length)
@@ -590,7 +590,7 @@ namespace ShtrihMiniPOS
         void WaitForSales(string path)
         {
             var countF = 0;
-            ServerActiveState = ServerActiveState.TXTWaitingForData;
+            ServerActiveState = ServerActiveState.DataCollection;
             while (File.Exists(path))
             {
                 Thread.Sleep(10);
@@ -600,7 +600,7 @@ namespace ShtrihMiniPOS
                 File.Delete(path);
                 break;
             }
-            ServerActiveState = ServerActiveState.TXTDataReceived;
+            ServerActiveState = ServerActiveState.DataProcessing;
         }
 
         private void GetDataFromERP()
@@ -653,7 +653,7 @@ namespace ShtrihMiniPOS
                 MakeArchive(client.ExchangeFolderInbox, "in", true);
             }
 
-            ServerActiveState = ServerActiveState.Ready;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         public override string ToString()
@@ -766,7 +766,7 @@ namespace ShtrihMiniPOS
                     case ECROperationType.Sale:
                     case ECROperationType.SaleByCode:
                         WHOperation = MIOperation.Sale;
-                        WHReceiptType = MIReceiptType.SaleReceipt;
+                        WHReceiptType = MIReceiptType.Sale;
                         ItemData item = new ItemData();
                         item.Code = Convert.ToInt32(splittedString[7]);
                         item.Section = Convert.ToInt32(splittedString[8]);
@@ -779,7 +779,7 @@ namespace ShtrihMiniPOS
                     case ECROperationType.Refund:
                     case ECROperationType.RefundByCode:
                         WHOperation = MIOperation.Refund;
-                        WHReceiptType = MIReceiptType.RefundReceipt;
+                        WHReceiptType = MIReceiptType.Refund;
                         item = new ItemData();
                         item.Code = Convert.ToInt32(splittedString[7]);
                         item.Section = Convert.ToInt32(splittedString[8]);
@@ -861,25 +861,25 @@ namespace ShtrihMiniPOS
                         GenerateOperation();
                         break;
                     case ECROperationType.PayIn:
-                        WHOperation = MIOperation.CashInCome;
+                        WHOperation = MIOperation.PAYMENT;
                         WHReceiptType = MIReceiptType.PayIn;
                         PaymentSum = Convert.ToDouble(splittedString[11]);
                         InsertReceiptData();
                         break;
                     case ECROperationType.PayOut:
-                        WHOperation = MIOperation.CashInCome;
+                        WHOperation = MIOperation.PAYMENT;
                         WHReceiptType = MIReceiptType.PayOut;
                         PaymentSum = Convert.ToDouble(splittedString[11]);
                         InsertReceiptData();
                         break;
                     case ECROperationType.XReport:
-                        WHOperation = MIOperation.CashInCome;
+                        WHOperation = MIOperation.PAYMENT;
                         WHReceiptType = MIReceiptType.XReport;
                         PaymentSum = Convert.ToDouble(splittedString[11]);
                         InsertReceiptData();
                         break;
                     case ECROperationType.ZReport:
-                        WHOperation = MIOperation.CashInCome;
+                        WHOperation = MIOperation.PAYMENT;
                         WHReceiptType = MIReceiptType.ZReport;
                         PaymentSum = Convert.ToDouble(splittedString[11]);
                         InsertReceiptData();

@@ -48,7 +48,7 @@ namespace IncotexMercuryECROffline
             _OnlyTimeToGetData = true;
             _OnlyTimeToSendData = true;
             MultiDevice = true;
-            SupportedInterfaces = new List<Interfaces> { Interfaces.RS232 };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.Serial };
             Encoding _WorkingEncoding = Encoding.GetEncoding(866);
             AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
         }
@@ -191,13 +191,13 @@ namespace IncotexMercuryECROffline
         {
             SendDataTimer = new Timer
             {
-                Interval = StartTypeSendData == StartTypes.Period ? SendDataInterval * 60000 : 60000,
+                Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000,
                 Tag = false
             };
-            if (StartTypeSendData == StartTypes.Once)
+            if (StartTypeSendData == StartTypes.WithServerStart)
                 SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.Disabled)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true;
@@ -209,13 +209,13 @@ namespace IncotexMercuryECROffline
         {
             GetDataTimer = new Timer
             {
-                Interval = StartTypeGetData == StartTypes.Period ? GetDataInterval * 60000 : 60000,
+                Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000,
                 Tag = false
             };
-            if (StartTypeGetData == StartTypes.Once)
+            if (StartTypeGetData == StartTypes.WithServerStart)
                 GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.Disabled)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
                 GetDataTimer.Tag = true;
@@ -230,19 +230,19 @@ namespace IncotexMercuryECROffline
 
             switch (StartTypeSendData)
             {
-                case StartTypes.Once:
+                case StartTypes.WithServerStart:
                     {
                         SendItems();
                         SendDataTimer.Tag = true;
                         break;
                     }
-                case StartTypes.Period:
+                case StartTypes.Cycle:
                     {
                         SendItems();
                         SendDataTimer.Start();
                         break;
                     }
-                case StartTypes.DailyTime:
+                case StartTypes.EveryDayAtExactTime:
                     {
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendItems();
@@ -250,7 +250,7 @@ namespace IncotexMercuryECROffline
                         SendDataTimer.Start();
                         break;
                     }
-                case StartTypes.DayTime:
+                case StartTypes.ExactDateTime:
                     {
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -273,27 +273,27 @@ namespace IncotexMercuryECROffline
 
             switch (StartTypeGetData)
             {
-                case StartTypes.Once:
+                case StartTypes.WithServerStart:
                     {
                         GetOperations();
                         GetDataTimer.Tag = true;
                         break;
                     }
-                case StartTypes.Period:
+                case StartTypes.Cycle:
                     {
                         GetOperations();
 
                         GetDataTimer.Start();
                         break;
                     }
-                case StartTypes.DailyTime:
+                case StartTypes.EveryDayAtExactTime:
                     {
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetOperations();
                         GetDataTimer.Start();
                         break;
                     }
-                case StartTypes.DayTime:
+                case StartTypes.ExactDateTime:
                     {
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
