@@ -59,7 +59,7 @@ Public Class WarehouseProExportToRival
         _AlternativeUnload = True
 
         ' Only the COM interface and TXT files are offered for this server.
-        Me.SupportedInterfaces = New List(Of Interfaces)(New Interfaces() {Interfaces.COM})
+        Me.SupportedInterfaces = New List(Of Interfaces)(New Interfaces() {Interfaces.Serial})
 
         MyBase.SetCulture()
         GlobalData.WHProInit(True)
@@ -84,7 +84,7 @@ Public Class WarehouseProExportToRival
         ' server.
         If DatabaseType > 1 Then
             MsgBox("Експорта се поддържа само за база от данни тип: Access,MSDE,MS Sql Server." + vbCrLf + "За повече информация се свържете с office@vendor.example", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Внимание")
-            ServerActiveState = ServerActiveState.NotActive
+            ServerActiveState = ServerActiveState.Stopped
             StopWorking()
             Exit Sub
         End If
@@ -98,7 +98,7 @@ Public Class WarehouseProExportToRival
                 Me.Started = True
                 GlobalData.WHProInit(True)
                 Logger.RegisterMessage(Me, "Started")
-                ServerActiveState = ServerActiveState.Active
+                ServerActiveState = ServerActiveState.Working
                 ' VATSetting True makes VatPrice 0, so the queries below subtract VatOut from
                 ' PriceOut and amounts go out net of VAT. Otherwise PriceOut is used as it is.
                 If VATSetting = True Then
@@ -201,7 +201,7 @@ Public Class WarehouseProExportToRival
                     oWriteFile.Write(vbCrLf)
                 Next
                 oWriteFile.Close()
-                ServerActiveState = ServerActiveState.NotActive
+                ServerActiveState = ServerActiveState.Stopped
                 Me.Started = False
                 ' Started is already False here, so StopWorking skips the base stop and the
                 ' Stopped log and only runs its final GC.Collect.
@@ -211,7 +211,7 @@ Public Class WarehouseProExportToRival
             End If
         Catch ex As System.Exception
             Logger.RegisterMessage(Me, ex)
-            ServerActiveState = ServerActiveState.NotActive
+            ServerActiveState = ServerActiveState.Stopped
             ' Started is still True at this point, so StopWorking runs the base stop and logs
             ' Stopped before the flag is cleared.
             StopWorking()
@@ -229,7 +229,7 @@ Public Class WarehouseProExportToRival
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = ServerActiveState.NotActive
+                ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
 

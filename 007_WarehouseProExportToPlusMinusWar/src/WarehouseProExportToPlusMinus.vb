@@ -62,7 +62,7 @@ Public Class WarehouseProExportToPlusMinus
         JalreTia.GlobalData.WHProInit(True)
 
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-        FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.WarehousePro}
+        FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.TXT}
     End Sub
 
     Public Overloads Overrides Sub StartWorking()
@@ -90,7 +90,7 @@ Public Class WarehouseProExportToPlusMinus
                 Started = True
                 JalreTia.GlobalData.WHProInit(True)
                 Logger.RegisterMessage(Me, "Started")
-                ServerActiveState = JalreTia.ServerActiveState.Busy
+                ServerActiveState = JalreTia.ServerActiveState.Working
                 If vat = True Then
                     c = 1
                     d = 0
@@ -152,7 +152,7 @@ Public Class WarehouseProExportToPlusMinus
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = JalreTia.ServerActiveState.Stopping
+                ServerActiveState = JalreTia.ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Throw

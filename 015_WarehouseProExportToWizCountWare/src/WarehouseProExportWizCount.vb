@@ -73,11 +73,11 @@ Public Class WarehouseProExportWizCount
 
         ' Only the Other interface and the predefined-path file type are offered. The output
         ' location comes from GlobalExchangeFolder.
-        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.Other}
+        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.File}
         MyBase.SetCulture()
         GlobalData.WHProInit(True)
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-        FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.PredefinedPath}
+        FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.XML}
 
 
     End Sub
@@ -91,13 +91,13 @@ Public Class WarehouseProExportWizCount
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case StartTypeSendData
-                Case JalreTia.StartTypes.Interval
+                Case JalreTia.StartTypes.Cycle
                     Call ExporttoWizCount()
-                Case JalreTia.StartTypes.Hourly
+                Case JalreTia.StartTypes.EveryDayAtExactTime
                     If Date.Now.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss") Then
                         Call ExporttoWizCount()
                     End If
-                Case JalreTia.StartTypes.Fix
+                Case JalreTia.StartTypes.ExactDateTime
                     If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
                         Call ExporttoWizCount()
                     End If
@@ -112,7 +112,7 @@ Public Class WarehouseProExportWizCount
                             ex.Message
             Me.myTimer.Stop()
             MyBase.StopWorking()
-            Me.ServerActiveState = JalreTia.ServerActiveState.Error
+            Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
         End Try
         GC.Collect()
 
@@ -254,7 +254,7 @@ Public Class WarehouseProExportWizCount
                                                        & "p.City, p.Address, p.MOL, p.Bulstat, p.TaxNo, d.OperType,pg.name, d.Acct,Currencies.currency,o.CurrencyRate,ob.Name")
 
 
-            Dim sw As New StreamWriter("c:\temp\1.txt", False, System.Text.Encoding.Default)
+            Dim sw As New StreamWriter(Path.Combine(Path.GetTempPath(), "1.txt"), False, System.Text.Encoding.Default)
 
             sw.Write("SELECT o.OperType AS StockReceiptType, o.Acct AS StockReceiptNoDatabase, ' ' AS StockReceiptNo, " _
                                                        & "o.Date AS StockReceiptDateDatabase, ' ' AS StockReceiptDate, d.InvoiceNumber AS InvoiceNo, " _
@@ -363,7 +363,7 @@ Public Class WarehouseProExportWizCount
                                 Case "StockReceiptNoDatabase"
                                     ' The account number is padded to ten digits, e.g. 4521
                                     ' becomes "0000004521".
-                                    dr("StockReceiptNo") = Format(dr(dc), "0000000000")
+                                    dr("StockReceiptNo") = Strings.Format(dr(dc), "0000000000")
                                 ' These are set before this loop, so the generic pass leaves them
                                 ' as they are.
                                 Case "InvoiceNo", "InvoiceDate"
@@ -474,15 +474,13 @@ Public Class WarehouseProExportWizCount
                             Me.myTimer.Stop()
                             MyBase.StopWorking()
                             Me.StopWorking()
-                            Me.ServerActiveState = JalreTia.ServerActiveState.Error
+                            Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
 
                             Exit Sub
 
                         Case 2
-                            ' SendDataInterval is in minutes, so 15 gives 900000 ms. The choice
-                            ' tests StartTypeGetData; when that is not Interval the period is one
-                            ' minute.
-                            myTimer.Interval = If(Me.StartTypeGetData = StartTypes.Interval, Me.SendDataInterval * 60000, 60000)
+                            ' SendDataInterval is in minutes, so 15 gives 900000 ms.
+                            myTimer.Interval = If(Me.StartTypeSendData = StartTypes.Cycle, Me.SendDataInterval * 60000, 60000)
                             myTimer.Enabled = True
                             Me.myTimer.Start()
                         Case 1
@@ -510,7 +508,7 @@ Public Class WarehouseProExportWizCount
                     Me.myTimer.Stop()
 
                     MyBase.StopWorking()
-                    Me.ServerActiveState = JalreTia.ServerActiveState.Error
+                    Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
                     ' Cleared so a later StartWorking call passes the guard and tries again.
                     Me.Started = False
                     Exit Sub
@@ -522,7 +520,7 @@ Public Class WarehouseProExportWizCount
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
-            Me.ServerActiveState = JalreTia.ServerActiveState.Error
+            Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
             Me.StopWorking()
             Me.Started = False
         End Try
@@ -539,7 +537,7 @@ Public Class WarehouseProExportWizCount
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = JalreTia.ServerActiveState.Error
+                Me.ServerActiveState = JalreTia.ServerActiveState.ServerError
             End If
         Catch ex As Exception
             ' Rethrows unchanged, so callers see any failure from the base stop.

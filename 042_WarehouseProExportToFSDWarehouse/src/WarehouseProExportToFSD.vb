@@ -74,7 +74,7 @@ Public Class WarehouseProExportToFSD
 
       AssemblyVersion = Reflection.Assembly.GetExecutingAssembly.GetName().ToString
 
-      FileTypes = New List(Of FileTypes)(New FileTypes() {JalreTia.FileTypes.Database})
+      FileTypes = New List(Of FileTypes)(New FileTypes() {JalreTia.FileTypes.DB})
    End Sub
 
    Public Overrides Sub StartWorking()
@@ -91,7 +91,7 @@ Public Class WarehouseProExportToFSD
       ' state and returns before the base class is started.
       If dbtype > 1 Then
          MsgBox("Експорта се поддържа само за база от данни тип: Access,MSDE,MS Sql Server." & vbNewLine & "За повече информация се свържете с support@example.com", MsgBoxStyle.Exclamation, "Внимание")
-         ServerActiveState = Telbebex.CommonModule.ServerActiveState.Error
+         ServerActiveState = JalreTia.ServerActiveState.ServerError
          Me.StopWorking()
          Exit Sub
       End If
@@ -103,7 +103,7 @@ Public Class WarehouseProExportToFSD
             Started = True
             GlobalData.WHProInit(True)
             Managers.Logger.RegisterMessage(Me, "Started")
-            ServerActiveState = Telbebex.CommonModule.ServerActiveState.Started
+            ServerActiveState = JalreTia.ServerActiveState.Working
 
             dt = New DataTable
             ' Each factor enters the SQL as ABS(1 - factor), so only one of the two sums changes.
@@ -191,7 +191,7 @@ Public Class WarehouseProExportToFSD
             Next
 
             sw.Close()
-            ServerActiveState = Telbebex.CommonModule.ServerActiveState.Finished
+            ServerActiveState = JalreTia.ServerActiveState.Stopped
             ' Started is cleared before StopWorking runs, so its guarded block is skipped and the
             ' Finished state is kept rather than replaced by Disabled.
             Started = False
@@ -201,7 +201,7 @@ Public Class WarehouseProExportToFSD
          End If
       Catch ex As Exception
          Managers.Logger.RegisterMessage(Me, ex)
-         ServerActiveState = Telbebex.CommonModule.ServerActiveState.Error
+         ServerActiveState = JalreTia.ServerActiveState.ServerError
          Me.StopWorking()
          Started = False
       End Try
@@ -218,7 +218,7 @@ Public Class WarehouseProExportToFSD
             System.GC.Collect()
             MyBase.StopWorking()
             Managers.Logger.RegisterMessage(Me, "Stopped")
-            ServerActiveState = ServerActiveState.Disabled
+            ServerActiveState = ServerActiveState.Stopped
          End If
       Catch ex As Exception
          Throw

@@ -87,7 +87,7 @@ Public Class WarehouseProExportToTalviNo
                 Started = True
                 GlobalData.WHProInit(True)
                 Logger.RegisterMessage(Me, "Started")
-                Me.ServerActiveState = JalreTia.ServerActiveState.Process
+                Me.ServerActiveState = JalreTia.ServerActiveState.DataProcessing
 
                 ' VatPrice decides how stored prices are read. Each factor is used in the SQL
                 ' only as ABS(1 - factor) times the VAT amount. With VatPrice on, PriceOut 12
@@ -339,7 +339,7 @@ Public Class WarehouseProExportToTalviNo
 
                 ' The server is stopped before the message box, so its state does not wait for
                 ' the user to close the dialog.
-                Me.ServerActiveState = JalreTia.ServerActiveState.Standby
+                Me.ServerActiveState = JalreTia.ServerActiveState.Idle
                 StopWorking()
                 If AlternativeUnload Then
                     MsgBox("Успешен експорт.Генерирани файлове:" & vbCrLf &
@@ -368,7 +368,7 @@ Public Class WarehouseProExportToTalviNo
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = JalreTia.ServerActiveState.Termination
+                Me.ServerActiveState = JalreTia.ServerActiveState.Stopped
             End If
         Catch ex As Exception
             ' Exceptions from the base StopWorking reach the caller. When this is called from

@@ -64,7 +64,7 @@ Public Class WarehouseProExportToPharmaStore
         Me.FileFilter = "Export To Pharma Store|*.S$$"
         Me.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString
 
-        Me.FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.Dir}
+        Me.FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.TXT}
 
         GlobalData.GlobalTranslateManager(Me.ToString).bg.Remove("StringOption0")
         ' The StringOption0 field is relabelled as the invoice number, which names the file

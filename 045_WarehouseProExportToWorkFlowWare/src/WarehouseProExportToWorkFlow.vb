@@ -75,7 +75,7 @@ Public Class WarehouseProExportToWorkFlow
         ' token), not only the version number.
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString()
 
-        FileTypes = New List(Of FileTypes) From {FileTypes.Text}
+        FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.TXT}
 
     End Sub
 
@@ -131,7 +131,7 @@ Public Class WarehouseProExportToWorkFlow
             GC.Collect()
             MyBase.StopWorking()
             Managers.Logger.RegisterMessage(Me, "Stopped")
-            ServerActiveState = ServerActiveState.ServerStopped
+            ServerActiveState = ServerActiveState.Stopped
         Else
 
             MyBase.StartWorking()
@@ -146,7 +146,7 @@ Public Class WarehouseProExportToWorkFlow
                     Started = True
                     GlobalData.WHProInit(True)
                     Managers.Logger.RegisterMessage(Me, "Started")
-                    ServerActiveState = ServerActiveState.Ready
+                    ServerActiveState = ServerActiveState.Working
 
                     ' With VATPrice set, stored prices already include VAT, so invoicenumber = 1
                     ' subtracts VAT to get the net value and vat = 0 adds nothing to the gross.
@@ -182,12 +182,12 @@ Public Class WarehouseProExportToWorkFlow
                                                                 + " else 0 end) as SumVat," _
                                                                 + "(case d.opertype" _
                                                                 + " when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
-                                                                + " when 1 then round(SUM(o.qtty*(o.pricein+o.vatout*" + CStr(vat) + ")),2) " _
+                                                                + " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2) " _
                                                                 + " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
                                                                 + " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
                                                                 + " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)*-1" _
-                                                                + " when 37 then round(SUM(o.qtty*(o.pricein+o.vatout*" + CStr(vat) + ")),2)*-1" _
-                                                                + " when 38 then round(SUM(o.qtty*(o.pricein+o.vatout*" + CStr(vat) + ")),2) " _
+                                                                + " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2)*-1" _
+                                                                + " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2) " _
                                                                 + " else 0 end) as SumWithVat,p.company,p.bulstat,p.TaxNo," _
                                                                 + "(case d.opertype" _
                                                                 + " when 2 then 'ФАКТУРА'" _
@@ -310,7 +310,7 @@ Public Class WarehouseProExportToWorkFlow
 
                     ' Started is left True here, so a later StartWorking call skips the export
                     ' until StopWorking resets it.
-                    ServerActiveState = ServerActiveState.None
+                    ServerActiveState = ServerActiveState.Idle
                     MyBase.StopWorking()
                     MsgBox("Успешен експорт в файл: " + filepath, MsgBoxStyle.Information, "Информация")
                 End If
@@ -333,7 +333,7 @@ Public Class WarehouseProExportToWorkFlow
                 MyBase.StopWorking()
                 Managers.Logger.RegisterMessage(Me, "Stopped")
 
-                ServerActiveState = ServerActiveState.ServerStopped
+                ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Throw
