@@ -180,6 +180,8 @@ namespace JalreTia
         DespatchAdvice,
         ReceivingAdvice,
         ReceivedInvoice,
+        MoneyInCard,
+        MoneyOutCard,
     }
 
     /// <summary>

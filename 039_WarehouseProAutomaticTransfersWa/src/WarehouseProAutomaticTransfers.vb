@@ -383,11 +383,11 @@ Public Class WarehouseProAutomaticTransfers
                     ' ordering object.
                     Dim Transfer As New TransferOperation(GlobalData.WHPro)
                     Dim Objname As String = dsw.Tables(0).Rows(0).Item(3).ToString
-                    If GlobalData.WHPro.Objects.Find(Objname) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
+                    If Not GlobalData.WHPro.Objects.Find(Objname) = False Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjTo As TObject = GlobalData.WHPro.Objects.Object
-                    If GlobalData.WHPro.Objects.Find(ServerObject) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
+                    If Not GlobalData.WHPro.Objects.Find(ServerObject) = False Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjFrom As TObject = GlobalData.WHPro.Objects.Object

@@ -9,14 +9,14 @@ using System.IO;
 using JalreTia;
 using SharpSsh;
 using System.Net.Mail;
-using Zip;
+using Ionic.Zip;
 using System.Xml;
 using System.Globalization;
 namespace OneSDataExchange82
 {
     public partial class OneSDataExchange82KZ : DeviceServer
     {
-        private void zip_SaveProgress(Object sender, SaveProgressEventArgs e)
+        private void zip_SaveProgress(object sender, SaveProgressEventArgs e)
         {
             zipIsWorking = true;
             Application.DoEvents();
@@ -52,7 +52,7 @@ namespace OneSDataExchange82
             int k = 0;
             while (k < 1000)
             {
-                this.ServerActiveState = ServerActiveState.Default;
+                this.ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sftpClient.Connected == true)
                 {
@@ -121,9 +121,9 @@ namespace OneSDataExchange82
 
             this.partnerFilter = " PartnerID IN (SELECT ID FROM partners WHERE GroupID IN(" + this.partnerGroupList + ")) ";
 
-            if (!String.IsNullOrEmpty( this.StringOption01))
+            if (!String.IsNullOrEmpty( this.StringOption1))
             {
-                this.СчетУчетаБУ = this.StringOption01;
+                this.СчетУчетаБУ = this.StringOption1;
             }
             // Инициализация
             GlobalData.WHProInit(true);
@@ -132,7 +132,7 @@ namespace OneSDataExchange82
             this.isVATIncluded = GlobalData.WHPro.config.VATPrice;
 
             // Выборка данных
-            this.ServerActiveState = ServerActiveState.ConnectingToDB;
+            this.ServerActiveState = ServerActiveState.DataExchange;
 
             // объявляем список договоров
             this.DictContracts = new DictionaryW<string, string>();
@@ -225,7 +225,7 @@ namespace OneSDataExchange82
             // write all data to file and release resources
             __xmlWriter.Close();
 
-            this.ServerActiveState = ServerActiveState.DatabaseNonactive;
+            this.ServerActiveState = ServerActiveState.Idle;
         }
 
         private static string SanitizeIdList(string idList)

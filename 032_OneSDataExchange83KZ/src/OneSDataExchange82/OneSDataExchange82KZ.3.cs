@@ -374,7 +374,7 @@ namespace OneSDataExchange82
             }
 
             // Касса
-            if (base.DocumentTypesList.Contains(base.LocaleString("CashRegister")))
+            if (base.DocumentTypesList.Contains(LocaleString("CashRegister")))
             {
                 DataSet newDataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID, cashbook.Date, [Desc] as Description,OperType,Sign,Profit,UserID,UserRealtime,ObjectID "
                     + "from cashbook WHERE cashbook.Date BETWEEN '" + base.StartDate.ToString("yyyy-MM-dd 00:00:00") + "' AND '" + base.EndDate.ToString("yyyy-MM-dd 23:59:00") + "'", "cashbook");
@@ -382,7 +382,7 @@ namespace OneSDataExchange82
             }
 
             // Производство
-            if (base.DocumentTypesList.Contains(base.LocaleString("Production")))
+            if (base.DocumentTypesList.Contains(LocaleString("Production")))
             {
                 DataSet newDataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT Acct, OperType,UserRealtime, operations.Date, GoodID, Qtty, ObjectID, Note, UserID,[ID] " +
                     " FROM operations " +
@@ -396,7 +396,7 @@ namespace OneSDataExchange82
                 this.DataProcessingComplexProduction(newDataSet);
             }
             
-            if (base.DocumentTypesList.Contains(base.LocaleString("ReceivedInvoices")))
+            if (base.DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))
             {
                 DataSet newDataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT a.InvoiceNumber,"
                     + "(SELECT TOP 1 UserID FROM operations b "
@@ -413,7 +413,7 @@ namespace OneSDataExchange82
                 this.DataProcessingReceivedInvoices(newDataSet);
             }
            
-            if (base.DocumentTypesList.Contains(base.LocaleString("IssuedInvoices")))
+            if (base.DocumentTypesList.Contains(LocaleString("IssuedInvoices")))
             {
                 DataSet newDataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT a.InvoiceNumber,"
                 + "(SELECT TOP 1 UserID FROM operations b "
@@ -435,14 +435,14 @@ namespace OneSDataExchange82
         private string RegistrationFirm(DataRow dataRow)
         {
             string xDbID;
-	    if (!string.IsNullOrEmpty(base.StringOption00))
+	    if (!string.IsNullOrEmpty(base.StringOption0))
             {
                 try
                 {
                     if (ObjectFirm == null)
                     {
                         ObjectFirm = new Dictionary<string, string>();
-                        string[] options = base.StringOption00.Split(',');
+                        string[] options = base.StringOption0.Split(',');
                         if (options.Length > 0)
                         {
                             foreach (string option in options)
@@ -503,12 +503,12 @@ namespace OneSDataExchange82
 
             if (Convert.ToInt32(dataRow["Type"]) == 1)
             {
-                type = (Convert.ToInt32(dataRow["Sign"]) == 1) ? MIOperation.CashReceipt : MIOperation.CashExpense;
+                type = (Convert.ToInt32(dataRow["Sign"]) == 1) ? MIOperation.MoneyIn : MIOperation.MoneyOut;
 
             }
             else
             {
-                type = (Convert.ToInt32(dataRow["Sign"]) == 1) ? MIOperation.BankReceipt : MIOperation.BankExpense;
+                type = (Convert.ToInt32(dataRow["Sign"]) == 1) ? MIOperation.MoneyInBank : MIOperation.MoneyOutBank;
             }
             return type;
         }
@@ -556,7 +556,7 @@ namespace OneSDataExchange82
                 {
                     OneSDataExchange82KZ.Document tempDoc = new OneSDataExchange82KZ.Document();
                     tempDoc.Items = new List<OneSDataExchange82KZ.DocumentItem>();
-                    MIOperation mIOperation = (Convert.ToInt32(rCash["Sign"]) == 1) ? MIOperation.CashReceipt : MIOperation.CashExpense;
+                    MIOperation mIOperation = (Convert.ToInt32(rCash["Sign"]) == 1) ? MIOperation.MoneyIn : MIOperation.MoneyOut;
                     int id = Convert.ToInt32(rCash["ID"]);
                     tempDoc.Number = _prefix + ((int)mIOperation).ToString("00") + id.ToString("000000");
                     tempDoc.Firm = _prefix + RegistrationFirm(rCash);

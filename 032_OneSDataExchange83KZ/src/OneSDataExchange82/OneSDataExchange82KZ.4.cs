@@ -4,6 +4,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace OneSDataExchange82
@@ -27,8 +28,8 @@ namespace OneSDataExchange82
 				ModifierExpression(mIOperation, num3);
 				OneSDataExchange82KZ.Document document = default(OneSDataExchange82KZ.Document);
 				WarehouseProOperation warehouseProOperation = new SaleOperation(GlobalData.WHPro);
-				string str = (warehouseProOperation.baseOperation.GetOperationSign(mIOperation, num3) != 1) ? "PriceOut" : "PriceIn";
-				warehouseProOperation.baseOperation.LoadOperationFromDatabase(mIOperation, num3);
+				string str = (warehouseProOperation.baseOperation.GetOperationSign((Telbebex.Common.CommonModule.TOperType)mIOperation, num3) != 1) ? "PriceOut" : "PriceIn";
+				warehouseProOperation.baseOperation.LoadOperationFromDatabase((Telbebex.Common.CommonModule.TOperType)mIOperation, num3);
 				document.Items = new List<DocumentItem>();
 				document.Number = this._prefix + ((int)mIOperation).ToString("00") + num3.ToString("000000");
 				document.Firm = this._prefix + this.RegistrationFirm(dataRow);
@@ -46,7 +47,7 @@ namespace OneSDataExchange82
 				}
 				document.DocType = mIOperation;
 				document.Currency = this._prefix + "1";
-				if (mIOperation == MIOperation.ConsignmentIn || mIOperation == MIOperation.ConsignmentOut)
+				if (mIOperation == MIOperation.Transfer || mIOperation == MIOperation.Transfer2)
 				{
 					object obj = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = 8", new object[]
 					{
@@ -61,11 +62,11 @@ namespace OneSDataExchange82
 					document.PartnerID = this._prefix + this.GetMyPartnerID(dataRow["PartnerID"].ToString());
 					document.Contract = this.GetContract(document.PartnerID, document.Firm, mIOperation, document.Currency);
 				}
-				using (IEnumerator enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut,SrcDocID FROM operations a WHERE GoodId > 0 AND OperType = ? AND Acct = ?", new object[]
+				using (IEnumerator<DataRow> enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut,SrcDocID FROM operations a WHERE GoodId > 0 AND OperType = ? AND Acct = ?", new object[]
 				{
 					dataRow["OperType"],
 					num3
-				}).Tables[0].Rows.GetEnumerator())
+				}).Tables[0].Rows.Cast<DataRow>().GetEnumerator())
 				{
 					while (enumerator2.MoveNext())
 					{
@@ -87,7 +88,7 @@ namespace OneSDataExchange82
 						docItem.priceIn_vatIn = ((Convert.ToDouble(dataRow2["PriceIn"]) - Convert.ToDouble(dataRow2["VATIn"])) * Convert.ToDouble(dataRow2["Quantity"])).ToString("0.0000");
 						docItem.priceOut_vatOut = ((Convert.ToDouble(dataRow2["PriceOut"]) - Convert.ToDouble(dataRow2["VATOut"])) * Convert.ToDouble(dataRow2["Quantity"])).ToString("0.0000");
 						OneSDataExchange82KZ.DocumentItem documentItem = document.Items.Find(item2 => item2.K.Equals(docItem.K) && (item2.Code.Equals(docItem.Code) && item2.PriceIn.Equals(docItem.PriceIn) && item2.PriceOut.Equals(docItem.PriceOut) && item2.VAT.Equals(docItem.VAT)));
-						bool flag = mIOperation != MIOperation.ProductionOut && !string.IsNullOrEmpty(documentItem.Code);
+						bool flag = mIOperation != MIOperation.Production && !string.IsNullOrEmpty(documentItem.Code);
 						if (flag)
 						{
 							document.Items.Remove(documentItem);
@@ -152,9 +153,9 @@ namespace OneSDataExchange82
 					dataRow["OperType"]
 				});
 				WarehouseProOperation warehouseProOperation = new SaleOperation(GlobalData.WHPro);
-				string str = (warehouseProOperation.baseOperation.GetOperationSign(mIOperation, num4) != 1) ? "PriceOut" : "PriceIn";
+				string str = (warehouseProOperation.baseOperation.GetOperationSign((Telbebex.Common.CommonModule.TOperType)mIOperation, num4) != 1) ? "PriceOut" : "PriceIn";
 				int num5 = (mIOperation != MIOperation.Sale) ? -1 : 1;
-				warehouseProOperation.baseOperation.LoadOperationFromDatabase(mIOperation, num4);
+				warehouseProOperation.baseOperation.LoadOperationFromDatabase((Telbebex.Common.CommonModule.TOperType)mIOperation, num4);
 				document.PartnerID = this._prefix + warehouseProOperation.baseOperation.PartnerID;
 				document.Number = this._prefix + ((int)mIOperation).ToString("00") + num4.ToString("000000");
 				document.Firm = this._prefix + this.RegistrationFirm(dataRow);
@@ -168,14 +169,14 @@ namespace OneSDataExchange82
 				document.PartnerID = this._prefix + this.GetMyPartnerID(warehouseProOperation.baseOperation.PartnerID.ToString());
 				document.PriceType = "1";
 				document.Rate = "1";
-				document.DocType = MIOperation.RetailSale;
+				document.DocType = MIOperation.PointOfSale;
 				document.Currency = this._prefix + "1";
 				document.Contract = this.GetContract(document.PartnerID, document.Firm, mIOperation, document.Currency);
-				using (IEnumerator enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations WHERE Acct = ? AND OperType = ?", new object[]
+				using (IEnumerator<DataRow> enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations WHERE Acct = ? AND OperType = ?", new object[]
 				{
 					dataRow["Acct"],
 					dataRow["OperType"]
-				}).Tables[0].Rows.GetEnumerator())
+				}).Tables[0].Rows.Cast<DataRow>().GetEnumerator())
 				{
 					while (enumerator2.MoveNext())
 					{
@@ -258,10 +259,10 @@ namespace OneSDataExchange82
 				document.Currency = this._prefix + "1";
 				document.GoodID = this._prefix + this.GetMyGoodID(dataRow["GoodID"].ToString());
 				document.GoodQtty = Convert.ToDouble(dataRow["Qtty"].ToString()).ToString("0.0000");
-				using (IEnumerator enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations a WHERE OperType = 5 AND Acct = ?", new object[]
+				using (IEnumerator<DataRow> enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations a WHERE OperType = 5 AND Acct = ?", new object[]
 				{
 					num
-				}).Tables[0].Rows.GetEnumerator())
+				}).Tables[0].Rows.Cast<DataRow>().GetEnumerator())
 				{
 					while (enumerator2.MoveNext())
 					{
@@ -332,10 +333,10 @@ namespace OneSDataExchange82
 					double num4 = Convert.ToDouble(dataRow["Qtty"].ToString());
 					document.GoodQtty = num4.ToString("0.0000");
 					document.K = Convert.ToDouble(dataRow["Qtty"].ToString()) / num2;
-					using (IEnumerator enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations a WHERE OperType = 5 AND Acct = ?", new object[]
+					using (IEnumerator<DataRow> enumerator2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut FROM operations a WHERE OperType = 5 AND Acct = ?", new object[]
 					{
 						num
-					}).Tables[0].Rows.GetEnumerator())
+					}).Tables[0].Rows.Cast<DataRow>().GetEnumerator())
 					{
 						while (enumerator2.MoveNext())
 						{

@@ -2,7 +2,6 @@ namespace OneSDataExchange82 {
 	using Telbebex.Common.CommonModule;
 	using Telbebex.Nomenclatures;
 	using JalreTia;
-	using JalreTia.DBExchangeTables;
 	using JalreTia.Managers;
 	using System;
 	using System.Collections.Generic;
@@ -64,6 +63,10 @@ namespace OneSDataExchange82 {
 
 			public void WriteRecordEndElement() {
 				_xmlWriter.WriteEndElement();
+			}
+
+			public void WriteObjectStartElement(string ordinal, string type) {
+				WriteObjectStartElement(ordinal, type, null);
 			}
 
 			public void WriteObjectStartElement(string ordinal, string type, string rule) {
@@ -394,16 +397,16 @@ namespace OneSDataExchange82 {
 			string id3 = "";
 			int id2 = 0;
 			switch (operType) {
-				case MIOperation.BuyBonus:
-				case MIOperation.SupplierOrder:
-					operType = MIOperation.ItemsSupply; s1 = "СПоставщиком"; break;
-				case MIOperation.ItemsSupply:
+				case MIOperation.MoneyOut:
+				case MIOperation.ComplexInvoicePurchase:
+					operType = MIOperation.Purchase; s1 = "СПоставщиком"; break;
+				case MIOperation.Purchase:
 					s1 = "СПоставщиком"; break;
-				case MIOperation.ItemsRequest:
+				case MIOperation.Sale:
 					s1 = "СПокупателем"; break;
-				case MIOperation.ItemsReturnRequest:
-				case MIOperation.PartnershipBonus:
-					operType = MIOperation.ItemsRequest; s1 = "СПокупателем"; break;
+				case MIOperation.MoneyIn:
+				case MIOperation.ComplexInvoiceSale:
+					operType = MIOperation.Sale; s1 = "СПокупателем"; break;
 			}
 
 			string prefixTrimedId = _prefix != null && _prefix != string.Empty ? contrAgent.Replace(_prefix, "") : contrAgent;
@@ -514,7 +517,7 @@ namespace OneSDataExchange82 {
 			foreach (var business in files) {
 				ParseDocument(business);
 			}
-			ServerActiveState = ServerActiveState.Нет;
+			ServerActiveState = ServerActiveState.Idle;
 		}
 
 		private void ParseDocument(string fileName) {

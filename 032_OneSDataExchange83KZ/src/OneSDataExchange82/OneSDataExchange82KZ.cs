@@ -12,9 +12,7 @@ using System.Threading;
 using System.Xml;
 using JalreTia;
 using JalreTia.Managers;
-using dbLib;
-using Zip;
-using JalreTia.Exceptions;
+using Ionic.Zip;
 using JalreTia.Operations;
 using Timer = System.Windows.Forms.Timer;
 
@@ -92,6 +90,7 @@ namespace OneSDataExchange82
         bool zipIsWorking = false;
         bool IsCdrMode = false;
         int LinkNumber = 0;
+        int ServerTypeID;
         System.Xml.XmlWriter __xmlWriter = null;
 
         #endregion Variables
@@ -101,7 +100,7 @@ namespace OneSDataExchange82
         public OneSDataExchange82KZ()
             : base()
         {
-            base.ServerTypeID = 204;
+            this.ServerTypeID = 204;
             base._AutoStart = true;
             base._BaudRate = false;
             base._Clients = true;
@@ -158,12 +157,12 @@ namespace OneSDataExchange82
             base._OnlyTimeToSendData = true;
             base._BoolOption1 = true;
 
-            base._StringOption00 = true;
-            base._StringOption01 = true;
+            base._StringOption0 = true;
+            base._StringOption1 = true;
             
             base.MultiDevice = false;
             base._UseInternalID = true;
-            base.SupportedInterfaces = new List<Interfaces>() { Interfaces.Server };
+            base.SupportedInterfaces = new List<Interfaces>() { Interfaces.Network };
             defaultEncoding = System.Text.Encoding.GetEncoding("utf-8");
             base.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
 
@@ -226,12 +225,12 @@ namespace OneSDataExchange82
                 {MIOperation.WriteOff, "ДокументСсылка.СписаниеТоваров"},
                 {MIOperation.Refund, "ДокументСсылка.ВозвратТоваровОтПокупателя"},
                 {MIOperation.Waste, "ДокументСсылка.ВозвратТоваровПоставщику" },
-                {MIOperation.StockReturn, "ДокументСсылка.ВозвратТоваровПоставщику" },
+                {MIOperation.Waste, "ДокументСсылка.ВозвратТоваровПоставщику" },
                 {MIOperation.MoneyIn, "ДокументСсылка.ПриходныйКассовыйОрдер"},
                 {MIOperation.MoneyOut, "ДокументСсылка.РасходныйКассовыйОрдер"},
-                {MIOperation.Kit, "ДокументСсылка.КомплектацияНоменклатуры"},
-                {MIOperation.MMPayment, "ДокументСсылка.ПлатежноеПоручениеВходящее"},
-                {MIOperation.ExtraMoneyExpenseOperation, "ДокументСсылка.ПлатежноеПоручениеИсходящее"},
+                {MIOperation.Production2, "ДокументСсылка.КомплектацияНоменклатуры"},
+                {MIOperation.MoneyInBank, "ДокументСсылка.ПлатежноеПоручениеВходящее"},
+                {MIOperation.MoneyOutBank, "ДокументСсылка.ПлатежноеПоручениеИсходящее"},
                 {MIOperation.Transfer+1001, "ДокументСсылка.СчетФактураВыданный"},
                 {MIOperation.Transfer+1000, "ДокументСсылка.СчетФактураПолученный"},
             };
@@ -307,7 +306,7 @@ namespace OneSDataExchange82
                                     case "OperationLink":
                                         foreach (XmlNode xnSubject in xn2.ChildNodes)
                                         {
-                                            MIOperation operation = MIOperation.None;
+                                            MIOperation operation = MIOperation.NoOperation;
                                             switch (xnSubject.Name)
                                             {
                                                 case "MIOperation.Purchase":
@@ -326,7 +325,7 @@ namespace OneSDataExchange82
                                                     operation = MIOperation.Refund;
                                                     break;
                                                 case "MIOperation.Waste":
-                                                    operation = MIOperation.StockReturn;
+                                                    operation = MIOperation.Waste;
                                                     break;
                                                 case "MIOperation.PointOfSale":
                                                     operation = MIOperation.PointOfSale;
@@ -469,7 +468,7 @@ namespace OneSDataExchange82
             {
                 if (!base.Started)
                 {
-                    if (base.Interface == Interfaces.Disk)
+                    if (base.Interface == Interfaces.File)
                     {
                         base.GlobalExchangeFolder = GlobalData.AppWorkingFolder + @"Exchange";
                         if (!Directory.Exists(base.GlobalExchangeFolder))
@@ -560,10 +559,10 @@ namespace OneSDataExchange82
             GlobalData.GlobalTranslateManager[ToString()].ru.Add("BoolOption1", "Без товарной номенклатуры");
             GlobalData.GlobalTranslateManager[ToString()].bg.Add("BoolOption1", "Без номенклатура");
             GlobalData.GlobalTranslateManager[ToString()].en.Add("BoolOption1", "Without items");
-            GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption00");
-            GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption00", "Сопоставление\r\nКодОбъекта-КодОбъектаРегистрации");
-            GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption01");
-            GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption01", "СчетУчетаБУ");
+            GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption0");
+            GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption0", "Сопоставление\r\nКодОбъекта-КодОбъектаРегистрации");
+            GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption1");
+            GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption1", "СчетУчетаБУ");
         }
 
         #endregion JalreTia.DeviceServer region
@@ -584,17 +583,17 @@ namespace OneSDataExchange82
         private void InitializeSendTimer()
         {
             SendDataTimer = new Timer();
-            SendDataTimer.Interval = (StartTypeSendData == StartTypes.Period ? SendDataInterval * 60000 : 60000);
+            SendDataTimer.Interval = (StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000);
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData == StartTypes.Startup)
+            if (StartTypeSendData == StartTypes.WithServerStart)
             {
                 SendDataTimer.Interval = 1000;
             }
 
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
 
-            if (StartTypeSendData != StartTypes.Manual)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true;
@@ -603,17 +602,17 @@ namespace OneSDataExchange82
         private void InitializeGetTimer()
         {
             GetDataTimer = new Timer();
-            GetDataTimer.Interval = (StartTypeGetData == StartTypes.Period ? GetDataInterval * 60000 : 60000);
+            GetDataTimer.Interval = (StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000);
             GetDataTimer.Tag = false;
 
-            if (StartTypeGetData == StartTypes.Startup)
+            if (StartTypeGetData == StartTypes.WithServerStart)
             {
                 GetDataTimer.Interval = 1000;
             }
 
             GetDataTimer.Tick += new EventHandler(GetDataTimerTick);
 
-            if (StartTypeGetData != StartTypes.Manual)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
                 GetDataTimer.Tag = true;
@@ -631,20 +630,20 @@ namespace OneSDataExchange82
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Startup:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         ((Timer)SendDataTimer).Tag = true;
                         break;
-                    case StartTypes.Period:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.TimeForSend:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.DateTimeForSend:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -674,20 +673,20 @@ namespace OneSDataExchange82
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.Startup:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.Period:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.TimeForSend:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.DateTimeForSend:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();

@@ -1,18 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
-using Telbebex.CommonLibrary;
-using Telbebex.CommonLibrary.CommercialData;
-using Telbebex.CommonLibrary.CommercialTerms;
 using Telbebex.Data;
-using Telbebex.Data.CommercialTerms;
-using Telbebex.DataExchange;
-using Telbebex.DirectoryRetrieval;
-using Telbebex.MicroUpdate;
-using Telbebex.OfflineRetail.Data;
-using Telbebex.OfflineRetail.DataExchange;
 using JalreTia;
-using MicroUpdateRetail;
 
 namespace OneSDataExchange82
 {
@@ -112,7 +102,7 @@ namespace OneSDataExchange82
 
                 DataSet ds2;
 
-                MIOperation docType = MIOperation.miopSaleToPartner;
+                MIOperation docType = MIOperation.ComplexInvoiceSale;
                 long docNumber;
                 docNumber = Convert.ToInt64(srcRow["InvoiceNumber"]);
                 InvoiceNumber = srcRow["InvoiceNumber"].ToString();
@@ -224,8 +214,8 @@ namespace OneSDataExchange82
                 SumOut = 0;
 
                 DateTime dateInvoice = Convert.ToDateTime(srcRow[0]);
-                MIOperation docType = MIOperation.miopSaleToPartner;
-                docType = MIOperation.miopSale;
+                MIOperation docType = MIOperation.ComplexInvoiceSale;
+                docType = MIOperation.Sale;
                 long DateQuery = Convert.ToInt32(srcRow["ObjectID"]) + Convert.ToInt32(dateInvoice.ToString("yyyyMMdd")) * 100;
                 InvName = "INV" + DateQuery.ToString("0");
 
@@ -338,7 +328,7 @@ namespace OneSDataExchange82
 
                 DataSet ds2;
 
-                MIOperation docType = MIOperation.miopPurchaseFromPartner;
+                MIOperation docType = MIOperation.ComplexInvoicePurchase;
 
                 long docNumber;
                 docNumber = Convert.ToInt64(srcRow["InvoiceNumber"]);

@@ -20,7 +20,7 @@ namespace OneSDataExchange82
             if (!DocumentTypesList.Contains(LocaleString("RefundToSupplier")))
               return;
             break;
-          case MIOperation.PurchaseOrder:
+          case MIOperation.Purchase:
             if (!DocumentTypesList.Contains(LocaleString("Purchase")))
               return;
             break;
@@ -28,7 +28,7 @@ namespace OneSDataExchange82
             if (!DocumentTypesList.Contains(LocaleString("Sale")))
               return;
             break;
-          case MIOperation.StockCorrection:
+          case MIOperation.StockTaking:
             if (!DocumentTypesList.Contains(LocaleString("StockTaking")))
               return;
             break;
@@ -44,7 +44,7 @@ namespace OneSDataExchange82
             if (!DocumentTypesList.Contains(LocaleString("Waste")))
               return;
             break;
-          case MIOperation.POS:
+          case MIOperation.PointOfSale:
             if (!DocumentTypesList.Contains(LocaleString("POS")))
               return;
             break;
@@ -52,43 +52,43 @@ namespace OneSDataExchange82
             if (!DocumentTypesList.Contains(LocaleString("WriteOff")))
               return;
             break;
-          case MIOperation.Receipt:
+          case MIOperation.MoneyIn:
             if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
               return;
             break;
-          case MIOperation.Revenue:
+          case MIOperation.MoneyOut:
             if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
               return;
             break;
-          case MIOperation.OutZpl:
+          case MIOperation.MoneyOutBank:
             if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
               return;
             break;
-          case MIOperation.InZpl:
+          case MIOperation.MoneyInBank:
             if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
               return;
             break;
-          case MIOperation.Disassembling:
+          case MIOperation.Production2:
             if (!DocumentTypesList.Contains(LocaleString("Production")))
               return;
             break;
-          case MIOperation.Assembling:
+          case MIOperation.ComplexProduction2:
             if (!DocumentTypesList.Contains(LocaleString("Production")))
               return;
-            document.DocType = MIOperation.Disassembling;
+            document.DocType = MIOperation.Production2;
             break;
-          case MIOperation.IssuedInvoice:
+          case MIOperation.ComplexInvoiceSale:
             if (!DocumentTypesList.Contains(LocaleString("IssuedInvoices")))
               return;
             break;
-          case MIOperation.ReceivedInvoice:
+          case MIOperation.ComplexInvoicePurchase:
             if (!DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))
               return;
             break;
         }
       }
-      if (document.DocType == MIOperation.Assembling)
-        document.DocType = MIOperation.Disassembling;
+      if (document.DocType == MIOperation.ComplexProduction2)
+        document.DocType = MIOperation.Production2;
       if (document.DocType == MIOperation.RefundToSupplier)
         document.DocType = MIOperation.Waste; // Возврат товаров поставщику  = Списание
       XMLObject myXml = new XMLObject(__xmlWriter);
@@ -104,7 +104,7 @@ namespace OneSDataExchange82
 
         switch (document.DocType)
         {
-          case MIOperation.PurchaseOrder: // Поступление товара
+          case MIOperation.Purchase: // Поступление товара
             // Выгружаем шапку и вводные данные.
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
@@ -143,7 +143,7 @@ namespace OneSDataExchange82
             myXml.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
             break;
 
-          case MIOperation.StockCorrection: // Инвентаризация
+          case MIOperation.StockTaking: // Инвентаризация
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
 
@@ -155,7 +155,7 @@ namespace OneSDataExchange82
             {
               DocumentItem tempDocItem = DocItemsReverse[i];
               DocumentItem itemInOrder = document.Items.Find(item => item.K == "2" && item.Code == tempDocItem.Code);
-              if (itemInOrder != null)
+              if (itemInOrder.Code != null)
               {
                 itemInOrder.ContAccount = Convert.ToDouble(tempDocItem.Qtty) == 0 ? (Convert.ToDouble(itemInOrder.Qtty) * (-1)).ToString("0.0000") : tempDocItem.Qtty;
                 DocItemsFixed.Add(itemInOrder);
@@ -167,7 +167,7 @@ namespace OneSDataExchange82
             break;
 
           case MIOperation.Transfer: // Перемещение товара
-          case MIOperation.TransferIn:
+          case MIOperation.Transfer2:
             myXml.WriteProperty("Комментарий", "Строка", document.Comments); // Основание 
             myXml.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
             myXml.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.PartnerID]);
@@ -214,7 +214,7 @@ namespace OneSDataExchange82
             myXml.WriteProperty("УчитыватьКПН", "Булево", "true");
             break;
 
-          case MIOperation.POS: // Розничная продажа
+          case MIOperation.PointOfSale: // Розничная продажа
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
             myXml.WriteProperty("УчитыватьНДС", "Булево", useVAT.ToString());
@@ -239,7 +239,7 @@ namespace OneSDataExchange82
             myXml.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
             break;
 
-          case MIOperation.InZpl: // Безналичная оплата
+          case MIOperation.MoneyInBank: // Безналичная оплата
             myXml.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WriteProperty("ДатаВыписки", "Дата", document.Date);
@@ -266,7 +266,7 @@ namespace OneSDataExchange82
             myXml.WriteTablePartEndElement();
             break;
 
-          case MIOperation.Disassembling: // Комплектация
+          case MIOperation.Production2: // Комплектация
             myXml.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийКомплектацияНоменклатуры", "Комплектация");
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[document.GoodID]);
@@ -276,7 +276,7 @@ namespace OneSDataExchange82
             myXml.WriteProperty("СчетУчетаБУ", "ПланСчетовСсылка.Типовой", СчетУчетаБУ);
             break;
 
-          case MIOperation.Receipt: // Приходный кассовый ордер
+          case MIOperation.MoneyIn: // Приходный кассовый ордер
             myXml.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WriteProperty("Основание", "Строка", document.Comments);
@@ -304,7 +304,7 @@ namespace OneSDataExchange82
             myXml.WriteTablePartEndElement();
             break;
 
-          case MIOperation.Revenue: // Расходный кассовый ордер без комплектующих
+          case MIOperation.MoneyOut: // Расходный кассовый ордер без комплектующих
             myXml.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
@@ -329,7 +329,7 @@ namespace OneSDataExchange82
             myXml.WriteTablePartEndElement();
             break;
 
-          case MIOperation.OutZpl: // Списание с расчетного счета
+          case MIOperation.MoneyOutBank: // Списание с расчетного счета
             myXml.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
             myXml.WriteProperty("ДатаВыписки", "Дата", document.Date);
@@ -358,7 +358,7 @@ namespace OneSDataExchange82
             myXml.WriteTablePartEndElement();
             break;
 
-          case MIOperation.IssuedInvoice: // Счет - Фактура Выданный
+          case MIOperation.ComplexInvoiceSale: // Счет - Фактура Выданный
             myXml.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[document.BaseDocument]);
             myXml.WriteProperty("ВидСчетаФактуры", "ПеречислениеСсылка.ВидыСчетовФактур", "Обычный");
             myXml.WriteProperty("Комментарий", "Строка", document.Comments);
@@ -377,7 +377,7 @@ namespace OneSDataExchange82
             myXml.WritePropertyRaw("ТипЦен", Guides["PriceType"], DictPriceType[document.PriceType]);
             break;
 
-          case MIOperation.ReceivedInvoice: // Счет - фактура ПОлученный
+          case MIOperation.ComplexInvoicePurchase: // Счет - фактура ПОлученный
             myXml.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[document.BaseDocument]);
             myXml.WriteProperty("ВидСчетаФактуры", "ПеречислениеСсылка.ВидыСчетовФактур", "Обычный");
             myXml.WriteProperty("ДатаВходящегоДокумента", "Дата", document.IncomingInvoivceDate);
@@ -420,13 +420,13 @@ namespace OneSDataExchange82
         {
           switch (document.DocType)
           {
-            case MIOperation.ReceivedInvoice:
+            case MIOperation.ComplexInvoicePurchase:
               myXml.WriteTablePartStartElement("ДокументыОснования");
               break;
-            case MIOperation.Disassembling:
+            case MIOperation.Production2:
               myXml.WriteTablePartStartElement("Комплектующие");
               break;
-            case MIOperation.IssuedInvoice:
+            case MIOperation.ComplexInvoiceSale:
               myXml.WriteTablePartStartElement("ДокументыОснования");
               break;
             default:
@@ -445,7 +445,7 @@ namespace OneSDataExchange82
         {
           switch (document.DocType)
           {
-            case MIOperation.ReceivedInvoice: // Счет фактура полученный
+            case MIOperation.ComplexInvoicePurchase: // Счет фактура полученный
               if (docItem.BaseDocument == docItem.Code) // Поступление товара не выгружаем заново.
               {
                 myXml.WriteRecordStartElement();
@@ -471,7 +471,7 @@ namespace OneSDataExchange82
               myXml.WriteRecordEndElement();
               break;
 
-            case MIOperation.Disassembling: // Комплектация
+            case MIOperation.Production2: // Комплектация
               myXml.WriteRecordStartElement();
               myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
               myXml.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -479,7 +479,7 @@ namespace OneSDataExchange82
               myXml.WriteRecordEndElement();
               break;
 
-            case MIOperation.PurchaseOrder: // Поступление товара
+            case MIOperation.Purchase: // Поступление товара
               myXml.WriteRecordStartElement();
               myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
               myXml.WriteProperty("СуммаНДС", "Число", docItem.VATIn);
@@ -499,7 +499,7 @@ namespace OneSDataExchange82
               myXml.WriteRecordEndElement();
               break;
 
-            case MIOperation.IssuedInvoice: // Счет фактура выданный
+            case MIOperation.ComplexInvoiceSale: // Счет фактура выданный
               if (docItem.BaseDocument == docItem.Code) // Реализацию товара не выгружаем заново.
               {
                 myXml.WriteRecordStartElement();
@@ -555,7 +555,7 @@ namespace OneSDataExchange82
               myXml.WriteRecordEndElement();
               break;
 
-            case MIOperation.StockCorrection: // Инвентаризация
+            case MIOperation.StockTaking: // Инвентаризация
               myXml.WriteRecordStartElement();
               myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
               myXml.WriteProperty("КоличествоУчет", "Число", (Convert.ToDouble(docItem.ContAccount) * (-1)).ToString("0.0000"));
@@ -567,7 +567,7 @@ namespace OneSDataExchange82
               break;
 
             case MIOperation.Transfer: // Перемещение товара
-            case MIOperation.TransferIn:
+            case MIOperation.Transfer2:
               myXml.WriteRecordStartElement();
               myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
               myXml.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -633,7 +633,7 @@ namespace OneSDataExchange82
               myXml.WriteRecordEndElement();
               break;
 
-            case MIOperation.POS: // Розничная продажа
+            case MIOperation.PointOfSale: // Розничная продажа
               myXml.WriteRecordStartElement();
               myXml.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
               myXml.WriteProperty("СуммаНДС", "Число", docItem.VATOut);
@@ -670,10 +670,10 @@ namespace OneSDataExchange82
 
         myXml.WriteObjectEndElement();
 
-        if (document.DocType == MIOperation.POS)
+        if (document.DocType == MIOperation.PointOfSale)
         {
-          myXml.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.Receipt],
-          ExchangeRules[OperationLink[MIOperation.Receipt]]);
+          myXml.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.MoneyIn],
+          ExchangeRules[OperationLink[MIOperation.MoneyIn]]);
           myXml.WriteLinkStartElement(LinkNumber.ToString());
           myXml.WriteProperty("Дата", "Дата", document.Date);
           myXml.WriteProperty("Номер", "Строка", "C" + document.Number);
@@ -709,8 +709,8 @@ namespace OneSDataExchange82
         if (document.Comments.Contains("INV"))
         {
           // Создать приход денег в 1С.
-          myXml.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.Receipt],
-          ExchangeRules[OperationLink[MIOperation.Receipt]]);
+          myXml.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.MoneyIn],
+          ExchangeRules[OperationLink[MIOperation.MoneyIn]]);
           myXml.WriteLinkStartElement(LinkNumber.ToString());
           myXml.WriteProperty("Дата", "Дата", document.Date);
           myXml.WriteProperty("Номер", "Строка", "C" + document.Number);

@@ -9,7 +9,7 @@ using System.Windows.Forms;
 using System.Xml;
 using JalreTia;
 using SharpSsh;
-using Zip;
+using Ionic.Zip;
 
 namespace OneSDataExchange83KZ
 {
@@ -48,7 +48,7 @@ namespace OneSDataExchange83KZ
             Application.DoEvents();
             switch (e.EventType)
             {
-                case Zip.ZipProgressEventType.Saving_Completed:
+                case ZipProgressEventType.Saving_Completed:
                     zipIsWorking = false;
                     foreach (string fileName in filesList)
                     {
@@ -75,7 +75,7 @@ namespace OneSDataExchange83KZ
             int counter = 0;
             for (; counter < 1000; counter++)
             {
-                ServerActiveState = ServerActiveState.Connecting;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshClient.Connected)
                 {
@@ -137,16 +137,16 @@ namespace OneSDataExchange83KZ
             partnerGroupList = PartnersGroupsIDList.Substring(1, PartnersGroupsIDList.Length - 2);
             partnerFilter = " PartnerID IN (SELECT ID FROM partners WHERE GroupID IN(" + partnerGroupList + ")) ";
 
-            if (!string.IsNullOrEmpty(StringOption01))
+            if (!string.IsNullOrEmpty(StringOption1))
             {
-                СчетУчетаБУ = StringOption01;
+                СчетУчетаБУ = StringOption1;
             }
 
             GlobalData.WHProInit(true);
 
             useVAT = GlobalData.WHPro.config.VATRegistration;
             isVATIncluded = GlobalData.WHPro.config.VATPrice;
-            ServerActiveState = ServerActiveState.SynchronizationInProcess;
+            ServerActiveState = ServerActiveState.DataExchange;
             this.DictContracts = new DictionaryW<string, string>();
 
             XmlWriterSettings __xmlWriterSettings = new XmlWriterSettings();
@@ -165,7 +165,7 @@ namespace OneSDataExchange83KZ
             this.__xmlWriter.WriteAttributeString("ИмяКонфигурацииИсточника", @"&quot;Торговля 24h&quot;, версия 3.2");
             this.__xmlWriter.WriteAttributeString("ИмяКонфигурацииПриемника", @"Бухгалтерия для Казахстана, редакция 3.0");
             this.__xmlWriter.WriteAttributeString("ИдПравилКонвертации", @"7e141fea-4399-48a2-9e3e-f1994f3acd0e");
-            this.__xmlWriter.WriteAttributeString("Комментарий", "Telbebex UC -> 1C 8.3 KZ, ред. 3.0: " + AssemblyFileVersion);
+            this.__xmlWriter.WriteAttributeString("Комментарий", "Telbebex UC -> 1C 8.3 KZ, ред. 3.0: " + AssemblyVersion);
 
             this.__xmlWriter.Flush();
 

@@ -4,8 +4,6 @@ using System.Data;
 using System.Windows.Forms;
 using System.Collections.Generic;
 using JalreTia;
-using TelbebexCommon;
-using TelbebexDatabase;
 
 namespace OneSDataExchange83KZ
 {
@@ -494,14 +492,14 @@ namespace OneSDataExchange83KZ
         {
             #region получение стуктуры
 
-            if (!string.IsNullOrEmpty(StringOption00))
+            if (!string.IsNullOrEmpty(StringOption0))
             {
                 try
                 {
                     if (ObjectFirm == null)
                     {
                         ObjectFirm = new Dictionary<string, string>();
-                        string[] structure = StringOption00.Split(',');
+                        string[] structure = StringOption0.Split(',');
                         if (structure.Length > 0)
                         {
                             foreach (var item in structure)

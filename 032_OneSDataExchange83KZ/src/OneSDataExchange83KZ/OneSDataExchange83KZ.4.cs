@@ -29,10 +29,10 @@ namespace OneSDataExchange83KZ
             switch (Convert.ToInt32(paymentTypesByID.Tables[0].Rows[0]["PaymentMethod"]))
             {
                 case 1:
-                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.ReceiptCashOperation : MIOperation.PaymentCashOperation;
+                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut;
                     break;
                 case 3:
-                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.ReceiptTradeCardOperation : MIOperation.PaymentTradeCardOperation;
+                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyInCard : MIOperation.MoneyOutCard;
 
                     if (Convert.ToInt32(dataRow["Type"]) == 3)
                     {
@@ -45,7 +45,7 @@ namespace OneSDataExchange83KZ
 
                     break;
                 default:
-                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.ReceiptNonCashOperation : MIOperation.PaymentNonCashOperation;
+                    result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyInBank : MIOperation.MoneyOutBank;
                     break;
             }
 
@@ -149,7 +149,7 @@ namespace OneSDataExchange83KZ
                     Document doc = new Document();
                     doc.Items = new List<DocumentItem>();
 
-                    MIOperation docType = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.ReceiptCashOperation : MIOperation.PaymentCashOperation;
+                    MIOperation docType = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut;
 
                     var docNumber = Convert.ToInt32(dataRow["ID"]);
 
@@ -248,11 +248,11 @@ namespace OneSDataExchange83KZ
                 var doc = new Document();
 
                 var op = new SaleOperation(GlobalData.WHPro);
-                var sign = op.baseOperation.GetOperationSign(operType, acct);
+                var sign = op.baseOperation.GetOperationSign((Telbebex.Common.CommonModule.TOperType)operType, acct);
 
                 var type = sign == 1 ? "PriceIn" : "PriceOut";
 
-                op.baseOperation.LoadOperationFromDatabase(operType, acct);
+                op.baseOperation.LoadOperationFromDatabase((Telbebex.Common.CommonModule.TOperType)operType, acct);
 
                 doc.Items = new List<DocumentItem>();
 
@@ -267,15 +267,15 @@ namespace OneSDataExchange83KZ
                 doc.PriceType = "1";
                 doc.Rate = "1";
 
-                if (dataRow["OperType"].ToString() == ((int)MIOperation.PackOperation).ToString() ||
-                    dataRow["OperType"].ToString() == ((int)MIOperation.PackGoodsInventoryOperation).ToString())
+                if (dataRow["OperType"].ToString() == ((int)MIOperation.CreditNote).ToString() ||
+                    dataRow["OperType"].ToString() == ((int)MIOperation.CreditNoteBySupplier).ToString())
                 {
-                    operType = MIOperation.PackSaleReturnOperation;
+                    operType = MIOperation.RefundToSupplier;
                 }
 
                 doc.DocType = operType;
                 doc.Currency = _prefix + "1";
-                if (operType == MIOperation.TransferOutOperation || operType == MIOperation.TransferInOperation)
+                if (operType == MIOperation.Transfer || operType == MIOperation.Transfer2)
                 {
                     var objectID = GlobalData.WHPro.dbApp.ExecuteScalar(
                         "SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = 8", 
@@ -312,7 +312,7 @@ namespace OneSDataExchange83KZ
                     docItem.priceOut_vatOut = ((Convert.ToDouble(item["PriceOut"]) - Convert.ToDouble(item["VATOut"])) * Convert.ToDouble(item["Quantity"])).ToString("0.0000");
 
                     var docItem2 = doc.Items.Find(doi => doi.Code.Equals(docItem.Code) && doi.Price.Equals(docItem.Price) && doi.PriceIn.Equals(docItem.PriceIn) && doi.PriceOut.Equals(docItem.PriceOut) && doi.VAT.Equals(docItem.VAT) && doi.SourceDocId.Equals(docItem.SourceDocId));
-                    if (operType != MIOperation.OutcomeOperation && !string.IsNullOrEmpty(docItem2.Code))
+                    if (operType != MIOperation.Production && !string.IsNullOrEmpty(docItem2.Code))
                     {
                         doc.Items.Remove(docItem2);
 
@@ -386,13 +386,13 @@ namespace OneSDataExchange83KZ
                     (DateTime)GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 UserRealTime FROM operations WHERE Acct = ? AND OperType = ?", dataRow["Acct"], dataRow["OperType"]);
                 
                 var op = new SaleOperation(GlobalData.WHPro);
-                var signOp = op.baseOperation.GetOperationSign(oper, acct);
+                var signOp = op.baseOperation.GetOperationSign((Telbebex.Common.CommonModule.TOperType)oper, acct);
 
                 var type = signOp == 1 ? "PriceIn" : "PriceOut";
 
-                var sign = oper == MIOperation.CashCorrectionOperation ? 1 : -1;
+                var sign = oper == MIOperation.Sale ? 1 : -1;
 
-                op.baseOperation.LoadOperationFromDatabase(oper, acct);
+                op.baseOperation.LoadOperationFromDatabase((Telbebex.Common.CommonModule.TOperType)oper, acct);
 
                 doc.PartnerID = _prefix + op.baseOperation.PartnerID;
 
@@ -408,7 +408,7 @@ namespace OneSDataExchange83KZ
                 doc.PartnerID = _prefix + GetMyPartnerID(op.baseOperation.PartnerID.ToString());
                 doc.PriceType = "1";
                 doc.Rate = "1";
-                doc.DocType = MIOperation.RetailSaleReportOperation;
+                doc.DocType = MIOperation.PointOfSale;
                 doc.Currency = _prefix + "1";
                 doc.Contract = GetContract(doc.PartnerID, doc.Firm, oper, doc.Currency);
 

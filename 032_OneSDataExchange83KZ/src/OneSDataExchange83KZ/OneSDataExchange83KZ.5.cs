@@ -186,7 +186,7 @@ if (_sum!=0){
 	                Int64 InvoiceNumber = Convert.ToInt64(dataRow["InvoiceNumber"]);//Номер накладной
 	
 	                DataRow docInfo = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct,InvoiceNumber,OperType,InvoiceDate,DocumentType,ExternalInvoiceDate,ExternalInvoiceNumber,PaymentType,Recipient,EGN,Provider,TaxDate,Reason,Description,Place FROM documents a WHERE InvoiceNumber = ?", new object[] { dataRow["InvoiceNumber"] }).Tables[0].Rows[0];
-	                MIOperation operType = MIOperation.DTWayBill;
+	                MIOperation operType = MIOperation.ComplexInvoiceSale;
 	                Document document = default(Document);
 	                document.Items = new List<DocumentItem>();
 	                document.Number = _prefix + InvoiceNumber.ToString("0000000000");
@@ -294,8 +294,8 @@ if (_sum!=0){
                 double docSumOut = 0;
                 //Для разделения на дни
                 DateTime _date = Convert.ToDateTime(dataRow[0]);
-                MIOperation operType = MIOperation.DTWayBill;
-                operType = MIOperation.DTOutput;
+                MIOperation operType = MIOperation.ComplexInvoiceSale;
+                operType = MIOperation.Sale;
                 Int64 _id = Convert.ToInt32(dataRow["ObjectID"])+Convert.ToInt32(_date.ToString("yyyyMMdd"))*100;
                 string Invoice = "INV"+_id.ToString("0");
                 Document document = default(Document);

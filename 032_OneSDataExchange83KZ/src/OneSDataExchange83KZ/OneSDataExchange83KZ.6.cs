@@ -4,7 +4,6 @@ using System.Net.Sockets;
 using System.Collections.Generic;
 
 using JalreTia;
-using TelbebexCommonForms;
 
 using Ionic.Zip;
 
@@ -39,7 +38,7 @@ namespace OneSDataExchange83KZ
                 doc.PartnerID = _prefix + GetMyPartnerID(partnerID.ToString());
 
                 doc.PriceType = "1";
-                doc.DocType = MIOperation.mioSelling;
+                doc.DocType = MIOperation.ComplexInvoicePurchase;
                 doc.Currency = _prefix + "1";
 
                 try

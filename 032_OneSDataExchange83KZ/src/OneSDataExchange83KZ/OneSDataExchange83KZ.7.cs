@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using TelbebexDataLayer;
 using JalreTia;
 using JalreTia.Managers;
 using System.Linq;
@@ -16,86 +15,86 @@ namespace OneSDataExchange83KZ
             {
                 switch (document.DocType)
                 {
-                    case MIOperation.OperationPurchase:
+                    case MIOperation.Purchase:
                         if (!DocumentTypesList.Contains(LocaleString("Purchase")))
                             return;
                         break;
-                    case MIOperation.OperationSale:
+                    case MIOperation.Sale:
                         if (!DocumentTypesList.Contains(LocaleString("Sale")))
                             return;
                         break;
-                    case MIOperation.OperationStocktaking:
+                    case MIOperation.StockTaking:
                         if (!DocumentTypesList.Contains(LocaleString("StockTaking")))
                             return;
                         break;
-                    case MIOperation.OperationTransfer:
+                    case MIOperation.Transfer:
                         if (!DocumentTypesList.Contains(LocaleString("Transfer")))
                             return;
                         break;
-                    case MIOperation.OperationReturnPurchase:
+                    case MIOperation.Refund:
                         if (!DocumentTypesList.Contains(LocaleString("Refund")))
                             return;
                         break;
-                    case MIOperation.OperationWaste:
+                    case MIOperation.Waste:
                         if (!DocumentTypesList.Contains(LocaleString("Waste")))
                             return;
                         break;
-                    case MIOperation.OperationPOS:
+                    case MIOperation.PointOfSale:
                         if (!DocumentTypesList.Contains(LocaleString("POS")))
                             return;
                         break;
-                    case MIOperation.OperationWriteOff:
+                    case MIOperation.WriteOff:
                         if (!DocumentTypesList.Contains(LocaleString("WriteOff")))
                             return;
                         break;
-                    case MIOperation.OperationCashReceipt:
-                    case MIOperation.OperationAccountIn:
+                    case MIOperation.MoneyIn:
+                    case MIOperation.MoneyInCard:
                         if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
                             return;
                         break;
-                    case MIOperation.OperationCashExpense:
-                    case MIOperation.OperationAccountOut:
+                    case MIOperation.MoneyOut:
+                    case MIOperation.MoneyOutCard:
                         if (!DocumentTypesList.Contains(LocaleString("CashRegister")))
                             return;
                         break;
-                    case MIOperation.OperationBankIn:
+                    case MIOperation.MoneyInBank:
                         if (!DocumentTypesList.Contains(LocaleString("BankRegister")))
                             return;
                         break;
-                    case MIOperation.OperationBankOut:
+                    case MIOperation.MoneyOutBank:
                         if (!DocumentTypesList.Contains(LocaleString("BankRegister")))
                             return;
                         break;
-                    case MIOperation.OperationProduction:
+                    case MIOperation.Production2:
                         if (!DocumentTypesList.Contains(LocaleString("Production")))
                             return;
                         break;
-                    case MIOperation.OperationDeProduction:
+                    case MIOperation.ComplexProduction2:
                         if (!DocumentTypesList.Contains(LocaleString("Production")))
                             return;
-                        document.DocType = MIOperation.OperationProduction;
+                        document.DocType = MIOperation.Production2;
                         break;
-                    case MIOperation.OperationReceivedServices:
+                    case MIOperation.ComplexInvoiceSale:
                         if (!DocumentTypesList.Contains(LocaleString("IssuedInvoices")))
                             return;
                         break;
-                    case MIOperation.OperationProvidedServices:
+                    case MIOperation.ComplexInvoicePurchase:
                         if (!DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))
                             return;
                         break;
-                    case MIOperation.OperationRefundToSupplier:
+                    case MIOperation.RefundToSupplier:
                         if (!DocumentTypesList.Contains(LocaleString("RefundToSupplier")))
                             return;
                         break;
                 }
             }
-            if (document.DocType == MIOperation.OperationDeProduction)
-                document.DocType = MIOperation.OperationProduction;
+            if (document.DocType == MIOperation.ComplexProduction2)
+                document.DocType = MIOperation.Production2;
 
-            if (document.DocType == MIOperation.OperationRefundToSupplier)
-                document.DocType = MIOperation.OperationWaste;
+            if (document.DocType == MIOperation.RefundToSupplier)
+                document.DocType = MIOperation.Waste;
 
-            if (document.DocType == MIOperation.OperationEmpty)
+            if (document.DocType == MIOperation.NoOperation)
                 return;
 
             var documentObject = new XMLObject(__xmlWriter);
@@ -109,8 +108,8 @@ namespace OneSDataExchange83KZ
                 documentObject.WriteLinkEndElement();
                 switch (document.DocType)
                 {
-                    case MIOperation.OperationAccountIn:
-                    case MIOperation.OperationAccountOut:
+                    case MIOperation.MoneyInCard:
+                    case MIOperation.MoneyOutCard:
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийОплатаОтПокупателяПлатежнойКартой", "ОплатаПокупателя");
                         documentObject.WriteProperty("ВидОплаты", "СправочникСсылка.ВидыОплатЭквайринга", "000000001");
@@ -142,7 +141,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteRecordEndElement();
                         documentObject.WriteTablePartEndElement();
                         break;
-                    case MIOperation.OperationReceivedServices:
+                    case MIOperation.ComplexInvoiceSale:
                         documentObject.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[document.BaseDocument]);
                         documentObject.WriteProperty("КратностьВзаиморасчетов", "Число", "1");
                         documentObject.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
@@ -156,7 +155,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("СпособВыставления", "ПеречислениеСсылка.СпособыОбменаДокументами", "Бумажно");
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         break;
-                    case MIOperation.OperationProvidedServices:
+                    case MIOperation.ComplexInvoicePurchase:
                         documentObject.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[document.BaseDocument]);
                         documentObject.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
                         documentObject.WritePropertyRaw("ДоговорКонтрагента", Guides["Contract"], document.Contract);
@@ -171,7 +170,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("СпособВыставления", "ПеречислениеСсылка.СпособыОбменаДокументами", "Бумажно");
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         break;
-                    case MIOperation.OperationProduction:
+                    case MIOperation.Production2:
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийКомплектацияНоменклатуры", "Комплектация");
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[document.GoodID]);
@@ -187,7 +186,7 @@ namespace OneSDataExchange83KZ
                         }
                         catch { }
                         break;
-                    case MIOperation.OperationPurchase:
+                    case MIOperation.Purchase:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийПоступлениеТоваровУслуг", "ПокупкаКомисия");
@@ -209,7 +208,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("УчитыватьНДС", "Булево", "true");
                         documentObject.WriteProperty("СуммаВключаетНДС", "Булево", "true");
                         break;
-                    case MIOperation.OperationSale:
+                    case MIOperation.Sale:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийРеализацияТоваров", "ПродажаКомиссия");
@@ -228,7 +227,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("КратностьВзаиморасчетов", "Число", "1");
                         documentObject.WriteProperty("КурсВзаиморасчетов", "Число", "1");
                         break;
-                    case MIOperation.OperationStocktaking:
+                    case MIOperation.StockTaking:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ПометкаУдаления", "Булево", "");
@@ -248,8 +247,8 @@ namespace OneSDataExchange83KZ
                         }
                         document.Items = newItems;
                         break;
-                    case MIOperation.OperationTransfer:
-                    case MIOperation.OperationDemand:
+                    case MIOperation.Transfer:
+                    case MIOperation.Transfer2:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ПометкаУдаления", "Булево", "");
@@ -258,7 +257,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("УчитыватьКПН", "Булево", "true");
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
                         break;
-                    case MIOperation.OperationReturnPurchase:
+                    case MIOperation.Refund:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("КратностьВзаиморасчетов", "Число", "1");
@@ -277,7 +276,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийВозвратТоваровОтПокупателя", "ВозвратТоваров");
                         documentObject.WriteProperty("УчитыватьНДС", "Булево", "true");
                         break;
-                    case MIOperation.OperationWaste:
+                    case MIOperation.Waste:
                         documentObject.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийВозвратТоваровПоставщику", "Покупка");
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
@@ -302,7 +301,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("СчетОтнесенияСебестоимостиНУ", "ПланСчетовСсылка.Налоговый", "7000Н");
                         documentObject.WriteProperty("УчитыватьНДС", "Булево", "true");
                         break;
-                    case MIOperation.OperationPOS:
+                    case MIOperation.PointOfSale:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("СуммаВключаетНДС", "Булево", "true");
@@ -314,7 +313,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("КурсДокумента", "Число", "1");
                         documentObject.WriteProperty("УчитыватьНДС", "Булево", "true");
                         break;
-                    case MIOperation.OperationWriteOff:
+                    case MIOperation.WriteOff:
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ПометкаУдаления", "Булево", "");
@@ -323,7 +322,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
                         documentObject.WriteProperty("УчитыватьНДС", "Булево", "true");
                         break;
-                    case MIOperation.OperationCashReceipt:
+                    case MIOperation.MoneyIn:
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WriteProperty("Приложение", "Строка", "");
@@ -351,7 +350,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteRecordEndElement();
                         documentObject.WriteTablePartEndElement();
                         break;
-                    case MIOperation.OperationBankIn:
+                    case MIOperation.MoneyInBank:
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -362,7 +361,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("СчетКонтрагента", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
                         break;
-                    case MIOperation.OperationCashExpense:
+                    case MIOperation.MoneyOut:
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         documentObject.WriteProperty("Выдать", "Строка", "");
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
@@ -388,7 +387,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteRecordEndElement();
                         documentObject.WriteTablePartEndElement();
                         break;
-                    case MIOperation.OperationBankOut:
+                    case MIOperation.MoneyOutBank:
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -422,13 +421,13 @@ namespace OneSDataExchange83KZ
                 {
                     switch (document.DocType)
                     {
-                        case MIOperation.OperationReceivedServices:
+                        case MIOperation.ComplexInvoiceSale:
                             documentObject.WriteTablePartStartElement("ДокументыОснования");
                             break;
-                        case MIOperation.OperationProduction:
+                        case MIOperation.Production2:
                             documentObject.WriteTablePartStartElement("Комплектующие");
                             break;
-                        case MIOperation.OperationProvidedServices:
+                        case MIOperation.ComplexInvoicePurchase:
                             documentObject.WriteTablePartStartElement("ДокументыОснования");
                             break;
                         default:
@@ -447,7 +446,7 @@ namespace OneSDataExchange83KZ
                 {
                     switch (document.DocType)
                     {
-                        case MIOperation.OperationProduction:
+                        case MIOperation.Production2:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -461,7 +460,7 @@ namespace OneSDataExchange83KZ
                             catch { }
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationPurchase:
+                        case MIOperation.Purchase:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("СуммаНДС", "Число", docItem.VATIn);
@@ -478,7 +477,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WritePropertyRaw("НДСВидПоступления", "СправочникСсылка.ВидыПоступления", DictOtherInOut["НДСВидПоступления"]);
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationSale:
+                        case MIOperation.Sale:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -505,7 +504,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WritePropertyRaw("СубконтоСписанияСебестоимостиНУ2", "СправочникСсылка.НоменклатурныеГруппы", @"<Ссылка Нпп=""0""><Свойство Имя=""Код"" Тип=""Строка""><Значение>000000001</Значение></Свойство></Ссылка>");
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationStocktaking:
+                        case MIOperation.StockTaking:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Коэффициент", "Число", "1");
@@ -516,8 +515,8 @@ namespace OneSDataExchange83KZ
                             documentObject.WriteProperty("СчетУчетаБУ", "ПланСчетовСсылка.Типовой", "Товары");
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationTransfer:
-                        case MIOperation.OperationDemand:
+                        case MIOperation.Transfer:
+                        case MIOperation.Transfer2:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Коэффициент", "Число", "1");
@@ -528,7 +527,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WriteProperty("НовыйСчетУчетаНУ", "ПланСчетовСсылка.Налоговый", "Товары");
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationReturnPurchase:
+                        case MIOperation.Refund:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -556,7 +555,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WritePropertyRaw("СубконтоСписанияСебестоимостиНУ2", "СправочникСсылка.НоменклатурныеГруппы", @"<Ссылка Нпп=""0""><Свойство Имя=""Код"" Тип=""Строка""><Значение>000000001</Значение></Свойство></Ссылка>");
                             documentObject.WriteRecordEndElement();
                             break;
-						case MIOperation.OperationWaste:
+						case MIOperation.Waste:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -572,10 +571,10 @@ namespace OneSDataExchange83KZ
                             documentObject.WriteProperty("СчетУчетаНДС", "ПланСчетовСсылка.Типовой", "НалогНаДобавленнуюСтоимостьКВозмещению_");
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationPOS:
+                        case MIOperation.PointOfSale:
                             documentObject.WriteRecordStartElement();
         					break;
-                        case MIOperation.OperationWriteOff:
+                        case MIOperation.WriteOff:
                             documentObject.WriteRecordStartElement();
                             documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -593,7 +592,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WritePropertyRaw("СубконтоЗатратБУ2", "СправочникСсылка.НоменклатурныеГруппы", @"<Ссылка Нпп=""0""><Свойство Имя=""Код"" Тип=""Строка""><Значение>000000001</Значение></Свойство></Ссылка>");
                             documentObject.WriteRecordEndElement();
                             break;
-                        case MIOperation.OperationReceivedServices:
+                        case MIOperation.ComplexInvoiceSale:
                             if (!string.IsNullOrEmpty(DictOperations[docItem.Code]))
                             {
                                 documentObject.WriteRecordStartElement();
@@ -601,7 +600,7 @@ namespace OneSDataExchange83KZ
                                 documentObject.WriteRecordEndElement();
                             }
                             break;
-                        case MIOperation.OperationProvidedServices:
+                        case MIOperation.ComplexInvoicePurchase:
                             if (!string.IsNullOrEmpty(DictOperations[docItem.Code]))
                             {
                                 documentObject.WriteRecordStartElement();

@@ -7,8 +7,7 @@ using JalreTia.Managers;
 using System.Collections.Generic;
 using Telbebex.Common.CommonModule;
 using Telbebex.Nomenclatures;
-using Telbebex.Operations.ImportExportGoodsToExcel;
-using JalreTia.Json;
+using Newtonsoft.Json;
 
 namespace OneSDataExchange83KZ
 {
@@ -90,6 +89,10 @@ namespace OneSDataExchange83KZ
             public void WriteProperty()
             {
                 WriteProperty(Name, Type, Value);
+            }
+            public void WriteProperty(string name, string type)
+            {
+                WriteProperty(name, type, null);
             }
             public void WriteProperty(string name, string type, string value)
             {
@@ -365,26 +368,26 @@ namespace OneSDataExchange83KZ
 
             switch (operType)
             {
-                case MIOperation.IncomingInvoice:
+                case MIOperation.Purchase:
                     opertypeDef = "СПоставщиком";
                     break;
-                case MIOperation.ExpenceInvoice:
+                case MIOperation.Sale:
                     opertypeDef = "СПокупателем";
                     break;
-                case MIOperation.ResiduesImport:
-                    operType = MIOperation.ExpenceInvoice;
+                case MIOperation.MoneyIn:
+                    operType = MIOperation.Sale;
                     opertypeDef = "СПокупателем";
                     break;
-                case MIOperation.ResiduesImportIn:
-                    operType = MIOperation.IncomingInvoice;
+                case MIOperation.MoneyOut:
+                    operType = MIOperation.Purchase;
                     opertypeDef = "СПоставщиком";
                     break;
-                case MIOperation.ReturnFromSale:
-                    operType = MIOperation.IncomingInvoice;
+                case MIOperation.ComplexInvoicePurchase:
+                    operType = MIOperation.Purchase;
                     opertypeDef = "СПоставщиком";
                     break;
-                case MIOperation.Inventarization:
-                    operType = MIOperation.ExpenceInvoice;
+                case MIOperation.ComplexInvoiceSale:
+                    operType = MIOperation.Sale;
                     opertypeDef = "СПокупателем";
                     break;
             }
@@ -420,9 +423,9 @@ namespace OneSDataExchange83KZ
             catch (Exception e)
             {
                 string msg = e.Message + " - " + contrAgent + " - " + currency + " - " + firm;
-               msg+=JalreTia.Json.JsonConvert.SerializeObject(DictPartners);
-                msg+=JalreTia.Json.JsonConvert.SerializeObject(DictCurrency);
-                msg+=JalreTia.Json.JsonConvert.SerializeObject(DictFirm);
+               msg+=JsonConvert.SerializeObject(DictPartners);
+                msg+=JsonConvert.SerializeObject(DictCurrency);
+                msg+=JsonConvert.SerializeObject(DictFirm);
                 Logger.RegisterMessage(this, msg);
                 throw;
             }

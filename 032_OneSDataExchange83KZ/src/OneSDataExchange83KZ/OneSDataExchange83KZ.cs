@@ -81,6 +81,7 @@ namespace OneSDataExchange83KZ
 		private bool cdrEnabled;
 
 		private int LinkNumber;
+		private int ServerTypeID;
 
 		private XmlWriter __xmlWriter;
 
@@ -162,7 +163,7 @@ namespace OneSDataExchange83KZ
 		{
 			СчетУчетаБУ = "1330";
 			ArchiveDirectory = "Archive";
-			base.ServerTypeID = 207;
+			this.ServerTypeID = 207;
 			base._AutoStart = true;
 			base._BaudRate = false;
 			base._Clients = true;
@@ -214,12 +215,12 @@ namespace OneSDataExchange83KZ
 			base._OnlyTimeToSendData = true;
 			base._BoolOption1 = true;
 			base._PartnersGroupsList = true;
-			base._StringOption00 = true;
-			base._StringOption01 = true;
+			base._StringOption0 = true;
+			base._StringOption1 = true;
 			MultiDevice = false;
 			base._UseInternalID = true;
 			base.SupportedInterfaces = new List<Interfaces> {
-				Interfaces.SQLServer
+				Interfaces.SQLInterfaceDB
 			};
 			defaultEncoding = Encoding.GetEncoding("utf-8");
 			base.AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
@@ -411,7 +412,7 @@ namespace OneSDataExchange83KZ
 					"ДокументСсылка.ВозвратТоваровОтПокупателя"
 				},
 				{
-					MIOperation.RefundWithoutTax,   
+					MIOperation.Waste,   
 					"ДокументСсылка.ВозвратТоваровПоставщику"
                 },
                 {
@@ -435,23 +436,23 @@ namespace OneSDataExchange83KZ
 					"ДокументСсылка.ОплатаОтПокупателяПлатежнойКартой"
 				},
 				{
-					MIOperation.EquipmentDisassembly,
+					MIOperation.Production2,
 					"ДокументСсылка.КомплектацияНоменклатуры"
 				},
 				{
-					MIOperation.BankOut,
+					MIOperation.MoneyInBank,
 					"ДокументСсылка.ПлатежноеПоручениеВходящее"
 				},
 				{
-					MIOperation.BankIn,
+					MIOperation.MoneyOutBank,
 					"ДокументСсылка.ПлатежноеПоручениеИсходящее"
 				},
 				{
-					MIOperation.InvoiceIn,
+					MIOperation.ComplexInvoiceSale,
 					"ДокументСсылка.СчетФактураВыданный"
 				},
 				{
-					MIOperation.InvoiceOut,
+					MIOperation.ComplexInvoicePurchase,
 					"ДокументСсылка.СчетФактураПолученный"
 				}
 			};
@@ -773,7 +774,7 @@ namespace OneSDataExchange83KZ
 			{
 				if (!Started)
 				{
-					if (base.Interface == Interfaces.EXCHANGE_FOLDER)
+					if (base.Interface == Interfaces.FolderExchange)
 					{
 						GlobalExchangeFolder = GlobalData.AppWorkingFolder + "Exchange";
 						if (!Directory.Exists(GlobalExchangeFolder))
@@ -783,7 +784,7 @@ namespace OneSDataExchange83KZ
 					}
 					folderToWrite = base.GlobalExchangeFolder + "\\IN";
 					folderToWatch = base.GlobalExchangeFolder + "\\OUT";
-					GlobalData.WHProInit(startup: true);
+					GlobalData.WHProInit(true);
 					if (GlobalData.WHPro == null)
 					{
 						return;
@@ -856,30 +857,30 @@ namespace OneSDataExchange83KZ
 			GlobalData.GlobalTranslateManager[ToString()].ru.Add("BoolOption1", "Без товарной номенклатуры");
 			GlobalData.GlobalTranslateManager[ToString()].bg.Add("BoolOption1", "Без номенклатура");
 			GlobalData.GlobalTranslateManager[ToString()].en.Add("BoolOption1", "Without items");
-			GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption00");
-			GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption00", "Сопоставление\r\nКодОбъекта-КодОбъектаРегистрации");
-			GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption01");
-			GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption01", "СчетУчетаБУ");
+			GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption0");
+			GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption0", "Сопоставление\r\nКодОбъекта-КодОбъектаРегистрации");
+			GlobalData.GlobalTranslateManager[ToString()].ru.Remove("StringOption1");
+			GlobalData.GlobalTranslateManager[ToString()].ru.Add("StringOption1", "СчетУчетаБУ");
 		}
 
 		private void InitializeConnection()
 		{
-			GlobalData.WHProInit(startup: true);
+			GlobalData.WHProInit(true);
 		}
 
 		private void InitializeSendTimer()
 		{
 			SendDataTimer = new Timer
 			{
-				Interval = ((base.StartTypeSendData != StartTypes.PERIOD) ? 60000 : (base.SendDataInterval * 60000)),
+				Interval = ((base.StartTypeSendData != StartTypes.Cycle) ? 60000 : (base.SendDataInterval * 60000)),
 				Tag = false
 			};
-			if (base.StartTypeSendData == StartTypes.MANUAL)
+			if (base.StartTypeSendData == StartTypes.WithServerStart)
 			{
 				SendDataTimer.Interval = 1000;
 			}
 			SendDataTimer.Tick += SendDataTimerTick;
-			if (base.StartTypeSendData != StartTypes.OFF)
+			if (base.StartTypeSendData != StartTypes.DoNotStart)
 			{
 				SendDataTimer.Start();
 			}
@@ -893,15 +894,15 @@ namespace OneSDataExchange83KZ
 		{
 			GetDataTimer = new Timer
 			{
-				Interval = ((base.StartTypeGetData != StartTypes.PERIOD) ? 60000 : (base.GetDataInterval * 60000)),
+				Interval = ((base.StartTypeGetData != StartTypes.Cycle) ? 60000 : (base.GetDataInterval * 60000)),
 				Tag = false
 			};
-			if (base.StartTypeGetData == StartTypes.MANUAL)
+			if (base.StartTypeGetData == StartTypes.WithServerStart)
 			{
 				GetDataTimer.Interval = 1000;
 			}
 			GetDataTimer.Tick += GetDataTimerTick;
-			if (base.StartTypeGetData != StartTypes.OFF)
+			if (base.StartTypeGetData != StartTypes.DoNotStart)
 			{
 				GetDataTimer.Start();
 			}
@@ -921,22 +922,22 @@ namespace OneSDataExchange83KZ
 					SendDataTimer.Stop();
 					switch (base.StartTypeSendData)
 					{
-					case StartTypes.MANUAL:
+					case StartTypes.WithServerStart:
 						SendDataToERP();
 						SendDataTimer.Tag = true;
 						break;
-					case StartTypes.PERIOD:
+					case StartTypes.Cycle:
 						SendDataToERP();
 						SendDataTimer.Start();
 						break;
-					case StartTypes.DAILY:
+					case StartTypes.EveryDayAtExactTime:
 						if (DateTime.Now.ToString("HH:mm") == base.TimeToSendData.ToString("HH:mm"))
 						{
 							SendDataToERP();
 						}
 						SendDataTimer.Start();
 						break;
-					case StartTypes.ONCE:
+					case StartTypes.ExactDateTime:
 						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							SendDataToERP();
@@ -964,22 +965,22 @@ namespace OneSDataExchange83KZ
 					GetDataTimer.Stop();
 					switch (base.StartTypeGetData)
 					{
-					case StartTypes.MANUAL:
+					case StartTypes.WithServerStart:
 						GetDataFromERP();
 						GetDataTimer.Tag = true;
 						break;
-					case StartTypes.PERIOD:
+					case StartTypes.Cycle:
 						GetDataFromERP();
 						GetDataTimer.Start();
 						break;
-					case StartTypes.DAILY:
+					case StartTypes.EveryDayAtExactTime:
 						if (DateTime.Now.ToString("HH:mm") == base.TimeToGetData.ToString("HH:mm"))
 						{
 							GetDataFromERP();
 						}
 						GetDataTimer.Start();
 						break;
-					case StartTypes.ONCE:
+					case StartTypes.ExactDateTime:
 						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							GetDataFromERP();

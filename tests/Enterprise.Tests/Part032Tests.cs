@@ -1,0 +1,85 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using JalreTia;
+using Xunit;
+
+namespace Enterprise.Tests
+{
+    // Part 032: two plug-ins in OneSDataExchange83KZ.dll (KZ 8.2 and 8.3 exchange), each started as the host starts it once
+    // set in the grid, writing its exchange XML of the period's objects and documents into the exchange folder.
+    public class Part032Tests
+    {
+        static void X(string sql, params object[] p) => GlobalData.WHPro.dbApp.ExecuteNonQuery(sql, p);
+
+        static void Op(int type, int acct, int good, int partner, int obj, double qtty, double price) =>
+            X("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, UserID, Qtty, PriceIn, PriceOut, VATIn, VATOut, Discount, Date, UserRealTime, Note, Lot, SrcDocID) VALUES (?, ?, ?, ?, ?, 1, 1, ?, ?, ?, 0, 0, 0, '2024-03-05', '2024-03-05 10:00:00', 'n', '', 0)",
+                type, acct, good, partner, obj, qtty, price, price * 2);
+
+        // Two goods, two partners, one warehouse; sale 1 of two lines, purchase 2 of one line.
+        static void Seed()
+        {
+            TestHost.NewDatabase();
+            X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, GroupID) VALUES (10, 'A1', 'Cola', 'box', 1, 1)");
+            X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, GroupID) VALUES (11, 'A2', 'Water', 'pcs', 1, 1)");
+            X("INSERT INTO partners (GroupID, ID, Code, Company, TaxNo, Bulstat, City, Address, Phone, MOL, Note1, Deleted) VALUES (1, 7, 'C7', 'Tom', 'KZ111', '111', 'Almaty', 'Main 1', '555', 'Tom', '', 0)");
+            X("INSERT INTO partners (GroupID, ID, Code, Company, TaxNo, Bulstat, City, Address, Phone, MOL, Note1, Deleted) VALUES (1, 8, 'S8', 'Mill', 'KZ222', '222', 'Astana', 'Port 2', '', '', '', 0)");
+            X("INSERT INTO objects (ID, Code, Name, Deleted) VALUES (2, 'W1', 'Depot', 0)");
+            Op(2, 1, 10, 7, 2, 3, 2); Op(2, 1, 11, 7, 2, 1, 1);
+            Op(1, 2, 11, 8, 2, 10, 0.5);
+        }
+
+        // Starts the plug-in of the given class with the given start type of sending; gives the text of the file it wrote.
+        static string Export(string cls, StartTypes start)
+        {
+            Seed();
+            string folder = Path.Combine(Path.GetTempPath(), "p032" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            GlobalData.AppWorkingFolder = folder + "/";
+            GlobalData.UpdateProperty("Culture", "en-US");
+            Type t = Assembly.LoadFrom(Path.Combine(TestHost.Out, "DeviceDrivers", "OneSDataExchange83KZ.dll")).GetType(cls);
+            dynamic s = TestHost.Plugin("OneSDataExchange83KZ.dll", t.GetField("SERVER_TYPE_NAME").GetValue(null).ToString());
+            s.ServerName = "KZ";
+            s.Interface = Interfaces.SFTP;
+            s.GlobalExchangeFolder = folder + "/out";
+            s.StartTypeSendData = start;
+            s.StartTypeGetData = StartTypes.DoNotStart;
+            s.StartDate = new DateTime(2024, 3, 1);
+            s.EndDate = new DateTime(2024, 3, 31);
+            s.DocumentTypesList = "";
+            TestHost.Answer(DialogResult.OK, () =>
+            {
+                s.StartWorking();
+                for (int i = 0; i < 300 && (bool)s.Started; i++) { Application.DoEvents(); Thread.Sleep(20); }
+            });
+            Assert.False((bool)s.Started);
+            string file = Directory.GetFiles(folder, "*", SearchOption.AllDirectories).FirstOrDefault(f => f.Contains("TelbebexUCTo"));
+            return file == null ? null : File.ReadAllText(file);
+        }
+
+        [Theory]
+        [InlineData("OneSDataExchange82.OneSDataExchange82KZ")]
+        [InlineData("OneSDataExchange83KZ.OneSDataExchange83KZ")]
+        public void ExportWritesObjectsAndDocuments(string cls)
+        {
+            string xml = Export(cls, StartTypes.WithServerStart);
+            Assert.NotNull(xml);
+            Assert.Contains("<Значение>A1</Значение>", xml);
+            Assert.Contains("Mill", xml);
+            Assert.Contains("<Значение>3.0000</Значение>", xml);
+            Assert.Contains("<Значение>10.0000</Значение>", xml);
+            Assert.Contains("ДокументСсылка.РеализацияТоваровУслуг", xml);
+            Assert.Contains("ДокументСсылка.ПоступлениеТоваровУслуг", xml);
+        }
+
+        // Sending switched off in the grid: the server stops without writing a file.
+        [Fact]
+        public void DoNotStartWritesNothing()
+        {
+            Assert.Null(Export("OneSDataExchange83KZ.OneSDataExchange83KZ", StartTypes.DoNotStart));
+        }
+    }
+}
