@@ -38,6 +38,13 @@ namespace JalreTia
         UDB,
         FolderOrTCPIP,
         FolderExchange,
+        USB_COM,
+        Terminal,
+        Lightnings,
+        Serial_VirtualCOM,
+        Serial_PL2303,
+        Serial_USB2COM,
+        PS2,
     }
 
     /// <summary>

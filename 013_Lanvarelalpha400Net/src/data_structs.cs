@@ -394,6 +394,7 @@ namespace Lanvarel.alpha400Net
 		public const byte OPT_DPT_TYPE_DOC_CLOSE = 0x02; /* закрытие документа обязательно */
 		public const byte OPT_DPT_TYPE_OPEN = 0x01; /* отдел с программированной ценой */
 		public const byte OPT_DPT_TYPE_DEFAULT = OPT_DPT_TYPE_OPEN;
+		public const byte INACTIVE = 0x00; /* без признаков: открытый, с фиксированной ценой */
 		private byte value;
 		private DEPARTMENT_TYPE(byte value)
 		{

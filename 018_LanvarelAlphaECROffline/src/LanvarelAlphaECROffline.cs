@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using JalreTia;
 using JalreTia.Managers;
 using Lanvarel.alpha400Net;
-using Lanvarel.alpha400Net.Journal;
+using static Lanvarel.alpha400Net.Journal;
 using JalreTia.Operations;
 
 namespace LanvarelAlphaECROffline
@@ -161,12 +161,12 @@ namespace LanvarelAlphaECROffline
 
         private void WaitForECR(EcrDevice ecrDevice)
         {
-            base.ServerActiveState = ServerActiveState.Busy;
+            base.ServerActiveState = ServerActiveState.DataExchange;
             while (ecrDevice.IsBusy)
             {
                 System.Windows.Forms.Application.DoEvents();
             }
-            base.ServerActiveState = ServerActiveState.Ok;
+            base.ServerActiveState = ServerActiveState.Working;
         }
 
         private void InitializeConnection()
@@ -177,13 +177,13 @@ namespace LanvarelAlphaECROffline
         private void InitializeSendTimer()
         {
             SendDataTimer = new System.Windows.Forms.Timer();
-            SendDataTimer.Interval =  StartTypeSendData == StartTypes.OnInterval ? (SendDataInterval * 60000) : 60000;
+            SendDataTimer.Interval =  StartTypeSendData == StartTypes.Cycle ? (SendDataInterval * 60000) : 60000;
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData == StartTypes.OnStart) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
 
-            if (StartTypeSendData != StartTypes.AsNeeded)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
@@ -191,13 +191,13 @@ namespace LanvarelAlphaECROffline
         private void InitializeGetTimer()
         {
             GetDataTimer = new System.Windows.Forms.Timer();
-            GetDataTimer.Interval = StartTypeGetData == StartTypes.OnInterval ? (GetDataInterval * 60000) : 60000;
+            GetDataTimer.Interval = StartTypeGetData == StartTypes.Cycle ? (GetDataInterval * 60000) : 60000;
             GetDataTimer.Tag = false;
 
-            if (StartTypeGetData == StartTypes.OnStart) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
 
-            if (StartTypeGetData != StartTypes.AsNeeded)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
@@ -207,26 +207,26 @@ namespace LanvarelAlphaECROffline
             try
             {
                 if (deviceBusy) return;
-                base.ServerActiveState = ServerActiveState.Ready;
+                base.ServerActiveState = ServerActiveState.Idle;
 
                 deviceBusy = true;
                 SendDataTimer.Stop();
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.OnStart: 
+                    case StartTypes.WithServerStart: 
                         SendItems();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.OnInterval: 
+                    case StartTypes.Cycle: 
                         SendItems();
                         SendDataTimer.Start();    
                         break;
-                    case StartTypes.OnceDayAtTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm")) SendItems();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnceAtDateTime:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendItems();
@@ -250,25 +250,25 @@ namespace LanvarelAlphaECROffline
                 if (deviceBusy) return;
                 deviceBusy = true;
 
-                base.ServerActiveState = ServerActiveState.Ready;
+                base.ServerActiveState = ServerActiveState.Idle;
 
                 GetDataTimer.Stop();
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.OnStart:
+                    case StartTypes.WithServerStart:
                         GetOperations();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.OnInterval:
+                    case StartTypes.Cycle:
                         GetOperations();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnceDayAtTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm")) GetOperations();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnceAtDateTime:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetOperations();
@@ -363,7 +363,7 @@ namespace LanvarelAlphaECROffline
                     }
                     catch (Exception ex)
                     {
-                        ServerActiveState = ServerActiveState.Disconnected;
+                        ServerActiveState = ServerActiveState.ServerError;
                         Logger.RegisterMessage(this, ex);
                         StopWorking();
                         return;
@@ -406,19 +406,19 @@ namespace LanvarelAlphaECROffline
 
             string GoodGroupIDs = GoodsGroupsIDList;
 
-            if (ServerActiveState == ServerActiveState.Running) return;
+            if (ServerActiveState == ServerActiveState.DataProcessing) return;
 
-            ServerActiveState = ServerActiveState.InitialServe;
+            ServerActiveState = ServerActiveState.LoadDataToDevice;
 
             if (GlobalData.WHPro == null) return;
 
             foreach (Client client in Clients)
             {
-                if (!(GlobalData.WHPro.objects.Find(client.Object) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND))
+                if (!(GlobalData.WHPro.objects.Find(client.Object) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found))
                 { }
                 else
                 {
-                    if (GlobalData.WHPro.partners.Find(client.Partner) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND) continue;
+                    if (GlobalData.WHPro.partners.Find(client.Partner) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found) continue;
 
                     bool isP = false;
                     EcrDevice ecrDevice = null;
@@ -454,7 +454,7 @@ namespace LanvarelAlphaECROffline
                                 plu.Dept = GlobalData.WHPro.goods.Good.GroupID < 1 ? 1 : GlobalData.WHPro.goods.Good.GroupID;
                                 plu.Type = DEPARTMENT_TYPE.INACTIVE;
                                 plu.Price = (decimal)GlobalData.WHPro.GetPriceOut(GlobalData.WHPro.goods.Good);
-                                plu.Nalog = (DEPARTMENT_NALOG)GlobalData.WHPro.goods.Good.VATGroupID;
+                                plu.Nalog = (DEPARTMENT_NALOG)(byte)(GlobalData.WHPro.goods.Good.VATGroupID > 0 ? 1 << (GlobalData.WHPro.goods.Good.VATGroupID - 1) : 0);
 
                                 string barcode = GlobalData.WHPro.goods.Good.BarCode1;
                                 if (!string.IsNullOrEmpty(barcode))
@@ -493,6 +493,7 @@ namespace LanvarelAlphaECROffline
                                 {
                                     if (!string.IsNullOrEmpty(GlobalData.WHPro.goods.Good.BarCode2))
                                     {
+                                        plu = CopyPLURecord(ecrDevice, plu);
                                         plu.BarCode = GlobalData.WHPro.goods.Good.BarCode2;
 
                                         record = ecrDevice.EcrPLU[plu.BarCode];
@@ -508,6 +509,7 @@ namespace LanvarelAlphaECROffline
 
                                     if (!string.IsNullOrEmpty(GlobalData.WHPro.goods.Good.BarCode3))
                                     {
+                                        plu = CopyPLURecord(ecrDevice, plu);
                                         plu.BarCode = GlobalData.WHPro.goods.Good.BarCode3;
 
                                         record = ecrDevice.EcrPLU[plu.BarCode];
@@ -539,16 +541,29 @@ namespace LanvarelAlphaECROffline
                 }
             }
 
-            ServerActiveState = ServerActiveState.Ready;
+            ServerActiveState = ServerActiveState.Idle;
+        }
+
+        // Each alternative barcode gets a record of its own; the record added before keeps its barcode.
+        private PluRecord CopyPLURecord(EcrDevice ecrDevice, PluRecord plu)
+        {
+            PluRecord copy = ecrDevice.AllocatePLURecord();
+            WaitForECR(ecrDevice);
+            copy.Name = plu.Name;
+            copy.Dept = plu.Dept;
+            copy.Type = plu.Type;
+            copy.Price = plu.Price;
+            copy.Nalog = plu.Nalog;
+            return copy;
         }
 
         private void GetOperations()
         {
             ConfigServer();
 
-            if (ServerActiveState == ServerActiveState.Running) return;
+            if (ServerActiveState == ServerActiveState.DataProcessing) return;
 
-            ServerActiveState = ServerActiveState.BackgroundServe;
+            ServerActiveState = ServerActiveState.UnloadDataFromDevice;
 
             EcrDevice ecrDevice = null;
 
@@ -557,11 +572,11 @@ namespace LanvarelAlphaECROffline
             foreach (Client client in Clients)
             {
 
-                if (!(GlobalData.WHPro.objects.Find(client.Object) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND))
+                if (!(GlobalData.WHPro.objects.Find(client.Object) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found))
                 { }
                 else
                 {
-                    if (GlobalData.WHPro.partners.Find(client.Partner) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND) continue; 
+                    if (GlobalData.WHPro.partners.Find(client.Partner) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found) continue; 
 
                     try
                     {
@@ -655,7 +670,7 @@ namespace LanvarelAlphaECROffline
                                                 else
                                                 {
 
-                                                    GoodIsFinded = GlobalData.WHPro.goods.Find(barcode) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND;
+                                                    GoodIsFinded = GlobalData.WHPro.goods.Find(barcode) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found;
                                                 }
 
                                                 if (GoodIsFinded)
@@ -684,7 +699,7 @@ namespace LanvarelAlphaECROffline
                                                     else
                                                     {
 
-                                                        GoodIsFinded = GlobalData.WHPro.goods.Find(barcode) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.FOUND;
+                                                        GoodIsFinded = GlobalData.WHPro.goods.Find(barcode) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found;
                                                     }
 
                                                     if (GoodIsFinded)
@@ -788,7 +803,7 @@ namespace LanvarelAlphaECROffline
 
 
 
-            ServerActiveState = ServerActiveState.Ready;
+            ServerActiveState = ServerActiveState.Idle;
         }
     }
 }

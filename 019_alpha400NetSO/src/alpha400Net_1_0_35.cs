@@ -215,7 +215,7 @@ namespace alpha400NetSO
                             ReceiptItemSell items = item as ReceiptItemSell;
                             if (items != null)
                             {
-                                if ((items.Type.Flags & ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_SALE_IS_STORNO) == ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_SALE_IS_STORNO)
+                                if (((ReceiptTypeFlagsEnum)items.Type.Flags & ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_SALE_IS_STORNO) == ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_SALE_IS_STORNO)
                                     total -= items.Cost;
                                 else
                                     total += items.Cost;
@@ -315,7 +315,7 @@ namespace alpha400NetSO
                         case ReceiptTypeEnum.RECEIPT_TYPE_OUTPUT:
                         case ReceiptTypeEnum.RECEIPT_TYPE_SELL_ADD:
                         case ReceiptTypeEnum.RECEIPT_TYPE_SELL_ALT:
-                            ReceiptFlagsEnum flags = (ReceiptFlagsEnum)(byte)(rec_type.Flags & ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_FROM_CTO);
+                            ReceiptFlagsEnum flags = (ReceiptFlagsEnum)(byte)((ReceiptTypeFlagsEnum)rec_type.Flags & ReceiptTypeFlagsEnum.RECEIPT_TYPE_FLAGS_FROM_CTO);
                             if (flags == ReceiptFlagsEnum.RECEIPT_TYPE_FLAGS_FROM_FNO || flags == ReceiptFlagsEnum.RECEIPT_TYPE_FLAGS_OLD)
                                 rec_info_type = typeof(ReceiptInfoDoc);
                             break;

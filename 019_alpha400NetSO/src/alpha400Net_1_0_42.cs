@@ -1,6 +1,6 @@
 using System;
 using Lanvarel.alpha400Net;
-using Lanvarel.alpha400Net.EcrDevice;
+using static Lanvarel.alpha400Net.EcrDevice;
 using Lanvarel.alpha400Net.Editors;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;

@@ -4,7 +4,7 @@ using System.Runtime.InteropServices;
 using System.ComponentModel;
 
 using Lanvarel.alpha400Net;
-using Lanvarel.alpha400Net.EcrDevice;
+using static Lanvarel.alpha400Net.EcrDevice;
 using Lanvarel.alpha400Net.Editors;
 
 namespace alpha400NetSO

@@ -8,7 +8,7 @@ using Keys = System.Windows.Forms.Keys;
 using Control = System.Windows.Forms.Control;
 
 using Lanvarel.alpha400Net;
-using Lanvarel.alpha400Net.EcrDevice;
+using static Lanvarel.alpha400Net.EcrDevice;
 using Lanvarel.alpha400Net.Devices.MS115;
 using Lanvarel.alpha400Net.Editors;
 

@@ -4,7 +4,7 @@ using System.Linq;
 using System.Text;
 using System.Data;
 using System.Windows.Forms;
-using Microinvest.CommonLibrary;
+using Telbebex.CommonLibrary;
 using JalreTia;
 using JalreTia.Managers;
 using System.Xml;
@@ -801,34 +801,34 @@ namespace ImportExportMago
 		{
 			switch (mainOperationType)
 			{
-				case MIOperation.operPurchase:
+				case MIOperation.Purchase:
 					FillPurchase();
 					break;
-				case MIOperation.operSale:
+				case MIOperation.Sale:
 					FillDeliveryNotes();
 					break;
-				case MIOperation.operMove:
+				case MIOperation.Transfer:
 					FillInventoryEntries();
 					break;
-				case MIOperation.operPurchaseInvoice:
+				case MIOperation.ReceivedInvoice:
 					FillInvoicePurchases();
 					break;
-				case MIOperation.operOrder:
+				case MIOperation.Order:
 					FillSaleOrder();
 					break;
-				case MIOperation.operSaleInvoice:
+				case MIOperation.Invoice:
 					FillInvoiceSales();
 					break;
-				case MIOperation.operCustomer:
+				case MIOperation.SyncCustomers:
 					FillCustomers();
 					break;
-				case MIOperation.operSupplier:
+				case MIOperation.SyncSuppliers:
 					FillSuppliers();
 					break;
-				case MIOperation.operPurchaseInvoiceWithLinkedDeliveryNotes:
+				case MIOperation.ComplexInvoicePurchase:
 					FillInvoicePurchasesComplex();
 					break;
-				case MIOperation.operSaleInvoiceWithLinkedDeliveryNotes:
+				case MIOperation.ComplexInvoiceSale:
 					FillInvoiceSalesComplex();
 					break;
 			}
@@ -836,7 +836,7 @@ namespace ImportExportMago
 		private void FillSaleOrder()
 		{
 			Operations.OrderOperation _order = new JalreTia.Operations.OrderOperation(GlobalData.WHPro);
-			_order.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROOrder, mainOperationNumber);
+			_order.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROOrder, mainOperationNumber);
 
 			_Data data = new _Data();
 
@@ -860,7 +860,7 @@ namespace ImportExportMago
 
 			//Section Detail
 
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operOrder + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Order + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr in dt.Rows)
 			{
@@ -891,7 +891,7 @@ namespace ImportExportMago
 		private void FillDeliveryNotes()
 		{
 			Operations.WarehouseProOperation _operation = new Operations.SaleOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROSale, mainOperationNumber);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROSale, mainOperationNumber);
 
 			_Data data = new _Data();
 
@@ -912,7 +912,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operSale + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Sale + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr in dt.Rows)
 			{
@@ -943,9 +943,9 @@ namespace ImportExportMago
 		private void FillInventoryEntries()
 		{
 			Operations.WarehouseProOperation _operation = new Operations.TransferOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROWhTransfer, mainOperationNumber);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROWhTransfer, mainOperationNumber);
             int destID = _operation.baseOperation.ObjectID;
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROWhTransferPlus, mainOperationNumber);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROWhTransferPlus, mainOperationNumber);
 
 			_Data data = new _Data();
 
@@ -995,13 +995,13 @@ namespace ImportExportMago
 			data.InventoryEntries.FromManufacturing = "false";
 			data.InventoryEntries.TBGuid = "{941E54BB-74CD-4898-BC1A-DA0010176D48}";
 			data.InventoryEntries.ExtAccTransID = "";
-			data.InventoryEntries.TBCreated = _operation.DocDate.ToString("yyyy-MM-dd hh:mm:ss");
-			data.InventoryEntries.TBModified = _operation.DocDate.ToString("yyyy-MM-dd hh:mm:ss");
+			data.InventoryEntries.TBCreated = _operation.DocDate.ToString("yyyy-MM-dd HH:mm:ss");
+			data.InventoryEntries.TBModified = _operation.DocDate.ToString("yyyy-MM-dd HH:mm:ss");
 
 
 			//Section Detail
 
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note, Lot, UserRealTime FROM operations a WHERE OperType = " + (int)MIOperation.operMove + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note, Lot, UserRealTime FROM operations a WHERE OperType = " + (int)MIOperation.Transfer + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr in dt.Rows)
 			{
@@ -1033,7 +1033,7 @@ namespace ImportExportMago
 				item.Job = "";
 
 				detailItem.Items.Items.Add(item);
-				detailItem.PostingDate = _operation.DocDate.ToString("yyyy-MM-dd hh:mm:ss");
+				detailItem.PostingDate = _operation.DocDate.ToString("yyyy-MM-dd HH:mm:ss");
 				detailItem.InternalIdNo = "";
 				detailItem.ExternalIdNo = "";
 				detailItem.Description = "";
@@ -1078,7 +1078,7 @@ namespace ImportExportMago
 				detailItem.ProdJobId = "";
 				detailItem.ProdJobNo = "";
 				detailItem.SubId = "";
-				detailItem.AccrualDate = _operation.DocDate.ToString("yyyy-MM-dd hh:mm:ss");
+				detailItem.AccrualDate = _operation.DocDate.ToString("yyyy-MM-dd HH:mm:ss");
 				detailItem.VariationInvEntryID = "";
 				detailItem.VariationInvEntrySubID = "";
 				detailItem.LineCost = "";
@@ -1100,8 +1100,8 @@ namespace ImportExportMago
 				detailItem.LifoFifo_LineSource = "";
 				detailItem.ManufacturingDeletion = "false";
 				detailItem.ReceiptBatchId = "";
-				detailItem.TBCreated = Convert.ToDateTime(dr["UserRealTime"].ToString()).ToString("yyyy-MM-dd hh:mm:ss");
-				detailItem.TBModified = Convert.ToDateTime(dr["UserRealTime"].ToString()).ToString("yyyy-MM-dd hh:mm:ss");
+				detailItem.TBCreated = Convert.ToDateTime(dr["UserRealTime"].ToString()).ToString("yyyy-MM-dd HH:mm:ss");
+				detailItem.TBModified = Convert.ToDateTime(dr["UserRealTime"].ToString()).ToString("yyyy-MM-dd HH:mm:ss");
 
 				data.Detail.DetailRow.Add(detailItem);
 			}
@@ -1200,7 +1200,7 @@ namespace ImportExportMago
 			mainOperationNumber = operNum;
 
 			Operations.WarehouseProOperation _operation = new Operations.SaleOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROSale, operNum);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROSale, operNum);
 
 			_Data data = new _Data();
 
@@ -1222,7 +1222,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operSale + " AND Acct = " + operNum, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Sale + " AND Acct = " + operNum, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr2 in dt.Rows)
 			{
@@ -1264,14 +1264,14 @@ namespace ImportExportMago
 			mainOperationNumber = operNum;
 
 			Operations.WarehouseProOperation _operation = new Operations.SaleOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROSale, operNum);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROSale, operNum);
 
 			_Data data = new _Data();
 
 			//Section SaleDocument
 			data.SaleDocument.DocNo = "";
 			data.SaleDocument.DocumentDate = Convert.ToDateTime(dr["InvoiceDate"].ToString()).ToString("yyyy-MM-dd");
-			data.SaleDocument.Supplier = GetPartnerCode(_operation.baseOperation.PartnerID);
+			data.SaleDocument.CustSupp = GetPartnerCode(_operation.baseOperation.PartnerID);
 			data.SaleDocument.OurReference = "";
 			data.SaleDocument.YourReference = "";
 			data.SaleDocument.Payment = GetPaymentTypeName(dr["PaymentType"]);
@@ -1288,7 +1288,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operSale + " AND Acct = " + operNum, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Sale + " AND Acct in ( SELECT Acct FROM documents WHERE InvoiceNumber = (SELECT InvoiceNumber FROM documents WHERE ID = " + mainDocumentID.ToString() + "))", "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr2 in dt.Rows)
 			{
@@ -1364,7 +1364,7 @@ namespace ImportExportMago
 			mainOperationNumber = operNum;
 
 			Operations.WarehouseProOperation _operation = new Operations.DeliveryOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROPurch, operNum);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROPurch, operNum);
 
 			_Data data = new _Data();
 
@@ -1387,7 +1387,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operPurchase + " AND Acct = " + operNum, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Purchase + " AND Acct = " + operNum, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr2 in dt.Rows)
 			{
@@ -1427,7 +1427,7 @@ namespace ImportExportMago
 			mainOperationNumber = operNum;
 
 			Operations.WarehouseProOperation _operation = new Operations.DeliveryOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROPurch, operNum);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROPurch, operNum);
 
 			_Data data = new _Data();
 
@@ -1451,7 +1451,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operPurchase + " AND Acct  in ( SELECT Acct FROM documents WHERE InvoiceNumber = (SELECT InvoiceNumber FROM documents WHERE ID = " + mainDocumentID.ToString() + "))", "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Purchase + " AND Acct  in ( SELECT Acct FROM documents WHERE InvoiceNumber = (SELECT InvoiceNumber FROM documents WHERE ID = " + mainDocumentID.ToString() + "))", "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr2 in dt.Rows)
 			{
@@ -1519,7 +1519,7 @@ namespace ImportExportMago
 		private void FillPurchase()
 		{
 			Operations.WarehouseProOperation _operation = new Operations.SaleOperation(GlobalData.WHPro);
-			_operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.WHPROPurch, mainOperationNumber);
+			_operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.WHPROPurch, mainOperationNumber);
 
 			_Data data = new _Data();
 
@@ -1529,7 +1529,7 @@ namespace ImportExportMago
 			data.SaleDocument.Supplier = GetPartnerCode(_operation.baseOperation.PartnerID);
 			data.SaleDocument.OurReference = "";
 			data.SaleDocument.YourReference = "";
-			data.SaleDocument.Payment = GetPaymentTypeName(mainOperationNumber, MIOperation.operPurchase);
+			data.SaleDocument.Payment = GetPaymentTypeName(mainOperationNumber, MIOperation.Purchase);
 			data.SaleDocument.PostingDate = _operation.DocDate.ToString("yyyy-MM-dd");
 			data.SaleDocument.Currency = "BGN";
 			data.SaleDocument.ConfInvRsn = "0100";
@@ -1542,7 +1542,7 @@ namespace ImportExportMago
 
 
 			//Section Detail
-			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.operPurchase + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
+			DataTable dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, PriceIn, PriceOut, Qtty AS Quantity, VATIn, VATOut, CurrencyID, Discount, Note FROM operations a WHERE OperType = " + (int)MIOperation.Purchase + " AND Acct = " + mainOperationNumber, "operations").Tables[0];
 			int counter = 0;
 			foreach (DataRow dr in dt.Rows)
 			{
@@ -1577,7 +1577,7 @@ namespace ImportExportMago
 		}
 		private string Currency()
 		{
-			return Microinvest.Nomenclatures.Currency.DefaultCurrency.Currency;
+			return Telbebex.Nomenclatures.Currency.DefaultCurrency.Currency;
 		}
 
 
@@ -1601,52 +1601,52 @@ namespace ImportExportMago
 
 			switch (mainOperationType)
 			{
-				case MIOperation.operPurchase:
+				case MIOperation.Purchase:
 					WritePurchase();
 					tbName = "Document.erp.purchases.documents.BillOfLading";
 					xTechProfile = "DeaultLight";
 					break;
-				case MIOperation.operSale:
+				case MIOperation.Sale:
 					WriteDeliveryNotes();
 					tbName = "Document.erp.sales.documents.DeliveryNotes";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operMove:
+				case MIOperation.Transfer:
 					WriteInventoryEntries();
 					tbName = "Document.erp.inventory.documents.InventoryEntries";
 					xTechProfile = "Default";
 					break;
-				case MIOperation.operPurchaseInvoice:
+				case MIOperation.ReceivedInvoice:
 					WriteInvoicePurchases();
 					tbName = "Document.erp.purchases.documents.Invoice";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operOrder:
+				case MIOperation.Order:
 					WriteSaleOrder();
 					tbName = "Document.erp.saleorders.documents.SaleOrd";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operSaleInvoice:
+				case MIOperation.Invoice:
 					WriteInvoiceSales();
 					tbName = "Document.erp.sales.documents.Invoice";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operCustomer:
+				case MIOperation.SyncCustomers:
 					WriteCustomers();
 					tbName = "Document.erp.customerssuppliers.documents.Customers";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operSupplier:
+				case MIOperation.SyncSuppliers:
 					WriteSuppliers();
 					tbName = "Document.erp.customerssuppliers.documents.Suppliers";
 					xTechProfile = "DefaultLight";
 					break;
-				case MIOperation.operPurchaseInvoiceWithLinkedDeliveryNotes:
+				case MIOperation.ComplexInvoicePurchase:
 					WriteInvoicePurchasesComplex();
 					tbName = "Document.erp.purchases.documents.Invoice";
 					xTechProfile = "DefaultLight_Clone";
 					break;
-				case MIOperation.operSaleInvoiceWithLinkedDeliveryNotes:
+				case MIOperation.ComplexInvoiceSale:
 					WriteInvoiceSalesComplex();
 					tbName = "Document.erp.sales.documents.Invoice";
 					xTechProfile = "DefaultLight_Clone";
@@ -2224,7 +2224,7 @@ namespace ImportExportMago
 
 				_xmlObj.WriteElementString("DocNo", data.SaleDocument.DocNo);
 				_xmlObj.WriteElementString("DocumentDate", data.SaleDocument.DocumentDate);
-				_xmlObj.WriteElementString("Supplier", data.SaleDocument.Supplier);
+				_xmlObj.WriteElementString("CustSupp", data.SaleDocument.CustSupp);
 				_xmlObj.WriteElementString("OurReference", data.SaleDocument.OurReference);
 				_xmlObj.WriteElementString("YourReference", data.SaleDocument.YourReference);
 				_xmlObj.WriteElementString("Payment", data.SaleDocument.Payment);
@@ -2462,12 +2462,12 @@ namespace ImportExportMago
 		private bool OrderExist(string id)
 		{
 
-			DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = " + (int)MIOperation.operOrder + " AND a.Note = '" + SqlText(id) + "'", "operations");
+			DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = " + (int)MIOperation.Order + " AND a.Note = '" + SqlText(id) + "'", "operations");
 			return ds.Tables[0].Rows.Count > 0;
 		}
 		private bool SaleExist(string id)
 		{
-			DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = " + (int)MIOperation.operSale + " AND a.Note = 'DespatchAdvice " + SqlText(id) + "'", "operations");
+			DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = " + (int)MIOperation.Sale + " AND a.Note = 'DespatchAdvice " + SqlText(id) + "'", "operations");
 			return ds.Tables[0].Rows.Count > 0;
 		}
 		private int GetGoodID(string parameter)

@@ -10,7 +10,7 @@ using System.Reflection;
 using JalreTia;
 using JalreTia.Managers;
 using SharpSsh;
-using Zip;
+using Ionic.Zip;
 
 using MagoImporter.MagoServices;
 
@@ -73,7 +73,7 @@ namespace ImportExportMago
             ExtendedLicenseRequired = true;
 
             MultiDevice = false;
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.Default };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.HTTP };
 
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
         }
@@ -178,28 +178,28 @@ namespace ImportExportMago
         private void InitializeSendTimer()
         {
             SendDataTimer = new Timer();
-            SendDataTimer.Interval = StartTypeSendData == StartTypes.Interval ? SendDataInterval * 60000 : 60000;
+            SendDataTimer.Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000;
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData == StartTypes.Immediatly) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
 
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
 
-            if (StartTypeSendData != StartTypes.Manually) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
         private void InitializeGetTimer()
         {
             GetDataTimer = new Timer();
-            GetDataTimer.Interval = StartTypeGetData == StartTypes.Interval ? GetDataInterval * 60000 : 60000;
+            GetDataTimer.Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000;
             GetDataTimer.Tag = false;
 
-            if (StartTypeGetData == StartTypes.Immediatly) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
 
             GetDataTimer.Tick += new EventHandler(GetDataTimerTick);
 
-            if (StartTypeGetData != StartTypes.Manually) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -214,7 +214,7 @@ namespace ImportExportMago
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Immediatly:
+                    case StartTypes.WithServerStart:
                         {
                             SendDataToERP();
 
@@ -222,7 +222,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         {
                             SendDataToERP();
 
@@ -231,7 +231,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.FromType:
+                    case StartTypes.EveryDayAtExactTime:
                         {
                             if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm")) SendDataToERP();
 
@@ -240,7 +240,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.OnlyOnce:
+                    case StartTypes.ExactDateTime:
                         {
                             if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                                 TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
@@ -274,7 +274,7 @@ namespace ImportExportMago
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.Immediatly:
+                    case StartTypes.WithServerStart:
                         {
                             GetDataFromERP();
 
@@ -283,7 +283,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         {
                             GetDataFromERP();
 
@@ -292,7 +292,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.FromType:
+                    case StartTypes.EveryDayAtExactTime:
                         {
                             if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm")) GetDataFromERP();
 
@@ -301,7 +301,7 @@ namespace ImportExportMago
                             break;
                         }
 
-                    case StartTypes.OnlyOnce:
+                    case StartTypes.ExactDateTime:
                         {
                             if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                                 TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
@@ -418,7 +418,7 @@ namespace ImportExportMago
                         Directory.CreateDirectory(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName);
 
                     if (zip.Count > 0)
-                        zip.Save(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName + "\\" + DateTime.Now.ToString("yyyy_MM_dd_HHmmss") + ".zip");
+                        zip.Save(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName + "\\" + DateTime.Now.ToString("yyyy_MM_dd_HHmmss_fff") + ".zip");
                 }
 
                 WaitForZip();
@@ -577,14 +577,14 @@ namespace ImportExportMago
             mago.UserName = UserLogin;
             mago.UserPassword = UserPassword;
             mago.UserType = "Standard";
-            ServerActiveState = JalreTia.ServerActiveState.Waiting;
+            ServerActiveState = JalreTia.ServerActiveState.Idle;
             mago.Initialize();
 
             foreach (string file in filesList)
             {
                 try
                 {
-                    ServerActiveState = JalreTia.ServerActiveState.Executing;
+                    ServerActiveState = JalreTia.ServerActiveState.DataExchange;
                     Application.DoEvents();
 
                     mago.DocumentPath = file;
@@ -594,7 +594,7 @@ namespace ImportExportMago
                         Logger.RegisterMessage(this, new Exception(result));
                     filesToArchive.Add(file);
 
-                    ServerActiveState = JalreTia.ServerActiveState.Waiting;
+                    ServerActiveState = JalreTia.ServerActiveState.Idle;
                     Application.DoEvents();
                 }
                 catch (Exception ex)
@@ -628,7 +628,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("DeliveryNotes");
                 document.mainOperationNumber = Convert.ToInt32(dataRow["Acct"]);
-                document.mainOperationType = JalreTia.MIOperation.miSaleOperation;
+                document.mainOperationType = JalreTia.MIOperation.Sale;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -649,7 +649,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("SaleOrder");
                 document.mainOperationNumber = Convert.ToInt32(dataRow["Acct"]);
-                document.mainOperationType = JalreTia.MIOperation.miSalesOrder;
+                document.mainOperationType = JalreTia.MIOperation.Order;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -670,7 +670,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("InventoryEntries");
                 document.mainOperationNumber = Convert.ToInt32(dataRow["Acct"]);
-                document.mainOperationType = JalreTia.MIOperation.miInventoryDocument;
+                document.mainOperationType = JalreTia.MIOperation.Transfer;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -690,7 +690,7 @@ namespace ImportExportMago
                 Application.DoEvents();
 
                 DocumentMago document = new DocumentMago("Customer");
-                document.mainOperationType = JalreTia.MIOperation.miCustomer;
+                document.mainOperationType = JalreTia.MIOperation.SyncCustomers;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.mainOperationNumber = Convert.ToInt32(dataRow["ID"]);
                 document.FillOperation();
@@ -711,7 +711,7 @@ namespace ImportExportMago
                 Application.DoEvents();
 
                 DocumentMago document = new DocumentMago("Supplier");
-                document.mainOperationType = JalreTia.MIOperation.miSupplier;
+                document.mainOperationType = JalreTia.MIOperation.SyncSuppliers;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.mainOperationNumber = Convert.ToInt32(dataRow["ID"]);
                 document.FillOperation();
@@ -731,7 +731,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("InvoiceSales");
                 document.mainDocumentID = Convert.ToInt32(dataRow["ID"]);
-                document.mainOperationType = JalreTia.MIOperation.miInvoiceSales;
+                document.mainOperationType = JalreTia.MIOperation.Invoice;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -752,7 +752,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("InvoiceSalesComplex");
                 document.mainDocumentID = Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM documents WHERE InvoiceNumber = '" + SqlText(dataRow["InvoiceNumber"]) + "'"));
-                document.mainOperationType = JalreTia.MIOperation.miInvoiceSalesComplex;
+                document.mainOperationType = JalreTia.MIOperation.ComplexInvoiceSale;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -773,7 +773,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("InvoicePurchases");
                 document.mainDocumentID = Convert.ToInt32(dataRow["ID"]);
-                document.mainOperationType = JalreTia.MIOperation.miInvoicePurchases;
+                document.mainOperationType = JalreTia.MIOperation.ReceivedInvoice;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -794,7 +794,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("InvoicePurchasesComplex");
                 document.mainDocumentID = Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM documents WHERE InvoiceNumber = '" + SqlText(dataRow["InvoiceNumber"]) + "'"));
-                document.mainOperationType = JalreTia.MIOperation.miInvoicePurchasesComplex;
+                document.mainOperationType = JalreTia.MIOperation.ComplexInvoicePurchase;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);
@@ -815,7 +815,7 @@ namespace ImportExportMago
 
                 DocumentMago document = new DocumentMago("BillOfLading");
                 document.mainOperationNumber = Convert.ToInt32(dataRow["Acct"]);
-                document.mainOperationType = JalreTia.MIOperation.miPurchaseOperation;
+                document.mainOperationType = JalreTia.MIOperation.Purchase;
                 document.XmlDatabaseFolder = XmlDatabaseFolder;
                 document.FillOperation();
                 document.WriteDocumentToXml(folderToWrite);

@@ -65,8 +65,8 @@ namespace Warehouse.SummerCartDataExchange
             LicenseRequired = true;
             ExtendedLicenseRequired = true;
 
-            DocumentTypes = new List<MIOperation> { MIOperation.FromOrder, MIOperation.ToSale, };
-            SupportedInterfaces = new List<Interfaces> { Interfaces.Warehouse };
+            DocumentTypes = new List<MIOperation> { MIOperation.Sale, MIOperation.Order, };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.WarehousePro };
 
             Encoding.GetEncoding("utf-8");
 
@@ -90,11 +90,11 @@ namespace Warehouse.SummerCartDataExchange
             {
                 if (!Started)
                 {
-                    if (DocumentType == MIOperation.FromOrder && string.IsNullOrEmpty(ServerObject.Trim()))
+                    if (DocumentType == MIOperation.Sale && string.IsNullOrEmpty(ServerObject.Trim()))
                     {
                         Logger.RegisterMessage(this, new Exception(GlobalData.TranslateManager.Localize("NoObjectSelected")));
                         StopWorking();
-                        ServerActiveState = ServerActiveState.Error;
+                        ServerActiveState = ServerActiveState.ServerError;
                     }
                     else
                     {
@@ -185,12 +185,12 @@ namespace Warehouse.SummerCartDataExchange
         {
             SendDataTimer = new Timer
             {
-                Interval = (StartTypeSendData == StartTypes.Every) ? (SendDataInterval * 60 * 1000) : 60000,
+                Interval = (StartTypeSendData == StartTypes.Cycle) ? (SendDataInterval * 60 * 1000) : 60000,
                 Tag = false,
             };
-            if (StartTypeSendData == StartTypes.Once) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.None) 
+            if (StartTypeSendData != StartTypes.DoNotStart) 
                 SendDataTimer.Start();
             else 
                 SendDataTimer.Tag = true;
@@ -203,12 +203,12 @@ namespace Warehouse.SummerCartDataExchange
         {
             GetDataTimer = new Timer
             {
-                Interval = (StartTypeGetData == StartTypes.Every) ? (GetDataInterval * 60 * 1000) : 60000,
+                Interval = (StartTypeGetData == StartTypes.Cycle) ? (GetDataInterval * 60 * 1000) : 60000,
                 Tag = false,
             };
-            if (StartTypeGetData == StartTypes.Once) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.None) 
+            if (StartTypeGetData != StartTypes.DoNotStart) 
                 GetDataTimer.Start();
             else 
                 GetDataTimer.Tag = true;
@@ -231,21 +231,21 @@ namespace Warehouse.SummerCartDataExchange
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Once:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.Every:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.EveryDate:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
 
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.Date:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -278,21 +278,21 @@ namespace Warehouse.SummerCartDataExchange
                 GetDataTimer.Stop();
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.Once:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.Every:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.EveryDate:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
 
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.Date:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -383,9 +383,9 @@ namespace Warehouse.SummerCartDataExchange
                 " -object:" + ServerObject.Trim().Replace(' ', '!'),
                 " -lang:" + GlobalData.GetApplicationProperty("Culture", Thread.CurrentThread.CurrentCulture.Name).Substring(0, 2).ToUpper() + ((int)DocumentType).ToString("00"),
                 " -used:" + (int)Usability,
-                (DocumentType == MIOperation.FromOrder) ? (string.IsNullOrEmpty(Option1) ? "" : (" -option1:" + Option1.Replace(' ', '!'))) : "",
-                (DocumentType == MIOperation.FromOrder) ? (string.IsNullOrEmpty(Option2) ? "" : (" -option2:" + Option2.Replace(' ', '!'))) : "",
-                (DocumentType == MIOperation.FromOrder) ? (string.IsNullOrEmpty(Option3) ? "" : (" -option3:" + Option3.Replace(' ', '!'))) : "",
+                (DocumentType == MIOperation.Sale) ? (string.IsNullOrEmpty(Option1) ? "" : (" -option1:" + Option1.Replace(' ', '!'))) : "",
+                (DocumentType == MIOperation.Sale) ? (string.IsNullOrEmpty(Option2) ? "" : (" -option2:" + Option2.Replace(' ', '!'))) : "",
+                (DocumentType == MIOperation.Sale) ? (string.IsNullOrEmpty(Option3) ? "" : (" -option3:" + Option3.Replace(' ', '!'))) : "",
                 " -txtfolder:" + TextFolder.Replace(' ', '!'),
                 AlternativeUnload ? " -alt:1" : " -alt:0"
             };
@@ -453,12 +453,12 @@ namespace Warehouse.SummerCartDataExchange
                 Logger.RegisterMessage(this, ex);
             }
 
-            ServerActiveState = ServerActiveState.Good;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         void GetDataFromERP()
         {
-            ServerActiveState = ServerActiveState.Good;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         public override string ToString()

@@ -773,7 +773,7 @@ namespace WarehouseDataExchange
 
             public _ProductionRawMaterialItem()
             {
-                OperType = MIOperation.RawMaterials.GetHashCode().ToString();
+                OperType = MIOperation.RawMaterial2.GetHashCode().ToString();
             }
         }
         #endregion
@@ -844,13 +844,13 @@ namespace WarehouseDataExchange
         {
             DataTable = dataTable;
             
-            if (filetype == FileTypes.xml && objectType == MITables.Operations)
+            if (filetype == FileTypes.XML && objectType == MITables.Operations)
             {
                 string cmdText = "SELECT DISTINCT x.OperType,x.Acct,PartnerID,ObjectID,OperatorID,Date,Note,x.UserID,Date AS UserRealTime, a.Code AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name FROM ((((Operations x INNER JOIN Partners a ON x.PartnerID = a.ID) INNER JOIN Objects b ON x.ObjectID = b.ID) INNER JOIN Users c ON x.OperatorID = c.ID) INNER JOIN Users d ON x.UserID = d.ID) WHERE x.OperType IN (" + WhObject.docList + ") AND x.OperType <> 7 AND x.Date BETWEEN ? AND ? UNION SELECT DISTINCT x.OperType,x.Acct,(SELECT TOP 1 ObjectID FROM Operations WHERE Operations.Acct = x.Acct AND OperType = 8) AS PartnerID,ObjectID,OperatorID,Date,Note,x.UserID,Date AS UserRealTime, (SELECT TOP 1 Code FROM Objects, Operations WHERE Operations.Acct = x.Acct AND OperType = 8 AND ObjectID = Objects.ID) AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name FROM ((((Operations x INNER JOIN Partners a ON x.PartnerID = a.ID) INNER JOIN Objects b ON x.ObjectID = b.ID) INNER JOIN Users c ON x.OperatorID = c.ID) INNER JOIN Users d ON x.UserID = d.ID) WHERE x.OperType = 7 AND x.Date BETWEEN ? AND ?";
                 DataTable = whpro.dbApp.ExecuteDataset(cmdText, WhObject.startDate, WhObject.endDate, WhObject.startDate, WhObject.endDate).Tables[0];
             }
 
-            if (filetype == FileTypes.xml && objectType == MITables.Production)
+            if (filetype == FileTypes.XML && objectType == MITables.Productions)
             {
                 string cmdText = @"SELECT DISTINCT x.OperType,x.Acct,PartnerID,ObjectID,OperatorID,Date,Note,SrcDocID,x.UserID,Date AS UserRealTime, a.Code AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name FROM ((((Operations x INNER JOIN Partners a ON x.PartnerID = a.ID) INNER JOIN Objects b ON x.ObjectID = b.ID) INNER JOIN Users c ON x.OperatorID = c.ID) INNER JOIN Users d ON x.UserID = d.ID) WHERE x.OperType IN (" + WhObject.docList + @") AND x.Date BETWEEN ? AND ?";
                 DataTable =whpro.dbApp.ExecuteDataset(cmdText, WhObject.startDate, WhObject.endDate).Tables[0];            
@@ -948,13 +948,13 @@ namespace WarehouseDataExchange
         {
             switch (filetype)
             {
-                case FileTypes.xml:
+                case FileTypes.XML:
                     WriteToXML();
                     break;
-                case FileTypes.csv:
+                case FileTypes.CSV:
                     WriteToCSV();
                     break;
-                case FileTypes.dbf:
+                case FileTypes.DBF:
                     WriteToDBF();
                     break;
                 default:
@@ -1088,13 +1088,13 @@ namespace WarehouseDataExchange
         {
             switch (filetype)
             {
-                case FileTypes.xml:
+                case FileTypes.XML:
                     LoadXML();
                     break;
-                case FileTypes.csv:
+                case FileTypes.CSV:
                     LoadCSV();
                     break;
-                case FileTypes.dbf:
+                case FileTypes.DBF:
                     LoadDBF();
                     break;
             }
@@ -1119,7 +1119,7 @@ namespace WarehouseDataExchange
                     break;
                 case MITables.Payments:
                     break;
-                case MITables.Production:
+                case MITables.Productions:
                     LoadProductions();
                     break;
             }
@@ -1420,22 +1420,22 @@ namespace WarehouseDataExchange
 
                     switch (newOperType)
                     {
-                        case MIOperation.SimpleReceipt:
+                        case MIOperation.Purchase:
                             currPriceOut = Convert.ToDouble(operRow["PriceIn"]);
                             op = new DeliveryOperation(whpro);
                             ((DeliveryOperation)op).Init(whpro.partners.Partner, whpro.objects.Object);
                             break;
-                        case MIOperation.AccountsSale:
+                        case MIOperation.Sale:
                             currPriceOut = Convert.ToDouble(operRow["PriceOut"]);
                             op = new SaleOperation(whpro);
                             ((SaleOperation)op).Init(whpro.partners.Partner, whpro.objects.Object);
                             break;
-                        case MIOperation.Expenditure:
+                        case MIOperation.Waste:
                             currPriceOut = Convert.ToDouble(operRow["PriceOut"]);
                             op = new WasteOperation(whpro);
                             ((WasteOperation)op).Init(whpro.partners.Partner, whpro.objects.Object);
                             break;
-                        case MIOperation.Revision:
+                        case MIOperation.StockTaking:
                             currPriceOut = Convert.ToDouble(operRow["PriceOut"]);
                             op = new RevisionOperation(whpro);
                             ((RevisionOperation)op).Init(whpro.partners.Partner, whpro.objects.Object);
@@ -1472,7 +1472,7 @@ namespace WarehouseDataExchange
 
                         switch (newOperType)
                         {
-                            case MIOperation.SimpleReceipt:
+                            case MIOperation.Purchase:
                                 currPriceOut = Convert.ToDouble(operRow["PriceIn"]);
                                 break;
                             default:
@@ -1541,16 +1541,16 @@ namespace WarehouseDataExchange
 
                 switch (newOperType)
                 {
-                    case MIOperation.RecipeMaterial:
-                        operRow["OperType"] = (int)MIOperation.RecipeMaterial;
+                    case MIOperation.RawMaterial:
+                        operRow["OperType"] = (int)MIOperation.RawMaterial;
                         break;
-                    case MIOperation.RecipeProduct:
-                        operRow["OperType"] = (int)MIOperation.RecipeProduct;
+                    case MIOperation.Product:
+                        operRow["OperType"] = (int)MIOperation.Product;
                         if (nextReceipt == 0)
                             nextReceipt = NextSimpleReceipt();
                         break;
-                    case MIOperation.RawMaterials:
-                        operRow["OperType"] = (int)MIOperation.RawMaterials;
+                    case MIOperation.RawMaterial2:
+                        operRow["OperType"] = (int)MIOperation.RawMaterial2;
                         break;
                     case MIOperation.Production:
                         operRow["OperType"] = (int)MIOperation.Production;
@@ -1575,18 +1575,18 @@ namespace WarehouseDataExchange
                     if (OperationExist((int)newOperType, newAcct))
                     {
                         if (newOperType == MIOperation.Production) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (22,23) AND Acct = " + newAcct);
-                        if (newOperType == MIOperation.RecipeProduct) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (20,21) AND Acct = " + newAcct);
+                        if (newOperType == MIOperation.Product) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (20,21) AND Acct = " + newAcct);
                     }
 
                     switch (newOperType)
                     {
-                        case MIOperation.RecipeMaterial:
+                        case MIOperation.RawMaterial:
                             op = new WasteOperation(whpro);
                             break;
-                        case MIOperation.RecipeProduct:
+                        case MIOperation.Product:
                             op = new WasteOperation(whpro);
                             break;
-                        case MIOperation.RawMaterials:
+                        case MIOperation.RawMaterial2:
                             op = new WasteOperation(whpro);
                             break;
                         case MIOperation.Production:
@@ -1656,7 +1656,7 @@ namespace WarehouseDataExchange
 
                 ParseNode(this, xmlDoc);
 
-                if (objectType == MITables.Production)
+                if (objectType == MITables.Productions)
                 {
                     foreach (_Production _production in Productions)
                     {

@@ -17,7 +17,7 @@ namespace WarehouseDataExchange
 
         public string SQLString;
         public string SQLGeneralCondition = String.Empty;
-        public FileTypes fileType = FileTypes.xml;
+        public FileTypes fileType = FileTypes.XML;
         private MITables ObjectType;
         private static DateTime startDate;
         private static DateTime endDate;
@@ -65,14 +65,14 @@ namespace WarehouseDataExchange
 @") AND x.OperType <> 7 AND x.Date BETWEEN ? AND ? UNION SELECT DISTINCT x.ID,x.OperType,x.Acct,(SELECT TOP 1 ObjectID FROM Operations WHERE Operations.Acct = x.Acct AND OperType = 8) AS PartnerID,ObjectID,OperatorID,Date,x.GoodID,Qtty,Sign,x.PriceIn,x.PriceOut,x.VATIn*Qtty AS VATIn,x.VATOut*Qtty AS VATOut,x.Discount,x.CurrencyID,x.CurrencyRate,x.Lot,x.LotID, e.Code AS Good_Code, Note,SrcDocID,x.UserID,Date AS UserRealTime, (SELECT TOP 1 Code FROM Objects, Operations WHERE Operations.Acct = x.Acct AND OperType = 8 AND ObjectID = Objects.ID) AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name, (SELECT " + Culture +
 @" FROM OperationType WHERE OperationType.ID = x.OperType) AS OperTypeDescription FROM (((((Operations x INNER JOIN Partners a ON x.PartnerID = a.ID) INNER JOIN Objects b ON x.ObjectID = b.ID) INNER JOIN Users c ON x.OperatorID = c.ID) INNER JOIN Users d ON x.UserID = d.ID) INNER JOIN Goods e ON x.GoodID = e.ID) WHERE x.OperType = 7 AND x.Date BETWEEN ? AND ?";
                     break;
-                case MITables.OperationItems:
+                case MITables.OperationsItems:
                     // Text Operations
                     ExportField = "Operations";
                     // SQL sring
                     SQLString =
 @"SELECT x.GoodID,Qtty,Sign,x.PriceIn,PriceOut,x.VATIn*Qtty AS VATIn,x.VATOut*Qtty AS VATOut,Discount,CurrencyID,CurrencyRate,Lot,LotID FROM Operations x INNER JOIN Goods a ON x.GoodID = a.ID" + this.SQLGeneralCondition;
                     break;
-                case MITables.VATGroups:
+                case MITables.VAT:
                     ExportField = "VATGroups";
                     break;
                 case MITables.Users:
@@ -81,7 +81,7 @@ namespace WarehouseDataExchange
                 case MITables.Currencies:
                     ExportField = "Currencies";
                     break;
-                case MITables.Documents:
+                case MITables.Invoices:
                     ExportField = "Documents";
                     SQLString =
 @"SELECT ID,Acct,InvoiceNumber,OperType,InvoiceDate,DocumentType,ExternalInvoiceDate AS ExtInvDate,ExternalInvoiceNumber AS ExtInvNumb,PaymentType,Recipient,EGN,Provider,TaxDate,Reason,Description,Place FROM Documents x WHERE x.InvoiceDate BETWEEN ? AND ?";
@@ -92,7 +92,7 @@ namespace WarehouseDataExchange
 @"SELECT ID,Acct,OperType,PartnerID,Qtty,Mode,Sign,Payments.Date,UserID,ObjectID,UserRealTime,[Type],TransactionNumber,EndDate FROM Payments WHERE Mode = 1 AND Payments.Date BETWEEN ? AND ?";
                     break;
 
-                case MITables.Production:
+                case MITables.Productions:
                     ExportField = "Production";
                     // SQL sring
                     SQLString =@"SELECT DISTINCT x.ID,x.OperType,x.Acct,PartnerID,ObjectID,OperatorID,Date,x.GoodID,Qtty,Sign,x.PriceIn,x.PriceOut,x.VATIn*Qtty AS VATIn,x.VATOut*Qtty AS VATOut,x.Discount,x.CurrencyID,x.CurrencyRate,x.Lot,x.LotID, e.Code AS Good_Code, Note,SrcDocID,x.UserID,Date AS UserRealTime, a.Code AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name, (SELECT " + Culture +
@@ -120,13 +120,13 @@ namespace WarehouseDataExchange
         {
             switch (fileType)
             {
-                case FileTypes.xml:
+                case FileTypes.XML:
                     ExportXML();
                     break;
-                case FileTypes.csv:
+                case FileTypes.CSV:
                     ExportCSV();
                     break;
-                case FileTypes.dbf:
+                case FileTypes.DBF:
                     ExportDBF();
                     break;
                 default:
@@ -192,13 +192,13 @@ namespace WarehouseDataExchange
         {
             switch (fileType)
             {
-                case FileTypes.xml:
+                case FileTypes.XML:
                     ImportXML();
                     break;
-                case FileTypes.csv:
+                case FileTypes.CSV:
                     ImportCSV();
                     break;
-                case FileTypes.dbf:
+                case FileTypes.DBF:
                     ImportDBF();
                     break;
                 default:
@@ -304,7 +304,7 @@ namespace WarehouseDataExchange
         {
             // get max doc number
             int NextNumber;
-            string QueryString = "SELECT MAX(Acct)+1 FROM operations WHERE OperType = " + (int)MIOperation.RecipeProduct;
+            string QueryString = "SELECT MAX(Acct)+1 FROM operations WHERE OperType = " + (int)MIOperation.Product;
             if (!int.TryParse(whpro.dbApp.ExecuteScalar(QueryString).ToString(), out NextNumber)) NextNumber = 1;
 
             string DocNamePrefix = "RI";

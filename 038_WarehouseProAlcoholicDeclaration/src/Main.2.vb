@@ -4,9 +4,6 @@ Imports System.IO
 Partial Public Class Main
     Inherits System.Windows.Forms.Form
 
-    Public Company, MOL, Accountant, Email, KPP, INN, Phone, CodeCountry, CodeRegion, Raion, City, NaselPunkt, Street, Indeks, _
-           Nomer, Korpus, Litera, Kvart As String
-
     Private Sub Main_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         CheckforDictionary()
         Dim sz As String = ""

@@ -211,7 +211,7 @@ Partial Public Class Main
                                "p.Company2 as [PartnerSupplier],p.Bulstat as [PartnerSupplierINN],p.TaxNo as [PartnerSupplierKPP]," & _
                                "'' as [SerNumLicense],'' as [DateLicenseFrom],'' as [DateLicenseExpired], '' as [FromWho]," & _
                                "convert(nvarchar,o.date,104) as datata,ltrim(rtrim(substring(L.Location,16,15))) as TTN,ltrim(rtrim(substring(L.Location,31,15))) as Tamoj, " & _
-                               "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
+                               "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,151,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
                                "from (((((operations o left join goods g on o.goodid=g.id) left join partners p on o.partnerid=p.id) left join objects ob on o.ObjectID=ob.id) left join lots l on o.lotid=l.id) left join partners pp on ltrim(rtrim(left(L.Location,15)))=pp.Code )  " & _
                                "where o.opertype=1 and rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) like '1' " & PreviuosPurchPeriod & _
                                " and YEAR(o.Date) =  " & godina.ToString & " AND o.Date <= '" & datata.ToString & "' and (SUBSTRING(g.Catalog3, 166,15) not like '%500%' and SUBSTRING(g.Catalog3, 166,15) not like '%510%' and SUBSTRING(g.Catalog3, 166,15) not like '%520%')  " & _
@@ -223,7 +223,7 @@ Partial Public Class Main
                               "p.Company2 as [PartnerSupplier],p.Bulstat as [PartnerSupplierINN],p.TaxNo as [PartnerSupplierKPP]," & _
                               "'' as [SerNumLicense],'' as [DateLicenseFrom],'' as [DateLicenseExpired], '' as [FromWho]," & _
                               "convert(nvarchar,o.date,104) as datata,ltrim(rtrim(substring(L.Location,16,15))) as TTN,ltrim(rtrim(substring(L.Location,31,15))) as Tamoj, " & _
-                              "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
+                              "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,151,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
                               "from (((((operations o left join goods g on o.goodid=g.id) left join partners p on o.partnerid=p.id) left join objects ob on o.ObjectID=ob.id) left join lots l on o.lotid=l.id) left join partners pp on ltrim(rtrim(left(L.Location,15)))=pp.Code )  " & _
                               "where o.opertype=1 and rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) like '1' " & PreviuosPurchPeriod & _
                               " and YEAR(o.Date) =  " & godina.ToString & " AND o.Date <= '" & datata.ToString & "' and (SUBSTRING(g.Catalog3, 166,15) not like '%500%' and SUBSTRING(g.Catalog3, 166,15) not like '%510%' and SUBSTRING(g.Catalog3, 166,15) not like '%520%')  " & _
@@ -350,7 +350,7 @@ Partial Public Class Main
                        "p.Company2 as [PartnerSupplier],p.Bulstat as [PartnerSupplierINN],p.TaxNo as [PartnerSupplierKPP]," & _
                        "'' as [SerNumLicense],'' as [DateLicenseFrom],'' as [DateLicenseExpired], '' as [FromWho]," & _
                        "convert(nvarchar,o.date,104) as datata,ltrim(rtrim(substring(L.Location,16,15))) as TTN,ltrim(rtrim(substring(L.Location,31,15))) as Tamoj, " & _
-                       "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
+                       "sum(cast(rtrim(ltrim(SUBSTRING(g.Catalog3,151,15))) as float)*o.qtty/10) as [Qtty],o.ObjectID as [ObjectID],ob.name as [Object],o.partnerid as [PartnerID],ISNULL(right(p.BankVATName,1),0) as [Producer/Importer] " & _
                        "from (((((operations o left join goods g on o.goodid=g.id) left join partners p on o.partnerid=p.id) left join objects ob on o.ObjectID=ob.id) left join lots l on o.lotid=l.id) left join partners pp on ltrim(rtrim(left(L.Location,15)))=pp.Code )  " & _
                        "where o.opertype=1 and rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) like '1' " & PreviuosPurchPeriod & _
                        " and YEAR(o.Date) =  " & godina.ToString & " AND o.Date <= '" & datata.ToString & "' and (SUBSTRING(g.Catalog3, 166,15) like '%500%' or SUBSTRING(g.Catalog3, 166,15) like '%510%' or SUBSTRING(g.Catalog3, 166,15) like '%520%')  " & _

@@ -135,9 +135,9 @@ Partial Public Class Main
                 LicNumber = LicNumber + 1
                 Check = 0
             Next
-            ' Single quotes are doubled so the text stays inside the SQL string literal.
-            JalreTia.GlobalData.WHPro.dbApp.ExecuteNonQuery("update registration set note1='" & note1.ToString.Replace("'", "''") & "',note2='" & note2.ToString.Replace("'", "''") & "' where code like '999'")
         End If
+        ' Single quotes are doubled so the text stays inside the SQL string literal. With no rows left both notes are cleared.
+        JalreTia.GlobalData.WHPro.dbApp.ExecuteNonQuery("update registration set note1='" & note1.ToString.Replace("'", "''") & "',note2='" & note2.ToString.Replace("'", "''") & "' where code like '999'")
         If DataGridLicenses.Rows.Count < 2 Then ButtAddLicense.Enabled = True Else ButtAddLicense.Enabled = False
         If DataGridLicenses.Rows.Count > 0 Then
             ButtDelLicense.Enabled = True
@@ -296,8 +296,8 @@ Partial Public Class Main
             End If
         Next
         ' The licence cells start empty. Column 6 gets the partner name and column 7 its id, which
-        ' the save step reads back.
-        DataGridLicensesSuppliers.Rows.Add("", "", "", "", "", "", ComboPartners.Text.ToString, ComboPartners.SelectedValue.ToString)
+        ' the save step reads back; the producer flag (column 10) starts at 0, which the save step writes.
+        DataGridLicensesSuppliers.Rows.Add("", "", "", "", "", "", ComboPartners.Text.ToString, ComboPartners.SelectedValue.ToString, "", "", 0)
         DataGridLicensesSuppliers.SelectionMode = DataGridViewSelectionMode.CellSelect
         DataGridLicensesSuppliers.ReadOnly = False
         WorkWithPartner = "add"

@@ -125,7 +125,7 @@ Partial Public Class Main
             MsgBox("Ни один объект не выбран", MsgBoxStyle.Critical, "Aлкогольные декларации")
             Exit Sub
         End Try
-        Dim MessageBoxResult As DialogResult = MessageBox.Show("​Желаете удалить следующий обьект:" + DataGridObjects.SelectedRows(0).Cells(0).Value.ToString + " номер:" + DataGridLicenses.SelectedRows(0).Cells(1).Value.ToString + " ?", "Внимание!", MessageBoxButtons.YesNo)
+        Dim MessageBoxResult As DialogResult = MessageBox.Show("​Желаете удалить следующий обьект:" + DataGridObjects.SelectedRows(0).Cells(0).Value.ToString + " номер:" + DataGridObjects.SelectedRows(0).Cells(1).Value.ToString + " ?", "Внимание!", MessageBoxButtons.YesNo)
         If MessageBoxResult = Windows.Forms.DialogResult.Yes Then
             ' The database row is deleted before the grid row, so the grid keeps the row if the
             ' query fails.

@@ -223,6 +223,7 @@ Partial Class Main
         DataGridViewCellStyle23.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
         Me.DataGridLicenses.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle23
         Me.DataGridLicenses.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
+        ' The columns' ReadOnly is False: .NET ignores a column's ReadOnly set while its grid is read-only; Mono keeps it and the grid would stay read-only when the code opens it for editing.
         Me.DataGridLicenses.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.Serial, Me.Number, Me.DateFrom, Me.DateTo, Me.Type, Me.License})
         DataGridViewCellStyle41.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
         DataGridViewCellStyle41.BackColor = System.Drawing.SystemColors.Window
@@ -249,7 +250,7 @@ Partial Class Main
         Me.Serial.MaxInputLength = 10
         Me.Serial.MinimumWidth = 78
         Me.Serial.Name = "Serial"
-        Me.Serial.ReadOnly = True
+        Me.Serial.ReadOnly = False
         '
         'Number
         '
@@ -260,7 +261,7 @@ Partial Class Main
         Me.Number.MaxInputLength = 20
         Me.Number.MinimumWidth = 79
         Me.Number.Name = "Number"
-        Me.Number.ReadOnly = True
+        Me.Number.ReadOnly = False
         '
         'DateFrom
         '
@@ -273,7 +274,7 @@ Partial Class Main
         Me.DateFrom.MaxInputLength = 10
         Me.DateFrom.MinimumWidth = 78
         Me.DateFrom.Name = "DateFrom"
-        Me.DateFrom.ReadOnly = True
+        Me.DateFrom.ReadOnly = False
         '
         'DateTo
         '
@@ -286,7 +287,7 @@ Partial Class Main
         Me.DateTo.MaxInputLength = 10
         Me.DateTo.MinimumWidth = 78
         Me.DateTo.Name = "DateTo"
-        Me.DateTo.ReadOnly = True
+        Me.DateTo.ReadOnly = False
         '
         'Type
         '
@@ -297,7 +298,7 @@ Partial Class Main
         Me.Type.MaxInputLength = 40
         Me.Type.MinimumWidth = 79
         Me.Type.Name = "Type"
-        Me.Type.ReadOnly = True
+        Me.Type.ReadOnly = False
         '
         'License
         '
@@ -309,7 +310,7 @@ Partial Class Main
         Me.License.MaxInputLength = 100
         Me.License.MinimumWidth = 78
         Me.License.Name = "License"
-        Me.License.ReadOnly = True
+        Me.License.ReadOnly = False
         '
         'GroupBox1
         '
@@ -505,6 +506,7 @@ Partial Class Main
         DataGridViewCellStyle25.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
         Me.DataGridLicensesSuppliers.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle25
         Me.DataGridLicensesSuppliers.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
+        ' Columns' ReadOnly False, as for DataGridLicenses.
         Me.DataGridLicensesSuppliers.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.DataGridViewTextBoxColumn1, Me.DataGridViewTextBoxColumn2, Me.DataGridViewTextBoxColumn3, Me.DataGridViewTextBoxColumn4, Me.DataGridViewTextBoxColumn5, Me.DataGridViewTextBoxColumn6, Me.Supplyer, Me.SupplierID, Me.INNN, Me.KPPP, Me.Producer})
         DataGridViewCellStyle26.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
         DataGridViewCellStyle26.BackColor = System.Drawing.SystemColors.Window
@@ -864,7 +866,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn1.MaxInputLength = 10
         Me.DataGridViewTextBoxColumn1.MinimumWidth = 40
         Me.DataGridViewTextBoxColumn1.Name = "DataGridViewTextBoxColumn1"
-        Me.DataGridViewTextBoxColumn1.ReadOnly = True
+        Me.DataGridViewTextBoxColumn1.ReadOnly = False
         '
         'DataGridViewTextBoxColumn2
         '
@@ -875,7 +877,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn2.MaxInputLength = 20
         Me.DataGridViewTextBoxColumn2.MinimumWidth = 60
         Me.DataGridViewTextBoxColumn2.Name = "DataGridViewTextBoxColumn2"
-        Me.DataGridViewTextBoxColumn2.ReadOnly = True
+        Me.DataGridViewTextBoxColumn2.ReadOnly = False
         '
         'DataGridViewTextBoxColumn3
         '
@@ -888,7 +890,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn3.MaxInputLength = 10
         Me.DataGridViewTextBoxColumn3.MinimumWidth = 60
         Me.DataGridViewTextBoxColumn3.Name = "DataGridViewTextBoxColumn3"
-        Me.DataGridViewTextBoxColumn3.ReadOnly = True
+        Me.DataGridViewTextBoxColumn3.ReadOnly = False
         '
         'DataGridViewTextBoxColumn4
         '
@@ -901,7 +903,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn4.MaxInputLength = 10
         Me.DataGridViewTextBoxColumn4.MinimumWidth = 60
         Me.DataGridViewTextBoxColumn4.Name = "DataGridViewTextBoxColumn4"
-        Me.DataGridViewTextBoxColumn4.ReadOnly = True
+        Me.DataGridViewTextBoxColumn4.ReadOnly = False
         '
         'DataGridViewTextBoxColumn5
         '
@@ -912,7 +914,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn5.MaxInputLength = 40
         Me.DataGridViewTextBoxColumn5.MinimumWidth = 45
         Me.DataGridViewTextBoxColumn5.Name = "DataGridViewTextBoxColumn5"
-        Me.DataGridViewTextBoxColumn5.ReadOnly = True
+        Me.DataGridViewTextBoxColumn5.ReadOnly = False
         '
         'DataGridViewTextBoxColumn6
         '
@@ -924,7 +926,7 @@ Partial Class Main
         Me.DataGridViewTextBoxColumn6.MaxInputLength = 100
         Me.DataGridViewTextBoxColumn6.MinimumWidth = 105
         Me.DataGridViewTextBoxColumn6.Name = "DataGridViewTextBoxColumn6"
-        Me.DataGridViewTextBoxColumn6.ReadOnly = True
+        Me.DataGridViewTextBoxColumn6.ReadOnly = False
         '
         'Supplyer
         '
@@ -935,7 +937,7 @@ Partial Class Main
         Me.Supplyer.MaxInputLength = 150
         Me.Supplyer.MinimumWidth = 170
         Me.Supplyer.Name = "Supplyer"
-        Me.Supplyer.ReadOnly = True
+        Me.Supplyer.ReadOnly = False
         '
         'SupplierID
         '
@@ -944,7 +946,7 @@ Partial Class Main
         Me.SupplierID.MaxInputLength = 100
         Me.SupplierID.MinimumWidth = 20
         Me.SupplierID.Name = "SupplierID"
-        Me.SupplierID.ReadOnly = True
+        Me.SupplierID.ReadOnly = False
         Me.SupplierID.Visible = False
         '
         'INNN
@@ -953,7 +955,7 @@ Partial Class Main
         Me.INNN.MaxInputLength = 50
         Me.INNN.MinimumWidth = 100
         Me.INNN.Name = "INNN"
-        Me.INNN.ReadOnly = True
+        Me.INNN.ReadOnly = False
         '
         'KPPP
         '
@@ -961,7 +963,7 @@ Partial Class Main
         Me.KPPP.MaxInputLength = 50
         Me.KPPP.MinimumWidth = 100
         Me.KPPP.Name = "KPPP"
-        Me.KPPP.ReadOnly = True
+        Me.KPPP.ReadOnly = False
         '
         'Producer
         '
@@ -971,7 +973,7 @@ Partial Class Main
         Me.Producer.IndeterminateValue = "0"
         Me.Producer.MinimumWidth = 50
         Me.Producer.Name = "Producer"
-        Me.Producer.ReadOnly = True
+        Me.Producer.ReadOnly = False
         Me.Producer.TrueValue = "1"
         '
         'Main

@@ -162,11 +162,14 @@ Public Class Registration
 
         If mode = "objectnew" Then
             ' Needs an object selected in ComboObjects. If the object already has a row, this form
-            ' closes without reopening Main.
+            ' closes and Main is opened again.
             ds = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset("select Objectid from ObjectsAlko where objectid=" + ComboObjects.SelectedValue.ToString + "")
             If ds.Tables(0).Rows.Count > 0 Then
                 If ds.Tables(0).Rows(0)(0) = ComboObjects.SelectedValue.ToString Then
                     MsgBox(ChrW(8203) + "Выбранный объект уже добавлен", MsgBoxStyle.Information, "Внимание")
+                    frm.Show()
+                    frm.ExportFolder = ExportFolder
+                    frm.DatabaseType = dbtype
                     Me.Close()
                     Exit Sub
                 End If

@@ -24,9 +24,9 @@ Public Class Main
         ' Translate clears and refills ComboPeriod, so the selection must be set afterwards. Index
         ' 1 is "today", and its handler sets DateString to today's range.
         ComboPeriod.SelectedIndex = 1
+        Loaded = True
         UpdateGrid()
         BoxFastSearch.Focus()
-        Loaded = True
     End Sub
     Private Sub Translate()
         If Language = "bg" Then
@@ -213,7 +213,7 @@ Public Class Main
     End Sub
     Private Sub UpdateGrid()
         ' Binding the combos in LoadOpertypes and setting ComboPeriod in Main_Load both raise
-        ' change events that land here. Until Loaded is set at the end of Main_Load, these calls
+        ' change events that land here. Until Loaded is set just before Main_Load's own call, these calls
         ' return without querying.
         If Loaded = False Then Exit Sub
         DataGridView1.Rows.Clear()

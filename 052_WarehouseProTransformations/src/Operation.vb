@@ -36,6 +36,11 @@ Public Class Operation
     ''' </summary>
     Public Loaded As Boolean = False
     Public HasPayment As Boolean = False
+    ''' <summary>
+    ''' True while CalculateGrid writes its cells. Mono raises CellValueChanged on every assignment
+    ''' (.NET only when the value changes), so those writes must not start it again.
+    ''' </summary>
+    Private Calculating As Boolean = False
 
     Private Sub Operation_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Runs first so the Str* texts exist before CalculateGrid writes the totals. For a
@@ -200,7 +205,8 @@ Public Class Operation
     ''' user typed.
     ''' </summary>
     Private Sub CalculateGrid()
-        If Not Loaded Then Exit Sub
+        If Not Loaded Or Calculating Then Exit Sub
+        Calculating = True
 
         DataGridView1.Columns(4).DefaultCellStyle.Format = QttyString
         DataGridView1.Columns(5).DefaultCellStyle.Format = PriceString
@@ -277,6 +283,7 @@ Public Class Operation
         BoxVat.Text = StrVat & VatSum.ToString("0.00")
         BoxTotal.Text = StrTotal & TotalSumWithVat.ToString("0.00")
         BoxPayedSum.Text = TotalSumWithVat.ToString("0.00")
+        Calculating = False
     End Sub
 
 

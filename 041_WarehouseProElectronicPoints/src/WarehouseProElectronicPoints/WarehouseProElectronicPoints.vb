@@ -155,8 +155,8 @@ Public Class WarehouseProElectronicPoints
             StrOfficialCharge = "official charge"
             strAttention = "Atenție!"
         End If
-        Me.DocumentTypes = New List(Of JalreTia.MIOperation)(New MIOperation() {MIOperation.PaymentToPartner, MIOperation.OrderToPartner})
-        Me.SupportedInterfaces = New List(Of JalreTia.Interfaces)(New Interfaces() {Interfaces.Ethernet})
+        Me.DocumentTypes = New List(Of JalreTia.MIOperation)(New MIOperation() {MIOperation.AdvancePayment, MIOperation.Order})
+        Me.SupportedInterfaces = New List(Of JalreTia.Interfaces)(New Interfaces() {Interfaces.Network})
         SetCulture()
         JalreTia.GlobalData.WHProInit(True)
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString()
@@ -221,15 +221,15 @@ Public Class WarehouseProElectronicPoints
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
             Select Case StartTypeGetData
-                Case StartTypes.Interval
+                Case StartTypes.Cycle
                     WorkWithPoints()
-                Case StartTypes.HourToHour
+                Case StartTypes.EveryDayAtExactTime
                     ' In this mode the timer ticks every second, and the run fires only when the
                     ' clock text equals the configured time to the second, so once a day.
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
                         WorkWithPoints()
                     End If
-                Case StartTypes.DateHourToDateHour
+                Case StartTypes.ExactDateTime
                     ' This is the same check including the date, so the run fires at most once.
                     If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
                         WorkWithPoints()
@@ -243,7 +243,7 @@ Public Class WarehouseProElectronicPoints
             ' Error. Nothing restarts it.
             myTimer.Stop()
             MyBase.StopWorking()
-            ServerActiveState = ServerActiveState.Error
+            ServerActiveState = ServerActiveState.ServerError
         End Try
         GC.Collect()
     End Sub
@@ -503,7 +503,7 @@ Public Class WarehouseProElectronicPoints
             End If
             myTimer.Start()
 
-            ServerActiveState = ServerActiveState.Listening
+            ServerActiveState = ServerActiveState.Idle
             GC.Collect()
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex)
@@ -539,25 +539,25 @@ Public Class WarehouseProElectronicPoints
                         Select Case StartTypeGetData
                             ' Time mode runs once, synchronously, and then stops. No timer is
                             ' started.
-                            Case StartTypes.Time
+                            Case StartTypes.WithServerStart
                                 WorkWithPoints()
                                 myTimer.Stop()
                                 MyBase.StopWorking()
                                 Me.StopWorking()
-                                ServerActiveState = ServerActiveState.Error
+                                ServerActiveState = ServerActiveState.ServerError
                                 Exit Sub
-                            Case StartTypes.Interval
+                            Case StartTypes.Cycle
                                 ' GetDataInterval is in minutes, so 5 gives 300000 ms.
-                                myTimer.Interval = If((StartTypeGetData = StartTypes.Interval), (GetDataInterval * 60000), 60000)
+                                myTimer.Interval = If((StartTypeGetData = StartTypes.Cycle), (GetDataInterval * 60000), 60000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.HourToHour
+                            Case StartTypes.EveryDayAtExactTime
                                 ' One-second ticks let the exact-second comparison in the Elapsed
                                 ' handler see the target time.
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.DateHourToDateHour
+                            Case StartTypes.ExactDateTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
@@ -570,16 +570,16 @@ Public Class WarehouseProElectronicPoints
                         ServerMessage = "Error:" + vbNewLine + ex.Message
                         myTimer.Stop()
                         MyBase.StopWorking()
-                        ServerActiveState = ServerActiveState.Error
+                        ServerActiveState = ServerActiveState.ServerError
                         Started = False
                         Exit Sub
                     End Try
 
-                    ServerActiveState = ServerActiveState.Listening
+                    ServerActiveState = ServerActiveState.Idle
                 End If
             Catch ex As Exception
                 Managers.Logger.RegisterMessage(Me, ex)
-                ServerActiveState = ServerActiveState.Error
+                ServerActiveState = ServerActiveState.ServerError
                 Me.StopWorking()
                 Started = False
             End Try
@@ -599,7 +599,7 @@ Public Class WarehouseProElectronicPoints
                 GC.Collect()
                 MyBase.StopWorking()
                 Managers.Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = ServerActiveState.Error
+                ServerActiveState = ServerActiveState.ServerError
             End If
 
         Catch ex As Exception

@@ -6,6 +6,8 @@ using System.Drawing;
 using System.IO;
 using System.Linq;
 using Telbebex.Nomenclatures;
+using WarehousePro = JalreTia.WarehousePro;
+using WhProInitResult = JalreTia.WhProInitResult;
 using SummerCart.SynchronizationService;
 using SummerCart.SynchronizationService.Entities;
 using NLog;
@@ -51,7 +53,7 @@ namespace Warehouse.SummerCartSynchronization.Data.Adapters
         /// <summary>
         /// Variable operation
         /// </summary>
-        private Operations.WarehouseProOperation operation;
+        private JalreTia.Operations.WarehouseProOperation operation;
         #region Manufacture
 
         public void UpdateManufacturerImageData(Manufacturer manufacturer, DbDataReader reader)
