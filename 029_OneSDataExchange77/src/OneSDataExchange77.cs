@@ -19,7 +19,7 @@ using JalreTia;
 using JalreTia.Operations;
 using JalreTia.Managers;
 
-using Zip;
+using Ionic.Zip;
 
 namespace OneSDataExchange77
 {
@@ -562,7 +562,7 @@ namespace OneSDataExchange77
             MultiDevice = false;
 
             /// Supported interface types
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.ComPort, Interfaces.File };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.Serial, Interfaces.File };
 
             defaultEncoding = Encoding.GetEncoding("utf-8");
 
@@ -633,7 +633,7 @@ namespace OneSDataExchange77
                 {MIOperation.MoneyIn, "ДокументСсылка.ПриходныйОрдер"},
                 {MIOperation.MoneyOut, "ДокументСсылка.РасходныйОрдер"},
 
-                {MIOperation.Production, "ДокументСсылка.БухгалтерскаяСправка"}
+                {MIOperation.Production2, "ДокументСсылка.БухгалтерскаяСправка"}
             };
 
             Guides = new DictionaryW<string, string>()
@@ -960,12 +960,12 @@ namespace OneSDataExchange77
         private void InitializeSendTimer()
         {
             SendDataTimer = new System.Windows.Forms.Timer();
-            SendDataTimer.Interval = (StartTypeSendData == StartTypes.ByInterval) ? SendDataInterval * 60000 : 60000;
+            SendDataTimer.Interval = (StartTypeSendData == StartTypes.Cycle) ? SendDataInterval * 60000 : 60000;
             SendDataTimer.Tag = false;
-            if (StartTypeSendData == StartTypes.OnServerStart)
+            if (StartTypeSendData == StartTypes.WithServerStart)
                 SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
-            if (StartTypeSendData != StartTypes.Manual)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true; // Force stop on Tick
@@ -977,12 +977,12 @@ namespace OneSDataExchange77
         private void InitializeGetTimer()
         {
             GetDataTimer = new System.Windows.Forms.Timer();
-            GetDataTimer.Interval = (StartTypeGetData == StartTypes.ByInterval) ? GetDataInterval * 60000 : 60000;
+            GetDataTimer.Interval = (StartTypeGetData == StartTypes.Cycle) ? GetDataInterval * 60000 : 60000;
             GetDataTimer.Tag = false;
-            if (StartTypeGetData == StartTypes.OnServerStart)
+            if (StartTypeGetData == StartTypes.WithServerStart)
                 GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += new EventHandler(GetDataTimerTick);
-            if (StartTypeGetData != StartTypes.Manual)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
                 GetDataTimer.Tag = true; // Force stop on Tick
@@ -1005,20 +1005,20 @@ namespace OneSDataExchange77
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.OnServerStart:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true; // Force stop on Tick
                         break;
-                    case StartTypes.ByInterval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnDateTime:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                             TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -1053,20 +1053,20 @@ namespace OneSDataExchange77
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.OnServerStart:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true; // Force stop on Tick
                         break;
-                    case StartTypes.ByInterval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnDateTime:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                             TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -1273,7 +1273,7 @@ namespace OneSDataExchange77
 
             for (int i = 0; i < 1000; i++)
             {
-                ServerActiveState = ServerActiveState.NetworkConnecting;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshCp.Connected)
                     return true;
@@ -1332,7 +1332,7 @@ namespace OneSDataExchange77
         {
             GlobalData.WHProInit(true);
 
-            ServerActiveState = ServerActiveState.DataExport;
+            ServerActiveState = ServerActiveState.DataExchange;
 
              XmlWriterSettings settings = new XmlWriterSettings();
              settings.Encoding = defaultEncoding;
@@ -1396,7 +1396,7 @@ namespace OneSDataExchange77
              __xmlWriter.Flush();
              __xmlWriter.Close();
              //
-             ServerActiveState = ServerActiveState.Disabled;
+             ServerActiveState = ServerActiveState.Idle;
         }
         #region SelectPriceType
         private void SelectPriceType()
@@ -1423,7 +1423,7 @@ namespace OneSDataExchange77
                 Guides["PriceType"], ExchangeRules[Guides["PriceType"]]);
             xoBody.WriteProperty("Код", "Строка", pt.Code, LinkNumber.ToString());
             xoBody.WriteProperty("Наименование", "Строка", pt.Name);
-            xoBody.WriteProperty("Комментарий", "Строка", pt.Name);
+            xoBody.WriteProperty("Комментарий", "Строка", pt.Comment);
             xoBody.WriteObjectEndElement();
             //
             DictPriceType.Add(pt.Code,
@@ -1789,7 +1789,7 @@ namespace OneSDataExchange77
                 }
                 if (measure.FullName.ToLower().Contains("ящ"))
                 {
-                    measure.Code = "112";
+                    measure.Code = "812";
                     measure.Name = "ящ";
                 }
                 if (measure.FullName.ToLower().Contains("кг"))
@@ -1996,12 +1996,12 @@ namespace OneSDataExchange77
             //Purchase, Sale, StockTaking, Transfer, Refund, Waste, PointOfSale, WriteOff
             ds = GlobalData.WHPro.dbApp.ExecuteDataset(
                 "SELECT DISTINCT Acct, OperType, [Date], ObjectID,PartnerID FROM operations " +
-                "WHERE (operations.OperType IN (1,4,7,3,11) AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") +
+                "WHERE ((operations.OperType IN (1,4,7,3,11) AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") +
                 "' AND '" + EndDate.ToString("yyyy-MM-dd") + "') OR " +
                 "(operations.OperType = 2 AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts) AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") +
                 "' AND '" + EndDate.ToString("yyyy-MM-dd") + "') OR " +
                 "(operations.OperType = 34 AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts) AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") +
-                "' AND '" + EndDate.ToString("yyyy-MM-dd") + "') AND PartnerID > 0 AND ObjectID > 0", "operations");
+                "' AND '" + EndDate.ToString("yyyy-MM-dd") + "')) AND PartnerID > 0 AND ObjectID > 0", "operations");
             DataProcessing(ds);
             }
             else
@@ -2189,7 +2189,7 @@ namespace OneSDataExchange77
                 document.IncomingOperationType = (operType == MIOperation.Refund) ? "13" : "11";
                 document.OutgoingOperationType = (operType == MIOperation.Waste) ? "13" : "11";
                 document.ObjectID = Prefix + GetMyObjectID(dr["ObjectID"].ToString());
-                if (operType == MIOperation.Transfer || operType == MIOperation.UpgradeBuy)
+                if (operType == MIOperation.Transfer || operType == MIOperation.Transfer2)
                 {
                     object res = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = 8", Convert.ToInt32(dr["Acct"]));
                     document.Consignee = Prefix + GetMyObjectID(res.ToString());
@@ -2483,14 +2483,14 @@ namespace OneSDataExchange77
                                  return;
                              break;
                          //Bookkeeping Reference
-                         case MIOperation.Production:
+                         case MIOperation.Production2:
                              if (!DocumentTypesList.Contains(LocaleString("Production")))
                                  return;
                              break;
-                         case MIOperation.ComplexProduction:
+                         case MIOperation.ComplexProduction2:
                              if (!DocumentTypesList.Contains(LocaleString("Production")))
                                  return;
-                             document.DocType = MIOperation.Production;
+                             document.DocType = MIOperation.Production2;
                              break;
                      }
                  }
@@ -2505,7 +2505,7 @@ namespace OneSDataExchange77
              xoBody.WriteLinkEndElement();
              switch (document.DocType)
              {
-                 case MIOperation.Production:
+                 case MIOperation.Production2:
                      xoBody.WriteProperty("Комментарий", "Строка", document.Comments);
                      break;
                  case MIOperation.Purchase:
@@ -2541,7 +2541,7 @@ namespace OneSDataExchange77
                      xoBody.WriteProperty("ТМЦ_41_4", "Число", "1");
                      break;
                  case MIOperation.Transfer:
-                 case MIOperation.UpgradeBuy:
+                 case MIOperation.Transfer2:
                      xoBody.WriteProperty("Комментарий", "Строка", document.Comments);
                      xoBody.WritePropertyRaw("Склад", Guides["Object"], DictObjects[document.PartnerID]);
                      xoBody.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
@@ -2639,7 +2639,7 @@ namespace OneSDataExchange77
                  switch (document.DocType)
                  {
                      //Production
-                     case MIOperation.Production:
+                     case MIOperation.Production2:
                          // Declaration Fork
                          switch (docItem.CustomDeclaration)
                          {
@@ -2706,7 +2706,7 @@ namespace OneSDataExchange77
                          break;
                      //Transfer
                      case MIOperation.Transfer:
-                     case MIOperation.UpgradeBuy:
+                     case MIOperation.Transfer2:
                          xoBody.WriteRecordStartElement();
                          xoBody.WritePropertyRaw("Товар", Guides["Nomenclature"], DictItems[docItem.Code]);
                          xoBody.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -2980,7 +2980,7 @@ namespace OneSDataExchange77
             {
                 ParseDocument(file);
             }
-            ServerActiveState = ServerActiveState.Disabled;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void ParseDocument(string fileName)

@@ -14,6 +14,7 @@ using JalreTia;
 using JalreTia.Managers;
 using JalreTia.Operations;
 using Client = JalreTia.Client;
+using Zip = Ionic.Zip;
 
 namespace OneSDataExchange81
 {
@@ -294,18 +295,18 @@ namespace OneSDataExchange81
                 { MIOperation.Sale, "ДокументСсылка.РеализацияТоваровУслуг" },
                 { MIOperation.StockTaking, "ДокументСсылка.ИнвентаризацияТоваровНаСкладе" },
                 { MIOperation.Transfer, "ДокументСсылка.ПеремещениеТоваров" },
-                { MIOperation.POS, "ДокументСсылка.ОтчетОРозничныхПродажах" },
+                { MIOperation.PointOfSale, "ДокументСсылка.ОтчетОРозничныхПродажах" },
                 { MIOperation.WriteOff, "ДокументСсылка.СписаниеТоваров" },
                 { MIOperation.Refund, "ДокументСсылка.ВозвратТоваровОтПокупателя" },
-                { MIOperation.WasteReturn, "ДокументСсылка.ВозвратТоваровПоставщику" },
+                { MIOperation.RefundToSupplier, "ДокументСсылка.ВозвратТоваровПоставщику" },
                 { MIOperation.Waste, "ДокументСсылка.ВозвратТоваровПоставщику" },
-                { MIOperation.CashIn, "ДокументСсылка.ПриходныйКассовыйОрдер" },
-                { MIOperation.CashOut, "ДокументСсылка.РасходныйКассовыйОрдер" },
-                { MIOperation.Production, "ДокументСсылка.КомплектацияНоменклатуры" },
-                { MIOperation.PaymentOut, "ДокументСсылка.ПлатежноеПоручениеИсходящее" },
-                { MIOperation.PaymentIn, "ДокументСсылка.ПлатежноеПоручениеВходящее" },
-                { MIOperation.OutInvoice, "ДокументСсылка.СчетФактураВыданный" },
-                { MIOperation.InInvoice, "ДокументСсылка.СчетФактураПолученный" }
+                { MIOperation.MoneyIn, "ДокументСсылка.ПриходныйКассовыйОрдер" },
+                { MIOperation.MoneyOut, "ДокументСсылка.РасходныйКассовыйОрдер" },
+                { MIOperation.Production2, "ДокументСсылка.КомплектацияНоменклатуры" },
+                { MIOperation.MoneyOutBank, "ДокументСсылка.ПлатежноеПоручениеИсходящее" },
+                { MIOperation.MoneyInBank, "ДокументСсылка.ПлатежноеПоручениеВходящее" },
+                { MIOperation.ComplexInvoiceSale, "ДокументСсылка.СчетФактураВыданный" },
+                { MIOperation.ComplexInvoicePurchase, "ДокументСсылка.СчетФактураПолученный" }
             };
 
             Guides = new DictionaryW<string, string>
@@ -455,13 +456,13 @@ namespace OneSDataExchange81
         private void InitializeSendTimer()
         {
             SendDataTimer = new Timer();
-            SendDataTimer.Interval = StartTypeSendData == StartTypes.ByInterval ? SendDataInterval * 60000 : 60000;
+            SendDataTimer.Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000;
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData == StartTypes.ImmediatelyOnce)
+            if (StartTypeSendData == StartTypes.WithServerStart)
                 SendDataTimer.Interval = 1000; //1sec
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.StartWork)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else 
                 SendDataTimer.Tag = true;
@@ -473,13 +474,13 @@ namespace OneSDataExchange81
         private void InitializeGetTimer()
         {
             GetDataTimer = new Timer();
-            GetDataTimer.Interval = StartTypeGetData == StartTypes.ByInterval ? GetDataInterval * 60000 : 60000;
+            GetDataTimer.Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000;
             GetDataTimer.Tag = false;
 
-            if (StartTypeGetData == StartTypes.ImmediatelyOnce)
+            if (StartTypeGetData == StartTypes.WithServerStart)
                 GetDataTimer.Interval = 1000; //1sec
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.StartWork)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else 
                 GetDataTimer.Tag = true;
@@ -497,20 +498,20 @@ namespace OneSDataExchange81
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.ImmediatelyOnce:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.ByInterval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.ByTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.ByPeriod:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -537,20 +538,20 @@ namespace OneSDataExchange81
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.ImmediatelyOnce:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.ByInterval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.ByTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.ByPeriod:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -780,7 +781,7 @@ namespace OneSDataExchange81
             int cnt = 0;
             while (cnt < 1000)
             {
-                ServerActiveState = ServerActiveState.TryingConnect;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshCp.Connected) return true;
                 System.Threading.Thread.Sleep(10);
@@ -831,7 +832,7 @@ namespace OneSDataExchange81
 
         private void SendDataToERP()
         {
-            ServerActiveState = ServerActiveState.TryingSendData;
+            ServerActiveState = ServerActiveState.DataExchange;
             DictContracts = new DictionaryW<string, string>();
 
 
@@ -874,7 +875,7 @@ namespace OneSDataExchange81
             __xmlWriter.WriteEndElement();
             __xmlWriter.Flush();
             __xmlWriter.Close();
-            ServerActiveState = ServerActiveState.NotWorking;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void SelectMoneyFlowStates()
@@ -1721,7 +1722,7 @@ namespace OneSDataExchange81
             string sql = "";
 
             
-            if (!CDR)
+            if (CDR)
             {
                 sql = 
 
@@ -1779,7 +1780,7 @@ namespace OneSDataExchange81
                 }
             }
 
-            if (!CDR)
+            if (CDR)
             {
                 sql = "SELECT ID, [Date], OperType, Sign, PartnerID, Qtty AS [Sum], UserID, UserRealtime, ObjectID, [Type], TransactionNumber, EndDate from payments WHERE [Mode] = 1 AND Qtty <> 0 AND ((OperType IN (1,4,7,3,11)) OR "
                     + " (OperType = 2 AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts)) OR " +
@@ -1850,8 +1851,8 @@ namespace OneSDataExchange81
 
             switch (paymentType)
             {
-                case 1: return Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.CashIn : MIOperation.CashOut;
-                default: return Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.PaymentIn : MIOperation.PaymentOut;
+                case 1: return Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut;
+                default: return Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyInBank : MIOperation.MoneyOutBank;
             }
         }
 
@@ -1895,7 +1896,7 @@ namespace OneSDataExchange81
                 Document document = new Document();
                 document.Items = new List<DocumentItem>();
                 int sign = Convert.ToInt32(dataRow["Sign"]);
-                MIOperation kind = sign == 1 ? MIOperation.CashIn : MIOperation.CashOut;
+                MIOperation kind = sign == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut;
                 int docNumber = Convert.ToInt32(dataRow["ID"]);
                 document.Number = Prefix + ((int)kind).ToString("00") + docNumber.ToString("000000");
                 document.Firm = Prefix + RegistrationFirm(dataRow);
@@ -1995,7 +1996,7 @@ namespace OneSDataExchange81
                 document.Rate = "1";
                 document.DocType = operType;
                 document.Currency = Prefix + "1";
-                if (operType == MIOperation.Transfer || operType == MIOperation.TransferIn)
+                if (operType == MIOperation.Transfer || operType == MIOperation.Transfer2)
                 {
                     string object1 = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = 8", Convert.ToInt32(dataRow["Acct"])).ToString();
                     document.Consignee = Prefix + GetMyObjectID(object1);
@@ -2087,7 +2088,7 @@ namespace OneSDataExchange81
                 document.PartnerID = Prefix + GetMyPartnerID(warehouseProOperation.baseOperation.PartnerID.ToString());
                 document.PriceType = "1";
                 document.Rate = "1";
-                document.DocType = MIOperation.POS;
+                document.DocType = MIOperation.PointOfSale;
                 document.Currency = Prefix + "1";
 
                 document.Contract = GetContract(document.PartnerID, document.Firm, operType, document.Currency);
@@ -2217,7 +2218,7 @@ namespace OneSDataExchange81
             {
                 var documents = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct,InvoiceNumber,OperType,InvoiceDate,DocumentType,ExternalInvoiceDate,ExternalInvoiceNumber,PaymentType,Recipient,EGN,Provider,TaxDate,Reason,Description,Place FROM documents a WHERE InvoiceNumber = ?", dataRow[("InvoiceNumber")]).Tables[0].Rows[0];
 
-                MIOperation invoiceKind = MIOperation.OutInvoice;
+                MIOperation invoiceKind = MIOperation.ComplexInvoiceSale;
                 long invoiceNumber = Convert.ToInt64(dataRow[("InvoiceNumber")]);
                 string invNumFull = dataRow[("InvoiceNumber")].ToString();
                 Document document = new Document();
@@ -2256,7 +2257,7 @@ namespace OneSDataExchange81
             {
                 var documents = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct,InvoiceNumber,OperType,InvoiceDate,DocumentType,ExternalInvoiceDate,ExternalInvoiceNumber,PaymentType,Recipient,EGN,Provider,TaxDate,Reason,Description,Place FROM documents WHERE InvoiceNumber = ?", dataRow[("InvoiceNumber")]).Tables[0].Rows[0];
 
-                MIOperation invoiceKind = MIOperation.InInvoice;
+                MIOperation invoiceKind = MIOperation.ComplexInvoicePurchase;
                 long invoiceNumber = Convert.ToInt64(dataRow[("InvoiceNumber")]);
                 string invNumFull = dataRow[("InvoiceNumber")].ToString();
                 Document document = new Document();
@@ -2302,27 +2303,27 @@ namespace OneSDataExchange81
                     case MIOperation.StockTaking:   if (!DocumentTypesList.Contains(LocaleString("StockTaking")))   return; break;
                     case MIOperation.Transfer:      if (!DocumentTypesList.Contains(LocaleString("Transfer")))      return; break;
                     case MIOperation.Waste:         if (!DocumentTypesList.Contains(LocaleString("Waste")))         return; break;
-                    case MIOperation.POS:           if (!DocumentTypesList.Contains(LocaleString("POS")))           return; break;
+                    case MIOperation.PointOfSale:           if (!DocumentTypesList.Contains(LocaleString("POS")))           return; break;
                     case MIOperation.WriteOff:      if (!DocumentTypesList.Contains(LocaleString("WriteOff")))      return; break;
-                    case MIOperation.Production:    if (!DocumentTypesList.Contains(LocaleString("Production")))    return; break;
-                    case MIOperation.ProductionIn:  if (!DocumentTypesList.Contains(LocaleString("Production")))    return;
-                                                    document.DocType = MIOperation.Production;                      break;
+                    case MIOperation.Production2:    if (!DocumentTypesList.Contains(LocaleString("Production")))    return; break;
+                    case MIOperation.ComplexProduction2:  if (!DocumentTypesList.Contains(LocaleString("Production")))    return;
+                                                    document.DocType = MIOperation.Production2;                      break;
 
                    
-                    case MIOperation.InInvoice:     if (!DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))      return; break;
-                    case MIOperation.OutInvoice:    if (!DocumentTypesList.Contains(LocaleString("IssuedInvoices")))      return; break;
+                    case MIOperation.ComplexInvoicePurchase:     if (!DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))      return; break;
+                    case MIOperation.ComplexInvoiceSale:    if (!DocumentTypesList.Contains(LocaleString("IssuedInvoices")))      return; break;
                     case MIOperation.Refund      :  if (!DocumentTypesList.Contains(LocaleString("Refund")))      return; break;
-                    case MIOperation.CashIn      :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
-                    case MIOperation.CashOut     :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
-                    case MIOperation.PaymentIn   :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
-                    case MIOperation.PaymentOut  :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
+                    case MIOperation.MoneyIn      :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
+                    case MIOperation.MoneyOut     :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
+                    case MIOperation.MoneyInBank   :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
+                    case MIOperation.MoneyOutBank  :  if (!DocumentTypesList.Contains(LocaleString("CashRegister")))      return; break;
 
                        
                 }
             }
 
             
-            if (document.DocType == MIOperation.ProductionIn) document.DocType = MIOperation.Production; // За производство.
+            if (document.DocType == MIOperation.ComplexProduction2) document.DocType = MIOperation.Production2; // За производство.
 
 
 
@@ -2394,7 +2395,7 @@ namespace OneSDataExchange81
                     #endregion StockTaking
                     #region Transfer
                     case MIOperation.Transfer:
-                    case MIOperation.TransferIn:
+                    case MIOperation.Transfer2:
 
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
@@ -2455,7 +2456,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion Waste
                     #region POS
-                    case MIOperation.POS:
+                    case MIOperation.PointOfSale:
 
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
@@ -2484,7 +2485,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion WriteOff
                     #region Production
-                    case MIOperation.Production:
+                    case MIOperation.Production2:
                         xmlObj.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийКомплектацияНоменклатуры", "Комплектация");
                         xmlObj.WriteProperty("НДСвСтоимостиТоваров", "ПеречислениеСсылка.ДействиеНДСВСтоимостиТоваров", "НеИзменять");
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
@@ -2497,7 +2498,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion Production
                     #region InInvoice
-                    case MIOperation.InInvoice:
+                    case MIOperation.ComplexInvoicePurchase:
                         xmlObj.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[document.BaseDocument]);
                         xmlObj.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
                         xmlObj.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
@@ -2510,7 +2511,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion InInvoice
                     #region OutInvoice
-                    case MIOperation.OutInvoice:
+                    case MIOperation.ComplexInvoiceSale:
                         xmlObj.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[document.BaseDocument]);
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WriteProperty("ПометкаУдаления", "Булево", "");
@@ -2525,7 +2526,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion OutInvoice
                     #region CashIn
-                    case MIOperation.CashIn:
+                    case MIOperation.MoneyIn:
                         xmlObj.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WriteProperty("Основание", "Строка", document.Comments);
@@ -2556,7 +2557,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion CashIn
                     #region CashOut
-                    case MIOperation.CashOut:
+                    case MIOperation.MoneyOut:
                         xmlObj.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         xmlObj.WriteProperty("Выдать", "Строка", "");
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
@@ -2587,7 +2588,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion  CashOut
                     #region PaymentIn
-                    case MIOperation.PaymentIn:
+                    case MIOperation.MoneyInBank:
                         xmlObj.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -2611,7 +2612,7 @@ namespace OneSDataExchange81
                         break;
                     #endregion PaymentIn
                     #region PaymentOut
-                    case MIOperation.PaymentOut:
+                    case MIOperation.MoneyOutBank:
                         xmlObj.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         xmlObj.WriteProperty("Комментарий", "Строка", document.Comments);
                         xmlObj.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -2639,11 +2640,11 @@ namespace OneSDataExchange81
 
                 switch (document.DocType)
                 {
-                    case MIOperation.InInvoice:
+                    case MIOperation.ComplexInvoicePurchase:
                         xmlObj.WriteTablePartStartElement("ДокументыОснования"); break;
-                    case MIOperation.OutInvoice:
+                    case MIOperation.ComplexInvoiceSale:
                         xmlObj.WriteTablePartStartElement("ДокументыОснования"); break;
-                    case MIOperation.Production:
+                    case MIOperation.Production2:
                         xmlObj.WriteTablePartStartElement("Комплектующие"); break;
                     default:
                         xmlObj.WriteTablePartStartElement(); break;
@@ -2671,17 +2672,17 @@ namespace OneSDataExchange81
                     switch (document.DocType)
                     {
                         #region Documents Body
-                        case MIOperation.InInvoice:
+                        case MIOperation.ComplexInvoicePurchase:
                             xmlObj.WriteRecordStartElement();
                             xmlObj.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[row.Code]);
                             xmlObj.WriteRecordEndElement();
                             break;                        
-                        case MIOperation.OutInvoice:
+                        case MIOperation.ComplexInvoiceSale:
                             xmlObj.WriteRecordStartElement();
-                            xmlObj.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[row.Code]);
+                            xmlObj.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[row.Code]);
                             xmlObj.WriteRecordEndElement();
                             break;
-                        case MIOperation.Production:
+                        case MIOperation.Production2:
                             xmlObj.WriteRecordStartElement();
                             xmlObj.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[row.Code]);
                             xmlObj.WriteProperty("Количество", "Число", row.Qtty);
@@ -2747,7 +2748,7 @@ namespace OneSDataExchange81
                         #endregion StockTaking Body
                         #region Transfer Body
                         case MIOperation.Transfer:
-                        case MIOperation.TransferIn:
+                        case MIOperation.Transfer2:
                             xmlObj.WriteRecordStartElement();
                             xmlObj.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[row.Code]);
                             xmlObj.WriteProperty("Количество", "Число", row.Qtty);
@@ -2799,7 +2800,7 @@ namespace OneSDataExchange81
                             break;
                         #endregion Waste Body
                         #region POS Body
-                        case MIOperation.POS:
+                        case MIOperation.PointOfSale:
                             xmlObj.WriteRecordStartElement();
                             xmlObj.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[row.Code]);
                             xmlObj.WriteProperty("СуммаНДС", "Число", row.VATOut);
@@ -2830,10 +2831,10 @@ namespace OneSDataExchange81
                             break;
                         #endregion WriteOff Body
                         #region Payments Body
-                        case MIOperation.CashIn:
-                        case MIOperation.CashOut:
-                        case MIOperation.PaymentIn:
-                        case MIOperation.PaymentOut:
+                        case MIOperation.MoneyIn:
+                        case MIOperation.MoneyOut:
+                        case MIOperation.MoneyInBank:
+                        case MIOperation.MoneyOutBank:
                             break;
                         #endregion Payments Body
                     }
@@ -2844,9 +2845,9 @@ namespace OneSDataExchange81
                 xmlObj.WriteObjectEndElement();
 
                 //Добавено отделно да се възстанови целия документ!!!
-                if (document.DocType == MIOperation.POS)
+                if (document.DocType == MIOperation.PointOfSale)
                 {
-                    xmlObj.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.CashIn], ExchangeRules[OperationLink[MIOperation.CashIn]]);
+                    xmlObj.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[MIOperation.MoneyIn], ExchangeRules[OperationLink[MIOperation.MoneyIn]]);
 
                     xmlObj.WriteLinkStartElement(LinkNumber.ToString());
                     xmlObj.WriteProperty("Дата", "Дата", document.Date);
@@ -2941,16 +2942,16 @@ namespace OneSDataExchange81
                     operTypeName = "СПоставщиком"; break;
                 case MIOperation.Sale:
                     operTypeName = "СПокупателем"; break;
-                case MIOperation.CashIn:
+                case MIOperation.MoneyIn:
                     operType = MIOperation.Sale;
                     operTypeName = "СПокупателем"; break;
-                case MIOperation.CashOut:
+                case MIOperation.MoneyOut:
                     operType = MIOperation.Purchase;
                     operTypeName = "СПоставщиком"; break;
-                case MIOperation.InInvoice:
+                case MIOperation.ComplexInvoicePurchase:
                     operType = MIOperation.Purchase;
                     operTypeName = "СПоставщиком"; break;
-                case MIOperation.OutInvoice:
+                case MIOperation.ComplexInvoiceSale:
                     operType = MIOperation.Sale;
                     operTypeName = "СПокупателем"; break;
             }
@@ -3020,7 +3021,7 @@ namespace OneSDataExchange81
             {
                 ParseDocument(FileName);
             }
-            ServerActiveState = ServerActiveState.NotWorking;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void ParseDocument(string fileName)

@@ -14,6 +14,7 @@ using JalreTia.Managers;
 using JalreTia.Operations;
 using SharpSsh;
 using String = System.String;
+using Zip = Ionic.Zip;
 
 namespace OneSDataExchange82
 {
@@ -83,7 +84,7 @@ namespace OneSDataExchange82
             MultiDevice = false;
             _UseInternalID = true;
             _AlternativeUnload = true;
-            SupportedInterfaces = new List<Interfaces> { Interfaces.TCP };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.Network };
             //выставляем кодировку по умолчанию
             defaultEncoding = Encoding.GetEncoding("utf-8");
             //получаем версию сервера пакета обмена с 1С
@@ -158,13 +159,12 @@ namespace OneSDataExchange82
                 {MIOperation.WriteOff, "ДокументСсылка.СписаниеТоваров"},
                 {MIOperation.Refund, "ДокументСсылка.ВозвратТоваровОтПокупателя"},
                 {MIOperation.Waste, "ДокументСсылка.ВозвратТоваровПоставщику"},
-                {MIOperation.Debit, "ДокументСсылка.ВозвратТоваровПоставщику"},
                 {MIOperation.MoneyIn, "ДокументСсылка.ПриходныйКассовыйОрдер"},
                 {MIOperation.MoneyOut, "ДокументСсылка.РасходныйКассовыйОрдер"},
-                {MIOperation.Production, "ДокументСсылка.КомплектацияНоменклатуры"},
-                {MIOperation.OutcomingPaymentOrder, "ДокументСсылка.ПлатежноеПоручение"},
-                {MIOperation.IncomingPaymentOrder, "ДокументСсылка.ПлатежноеТребование"},
-                {MIOperation.IssuedInvoice, "ДокументСсылка.СчетФактураВыданный"},
+                {MIOperation.Production2, "ДокументСсылка.КомплектацияНоменклатуры"},
+                {MIOperation.MoneyOutBank, "ДокументСсылка.ПлатежноеПоручение"},
+                {MIOperation.MoneyInBank, "ДокументСсылка.ПлатежноеТребование"},
+                {MIOperation.ComplexInvoiceSale, "ДокументСсылка.СчетФактураВыданный"},
                 {MIOperation.ReceivedInvoice, "ДокументСсылка.СчетФактураПолученный"},
             };
             Guides = new DictionaryW<string, string>()
@@ -239,7 +239,7 @@ namespace OneSDataExchange82
                                 case "OperationLink":
                                     foreach (XmlNode innerNode in node.ChildNodes)
                                     {
-                                        var opType = MIOperation.None;
+                                        var opType = MIOperation.NoOperation;
                                         switch (innerNode.Name)
                                         {
                                             case "MIOperation.Purchase":
@@ -258,7 +258,7 @@ namespace OneSDataExchange82
                                                 opType = MIOperation.Refund;
                                                 break;
                                             case "MIOperation.Waste":
-                                                opType = MIOperation.Debit;
+                                                opType = MIOperation.Waste;
                                                 break;
                                             case "MIOperation.PointOfSale":
                                                 opType = MIOperation.PointOfSale;
@@ -489,20 +489,20 @@ namespace OneSDataExchange82
 
         private void InitializeSendTimer()
         {
-            SendDataTimer = new Timer { Interval = StartTypeSendData == StartTypes.Interval ? SendDataInterval * 60000 : 60000, Tag = false };
-            if (this.StartTypeSendData == StartTypes.Start) SendDataTimer.Interval = 1000;
+            SendDataTimer = new Timer { Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000, Tag = false };
+            if (this.StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (this.StartTypeSendData != StartTypes.Disabled)
+            if (this.StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
         private void InitializeGetTimer()
         {
-            GetDataTimer = new Timer { Interval = StartTypeGetData == StartTypes.Interval ? GetDataInterval * 60000 : 60000, Tag = false };
-            if (this.StartTypeGetData == StartTypes.Start) GetDataTimer.Interval = 1000;
+            GetDataTimer = new Timer { Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000, Tag = false };
+            if (this.StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (this.StartTypeGetData != StartTypes.Disabled)
+            if (this.StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
@@ -518,24 +518,24 @@ namespace OneSDataExchange82
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Start:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
 
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
 
-                    case StartTypes.Time:
+                    case StartTypes.EveryDayAtExactTime:
 
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
 
-                    case StartTypes.Date:
+                    case StartTypes.ExactDateTime:
 
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -565,24 +565,24 @@ namespace OneSDataExchange82
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.Start:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
 
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
 
-                    case StartTypes.Time:
+                    case StartTypes.EveryDayAtExactTime:
 
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
 
-                    case StartTypes.Date:
+                    case StartTypes.ExactDateTime:
 
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -751,7 +751,7 @@ namespace OneSDataExchange82
 
             for (int i = 0; i < 1000; i++)
             {
-                ServerActiveState = ServerActiveState.Error;
+                ServerActiveState = ServerActiveState.FTPConnecting;
                 Application.DoEvents();
                 if (sshCp.Connected) return true;
                 System.Threading.Thread.Sleep(10);
@@ -799,7 +799,7 @@ namespace OneSDataExchange82
         private void SendDataToERP()
         {
             JalreTia.GlobalData.WHProInit(true);
-            ServerActiveState = ServerActiveState.Reading;
+            ServerActiveState = ServerActiveState.DataExchange;
             DictContracts = new DictionaryW<string, string>();
             var settings = new XmlWriterSettings();
             settings.Encoding = defaultEncoding;
@@ -839,7 +839,7 @@ namespace OneSDataExchange82
             __xmlWriter.WriteEndElement();
             __xmlWriter.Flush();
             __xmlWriter.Close();
-            ServerActiveState = ServerActiveState.NoErrors;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
 
@@ -1415,7 +1415,7 @@ namespace OneSDataExchange82
             if (CDR)
             {
                 str = "SELECT DISTINCT Acct, OperType, UserID, [Date], PartnerID FROM operations WHERE (operations.OperType IN (" + (int)MIOperation.Purchase
-                    + ", " + (int)MIOperation.StockTaking + ", " + (int)MIOperation.Transfer + ", " + (int)MIOperation.Debit + ", " + (int)MIOperation.WriteOff
+                    + ", " + (int)MIOperation.StockTaking + ", " + (int)MIOperation.Transfer + ", " + (int)MIOperation.Waste + ", " + (int)MIOperation.WriteOff
                     + ") AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd 00:00:00") + "' AND '" + EndDate.ToString("yyyy-MM-dd 23:59:00")
                     + "'  AND PartnerID > 0 AND ObjectID > 0) OR (operations.OperType = " + (int)MIOperation.Sale
                     + " AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts)"
@@ -1427,7 +1427,7 @@ namespace OneSDataExchange82
 
             }
             else str = "SELECT DISTINCT Acct, OperType, UserID, [Date], PartnerID FROM operations WHERE (operations.OperType IN (" +
-                        (int)MIOperation.Purchase + ", " + (int)MIOperation.Sale + ", " + (int)MIOperation.StockTaking + ", " + (int)MIOperation.Transfer + ", " + (int)MIOperation.Debit + ", "
+                        (int)MIOperation.Purchase + ", " + (int)MIOperation.Sale + ", " + (int)MIOperation.StockTaking + ", " + (int)MIOperation.Transfer + ", " + (int)MIOperation.Waste + ", "
                         + (int)MIOperation.WriteOff + ", " + (int)MIOperation.Refund + ") AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd 00:00:00")
                         + "' AND '" + EndDate.ToString("yyyy-MM-dd 23:59:00") + "') AND PartnerID > 0 AND ObjectID > 0";
             ds = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset(str, "operations");
@@ -1473,7 +1473,7 @@ namespace OneSDataExchange82
             if (CDR)
                 str = "SELECT ID, [Date], OperType, Sign, PartnerID, Qtty AS [Sum], UserID, UserRealtime, ObjectID, " +
                         "[Type], TransactionNumber, EndDate from payments WHERE [Mode] = 1 AND Qtty <> 0 " +
-                        "AND ((OperType IN (" + (int)MIOperation.Purchase + "," + (int)MIOperation.StockTaking + "," + (int)MIOperation.Transfer + "," + (int)MIOperation.Debit + "," + (int)MIOperation.WriteOff + ")) OR " +
+                        "AND ((OperType IN (" + (int)MIOperation.Purchase + "," + (int)MIOperation.StockTaking + "," + (int)MIOperation.Transfer + "," + (int)MIOperation.Waste + "," + (int)MIOperation.WriteOff + ")) OR " +
                        " (OperType = " + (int)MIOperation.Sale + " AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts)) OR " +
                        " (OperType = " + (int)MIOperation.Refund + " AND Acct NOT IN (SELECT DISTINCT Acct FROM ecrreceipts))) " +
                        "AND [Date] BETWEEN '" + StartDate.ToString("yyyy-MM-dd 00:00:00") + "' AND '" + EndDate.ToString("yyyy-MM-dd 23:59:00") + "'";
@@ -1492,18 +1492,18 @@ namespace OneSDataExchange82
             if (DocumentTypesList.Contains(LocaleString("Production")))
             {
                 str = "SELECT DISTINCT Acct, OperType,UserRealtime, [Date], GoodID, Qtty, ObjectID, Note, UserID  "
-                    + "FROM operations WHERE (operations.OperType IN (" + (int)MIOperation.Production
+                    + "FROM operations WHERE (operations.OperType IN (" + (int)MIOperation.Production2
                     + ") AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd 00:00:00") + "' AND '" + EndDate.ToString("yyyy-MM-dd 23:59:00") + "')";
                 ds = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset(str, "operations");
                 DataProcessingProduction(ds);
                 str = "SELECT DISTINCT Acct, OperType,UserRealtime, [Date], GoodID, Qtty, ObjectID, Note, UserID, [ID]  "
-                    + "FROM operations WHERE (operations.OperType IN (" + (int)MIOperation.ComplexPart
+                    + "FROM operations WHERE (operations.OperType IN (" + (int)MIOperation.ComplexProduction2
                     + ") AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd 00:00:00") + "' AND '" + EndDate.ToString("yyyy-MM-dd 23:59:00") + "')";
                 ds = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset(str, "operations");
                 DataProcessingComplexProduction(ds);
             }
 
-            if (DocumentTypesList.Contains(LocaleString("IssuedInvoices")))
+            if (DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))
             {
                 str = "SELECT DISTINCT a.InvoiceNumber,(SELECT TOP 1 UserID FROM operations b WHERE b.Acct = a.Acct AND b.OperType = a.OperType) AS UserID"
                     + " FROM documents a WHERE a.OperType = " + (int)MIOperation.Purchase + " AND a.InvoiceDate BETWEEN ? AND ?";
@@ -1511,7 +1511,7 @@ namespace OneSDataExchange82
                 DataProcessingReceivedInvoices(ds);
             }
 
-            if (DocumentTypesList.Contains(LocaleString("ReceivedInvoices")))
+            if (DocumentTypesList.Contains(LocaleString("IssuedInvoices")))
             {
                 str = "SELECT DISTINCT a.InvoiceNumber,(SELECT TOP 1 UserID FROM operations b WHERE b.Acct = a.Acct AND b.OperType = a.OperType) AS UserID"
                     + " FROM documents a WHERE a.OperType = " + (int)MIOperation.Sale + " AND a.InvoiceDate BETWEEN ? AND ?";
@@ -1554,7 +1554,7 @@ namespace OneSDataExchange82
                     docType = (Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut);
                     break;
                 default:
-                    docType = (Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.IncomingPaymentOrder : MIOperation.OutcomingPaymentOrder);
+                    docType = (Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyInBank : MIOperation.MoneyOutBank);
                     break;
             }
             return docType;
@@ -1704,9 +1704,9 @@ namespace OneSDataExchange82
                 doc.Rate = "1";
                 doc.DocType = operType;
                 doc.Currency = this.Prefix + "1";
-                if (operType == MIOperation.Transfer || operType == MIOperation.TransferIn)
+                if (operType == MIOperation.Transfer || operType == MIOperation.Transfer2)
                 {
-                    object objectTo = JalreTia.GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = " + (int)MIOperation.TransferIn, Convert.ToInt32(dataRow["Acct"]));
+                    object objectTo = JalreTia.GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ObjectID FROM Operations WHERE Acct = ? AND OperType = " + (int)MIOperation.Transfer2, Convert.ToInt32(dataRow["Acct"]));
                     doc.Consignee = this.Prefix + this.GetMyObjectID(objectTo.ToString());
                     doc.PartnerID = this.Prefix + this.GetMyObjectID(objectTo.ToString());
                 }
@@ -1737,6 +1737,7 @@ namespace OneSDataExchange82
                     Sum += Convert.ToDouble(item.Sum);
                     SumIn += Convert.ToDouble(item.SumIn);
                     SumOut += Convert.ToDouble(item.SumOut);
+                    ModifierExpressionItem(operType, acct, Convert.ToInt32(row["GoodID"]), item.Code);
                 }
                 doc.Sum = Math.Round(Sum, 4).ToString("0.0000");
                 doc.SumIn = Math.Round(SumIn, 4).ToString("0.0000");
@@ -1929,7 +1930,7 @@ namespace OneSDataExchange82
             {
                 dataRow = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct,InvoiceNumber,OperType,InvoiceDate,DocumentType,ExternalInvoiceDate,ExternalInvoiceNumber,PaymentType,Recipient,EGN,Provider,TaxDate,Reason,Description,Place FROM documents a WHERE InvoiceNumber = ?",
                     row["InvoiceNumber"]).Tables[0].Rows[0];
-                docType = MIOperation.IssuedInvoice;
+                docType = MIOperation.ComplexInvoiceSale;
                 invoiceNumber = Convert.ToInt64(row["InvoiceNumber"]);
                 number = row["InvoiceNumber"].ToString();
                 doc = new Document();
@@ -2020,7 +2021,7 @@ namespace OneSDataExchange82
                     case MIOperation.Transfer:
                         if (!DocumentTypesList.Contains(LocaleString("Transfer"))) return;
                         break;
-                    case MIOperation.Debit:
+                    case MIOperation.Waste:
                         if (!DocumentTypesList.Contains(LocaleString("Waste"))) return;
                         break;
                     case MIOperation.Refund:
@@ -2038,20 +2039,20 @@ namespace OneSDataExchange82
                     case MIOperation.MoneyOut:
                         if (!DocumentTypesList.Contains(LocaleString("CashRegister"))) return;
                         break;
-                    case MIOperation.Production:
+                    case MIOperation.Production2:
                         if (!DocumentTypesList.Contains(LocaleString("Production"))) return;
                         break;
-                    case MIOperation.ComplexPart:
+                    case MIOperation.ComplexProduction2:
                         if (!DocumentTypesList.Contains(LocaleString("Production"))) return;
-                        document.DocType = MIOperation.Production;
+                        document.DocType = MIOperation.Production2;
                         break;
-                    case MIOperation.OutcomingPaymentOrder:
+                    case MIOperation.MoneyOutBank:
                         if (!DocumentTypesList.Contains(LocaleString("CashRegister"))) return;
                         break;
-                    case MIOperation.IncomingPaymentOrder:
+                    case MIOperation.MoneyInBank:
                         if (!DocumentTypesList.Contains(LocaleString("CashRegister"))) return;
                         break;
-                    case MIOperation.IssuedInvoice:
+                    case MIOperation.ComplexInvoiceSale:
                         if (!DocumentTypesList.Contains(LocaleString("IssuedInvoices"))) return;
                         break;
                     case MIOperation.ReceivedInvoice:
@@ -2060,7 +2061,7 @@ namespace OneSDataExchange82
 
                 }
             }
-            if (document.DocType == MIOperation.ComplexPart) document.DocType = MIOperation.Production;
+            if (document.DocType == MIOperation.ComplexProduction2) document.DocType = MIOperation.Production2;
             XMLObject object1C = new XMLObject(__xmlWriter);
 
             try
@@ -2124,7 +2125,7 @@ namespace OneSDataExchange82
                         object1C.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
                         break;
 
-                    case MIOperation.IssuedInvoice:
+                    case MIOperation.ComplexInvoiceSale:
                         object1C.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[document.BaseDocument]);
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
                         object1C.WriteProperty("ПометкаУдаления", "Булево", "");
@@ -2165,7 +2166,7 @@ namespace OneSDataExchange82
                         object1C.WriteTablePartEndElement();
                         break;
 
-                    case MIOperation.IncomingPaymentOrder:
+                    case MIOperation.MoneyInBank:
                         object1C.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
                         object1C.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -2204,7 +2205,7 @@ namespace OneSDataExchange82
                         object1C.WriteTablePartEndElement();
                         break;
 
-                    case MIOperation.Debit:
+                    case MIOperation.Waste:
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
                         object1C.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         object1C.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийВозвратТоваровПоставщику", "ПокупкаКомиссия");
@@ -2246,7 +2247,7 @@ namespace OneSDataExchange82
                         break;
 
                     case MIOperation.Transfer:
-                    case MIOperation.TransferIn:
+                    case MIOperation.Transfer2:
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
                         object1C.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         object1C.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийПеремещениеТоваров", "ТоварыПродукция");
@@ -2298,7 +2299,7 @@ namespace OneSDataExchange82
                         object1C.WritePropertyRaw("Склад", Guides["Object"], DictObjects[document.ObjectID]);
                         break;
 
-                    case MIOperation.Production:
+                    case MIOperation.Production2:
                         object1C.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийКомплектацияНоменклатуры", "Комплектация");
                         object1C.WriteProperty("НДСвСтоимостиТоваров", "ПеречислениеСсылка.ДействиеНДСВСтоимостиТоваров", "НеИзменять");
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
@@ -2309,7 +2310,7 @@ namespace OneSDataExchange82
                         object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                         break;
 
-                    case MIOperation.OutcomingPaymentOrder:
+                    case MIOperation.MoneyOutBank:
                         object1C.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
                         object1C.WriteProperty("Комментарий", "Строка", document.Comments);
                         object1C.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
@@ -2338,7 +2339,7 @@ namespace OneSDataExchange82
                 {
                     switch (document.DocType)
                     {
-                        case MIOperation.IssuedInvoice:
+                        case MIOperation.ComplexInvoiceSale:
                             object1C.WriteTablePartStartElement("ДокументыОснования");
                             break;
 
@@ -2346,7 +2347,7 @@ namespace OneSDataExchange82
                             object1C.WriteTablePartStartElement("ДокументыОснования");
                             break;
 
-                        case MIOperation.Production:
+                        case MIOperation.Production2:
                             object1C.WriteTablePartStartElement("Комплектующие");
                             break;
 
@@ -2362,9 +2363,9 @@ namespace OneSDataExchange82
                 {
                     switch (document.DocType)
                     {
-                        case MIOperation.IssuedInvoice:
+                        case MIOperation.ComplexInvoiceSale:
                             object1C.WriteRecordStartElement();
-                            object1C.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[docItem.Code]);
+                            object1C.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[docItem.Code]);
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2374,7 +2375,7 @@ namespace OneSDataExchange82
                             object1C.WriteRecordEndElement();
                             break;
 
-                        case MIOperation.Production:
+                        case MIOperation.Production2:
                             object1C.WriteRecordStartElement();
                             object1C.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             object1C.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -2420,7 +2421,7 @@ namespace OneSDataExchange82
                             break;
 
                         case MIOperation.Transfer:
-                        case MIOperation.TransferIn:
+                        case MIOperation.Transfer2:
                             object1C.WriteRecordStartElement();
                             object1C.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             object1C.WriteProperty("Количество", "Число", docItem.Qtty);
@@ -2430,7 +2431,7 @@ namespace OneSDataExchange82
                             object1C.WriteRecordEndElement();
                             break;
 
-                        case MIOperation.Debit:
+                        case MIOperation.Waste:
                             object1C.WriteRecordStartElement();
                             object1C.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             object1C.WriteProperty("СуммаНДС", "Число", docItem.VATIn);
@@ -2598,7 +2599,7 @@ namespace OneSDataExchange82
             int intColdKey = 0;
             switch (operType)
             {
-                case MIOperation.None:
+                case MIOperation.NoOperation:
                     break;
                 case MIOperation.Purchase:
                     contrType = "СПоставщиком";
@@ -2618,7 +2619,7 @@ namespace OneSDataExchange82
                     operType = MIOperation.Purchase;
                     contrType = "СПоставщиком";
                     break;
-                case MIOperation.IssuedInvoice:
+                case MIOperation.ComplexInvoiceSale:
                     operType = MIOperation.Sale;
                     contrType = "СПокупателем";
                     break;
@@ -2669,7 +2670,7 @@ namespace OneSDataExchange82
                 if (o == null) continue;
                 DocumentObjectValue temp = new DocumentObjectValue();
                 temp.Modifier = item;
-                temp.ID = ((int)operType).ToString("00") + acct.ToString("000000");
+                temp.ID = Prefix + ((int)operType).ToString("00") + acct.ToString("000000");
                 double d;
                 temp.Value = Double.TryParse(o.ToString(), out d) ? d.ToString((int)d == d ? "0" : "0.00") : o.ToString();
                 _modifiersValues.Remove(temp);
@@ -2687,7 +2688,7 @@ namespace OneSDataExchange82
                 if (o == null) continue;
                 DocumentObjectValue temp = new DocumentObjectValue();
                 temp.Modifier = item;
-                temp.ID = ((int)operType).ToString("00") + acct.ToString("000000") + goodCode;
+                temp.ID = Prefix + ((int)operType).ToString("00") + acct.ToString("000000") + goodCode;
                 double d;
                 temp.Value = Double.TryParse(o.ToString(), out d) ? d.ToString((int)d == d ? "0" : "0.00") : o.ToString();
                 _modifiersValues.Remove(temp);
@@ -2700,7 +2701,7 @@ namespace OneSDataExchange82
             String[] files = Directory.GetFiles(GlobalExchangeFolder, "*.xml");
             foreach (String file in files)
                 ParseDocument(file);
-            ServerActiveState = ServerActiveState.NoErrors;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void ParseDocument(string fileName)
