@@ -234,19 +234,19 @@ namespace ImportExportEDIDisco
                 case MIOperation.Request:
                     FillOrder();
                     break;
-                case MIOperation.SaleInvoice:
+                case MIOperation.Sale:
                     FillInvoice();
                     break;
-                case MIOperation.SaleAdvice:
+                case MIOperation.DespatchAdvice:
                     FillDespatchAdvice();
                     break;
-                case MIOperation.EntryInvoice:
+                case MIOperation.ReceivingAdvice:
                     FillReceivingAdvice();
                     break;
-                case MIOperation.ServerStock:
+                case MIOperation.StockTaking:
                     FillStock();
                     break;
-                case MIOperation.ReturnInvoice:
+                case MIOperation.CreditNote:
                     break;
                 default:
                     break;
@@ -411,10 +411,10 @@ namespace ImportExportEDIDisco
         {
             switch (mainOperationType)
             {
-                case MIOperation.ServerStock:
+                case MIOperation.StockTaking:
                     objectType = "SendStock";
                     break;
-                case MIOperation.SaleInvoice:
+                case MIOperation.Sale:
                     objectType = "SendSales";
                     break;
                 default:

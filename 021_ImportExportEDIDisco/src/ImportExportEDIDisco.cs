@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using System.IO;
 using System.Reflection;
 using System.Threading;
-using Zip;
+using Ionic.Zip;
 using JalreTia;
 using JalreTia.Managers;
 using Timer = System.Windows.Forms.Timer;
@@ -171,28 +171,28 @@ namespace ImportExportEDIDisco
 
         void InitializeSendTimer()
         {
-            SendDataTimer = new Timer {Interval = StartTypeSendData == StartTypes.Interval ? SendDataInterval * 60000 : 60000};
+            SendDataTimer = new Timer {Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000};
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData == StartTypes.OnStart) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             
             SendDataTimer.Tick += SendDataTimerTick;
 
-            if (StartTypeSendData != StartTypes.NoStart)
+            if (StartTypeSendData != StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
         void InitializeGetTimer()
         {
-            GetDataTimer = new Timer {Interval = StartTypeGetData == StartTypes.Interval ? GetDataInterval * 60000 : 60000};
+            GetDataTimer = new Timer {Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000};
             GetDataTimer.Tag = false;
 
-            if (StartTypeGetData == StartTypes.OnStart) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
 
             GetDataTimer.Tick += GetDataTimerTick;
 
-            if (StartTypeGetData != StartTypes.NoStart)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
@@ -212,26 +212,26 @@ namespace ImportExportEDIDisco
                 switch (StartTypeSendData)
                 {
                     #region OnStart
-                    case StartTypes.OnStart:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
                     #endregion
                     #region Interval
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
                     #endregion
                     #region EveryDay
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
                     #endregion
                     #region Once
-                    case StartTypes.Once:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                             TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -261,26 +261,26 @@ namespace ImportExportEDIDisco
                 switch (StartTypeGetData)
                 {
                     #region OnStart
-                    case StartTypes.OnStart:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
                     #endregion
                     #region Interval
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
                     #endregion
                     #region EveryDay
-                    case StartTypes.EveryDay:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
                     #endregion
                     #region Once
-                    case StartTypes.Once:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") ==
                             TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -354,7 +354,7 @@ namespace ImportExportEDIDisco
         {
             zipIsWorking = true;
             Application.DoEvents();
-            if (e.EventType != Zip.ZipProgressEventType.Saving_Completed) return;
+            if (e.EventType != ZipProgressEventType.Saving_Completed) return;
             zipIsWorking = false;
         }
         #endregion
@@ -404,7 +404,7 @@ namespace ImportExportEDIDisco
             string fileName = "Sales" + DateTime.Now.ToString("_yyyyMMdd_HHmmss") + ".xml";
             
             EDIDocumentDisco salesGlobal = new EDIDocumentDisco("Invoice");
-            salesGlobal.mainOperationType = MIOperation.Selling;
+            salesGlobal.mainOperationType = MIOperation.Sale;
 
             foreach (DataRow rw in ds.Tables[0].Rows)
             {                
@@ -413,7 +413,7 @@ namespace ImportExportEDIDisco
                 edi.GoodIDField = GoodsIDField.ToString();
                 edi.PartnerIDField = PartnerIDField.ToString();
                 edi.mainOperationNumber = Convert.ToInt32(rw["Acct"]); // Фактура No
-                edi.mainOperationType = MIOperation.Selling;
+                edi.mainOperationType = MIOperation.Sale;
                 edi.mainDocumentID = Convert.ToInt32(rw["ID"]);    
                 edi.XmlDatabaseFolder = XmlDatabaseFolder;
                 edi.GoodsGroups = fnameGroup;
@@ -469,7 +469,7 @@ namespace ImportExportEDIDisco
                     {
                         partnerCode = Path.Combine(folderToWrite, partnerCode + "\\"+ edi.mainDocType);
                         if (!Directory.Exists(partnerCode)) Directory.CreateDirectory(partnerCode);
-                        edi.WriteDocumentToXml(Path.Combine(partnerCode, fileName));
+                        edi.WriteDocumentToXml(Path.Combine(partnerCode, Path.GetFileNameWithoutExtension(fileName) + "_" + rw["Acct"] + ".xml"));
                     }
                     else
                     {
@@ -499,7 +499,7 @@ namespace ImportExportEDIDisco
             EDIDocumentDisco edi = new EDIDocumentDisco(GoodsGroupsIDList);
             edi.GoodIDField = GoodsIDField.ToString();
             edi.PartnerIDField = PartnerIDField.ToString();
-            edi.mainOperationType = MIOperation.Invent;
+            edi.mainOperationType = MIOperation.StockTaking;
             edi.XmlDatabaseFolder = XmlDatabaseFolder;
             edi.ServerObject = ServerObject;
             edi.FillOperation();
@@ -519,6 +519,8 @@ namespace ImportExportEDIDisco
                 {
                     edi = new EDIDocumentDisco("");
                     edi.XmlDatabaseFolder = XmlDatabaseFolder;
+                    edi.GoodIDField = GoodsIDField.ToString();
+                    edi.PartnerIDField = PartnerIDField.ToString();
                     edi.LoadXML(file);
                     edi.ServerObject = ServerObject;
                     edi.CreateOperation();

@@ -7,6 +7,7 @@ using System.Data;
 using System.Windows.Forms;
 using Telbebex.Data;
 using Telbebex.Common;
+using CommonModule = Telbebex.Common.CommonModule;
 using Telbebex.Nomenclatures;
 
 using JalreTia;
@@ -80,10 +81,10 @@ namespace ImportExportEDIeFactura
         {
             switch (mainOperationType)
             {
-                case MIOperation.Export: FillOrder(); break;
+                case MIOperation.Order: FillOrder(); break;
                 case MIOperation.Sale: FillInvoice(); break;
-                case MIOperation.MoveToObject: FillDespatchAdvice(); break;
-                case MIOperation.Income: FillReceivingAdvice(); break;
+                case MIOperation.DespatchAdvice: FillDespatchAdvice(); break;
+                case MIOperation.ReceivingAdvice: FillReceivingAdvice(); break;
             }
         }
 
@@ -437,16 +438,16 @@ namespace ImportExportEDIeFactura
 
             switch (mainOperationType)
             {
-                case MIOperation.Export:
+                case MIOperation.Order:
                     WriteOrder();
                     break;
                 case MIOperation.Sale:
                     WriteInvoice();
                     break;
-                case MIOperation.MoveToObject:
+                case MIOperation.DespatchAdvice:
                     WriteDespatchAdvice();
                     break;
-                case MIOperation.Income:
+                case MIOperation.ReceivingAdvice:
                     WriteReceivingAdvice();
                     break;
             }

@@ -10,12 +10,9 @@ using JalreTia.Managers;
 using JalreTia;
 
 using System.Xml.Schema;
-using Zip;
+using Ionic.Zip;
 using SharpSsh;
-using JalreTia.Nomenclatures;
 using JalreTia.Operations;
-using Common.BaseFormOperation;
-using Common.XmlManagers.BlankXmlManager;
 
 namespace ImportExportEDIeFactura
 {
@@ -74,7 +71,7 @@ namespace ImportExportEDIeFactura
             LicenseRequired = true;
             MultiDevice = false;
             
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.Файлов };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.File };
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
         }
 
@@ -89,7 +86,7 @@ namespace ImportExportEDIeFactura
             {
                 if (!Started)
                 {
-                    if (Interface == Interfaces.Локална_папка)
+                    if (Interface == Interfaces.FolderExchange)
                     {
                         GlobalExchangeFolder = GlobalData.AppWorkingFolder + "ExchangeeFactura";
                         
@@ -182,12 +179,12 @@ namespace ImportExportEDIeFactura
         {
             SendDataTimer = new System.Windows.Forms.Timer()
             {
-                Interval = StartTypeSendData == StartTypes.По_Интервал ? SendDataInterval * 60000 : 60000,
+                Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000,
                 Tag = false
             };
-            if (StartTypeSendData == StartTypes.Твърд) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.Няма) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
@@ -195,12 +192,12 @@ namespace ImportExportEDIeFactura
         {
             GetDataTimer = new System.Windows.Forms.Timer()
             {
-                Interval = StartTypeGetData == StartTypes.По_Интервал ? GetDataInterval * 60000 : 60000,
+                Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000,
                 Tag = false
             };
-            if (StartTypeGetData == StartTypes.Твърд) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.Няма) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
         //----------------------------------------------------------------
@@ -216,19 +213,19 @@ namespace ImportExportEDIeFactura
                 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.Твърд:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.По_Интервал:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.От_определен_час :
+                    case StartTypes.EveryDayAtExactTime :
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm")) SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.На_определен_час:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -257,19 +254,19 @@ namespace ImportExportEDIeFactura
 
                 switch(StartTypeGetData)
                 {
-                    case StartTypes.Твърд :                       
+                    case StartTypes.WithServerStart :                       
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.По_Интервал:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.От_определен_час :
+                    case StartTypes.EveryDayAtExactTime :
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm")) GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.На_определен_час:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -385,7 +382,7 @@ namespace ImportExportEDIeFactura
             SelectOperations();
 
             MakeArchive("OUT", false);
-            ServerActiveState = ServerActiveState.Готов;
+            ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nФактури {0}", invoicesCount, despatchCount);
         }
 
@@ -409,7 +406,7 @@ namespace ImportExportEDIeFactura
                 invoicesCount++;
                 EDIDocument invoice = new EDIDocument("Invoice");
                 invoice.mainOperationNumber = Convert.ToInt32(dr["Acct"]);
-                invoice.mainOperationType = MIOperation.Фактура;
+                invoice.mainOperationType = MIOperation.Sale;
                 invoice.mainDocumentID = Convert.ToInt32(dr["ID"]);
                 invoice.XmlDatabaseFolder = XmlDatabaseFolder;
                 invoice.FolderToWrite = folderToWrite;
@@ -461,7 +458,7 @@ namespace ImportExportEDIeFactura
                     edi.XmlDatabaseFolder = XmlDatabaseFolder;
                     edi.LoadXML(filename);
 
-                    if (edi.mainOperationType == MIOperation.Поръчка) ordersCount++;
+                    if (edi.mainOperationType == MIOperation.Order) ordersCount++;
                     else receivingCount++;
 
                     edi.CreateOperation();
@@ -470,7 +467,7 @@ namespace ImportExportEDIeFactura
             }
 
             MakeArchive("IN", true);
-            ServerActiveState = ServerActiveState.Готов;
+            ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nПоръчки {0}", ordersCount);
         }
         //-------------------------------------------------------------

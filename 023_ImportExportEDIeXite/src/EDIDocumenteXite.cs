@@ -183,7 +183,7 @@ namespace ImportExportEDIeXite
                 acct = Convert.ToInt32(dr["Acct"]);
 
                 WarehouseProOperation operation = new SaleOperation(JalreTia.GlobalData.WHPro);
-                operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.operSale, (int)mainOperationNumber);
+                operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.operSale, (int)mainOperationNumber);
 
                 mainOperationNumber = Convert.ToInt64(dr["InvoiceNumber"]);
 
@@ -350,7 +350,7 @@ namespace ImportExportEDIeXite
         void FillDespatchAdvice()
         {
             WarehouseProOperation operation = new SaleOperation(JalreTia.GlobalData.WHPro);
-            operation.baseOperation.LoadOperationFromDatabase(Microinvest.Common.CommonModule.TOperType.operSale, (int)mainOperationNumber);
+            operation.baseOperation.LoadOperationFromDatabase(Telbebex.Common.CommonModule.TOperType.operSale, (int)mainOperationNumber);
 
             NUMBER = mainOperationNumber.ToString("0000000000");
             DATE = GetLastEditTime(JalreTia.MIOperation.Sale, mainOperationNumber).ToString("yyyy-MM-dd");
@@ -404,7 +404,7 @@ namespace ImportExportEDIeXite
         }
         string Currency()
         {
-            return Microinvest.Nomenclatures.Currency.DefaultCurrency.Currency;
+            return Telbebex.Nomenclatures.Currency.DefaultCurrency.Currency;
         }
         /// <summary>
         /// Запис на документ в xml
@@ -695,6 +695,7 @@ namespace ImportExportEDIeXite
             //Инициализиране глобалните данни от EDIDocumenteXite и 
             //вложените types(__TAX_HEAD (__TAX_POSITION, __PACKAGE (__POSITION2PACKINGSEQUENCE), __CONDITION,__POSITION (__TAX_POSITION, __CHARACTERISTIC,__CONDITION) и т.н)
             ParseNode(this,xmlNode);
+            if (mainDocType == "ORDER") mainOperationType = JalreTia.MIOperation.Order;
         }
         /// <summary>
         /// Попълване на данните в полетата
@@ -856,7 +857,7 @@ namespace ImportExportEDIeXite
                 JalreTia.GlobalData.WHPro.goods.Find(id2);
                 double price = (!String.IsNullOrEmpty(myItem.ORDERPRICE)) ? Convert.ToDouble(myItem.ORDERPRICE) : JalreTia.GlobalData.WHPro.GetPriceOut(JalreTia.GlobalData.WHPro.goods.Good);
                 double quantity = Convert.ToDouble(myItem.ORDEREDQUANTITY);
-                if ((JalreTia.GlobalData.WHPro.partners.Partner.Type == Microinvest.Common.CommonModule.PartnerType.ptProduction)
+                if ((JalreTia.GlobalData.WHPro.partners.Partner.Type == Telbebex.Common.CommonModule.PartnerType.ptProduction)
                     && (JalreTia.GlobalData.WHPro.goods.Good.Ratio > 0))
                     quantity *= JalreTia.GlobalData.WHPro.goods.Good.Ratio;
                 _orderOperation.AddByID(id2, quantity, price);
@@ -909,7 +910,7 @@ namespace ImportExportEDIeXite
             {
                 _POSITION myItem;
 
-                Microinvest.Operations.OperationData myRow = _saleOperation.baseOperation.GetOperationRow(i);
+                Telbebex.Operations.OperationData myRow = _saleOperation.baseOperation.GetOperationRow(i);
 
                 myItem = HEAD.PACKINGSEQUENCE[0].POSITION.Find(myItem1 => myItem1.PRODUCT == myRow.Barcode1);
                 if (myItem != null)

@@ -7,6 +7,7 @@ using System.Windows.Forms;
 
 using JalreTia;
 using JalreTia.Managers;
+using Zip = Ionic.Zip;
 
 namespace ImportExportEDIeXite
 {
@@ -87,7 +88,7 @@ namespace ImportExportEDIeXite
             ExtendedLicenseRequired = true;
             MultiDevice = false;
 
-            SupportedInterfaces = new List<Interfaces>() { Interfaces.isFile, Interfaces.isFTP };
+            SupportedInterfaces = new List<Interfaces>() { Interfaces.File, Interfaces.FTP };
 
             AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
 
@@ -112,7 +113,7 @@ namespace ImportExportEDIeXite
             {
                 if (!Started)
                 {
-                    if (Interface == Interfaces.isFTP)
+                    if (Interface == Interfaces.FTP)
                     {
                         GlobalExchangeFolder = JalreTia.GlobalData.AppWorkingFolder + "ExchangeeXite";
                         if (!Directory.Exists(GlobalExchangeFolder)) Directory.CreateDirectory(GlobalExchangeFolder);
@@ -192,13 +193,13 @@ namespace ImportExportEDIeXite
         {
             SendDataTimer = new Timer()
             {
-                Interval = (StartTypeSendData == StartTypes.sstEvery) ? SendDataInterval * 1000 * 60 : 60000,
+                Interval = (StartTypeSendData == StartTypes.Cycle) ? SendDataInterval * 1000 * 60 : 60000,
                 Tag = false
             };
 
-            if (StartTypeSendData == StartTypes.sstEvent) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += SendDataTimerTick;
-            if (StartTypeSendData != StartTypes.sstNever) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
         }
 
@@ -206,13 +207,13 @@ namespace ImportExportEDIeXite
         {
             GetDataTimer = new Timer()
             {
-                Interval = (StartTypeGetData == StartTypes.sstEvery) ? GetDataInterval * 1000 * 60 : 60000,
+                Interval = (StartTypeGetData == StartTypes.Cycle) ? GetDataInterval * 1000 * 60 : 60000,
                 Tag = false
             };
 
-            if (StartTypeGetData == StartTypes.sstEvent) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += GetDataTimerTick;
-            if (StartTypeGetData != StartTypes.sstNever) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -227,20 +228,20 @@ namespace ImportExportEDIeXite
 
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.sstEvent:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.sstEvery:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.sstDailyAt1:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.sstAt:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
@@ -266,20 +267,20 @@ namespace ImportExportEDIeXite
                 GetDataTimer.Stop();
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.sstEvent:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.sstEvery:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.sstDailyAt1:
+                    case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.sstAt:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -360,7 +361,7 @@ namespace ImportExportEDIeXite
             JalreTia.GlobalData.WHProInit(true);
             SelectOperations();
             MakeArchive("OUT", false);
-            ServerActiveState = ServerActiveState.sasStopped;
+            ServerActiveState = ServerActiveState.Stopped;
 
             ServerMessage += string.Format("\r\nФактури {0} \r\nПродажби {1}", invoicesCount, despatchCount);
         }
@@ -387,7 +388,7 @@ namespace ImportExportEDIeXite
 
                 EDIDocumenteXite enu = new EDIDocumenteXite("DespatchAdvice");
                 enu.mainOperationNumber = Convert.ToInt32(dr["Acct"]);
-                enu.mainOperationType = MIOperation.oSaleGoods;
+                enu.mainOperationType = MIOperation.Sale;
                 enu.XmlDatabaseFolder = XmlDatabaseFolder;
 
                 EDIDocumenteXite enuOrder = new EDIDocumenteXite();
@@ -456,7 +457,7 @@ namespace ImportExportEDIeXite
 
                 EDIDocumenteXite enu = new EDIDocumenteXite("Invoice");
                 enu.mainOperationNumber = Convert.ToInt64(dr["Acct"]);
-                enu.mainOperationType = MIOperation.oInvExpenses;
+                enu.mainOperationType = MIOperation.Invoice;
                 enu.mainDocumentID = Convert.ToInt32(dr["ID"]);
                 enu.XmlDatabaseFolder = XmlDatabaseFolder;
 
@@ -557,7 +558,7 @@ namespace ImportExportEDIeXite
                     EDIDocumenteXite enu = new EDIDocumenteXite("");
                     enu.XmlDatabaseFolder = XmlDatabaseFolder;
                     enu.LoadXML(fileName);
-                    if (enu.mainOperationType == MIOperation.oOrder)
+                    if (enu.mainOperationType == MIOperation.Order)
                         ordersCount++;
                     else receivingCount++;
 
@@ -566,7 +567,7 @@ namespace ImportExportEDIeXite
 
             }
             MakeArchive("IN", true);
-            ServerActiveState = ServerActiveState.sasStopped;
+            ServerActiveState = ServerActiveState.Stopped;
             ServerMessage += string.Format("\r\nПоръчки {0}", ordersCount);
         }
 

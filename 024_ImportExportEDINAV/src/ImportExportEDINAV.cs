@@ -9,7 +9,7 @@ using JalreTia.Managers;
 using JalreTia.Operations;
 using Telbebex.Data;
 using Telbebex.Nomenclatures;
-using Zip;
+using Ionic.Zip;
 
 namespace ImportExportEDINAV
 {
@@ -156,7 +156,7 @@ namespace ImportExportEDINAV
             base.LicenseRequired = true;
             base.ExtendedLicenseRequired = true;
             base.MultiDevice = false;            
-            base.SupportedInterfaces = new List<Interfaces>(new Interfaces[] { Interfaces.IOFileTxtDbf, Interfaces.FTP });
+            base.SupportedInterfaces = new List<Interfaces>(new Interfaces[] { Interfaces.File, Interfaces.FTP });
             base.DefaultPort = "21";
             defaultEncoding = Encoding.GetEncoding(1251);            
             base.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
@@ -260,12 +260,12 @@ namespace ImportExportEDINAV
         private void InitializeSendTimer()
         {
             SendDataTimer = new Timer();
-            SendDataTimer.Interval = StartTypeSendData == StartTypes.Interval ? SendDataInterval * 60000 : 60000;
+            SendDataTimer.Interval = StartTypeSendData == StartTypes.Cycle ? SendDataInterval * 60000 : 60000;
             SendDataTimer.Tag = false;
-            if (StartTypeSendData == StartTypes.OnLoad) SendDataTimer.Interval = 1000;
+            if (StartTypeSendData == StartTypes.WithServerStart) SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
 
-            if (StartTypeSendData != StartTypes.OnTime) SendDataTimer.Start();
+            if (StartTypeSendData != StartTypes.DoNotStart) SendDataTimer.Start();
             else SendDataTimer.Tag = true;
 
         }
@@ -273,12 +273,12 @@ namespace ImportExportEDINAV
         private void InitializeGetTimer()
         {
             GetDataTimer = new Timer();
-            GetDataTimer.Interval = StartTypeGetData == StartTypes.Interval ? GetDataInterval * 60000 : 60000;
+            GetDataTimer.Interval = StartTypeGetData == StartTypes.Cycle ? GetDataInterval * 60000 : 60000;
             GetDataTimer.Tag = false;
-            if (StartTypeGetData == StartTypes.OnLoad) GetDataTimer.Interval = 1000;
+            if (StartTypeGetData == StartTypes.WithServerStart) GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += new EventHandler(GetDataTimerTick);
 
-            if (StartTypeGetData != StartTypes.OnTime) GetDataTimer.Start();
+            if (StartTypeGetData != StartTypes.DoNotStart) GetDataTimer.Start();
             else GetDataTimer.Tag = true;
         }
 
@@ -293,19 +293,19 @@ namespace ImportExportEDINAV
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
-                    case StartTypes.OnLoad:
+                    case StartTypes.WithServerStart:
                         SendDataToERP();
                         SendDataTimer.Tag = true;
                         break;
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnDayTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if ((DateTime.Now.ToString("HH:mm")) == TimeToSendData.ToString("HH:mm")) SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    case StartTypes.OnDayDateTime:
+                    case StartTypes.ExactDateTime:
                         if ((DateTime.Now.ToString("dd/MM/yyyy HH:mm")) == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
 
@@ -335,19 +335,19 @@ namespace ImportExportEDINAV
 
                 switch (StartTypeGetData)
                 {
-                    case StartTypes.OnLoad:
+                    case StartTypes.WithServerStart:
                         GetDataFromERP();
                         GetDataTimer.Tag = true;
                         break;
-                    case StartTypes.Interval:
+                    case StartTypes.Cycle:
                         GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnDayTime:
+                    case StartTypes.EveryDayAtExactTime:
                         if ((DateTime.Now.ToString("HH:mm")) == TimeToGetData.ToString("HH:mm")) GetDataFromERP();
                         GetDataTimer.Start();
                         break;
-                    case StartTypes.OnDayDateTime:
+                    case StartTypes.ExactDateTime:
                         if ((DateTime.Now.ToString("dd/MM/yyyy HH:mm")) == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataFromERP();
@@ -549,7 +549,7 @@ namespace ImportExportEDINAV
 
             FTPUpload();
 
-            ServerActiveState = ServerActiveState.Ready;
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void SelectClients()
@@ -615,7 +615,7 @@ namespace ImportExportEDINAV
             int lineNo = 0;
             string lastDocumentNumber = "0";
 
-            DataSet set = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.ID AS ID, b.ID AS PartnerCode, a.Acct AS DocumentNumber, a.Date AS DocumentDate, (SELECT Count(*) FROM operations x WHERE x.Acct = a.Acct AND x.OperType = a.OperType) AS TotalRows, c.Code AS ArticleCode, a.Qtty AS Quantity, a.Note AS OrderNumber, (a.PriceOut*a.Qtty + a.VATOut) AS Amount FROM operations a, partners b, goods c WHERE a.OperType = 2 AND a.PartnerID = b.ID AND a.GoodID = c.ID AND c.GroupID IN (" + ggids + ") AND a.Note NOT LIKE '%ProcessedNAV%'", new object[0]);
+            DataSet set = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT a.ID AS ID, b.ID AS PartnerCode, a.Acct AS DocumentNumber, a.Date AS DocumentDate, (SELECT Count(*) FROM operations x WHERE x.Acct = a.Acct AND x.OperType = a.OperType) AS TotalRows, c.Code AS ArticleCode, a.Qtty AS Quantity, a.Note AS OrderNumber, (a.PriceOut*a.Qtty + a.VATOut*a.Qtty) AS Amount FROM operations a, partners b, goods c WHERE a.OperType = 2 AND a.PartnerID = b.ID AND a.GoodID = c.ID AND c.GroupID IN (" + ggids + ") AND a.Note NOT LIKE '%ProcessedNAV%'", new object[0]);
             if (set.Tables[0].Rows.Count < 1) return;
 
             foreach (DataRow row in set.Tables[0].Rows)
@@ -743,7 +743,7 @@ namespace ImportExportEDINAV
 
         private void FTPUpload()
         {
-            MakeArchive("in");
+            MakeArchive("IN");
 
             if (Interface == Interfaces.FTP)
             {
@@ -774,7 +774,9 @@ namespace ImportExportEDINAV
 
             DataExist();
             ParseOrders();
-            ServerActiveState = ServerActiveState.Ready;
+            MakeArchive("OUT");
+            if (Interface == Interfaces.FTP) PostProcessFTP();
+            ServerActiveState = ServerActiveState.Idle;
         }
 
         private void ParseOrders()
@@ -829,6 +831,8 @@ namespace ImportExportEDINAV
                     }
                     if (end) break;
                 }
+                sr.Close();
+                filesList.Add(Path.GetFileName(fileName));
 
 
             }

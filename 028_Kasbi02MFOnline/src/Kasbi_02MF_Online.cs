@@ -66,10 +66,10 @@ namespace Kasbi_02MF_Online
 
             MultiDevice = true;
 
-            DefaultBaudRate = BaudRates.Speed19200;
+            DefaultBaudRate = BaudRates.bps19200;
             DefaultRequestInterval = 30;
             List<Interfaces> supportedInterfaces = new List<Interfaces>();
-            supportedInterfaces.Add(Interfaces.ComPort);
+            supportedInterfaces.Add(Interfaces.Serial);
             SupportedInterfaces = supportedInterfaces;
             SetCulture();
             AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString();
@@ -1051,6 +1051,7 @@ namespace Kasbi_02MF_Online
                     }
                 }
 
+                if (commandCode != 33)
                 switch ((ECROperType)_decodedRequest.CommandCode)
                 {
                     case ECROperType.Sale:
@@ -1120,7 +1121,7 @@ namespace Kasbi_02MF_Online
                 _op[ECRCurrentIndex].receiptID = (int)_decodedRequest.ReceiptNumber;
                 if (_decodedRequest.CommandCode == 0x04 || _decodedRequest.CommandCode == 0x05)
                 {
-                        InsertReceiptData(_decodedRequest.CommandCode == 0x04 ? MIReceiptType.miRTMain : MIReceiptType.miRTEntry, _decodedRequest.PaymentSum, (int)_decodedRequest.ReceiptNumber);
+                        InsertReceiptData(_decodedRequest.CommandCode == 0x04 ? MIReceiptType.PayIn : MIReceiptType.PayOut, _decodedRequest.PaymentSum, (int)_decodedRequest.ReceiptNumber);
                         _decodedRequest = new RequestStruct();
                         _item = new ItemStruct();
                         ResetParms();

@@ -51,9 +51,9 @@ namespace ScalesModule
 			this.LicenseRequired = true;
 			List<Interfaces> list;
 			list = new List<Interfaces>();
-			list.Add(Interfaces.IE);
-			list.Add(Interfaces.COM);
-			list.Add(Interfaces.DLL);
+			list.Add(Interfaces.Network);
+			list.Add(Interfaces.Serial);
+			list.Add(Interfaces.Driver);
 			this.SupportedInterfaces = list;
 			this.AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
 		}
@@ -79,7 +79,7 @@ namespace ScalesModule
 						return;
 					}
 					this.Started = true;
-					base.ServerActiveState = ServerActiveState.Started;
+					base.ServerActiveState = ServerActiveState.Working;
 					Application.DoEvents();
 					this.ThreadTimer = new System.Windows.Forms.Timer
 					{
@@ -133,16 +133,16 @@ namespace ScalesModule
 		{
 			this.SendDataTimer = new System.Windows.Forms.Timer
 			{
-				Interval = ((base.StartTypeSendData == StartTypes.Sync) ? (base.SendDataInterval * 60000) : 60000),
+				Interval = ((base.StartTypeSendData == StartTypes.Cycle) ? (base.SendDataInterval * 60000) : 60000),
 				Tag = false
 			};
-			bool flag = base.StartTypeSendData != StartTypes.Automatic;
+			bool flag = base.StartTypeSendData != StartTypes.WithServerStart;
 			if (!flag)
 			{
 				this.SendDataTimer.Interval = 1000;
 			}
 			this.SendDataTimer.Tick += new System.EventHandler(this.SendDataTimerTick);
-			flag = (base.StartTypeSendData == StartTypes.Never);
+			flag = (base.StartTypeSendData == StartTypes.DoNotStart);
 			if (!flag)
 			{
 				this.SendDataTimer.Start();
@@ -156,16 +156,16 @@ namespace ScalesModule
 		{
 			this.GetDataTimer = new System.Windows.Forms.Timer
 			{
-				Interval = ((base.StartTypeGetData == StartTypes.Sync) ? (base.GetDataInterval * 60000) : 60000),
+				Interval = ((base.StartTypeGetData == StartTypes.Cycle) ? (base.GetDataInterval * 60000) : 60000),
 				Tag = false
 			};
-			bool flag = base.StartTypeGetData != StartTypes.Automatic;
+			bool flag = base.StartTypeGetData != StartTypes.WithServerStart;
 			if (!flag)
 			{
 				this.GetDataTimer.Interval = 1000;
 			}
 			this.GetDataTimer.Tick += new System.EventHandler(this.GetDataTimerTick);
-			flag = (base.StartTypeGetData == StartTypes.Never);
+			flag = (base.StartTypeGetData == StartTypes.DoNotStart);
 			if (!flag)
 			{
 				this.GetDataTimer.Start();
@@ -186,15 +186,15 @@ namespace ScalesModule
 					this.SendDataTimer.Stop();
 					switch (base.StartTypeSendData)
 					{
-					case StartTypes.Automatic:
+					case StartTypes.WithServerStart:
 						this.SendDataToERP();
 						this.SendDataTimer.Tag = true;
 						break;
-					case StartTypes.Sync:
+					case StartTypes.Cycle:
 						this.SendDataToERP();
 						this.SendDataTimer.Start();
 						break;
-					case StartTypes.ItemSet:
+					case StartTypes.EveryDayAtExactTime:
 					{
 						flag = !(DateTime.Now.ToString("HH:mm") == base.TimeToSendData.ToString("HH:mm"));
 						if (!flag)
@@ -204,7 +204,7 @@ namespace ScalesModule
 						this.SendDataTimer.Start();
 						break;
 					}
-					case StartTypes.ItemSetOnce:
+					case StartTypes.ExactDateTime:
 					{
 						flag = !(DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToSendData.ToString("dd/MM/yyyy HH:mm"));
 						if (!flag)
@@ -235,15 +235,15 @@ namespace ScalesModule
 					this.GetDataTimer.Stop();
 					switch (base.StartTypeGetData)
 					{
-					case StartTypes.Automatic:
+					case StartTypes.WithServerStart:
 						this.GetDataFromERP();
 						this.GetDataTimer.Tag = true;
 						break;
-					case StartTypes.Sync:
+					case StartTypes.Cycle:
 						this.GetDataFromERP();
 						this.GetDataTimer.Start();
 						break;
-					case StartTypes.ItemSet:
+					case StartTypes.EveryDayAtExactTime:
 					{
 						flag = !(DateTime.Now.ToString("HH:mm") == base.TimeToGetData.ToString("HH:mm"));
 						if (!flag)
@@ -253,7 +253,7 @@ namespace ScalesModule
 						this.GetDataTimer.Start();
 						break;
 					}
-					case StartTypes.ItemSetOnce:
+					case StartTypes.ExactDateTime:
 					{
 						flag = !(DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToGetData.ToString("dd/MM/yyyy HH:mm"));
 						if (!flag)

@@ -16,7 +16,7 @@ namespace SerialReader
             if (text.Length<1) return;
             switch (Interface)
             {
-                case Interfaces.Serial_RS232:
+                case Interfaces.Serial:
                     break;
                 case Interfaces.USB_COM:
                     break;
@@ -34,7 +34,7 @@ namespace SerialReader
                     break;
                 case Interfaces.Keyboard:
                     break;
-                case Interfaces.USB_HID:
+                case Interfaces.USB:
                     string[] received = text.Replace("NumPad", "").Replace("Return", "").Replace("LMenu", Convert.ToChar(2).ToString()).Split(Convert.ToChar(2));
                     text = text.Replace("LMenu", "").Replace("NumPad", "").Replace("Return", "");
                     char[] receivedC = new char[received.Length - 1];
@@ -50,7 +50,7 @@ namespace SerialReader
                         text += FilteredSymbol(receivedC[i]);
                     }
                     break;
-                case Interfaces.ASCII:
+                case Interfaces.SerialHex:
                     string hexOutput = "";
                     foreach (char chr in text){
                         hexOutput += String.Format("{0:X2}", (Byte)chr);
@@ -350,7 +350,7 @@ namespace SerialReader
                 case Keys.LMenu:
                     {
                         e.SuppressKeyPress = true;
-                        if (Interface == Interfaces.USB_HID)
+                        if (Interface == Interfaces.USB)
                             _received += e.KeyCode.ToString();
                         else
                             recentKeys.Add((Byte)e.KeyCode);

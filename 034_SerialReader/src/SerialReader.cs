@@ -111,25 +111,25 @@ namespace SerialReader
 
             SupportedInterfaces = new List<Interfaces>()
                                       {
-                                          Interfaces.Serial_RS232,
+                                          Interfaces.Serial,
                                           Interfaces.Keyboard,
-                                          Interfaces.USB_HID,
-                                          Interfaces.ASCII,
+                                          Interfaces.USB,
+                                          Interfaces.SerialHex,
                                           Interfaces.Mifare
                                       };
 
             switch (Interface)
             {
-                case Interfaces.Serial_RS232:
+                case Interfaces.Serial:
                     DefaultRequestInterval = 250;
                     break;
-                case Interfaces.ASCII:
+                case Interfaces.SerialHex:
                     DefaultRequestInterval = 250;
                     break;
                 case Interfaces.Keyboard:
                     DefaultRequestInterval = 50;
                     break;
-                case Interfaces.USB_HID:
+                case Interfaces.USB:
                     DefaultRequestInterval = 500;
                     break;
                 case Interfaces.Mifare:
@@ -182,14 +182,14 @@ namespace SerialReader
                 worker.ReportProgress(1);
                 switch (Interface)
                 {
-                    case Interfaces.Serial_RS232:
+                    case Interfaces.Serial:
                         break;
                     case Interfaces.Keyboard:
                         StartKeyboardHook();
                         break;
-                    case Interfaces.USB_HID:
+                    case Interfaces.USB:
                         break;
-                    case Interfaces.ASCII:
+                    case Interfaces.SerialHex:
                         break;
                     case Interfaces.Mifare:
                         StartMifare();
@@ -219,7 +219,7 @@ namespace SerialReader
 
             switch (Interface)
             {
-                case Interfaces.Serial_RS232:
+                case Interfaces.Serial:
                     _port = new SerialPort();
                     _scanTimer.Interval = RequestInterval;
                     StartWorking("COM" + PortNumber, BaudRate, Parity, DataBits, StopBit, RequestInterval);
@@ -228,11 +228,11 @@ namespace SerialReader
                     _scanKeyboard.Interval = RequestInterval;
                     StartWorkingHook();
                     break;
-                case Interfaces.USB_HID:
+                case Interfaces.USB:
                     _scanKeyboard.Interval = RequestInterval;
                     StartWorkingHook();
                     break;
-                case Interfaces.ASCII:
+                case Interfaces.SerialHex:
                     _port = new SerialPort();
                     _scanTimer.Interval = RequestInterval;
                     StartWorking("COM" + PortNumber, BaudRate, Parity, DataBits, StopBit, RequestInterval);
@@ -320,7 +320,7 @@ namespace SerialReader
 
                     Started = true;
                     JalreTia.Managers.Logger.RegisterMessage(this, "Started");
-                    ServerActiveState = ServerActiveState.Work;
+                    ServerActiveState = ServerActiveState.Working;
                 }
             }
 
@@ -535,6 +535,7 @@ namespace SerialReader
 
         private void ScanPacketTick(object sender, EventArgs e)
         {
+            PortDataReceived(_port, null); // Mono raises no DataReceived: each tick takes in what has come
             if (!String.IsNullOrEmpty(_received))
                 SetTextToActiveControl(_received);
             _received = "";
@@ -570,26 +571,26 @@ namespace SerialReader
             string filteredResult = "";
             switch (SymbolFilterType)
             {
-                case SymbolFilterTypes.NoFilter:
+                case SymbolFilterTypes.None:
                     filteredResult += chr;
                     break;
 
-                case SymbolFilterTypes.OnlyLetters:
+                case SymbolFilterTypes.Alpha:
                     if (Char.IsLetter((Char)chr))
                         filteredResult += chr;
                     break;
 
-                case SymbolFilterTypes.OnlyDigits:
+                case SymbolFilterTypes.Numeric:
                     if (Char.IsDigit((Char)chr))
                         filteredResult += chr;
                     break;
 
-                case SymbolFilterTypes.OnlyLettersAndDigits:
+                case SymbolFilterTypes.AlphaNumeric:
                     if (Char.IsLetterOrDigit((Char)chr))
                         filteredResult += chr;
                     break;
 
-                case SymbolFilterTypes.OnlySymbols:
+                case SymbolFilterTypes.PrintableCharacters:
                     if (Char.IsSymbol((Char)chr) ||
                         Char.IsLetterOrDigit((Char)chr) ||
                         Char.IsPunctuation((Char)chr) ||
@@ -673,7 +674,7 @@ namespace SerialReader
                         }
                         catch (Exception)
                         {
-                            prefix = prefix.Remove(start - 1, end + 2).Insert(start - 1, "~");
+                            prefix = prefix.Remove(start - 1, end + 2);
                         }
                     }
                 }
@@ -780,7 +781,7 @@ namespace SerialReader
                         }
                         catch (Exception)
                         {
-                            suffix = suffix.Remove(start - 1, end + 2).Insert(start - 1, "~");
+                            suffix = suffix.Remove(start - 1, end + 2);
                         }
                     }
                 }

@@ -383,11 +383,11 @@ Public Class WarehouseProAutomaticTransfers
                     ' ordering object.
                     Dim Transfer As New TransferOperation(GlobalData.WHPro)
                     Dim Objname As String = dsw.Tables(0).Rows(0).Item(3).ToString
-                    If Not GlobalData.WHPro.Objects.Find(Objname) = False Then
+                    If GlobalData.WHPro.Objects.Find(Objname) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjTo As TObject = GlobalData.WHPro.Objects.Object
-                    If Not GlobalData.WHPro.Objects.Find(ServerObject) = False Then
+                    If GlobalData.WHPro.Objects.Find(ServerObject) = Telbebex.Nomenclatures.INomenclature.SearchResultsType.NotFound Then
                         GlobalData.WHPro.Objects.Find(1)
                     End If
                     Dim ObjFrom As TObject = GlobalData.WHPro.Objects.Object

@@ -18,9 +18,9 @@ namespace Telbebex.Nomenclatures
 		/// </summary>
 		public enum SearchResultsType
 		{
-			Found = 0, FOUND = 0, FoundByID = 0, ItemFound = 0, OK = 0, SUCCESS = 0, Success = 0,
-			UniqueCode = 0, srFound = 0, stFound = 0,
-			NotFound = 1, srtEmpty = 1, successNotFound = 1
+			NotFound = 0, srtEmpty = 0, successNotFound = 0,
+			Found = 1, FOUND = 1, FoundByID = 1, ItemFound = 1, OK = 1, SUCCESS = 1, Success = 1,
+			UniqueCode = 1, srFound = 1, stFound = 1
 		}
 	}
 
