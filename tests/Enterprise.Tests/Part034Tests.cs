@@ -132,9 +132,10 @@ namespace Enterprise.Tests
         {
             List<string> typed = Typed(Interfaces.Serial, s =>
             {
+                s.SymbolFilterType = SymbolFilterTypes.Numeric;
                 s.UsePrefixes = true;
                 s.Prefix = "<KeyNoSuchKey>X";
-            }, "77");
+            }, "7a7");
 
             Assert.Equal(new[] { "X D7 D7 Enter" }, typed);
         }
