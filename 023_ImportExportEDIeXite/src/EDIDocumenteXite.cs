@@ -826,16 +826,16 @@ namespace ImportExportEDIeXite
             long id = GetAlternativePartnerID(HEAD.DELIVERYPLACE, HEAD.BUYER);
             if (id > 1)
             {
-                if (JalreTia.GlobalData.WHPro.partners.Find(GetPartnerID(HEAD.DELIVERYPLACE)) != 0)
+                if (JalreTia.GlobalData.WHPro.partners.Find(GetPartnerID(HEAD.DELIVERYPLACE)) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found)
                     return;
             }
             else
             {
-                if (JalreTia.GlobalData.WHPro.partners.Find(GetPartnerID(HEAD.BUYER)) != 0)
+                if (JalreTia.GlobalData.WHPro.partners.Find(GetPartnerID(HEAD.BUYER)) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found)
                     return;
             }
             //Проверка първо за обект
-            if (JalreTia.GlobalData.WHPro.objects.Find(GetObjectID(HEAD.SUPPLIER)) != 0)
+            if (JalreTia.GlobalData.WHPro.objects.Find(GetObjectID(HEAD.SUPPLIER)) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found)
                 return;
 
             //Убеждаваме се, че поръчката не е обработвана

@@ -72,7 +72,9 @@ namespace Enterprise.Tests
             Directory.CreateDirectory(root + "/in");
             Directory.CreateDirectory(root + "/out");
             Process p = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 40240 -r 40241-40249 -w -u nav -P Pass-024 -d " + root)
-                { UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true });
+                { UseShellExecute = false, RedirectStandardError = true });
+            p.ErrorDataReceived += delegate { };
+            p.BeginErrorReadLine();
             for (int i = 0; i < 100; i++)
             {
                 try { using (new TcpClient("127.0.0.1", 40240)) return p; }

@@ -128,6 +128,31 @@ namespace Enterprise.Tests
         }
 
         [Fact]
+        public void ClientAndUserPrefixesComeFromTheLightProgramsSettings()
+        {
+            string light = Path.Combine(Path.GetTempPath(), "p034light" + Guid.NewGuid().ToString("N")) + "/";
+            Directory.CreateDirectory(light);
+            File.WriteAllLines(light + "LiteApp.config", new[] { "[PrefixUsers]", "Value=U", "[PrefixClients]", "Value = C" });
+            using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"Software\Telbebex\Warehouse Pro Light"))
+                k.SetValue("Install Path", light);
+            try
+            {
+                List<string> typed = Typed(Interfaces.Serial, s =>
+                {
+                    s.SymbolFilterType = SymbolFilterTypes.Numeric;
+                    s.UsePrefixes = true;
+                    s.Prefix = "<Client><CHR75><User>";
+                }, "7");
+                Assert.Equal(new[] { "C K U D7 Enter" }, typed);
+            }
+            finally
+            {
+                Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(@"Software\Telbebex\Warehouse Pro Light");
+                Directory.Delete(light, true);
+            }
+        }
+
+        [Fact]
         public void AnUnknownKeyNameInThePrefixIsLeftOut()
         {
             List<string> typed = Typed(Interfaces.Serial, s =>
