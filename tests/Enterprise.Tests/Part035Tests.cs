@@ -15,7 +15,7 @@ namespace Enterprise.Tests
         static DeviceServer Server(string serverObject)
         {
             TestHost.NewDatabase();
-            Directory.CreateDirectory(Path.Combine(GlobalData.AppWorkingFolder, "Third Party Drivers", "SummerCart"));
+            Directory.CreateDirectory(GlobalData.AppWorkingFolder + "Third Party Drivers/SummerCart");
             if (File.Exists(Args)) File.Delete(Args);
             DeviceServer s = TestHost.Plugin("SummerCartDataExchange.dll", "Summer Cart Data Exchange");
             s.HTTPAddress = "127.0.0.1:40350";
