@@ -37,7 +37,7 @@ namespace Enterprise.Tests
         {
             Seed();
             string folder = Path.Combine(Path.GetTempPath(), "p032" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(folder);
+            Directory.CreateDirectory(folder + "/out");
             GlobalData.AppWorkingFolder = folder + "/";
             GlobalData.UpdateProperty("Culture", "en-US");
             Type t = Assembly.LoadFrom(Path.Combine(TestHost.Out, "DeviceDrivers", "OneSDataExchange83KZ.dll")).GetType(cls);
