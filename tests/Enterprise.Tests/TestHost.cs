@@ -27,23 +27,32 @@ namespace Enterprise.Tests
             }
         }
 
+        // The host's start; a database is registered first, as on a machine with the warehouse program installed.
         public static void Start()
         {
-            if (GlobalData.Config == null) GlobalData.Instance(new string[0]);
+            if (GlobalData.Config != null) return;
+            MakeDatabase();
+            GlobalData.Instance(new string[0]);
         }
 
         // A new database, registered and opened through GlobalData.WHProInit; returns its file.
         public static string NewDatabase()
         {
             Start();
+            string file = MakeDatabase();
+            typeof(GlobalData).GetField("_whproInitComplete", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, false);
+            GlobalData.WHProInit(false);
+            return file;
+        }
+
+        static string MakeDatabase()
+        {
             string folder = Path.Combine(Path.GetTempPath(), "wh" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
             string file = Path.Combine(folder, "warehouse.db");
             WarehouseDatabase.Create(file, Path.Combine(Out, "schema.sql"));
             WarehouseDatabase.WriteAppConfig(folder, "warehouse", "SQLServer");
             WarehouseDatabase.Register(folder);
-            typeof(GlobalData).GetField("_whproInitComplete", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, false);
-            GlobalData.WHProInit(false);
             return file;
         }
 
