@@ -392,7 +392,7 @@ namespace Warehouse.SummerCartDataExchange
 
             const string inputExeFilePath = @"Third Party Drivers\SummerCart\Warehouse.SummerCartSynchronization.exe";
 
-            var exePath = GlobalData.AppWorkingFolder + inputExeFilePath;
+            var exePath = GlobalData.AppWorkingFolder + inputExeFilePath.Replace('\\', Path.DirectorySeparatorChar); // Mono looks for the program's assemblies beside the last '/'
 
             var fileArgsPath = exePath + ".args";
 
@@ -425,6 +425,7 @@ namespace Warehouse.SummerCartDataExchange
 
                     // Retrieve the app's exit code
                     var code = proc.ExitCode;
+                    if (code == 255 || code == 254) code -= 256; // a Unix exit status is one byte: -1 and -2 come as 255 and 254
 
                     var message = "";
 

@@ -746,7 +746,7 @@ namespace WarehouseDataExchange
 
             public _ProductionProductItem()
             {
-                OperType = MIOperation.Production.GetHashCode().ToString();
+                OperType = MIOperation.Product2.GetHashCode().ToString();
             }
         }
 
@@ -1386,7 +1386,7 @@ namespace WarehouseDataExchange
                 if (whpro.partners.Find(Convert.ToInt32(GetValue("ID", "Code", operRow["Partner_Code"].ToString(), "partners"))) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.ItemFound)
                     whpro.partners.Find(1);
 
-                // looking for source object/store for transfer operation
+                // looking for target object/store for transfer operation (the object of its OperType 8 rows)
                 if (whpro.objects.Find(Convert.ToInt32(GetValue("ID", "Code", operRow["Partner_Code"].ToString(), "objects"))) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.ItemFound)
                     whpro.objects.Find(1);
                 Telbebex.Common.CommonModule.TObject tempObject = whpro.objects.Object;
@@ -1442,7 +1442,7 @@ namespace WarehouseDataExchange
                             break;
                         case MIOperation.Transfer:
                             op = new TransferOperation(whpro);
-                            ((TransferOperation)op).Init(tempObject, whpro.objects.Object);
+                            ((TransferOperation)op).Init(whpro.objects.Object, tempObject);
                             break;
                         case MIOperation.WriteOff:
                             op = new WriteOffOperation(whpro);
@@ -1552,8 +1552,8 @@ namespace WarehouseDataExchange
                     case MIOperation.RawMaterial2:
                         operRow["OperType"] = (int)MIOperation.RawMaterial2;
                         break;
-                    case MIOperation.Production:
-                        operRow["OperType"] = (int)MIOperation.Production;
+                    case MIOperation.Product2:
+                        operRow["OperType"] = (int)MIOperation.Product2;
                         if (nextReceipt == 0)
                             nextReceipt = NextReceipt();
                         break;
@@ -1567,14 +1567,13 @@ namespace WarehouseDataExchange
                         SaveRecipe(subDT, nextReceipt);
                         nextReceipt = 0;
                         subDT.Clear();
-                        docNote = " ";
                     }
                     acct = newAcct;
                     note = docNote;
 
                     if (OperationExist((int)newOperType, newAcct))
                     {
-                        if (newOperType == MIOperation.Production) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (22,23) AND Acct = " + newAcct);
+                        if (newOperType == MIOperation.Product2) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (22,23) AND Acct = " + newAcct);
                         if (newOperType == MIOperation.Product) whpro.dbApp.ExecuteNonQuery("DELETE FROM Operations WHERE OperType IN (20,21) AND Acct = " + newAcct);
                     }
 
@@ -1589,7 +1588,7 @@ namespace WarehouseDataExchange
                         case MIOperation.RawMaterial2:
                             op = new WasteOperation(whpro);
                             break;
-                        case MIOperation.Production:
+                        case MIOperation.Product2:
                             op = new WasteOperation(whpro);
                             break;
                     }

@@ -16,7 +16,7 @@ namespace WarehouseDataExchange
         public const string SERVER_TYPE_NAME = "Warehouse Data Exchange";
 
         private static readonly MITables[] exportTables = { MITables.Goods, MITables.Partners, MITables.Objects, MITables.Operations, MITables.Invoices, MITables.Payments, MITables.Productions };
-        private static readonly MITables[] importTables = { MITables.Partners, MITables.Objects, MITables.Operations, MITables.Productions };
+        private static readonly MITables[] importTables = { MITables.Goods, MITables.Partners, MITables.Objects, MITables.Operations, MITables.Productions };
 
         public WarehouseDataExchange()
         {
@@ -31,8 +31,8 @@ namespace WarehouseDataExchange
             _GlobalExchangeFolderOut = true;
             _StartDate = true;
             _EndDate = true;
-            _DocumentType = true;
-            DocumentTypes = new List<MIOperation> { MIOperation.Purchase, MIOperation.Sale, MIOperation.Waste, MIOperation.StockTaking, MIOperation.Transfer, MIOperation.WriteOff };
+            _DocumentTypesList = true;
+            DocumentTypes = new List<MIOperation> { MIOperation.Purchase, MIOperation.Sale, MIOperation.Waste, MIOperation.StockTaking, MIOperation.Transfer, MIOperation.WriteOff, MIOperation.Product, MIOperation.Product2 };
             SupportedInterfaces = new List<Interfaces> { Interfaces.File };
             AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
         }
@@ -48,23 +48,27 @@ namespace WarehouseDataExchange
                 WhObject.whpro = GlobalData.WHPro;
                 WhObject.FolderToWrite = GlobalExchangeFolderOut;
                 WhObject.FolderToWatch = GlobalExchangeFolderIn;
-                List<string> types = new List<string>();
-                foreach (MIOperation type in DocumentTypes) types.Add(((int)type).ToString());
-                string docList = string.IsNullOrEmpty(DocumentTypesList) ? string.Join(",", types) : DocumentTypesList;
+                // the types ticked in the grid (all when none): productions (products; their materials are added by the query) apart
+                List<string> docs = new List<string> { "0" }, productions = new List<string> { "0" };
+                foreach (MIOperation type in DocumentTypes)
+                    if (string.IsNullOrEmpty(DocumentTypesList) || Array.IndexOf(DocumentTypesList.Split(';'), GlobalData.GlobalTranslateManager[ToString()].Localize(type.ToString())) >= 0)
+                        (type == MIOperation.Product || type == MIOperation.Product2 ? productions : docs).Add(((int)type).ToString());
 
                 if (!string.IsNullOrEmpty(WhObject.FolderToWrite) && Directory.Exists(WhObject.FolderToWrite))
                     foreach (MITables table in exportTables)
                     {
                         WhObject whObject = new WhObject { fileType = FileType };
-                        whObject.Initialize(table, docList);
+                        whObject.Initialize(table, string.Join(",", table == MITables.Productions ? productions : docs));
                         whObject.CreateDataTable(StartDate, EndDate);
                         whObject.Export();
                     }
                 if (!string.IsNullOrEmpty(WhObject.FolderToWatch) && Directory.Exists(WhObject.FolderToWatch))
                     foreach (MITables table in importTables)
                     {
+                        // no file of the type set: nothing to import (else the rows just selected from this database would be read back)
+                        if (!File.Exists(Path.Combine(WhObject.FolderToWatch, table + "." + FileType.ToString().ToLower()))) continue;
                         WhObject whObject = new WhObject { fileType = FileType };
-                        whObject.Initialize(table, docList);
+                        whObject.Initialize(table, string.Join(",", table == MITables.Productions ? productions : docs));
                         whObject.CreateDataTable(StartDate, EndDate);
                         whObject.Import();
                     }

@@ -288,7 +288,7 @@ namespace WarehouseDataExchange
         {
             // get max doc number
             int NextNumber;
-            string QueryString         = "SELECT MAX(Acct)+1 FROM operations WHERE OperType = " + (int)MIOperation.Production;
+            string QueryString         = "SELECT MAX(Acct)+1 FROM operations WHERE OperType = " + (int)MIOperation.Product2;
             if (!int.TryParse(whpro.dbApp.ExecuteScalar(QueryString).ToString(), out NextNumber)) NextNumber = 1;
             
             string DocNamePrefix = "RCI";

@@ -60,7 +60,7 @@ namespace SummerCart.SynchronizationService.Entities
     public class OrderItem { public decimal Price { get; set; } public int Quantity { get; set; } public string ProductCode { get; set; } public OrderItemOption[] LocalOptions { get; set; } = new OrderItemOption[0]; }
     public class Order : Entity
     {
-        public int SummerCartId { get; set; } public int OrderStatusId { get; set; } public decimal Total { get; set; } public IEnumerable<OrderItem> Items { get; set; } = new List<OrderItem>();
+        public int SummerCartId { get; set; } public int OrderStatusId { get; set; } public decimal Total { get; set; } public List<OrderItem> Items { get; set; } = new List<OrderItem>();
         public string CustomerEmail { get; set; } public string CustomerInstructions { get; set; } public string BillingCompany { get; set; } public string BillingVatNumber { get; set; }
         public string BillingAddress1 { get; set; } public string BillingPhone { get; set; } public string BillingFax { get; set; } public string BillingFirstName { get; set; } public string BillingLastName { get; set; }
         public string BillingCity { get; set; } public int ShipToBillingAddress { get; set; } public string ShippingAddress1 { get; set; } public string ShippingCompany { get; set; } public string ShippingCity { get; set; }

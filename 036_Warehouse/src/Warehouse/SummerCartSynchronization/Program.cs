@@ -35,8 +35,9 @@ namespace Warehouse.SummerCartSynchronization
         public static int ordersCount;
 
         /// <summary>
-        /// Reads the keys 035 writes to "<exe>.args", loads the catalogue and saves what the e-shop gave back;
-        /// exit code: number of orders, -1 error (text in Logs/Errors.log), -2 invalid http address.
+        /// Reads the keys 035 writes to "<exe>.args" and runs one synchronisation with the e-shop (-http, -user, -password);
+        /// exit code: number of orders taken in, -1 error (text in Logs/Errors.log of the working folder, which is the
+        /// starting host's StartupPath that 035 reads), -2 invalid http address.
         /// </summary>
         public static int Main(string[] args)
         {
@@ -68,16 +69,17 @@ namespace Warehouse.SummerCartSynchronization
             if (keys.TryGetValue("alt", out value)) parameters.AlternativUnload = value == "1";
             try
             {
-                var adapter = new Data.Adapters.WarehouseDataAdapter();
-                SCI.Catalog catalog = adapter.LoadCatalog();
-                adapter.SaveCatalog(catalog);
+                string user, password;
+                keys.TryGetValue("user", out user);
+                keys.TryGetValue("password", out password);
+                new Data.Adapters.WarehouseSummerCartAdapter { DataAdapter = new Data.Adapters.WarehouseDataAdapter() }
+                    .Synchronize(keys["http"], user, password, parameters.SyncLanguage);
                 return ordersCount;
             }
             catch (System.Exception ex)
             {
-                string logs = System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Logs");
-                System.IO.Directory.CreateDirectory(logs);
-                System.IO.File.WriteAllText(System.IO.Path.Combine(logs, "Errors.log"), ex.ToString());
+                System.IO.Directory.CreateDirectory("Logs");
+                System.IO.File.WriteAllText(System.IO.Path.Combine("Logs", "Errors.log"), ex.ToString());
                 return -1;
             }
         }

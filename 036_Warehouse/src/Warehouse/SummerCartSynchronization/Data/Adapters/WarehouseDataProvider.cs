@@ -400,7 +400,7 @@ namespace Warehouse.SummerCartSynchronization.Data.Adapters
             {
                 obj = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = '" + SqlQuote(customer.Email) + "' LIMIT 1");
             }
-            int customerID = (obj == null) ? 1 : Convert.ToInt32(obj);
+            int customerID = (obj == null) ? 0 : Convert.ToInt32(obj);
             if (WHPro.partners.Find(customerID) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.stFound)
             {
                 TPartner partner = new TPartner();
