@@ -68,6 +68,9 @@ namespace Enterprise.Tests
                 if (!GlobalData.GlobalTranslateManager.ContainsKey(serverType))
                     GlobalData.GlobalTranslateManager.Add(serverType, new DictionaryResource());
                 DeviceServer server = (DeviceServer)Activator.CreateInstance(t);
+                // Under Mono on Xvfb the first message box after a plug-in is made may close by itself (Cancel) before
+                // anyone sees it: one box is shown and answered here, so that a test meets the plug-in's own boxes.
+                Answer(DialogResult.OK, () => MessageBox.Show(serverType));
                 GlobalData.ServerDictionary[server.ToString()] = t;
                 return server;
             }
