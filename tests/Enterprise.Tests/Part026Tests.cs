@@ -182,8 +182,7 @@ namespace Enterprise.Tests
             Assert.Equal(type == StartTypes.Cycle ? 300000 : 60000, timer.Interval);
             server.GetType().GetMethod("SendDataTimerTick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(server, new object[] { timer, EventArgs.Empty });
             Assert.Equal(runs ? seq + 1 : seq, Seq);
-            Thread.Sleep(1500);
-            Application.DoEvents();
+            for (int i = 0; i < 25 && (bool)s.Started; i++) { Thread.Sleep(100); Application.DoEvents(); }
             Assert.Equal(goesOn, (bool)s.Started);
             s.StopWorking();
         }
