@@ -30,7 +30,7 @@ namespace ImportExportMirotra.CSVHelper
                 {
                     if (row.RowState == DataRowState.Deleted) continue;
                     List<string> values = new List<string>();
-                    foreach (object value in row.ItemArray) values.Add(Convert.ToString(value, CultureInfo.InvariantCulture));
+                    foreach (object value in row.ItemArray) values.Add(value is DateTime ? ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss") : Convert.ToString(value, CultureInfo.InvariantCulture));
                     WriteLine(writer, values);
                 }
             }

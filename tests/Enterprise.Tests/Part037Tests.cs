@@ -78,7 +78,7 @@ namespace Enterprise.Tests
             }
         }
 
-        // Each reader (XML, CSV, DBF with its cut column names) into a fresh database; a partner already there is updated.
+        // Each reader (XML, DBF with its cut column names) into a fresh database; a partner already there is updated.
         [Theory]
         [InlineData(FileTypes.XML)]
         [InlineData(FileTypes.CSV)]
