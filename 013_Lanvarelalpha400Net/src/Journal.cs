@@ -491,11 +491,6 @@ namespace Lanvarel.alpha400Net
 				items.Add(item);
 			}
 
-			public void Clear()
-			{
-				items.Clear();
-			}
-
 			public virtual IEnumerator<ReceiptItem> GetEnumerator()
 			{
 				return new List<ReceiptItem>(items).GetEnumerator();
