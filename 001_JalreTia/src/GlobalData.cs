@@ -101,6 +101,9 @@ namespace JalreTia
 
         private static void InitializeSettings()
         {
+            // Mono gives the C locale (LANG=C.UTF-8) the invariant culture, which has no name: threads take English
+            if (Thread.CurrentThread.CurrentCulture.Name == "")
+                CultureInfo.DefaultThreadCurrentCulture = CultureInfo.DefaultThreadCurrentUICulture = Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
             Thread.CurrentThread.CurrentUICulture = new CultureInfo(GetApplicationProperty("Culture", Thread.CurrentThread.CurrentCulture.Name));
         }
 

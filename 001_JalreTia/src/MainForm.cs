@@ -152,6 +152,8 @@ namespace JalreTia
             else
                 GlobalData.ServerManager.InitializeServer(id);
             RefreshList();
+            // the settings that the change turns on or off (DynamicPropertyAttributesProvider)
+            propertyGrid.Refresh();
         }
 
         private void NewServer()
@@ -160,23 +162,27 @@ namespace JalreTia
             {
                 ComboBox types = new ComboBox { Dock = DockStyle.Top, DropDownStyle = ComboBoxStyle.DropDownList };
                 types.Items.AddRange(new List<string>(GlobalData.ServerDictionary.Keys).ToArray());
+                // the server's name, the type's name unless the user gives another
+                TextBox name = new TextBox { Dock = DockStyle.Top };
+                types.SelectedIndexChanged += delegate { name.Text = (string)types.SelectedItem; };
                 Button ok = new Button { Text = L("Ok"), DialogResult = DialogResult.OK, Dock = DockStyle.Bottom };
                 dialog.Text = L("New");
-                dialog.ClientSize = new Size(320, 60);
+                dialog.ClientSize = new Size(320, 84);
+                dialog.Controls.Add(name);
                 dialog.Controls.Add(types);
                 dialog.Controls.Add(ok);
                 dialog.AcceptButton = ok;
                 if (types.Items.Count > 0) types.SelectedIndex = 0;
                 if (dialog.ShowDialog(this) == DialogResult.OK && types.SelectedItem != null)
-                    AddServer((string)types.SelectedItem);
+                    AddServer((string)types.SelectedItem, name.Text);
             }
         }
 
-        // A new section of the chosen type, saved to the settings file and listed.
-        public string AddServer(string serverType)
+        // A new section of the chosen type and name, saved to the settings file and listed.
+        public string AddServer(string serverType, string serverName)
         {
             string id = "Server" + DateTime.Now.Ticks;
-            GlobalData.SectionManager.CreateSection(id, serverType);
+            GlobalData.SectionManager.CreateSection(id, serverName);
             GlobalData.CurrentSection = id;
             ServerSectionConfig section = (ServerSectionConfig)GlobalData.Config.GetSection(id);
             section.ServerType = serverType;

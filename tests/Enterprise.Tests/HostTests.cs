@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Linq;
 using System.Configuration;
 using System.IO;
 using System.Reflection;
@@ -59,9 +61,8 @@ namespace Enterprise.Tests
             string id;
             using (MainForm form = StartHost())
             {
-                id = form.AddServer(PluginType);
+                id = form.AddServer(PluginType, "Till 1");
                 ServerSectionConfig section = (ServerSectionConfig)GlobalData.Config.GetSection(id);
-                section.ServerName = "Till 1";
                 section.IPAddress = "127.0.0.1";
                 section.UseExtraSymbols = true;
                 section.BaudRate = BaudRates.bps19200;
@@ -83,12 +84,43 @@ namespace Enterprise.Tests
             Assert.DoesNotContain(GlobalData.ServerCollection, s => s.ServerId == id);
         }
 
+        // The names of the settings the grid shows.
+        static List<string> GridSettings(PropertyGrid grid)
+        {
+            GridItem root = grid.SelectedGridItem;
+            while (root.Parent != null) root = root.Parent;
+            List<string> names = new List<string>();
+            foreach (GridItem category in root.GridItems)
+                foreach (GridItem item in category.GridItems)
+                    names.Add(item.PropertyDescriptor.Name);
+            return names;
+        }
+
+        [Fact]
+        public void AGridChangeShowsTheSettingsItTurnsOn()
+        {
+            using (MainForm form = StartHost())
+            {
+                string id = form.AddServer(PluginType, PluginType);
+                PropertyGrid grid = form.Controls.OfType<PropertyGrid>().Single();
+                Assert.Contains("IPAddress", GridSettings(grid));
+                Assert.DoesNotContain("GlobalExchangeFolderIn", GridSettings(grid));
+                ((ServerSectionConfig)grid.SelectedObject).Interface = Interfaces.File;
+                // as the grid does after the user's edit
+                typeof(PropertyGrid).GetMethod("OnPropertyValueChanged", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .Invoke(grid, new object[] { new PropertyValueChangedEventArgs(grid.SelectedGridItem, Interfaces.Network) });
+                Assert.Contains("GlobalExchangeFolderIn", GridSettings(grid));
+                Assert.DoesNotContain("IPAddress", GridSettings(grid));
+                form.DeleteServer(id);
+            }
+        }
+
         [Fact]
         public void ServersStartAndStopThroughTheLicenceGate()
         {
             using (MainForm form = StartHost())
             {
-                string id = form.AddServer(PluginType);
+                string id = form.AddServer(PluginType, PluginType);
                 DeviceServer server = GlobalData.ServerManager.GetServer(id);
                 // a trial or an expired licence: the host asks; cancelling blocks only an expired one
                 int status = LicenseForm.GetLicenseStatus();

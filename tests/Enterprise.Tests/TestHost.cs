@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
@@ -30,9 +31,14 @@ namespace Enterprise.Tests
         // The host's start; a database is registered first, as on a machine with the warehouse program installed.
         public static void Start()
         {
-            if (GlobalData.Config != null) return;
-            MakeDatabase();
-            GlobalData.Instance(new string[0]);
+            if (GlobalData.Config == null)
+            {
+                MakeDatabase();
+                GlobalData.Instance(new string[0]);
+            }
+            // each test runs in an execution context of its own, which keeps the UI culture the test runner began with:
+            // it takes the one that the host's start gives its threads
+            System.Threading.Thread.CurrentThread.CurrentUICulture = CultureInfo.DefaultThreadCurrentUICulture ?? System.Threading.Thread.CurrentThread.CurrentUICulture;
         }
 
         // A new database, registered and opened through GlobalData.WHProInit; returns its file.

@@ -15,7 +15,7 @@ Public Class Part002Tests
         TestHost.NewDatabase()
         Dim db = GlobalData.WHPro.dbApp
         db.ExecuteNonQuery("INSERT INTO objects (ID, Code, Name) VALUES (2, '2', 'Shop Sofia'), (3, '3', 'Store Varna')")
-        db.ExecuteNonQuery("INSERT INTO partners (ID, Code, Company, City, Bulstat, TaxNo, GroupID) VALUES (2, '2', 'Alfa', 'Sofia', '111', 'BG111', 1), (3, '3', 'Beta', 'Varna', '222', 'BG222', 1)")
+        db.ExecuteNonQuery("INSERT INTO partners (ID, Code, Company, City, Bulstat, TaxNo, GroupID) VALUES (2, '2', 'Alfa', 'Sofia', '111', 'BG111', 1), (3, '3', 'Бета ЕООД', 'Varna', '222', 'BG222', 1)")
         For Each r In {"2,1,2,2,3,12,2,2026-12-05", "2,1,2,2,2,6,1,2026-12-05", "27,2,2,3,1,6,1,2026-12-08", "2,3,3,2,1,12,2,2026-12-06",
                        "2,4,2,1,4,6,1,2026-12-09", "2,5,2,2,1,12,2,2026-11-20"}
             Dim v = r.Split(","c)
@@ -53,7 +53,7 @@ Public Class Part002Tests
     Public Sub ExportsTheRangesSalesAtTheObjectsWithMappedPaymentTypes()
         Dim s = NewServer(Folder())
         Assert.Equal("1^1^101^20261205^40^8^111^BG111^Alfa^Sofia^" & vbCrLf &
-                     "3^2^102^20261208^-5^-1^222^BG222^Beta^Varna^" & vbCrLf &
+                     "3^2^102^20261208^-5^-1^222^BG222^Бета ЕООД^Varna^" & vbCrLf &
                      "4^1^4^20261209^20^4^^^Default^^" & vbCrLf, Export(s))
     End Sub
 
@@ -62,7 +62,7 @@ Public Class Part002Tests
         Dim s = NewServer(Folder())
         s.AlternativeUnload = True
         Assert.Equal("1^1^101^20261205^40^8^111^BG111^Alfa^Sofia^" & vbCrLf &
-                     "3^3^102^20261208^-5^-1^222^BG222^Beta^Varna^" & vbCrLf &
+                     "3^3^102^20261208^-5^-1^222^BG222^Бета ЕООД^Varna^" & vbCrLf &
                      "4^3^4^20261209^20^4^^^Default^^" & vbCrLf, Export(s))
     End Sub
 
