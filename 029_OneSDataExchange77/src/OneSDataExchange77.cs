@@ -2653,6 +2653,7 @@ namespace OneSDataExchange77
                                  xoBody.WriteProperty("Количество", "Число", docItem.Qtty);
                                  xoBody.WriteProperty("Сумма", "Число", docItem.PriceIn);
                                  xoBody.WriteProperty("Содержание", "Строка", "");
+                                 WriteRowProperties();
                                  xoBody.WriteRecordEndElement();
                                  break;
                              //Material
@@ -2665,6 +2666,7 @@ namespace OneSDataExchange77
                                  xoBody.WriteProperty("Количество", "Число", docItem.Qtty);
                                  xoBody.WriteProperty("Сумма", "Число", docItem.PriceIn);
                                  xoBody.WriteProperty("Содержание", "Строка", "");
+                                 WriteRowProperties();
                                  xoBody.WriteRecordEndElement();
                                  break;
                          }
@@ -2679,6 +2681,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("НДС", "Число", docItem.VATIn);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumIn);
                          xoBody.WriteProperty("ГТД", Guides["CustomDocument"], null);                         
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //Sale
@@ -2691,6 +2694,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("НДС", "Число", docItem.VATOut);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumOut);
                          xoBody.WriteProperty("ГТД", Guides["CustomDocument"], null);
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //Stock Taking
@@ -2702,6 +2706,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("Сумма", "Число", docItem.SumIn);
                          xoBody.WriteProperty("Счет", "ПланСчетовСсылка.Основной", "41.2");
                          xoBody.WriteProperty("ФормироватьПроводку", "Строка", "Да");
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //Transfer
@@ -2711,6 +2716,7 @@ namespace OneSDataExchange77
                          xoBody.WritePropertyRaw("Товар", Guides["Nomenclature"], DictItems[docItem.Code]);
                          xoBody.WriteProperty("Количество", "Число", docItem.Qtty);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumIn);
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //Refund
@@ -2723,6 +2729,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("НДС", "Число", docItem.VATOut);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumOut);
                          xoBody.WriteProperty("ГТД", Guides["CustomDocument"], null);
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //Waste
@@ -2735,6 +2742,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("НДС", "Число", docItem.VATIn);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumIn);
                          xoBody.WriteProperty("ГТД", Guides["CustomDocument"], null);
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //POS
@@ -2747,6 +2755,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("НДС", "Число", docItem.VATOut);
                          xoBody.WriteProperty("Всего", "Число", docItem.SumOut);
                          xoBody.WriteProperty("ГТД", Guides["CustomDocument"], null);
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          break;
                      //WriteOff
@@ -2759,6 +2768,7 @@ namespace OneSDataExchange77
                          xoBody.WriteProperty("Количество", "Число", docItem.Qtty);
                          xoBody.WriteProperty("Сумма", "Число", docItem.SumIn);
                          xoBody.WriteProperty("Содержание", "Строка", "");
+                         WriteRowProperties();
                          xoBody.WriteRecordEndElement();
                          xoBody.WriteRecordStartElement();
                          xoBody.WriteProperty("Количество", "Число", "");
@@ -2771,7 +2781,9 @@ namespace OneSDataExchange77
                          break;
                  }
 
-                /// Dynamical row properties 
+                /// Dynamical row properties, written into the line's record before it ends
+                void WriteRowProperties()
+                {
                  dovs = _modifiersValues.FindAll(
                  delegate(DocumentObjectValue item)
                  { 
@@ -2795,6 +2807,7 @@ namespace OneSDataExchange77
                             xoBody.WriteProperty(dO.Name, dO.Type, dov.Value);
                         }
                     }
+                }
                 }
              }
 

@@ -2366,12 +2366,14 @@ namespace OneSDataExchange82
                         case MIOperation.ComplexInvoiceSale:
                             object1C.WriteRecordStartElement();
                             object1C.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[docItem.Code]);
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
                         case MIOperation.ReceivedInvoice:
                             object1C.WriteRecordStartElement();
                             object1C.WritePropertyRaw("ДокументОснование", "ДокументСсылка.ПоступлениеТоваровУслуг", DictOperations[docItem.Code]);
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2380,6 +2382,7 @@ namespace OneSDataExchange82
                             object1C.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
                             object1C.WriteProperty("Количество", "Число", docItem.Qtty);
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2394,6 +2397,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("НомерГТД", Guides["CustomDocument"], null);
                             object1C.WriteProperty("СчетУчетаНДС", "ПланСчетовСсылка.Хозрасчетный", "НДСпоПриобретеннымМПЗ");
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
                         case MIOperation.Sale:
@@ -2408,6 +2412,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("СчетРасходов", "ПланСчетовСсылка.Хозрасчетный", base.AlternativeUnload ? "СебестоимостьПродажЕНВД" : "СебестоимостьПродажНеЕНВД");
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                             object1C.WriteProperty("СчетУчетаНДСПоРеализации", "ПланСчетовСсылка.Хозрасчетный", "НДС");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2417,6 +2422,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("КоличествоУчет", "Число", (System.Convert.ToDouble(docItem.ContAccount) * -1).ToString("0.0000"));
                             object1C.WriteProperty("Количество", "Число", docItem.Qtty);
                             object1C.WriteProperty("Цена", "Число", docItem.PriceIn);
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2428,6 +2434,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("Цена", "Число", docItem.PriceIn);
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                             object1C.WriteProperty("НовыйСчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2441,6 +2448,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("Цена", "Число", docItem.PriceIn);
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                             object1C.WriteProperty("СчетУчетаНДС", "ПланСчетовСсылка.Хозрасчетный", "НДСпоПриобретеннымМПЗ");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
 
                             break;
@@ -2459,6 +2467,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("СчетРасходов", "ПланСчетовСсылка.Хозрасчетный", "ПрочиеРасходы");
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                             object1C.WriteProperty("СчетУчетаНДСПоРеализации", "ПланСчетовСсылка.Хозрасчетный", "НДС");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2475,6 +2484,7 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("СчетРасходов", "ПланСчетовСсылка.Хозрасчетный", base.AlternativeUnload ? "СебестоимостьПродажЕНВД" : "СебестоимостьПродажНеЕНВД");
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
                             object1C.WriteProperty("СчетУчетаНДСПоРеализации", "ПланСчетовСсылка.Хозрасчетный", "НДС");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
                             break;
 
@@ -2484,11 +2494,15 @@ namespace OneSDataExchange82
                             object1C.WriteProperty("Количество", "Число", docItem.Qtty);
                             object1C.WriteProperty("НомерГТД", Guides["CustomDocument"], null);
                             object1C.WriteProperty("СчетУчета", "ПланСчетовСсылка.Хозрасчетный", "ТоварыВРозничнойТорговле");
+                            WriteRowProperties();
                             object1C.WriteRecordEndElement();
 
                             break;
 
                     }
+                    // Dynamical row properties, written into the line's record before it ends
+                    void WriteRowProperties()
+                    {
                     temp = _modifiersValues.FindAll(item => item.ID == document.Number + docItem.Code);
                     for (int i = 0; i < temp.Count; i++)
                     {
@@ -2503,6 +2517,7 @@ namespace OneSDataExchange82
                         {
                             object1C.WriteProperty(obj.Name, obj.Type, item.Value);
                         }
+                    }
                     }
                 }
                 if (document.Items.Count > 0) object1C.WriteTablePartEndElement();

@@ -193,7 +193,7 @@ namespace Enterprise.Tests
             Func<string, IEnumerable<string>> values = name => sale.Descendants("Свойство").Where(p => (string)p.Attribute("Имя") == name).Select(p => p.Value);
             Assert.Equal(new[] { "n2" }, values("Заметка"));
             Assert.Equal(new[] { "n2" }, values("Примечание"));
-            Assert.Equal(new[] { "30", "40" }, values("Партия"));
+            Assert.Equal(new[] { "30", "40" }, sale.Descendants("Запись").Elements("Свойство").Where(p => (string)p.Attribute("Имя") == "Партия").Select(p => p.Value));
         }
 
         [Fact]

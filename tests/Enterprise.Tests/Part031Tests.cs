@@ -69,7 +69,7 @@ namespace Enterprise.Tests
             Assert.Equal(Tuple.Create(files, running), AccountingExport.Tick(Dll, type, hoursAhead));
         }
 
-        // Document and line properties computed by the dictionary's SQL, also with a prefix before the numbers.
+        // Document and line properties computed by the dictionary's SQL (a line's inside its record), also with a prefix before the numbers.
         [Fact]
         public void DictionaryAddsComputedPropertiesToPrefixedDocuments()
         {
@@ -82,7 +82,7 @@ namespace Enterprise.Tests
             AccountingExport.Run(s);
             XElement sale = AccountingExport.Of(AccountingExport.File1(), "ДокументСсылка.РеализацияТоваровУслуг").First(o => o.Element("Ссылка").Value.Contains("P02000001"));
             Assert.Equal(new[] { "n2" }, Values(sale, "Заметка"));
-            Assert.Equal(new[] { "30", "40" }, Values(sale, "Партия"));
+            Assert.Equal(new[] { "30", "40" }, sale.Descendants("Запись").SelectMany(r => Values(r, "Партия")));
         }
 
         [Fact]
