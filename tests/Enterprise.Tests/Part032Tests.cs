@@ -4,6 +4,7 @@ using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using System.Xml.Linq;
 using JalreTia;
 using Xunit;
 
@@ -19,7 +20,7 @@ namespace Enterprise.Tests
             X("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, UserID, Qtty, PriceIn, PriceOut, VATIn, VATOut, Discount, Date, UserRealTime, Note, Lot, SrcDocID) VALUES (?, ?, ?, ?, ?, 1, 1, ?, ?, ?, 0, 0, 0, '2024-03-05', '2024-03-05 10:00:00', 'n', '', 0)",
                 type, acct, good, partner, obj, qtty, price, price * 2);
 
-        // Two goods, two partners, one warehouse; sale 1 of two lines, purchase 2 of one line.
+        // Two goods, two partners, one warehouse; sale 1 of two lines, purchase 2 of one line, an invoice for each.
         static void Seed()
         {
             TestHost.NewDatabase();
@@ -30,10 +31,12 @@ namespace Enterprise.Tests
             X("INSERT INTO objects (ID, Code, Name, Deleted) VALUES (2, 'W1', 'Depot', 0)");
             Op(2, 1, 10, 7, 2, 3, 2); Op(2, 1, 11, 7, 2, 1, 1);
             Op(1, 2, 11, 8, 2, 10, 0.5);
+            X("INSERT INTO documents (Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, Description, Place) VALUES (1, '0000000101', 2, '2024-03-05', 1, 'sold', 'Almaty')");
+            X("INSERT INTO documents (Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, Description, Place) VALUES (2, '0000000102', 1, '2024-03-05', 1, 'bought', 'Astana')");
         }
 
-        // Starts the plug-in of the given class with the given start type of sending; gives the text of the file it wrote.
-        static string Export(string cls, StartTypes start)
+        // Starts the plug-in of the given class with the given start type of sending and document types; gives the text of the file it wrote.
+        static string Export(string cls, StartTypes start, string types = "")
         {
             Seed();
             string folder = Path.Combine(Path.GetTempPath(), "p032" + Guid.NewGuid().ToString("N"));
@@ -49,7 +52,7 @@ namespace Enterprise.Tests
             s.StartTypeGetData = StartTypes.DoNotStart;
             s.StartDate = new DateTime(2024, 3, 1);
             s.EndDate = new DateTime(2024, 3, 31);
-            s.DocumentTypesList = "";
+            s.DocumentTypesList = types;
             TestHost.Answer(DialogResult.OK, () =>
             {
                 s.StartWorking();
@@ -73,6 +76,20 @@ namespace Enterprise.Tests
             Assert.Contains("<Значение>10.0000</Значение>", xml);
             Assert.Contains("ДокументСсылка.РеализацияТоваровУслуг", xml);
             Assert.Contains("ДокументСсылка.ПоступлениеТоваровУслуг", xml);
+        }
+
+        // Both invoices chosen: each is written, the issued one with the sale's sum at sale prices (3 x 4 + 1 x 2).
+        [Theory]
+        [InlineData("OneSDataExchange82.OneSDataExchange82KZ")]
+        [InlineData("OneSDataExchange83KZ.OneSDataExchange83KZ")]
+        public void InvoicesAreWrittenWithTheSaleSum(string cls)
+        {
+            XElement f = XDocument.Parse(Export(cls, StartTypes.WithServerStart, "Purchase;Sale;Received Invoices;Issued Invoices;")).Root;
+            Func<string, string> sum = type => f.Elements("Объект").First(o => (string)o.Attribute("Тип") == type)
+                .Elements("Свойство").Single(p => (string)p.Attribute("Имя") == "СуммаДокумента").Value;
+            Assert.NotNull(f.Elements("Объект").FirstOrDefault(o => (string)o.Attribute("Тип") == "ДокументСсылка.СчетФактураПолученный"));
+            Assert.Equal("14.0000", sum("ДокументСсылка.СчетФактураВыданный"));
+            Assert.Equal(sum("ДокументСсылка.РеализацияТоваровУслуг"), sum("ДокументСсылка.СчетФактураВыданный"));
         }
 
         // Sending switched off in the grid: the server stops without writing a file.

@@ -130,7 +130,7 @@ namespace OneSDataExchange82
                 }
                 doc.Contract = GetContract(doc.PartnerID, doc.Firm, docType, doc.Currency);
 
-                ds2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT Acct, OperType FROM Documents WHERE InvoiceNumber = ?", InvoiceNumber);
+                ds2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT Acct, OperType FROM Documents WHERE InvoiceNumber = ?", new object[] { InvoiceNumber });
 
                 DocumentItem tempItem;
                 foreach (DataRow row in ds2.Tables[0].Rows)
@@ -359,7 +359,7 @@ namespace OneSDataExchange82
                 doc.IncomingInvoiceNumber = doc.Number;
                 doc.IncomingInvoivceDate = doc.Date;
 
-                ds2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT Acct, OperType FROM Documents WHERE InvoiceNumber = ?", InvoiceNumber);
+                ds2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT DISTINCT Acct, OperType FROM Documents WHERE InvoiceNumber = ?", new object[] { InvoiceNumber });
 
                 DocumentItem tempItem;
                 foreach (DataRow row in ds2.Tables[0].Rows)

@@ -210,8 +210,8 @@ if (_sum!=0){
                     
                     document.Contract = GetContract(document.PartnerID, document.Firm, operType, document.Currency);
 
-	                string query = "SELECT DISTINCT o.Acct, o.OperType, UserID, o.Date, o.PartnerID, ObjectID FROM operations o join documents d on d.acct = o.acct and d.opertype = o.opertype WHERE d.InvoiceNumber = '" + InvoiceNumber + "' ORDER BY o.OperType ASC, o.Acct ASC";
-	                DataSet _dataSet = GlobalData.WHPro.dbApp.ExecuteDataset(query, "operations");
+	                string query = "SELECT DISTINCT o.Acct, o.OperType, UserID, o.Date, o.PartnerID, ObjectID FROM operations o join documents d on d.acct = o.acct and d.opertype = o.opertype WHERE d.InvoiceNumber = ? ORDER BY o.OperType ASC, o.Acct ASC";
+	                DataSet _dataSet = GlobalData.WHPro.dbApp.ExecuteDataset(query, "operations", new object[] { dataRow["InvoiceNumber"] });
 	
 	                DataProcessing(_dataSet);
 

@@ -149,7 +149,7 @@ namespace OneSDataExchange83KZ
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("Ответственный", "СправочникСсылка.Пользователи", "");
                         documentObject.WritePropertyRaw("ВалютаДокумента", Guides["Currency"], DictCurrency[document.Currency]);
-                        documentObject.WriteProperty("СуммаДокумента", "Число", document.SumIn);
+                        documentObject.WriteProperty("СуммаДокумента", "Число", document.SumOut);
                         documentObject.WriteProperty("Проведен", "Булево", "false");
                         documentObject.WriteProperty("ВидСчетаФактуры", "ПеречислениеСсылка.ВидыСчетовФактур", "Обычный");
                         documentObject.WriteProperty("СпособВыставления", "ПеречислениеСсылка.СпособыОбменаДокументами", "Бумажно");
