@@ -15,7 +15,9 @@ Public Class WarehouseProAlcoholicDeclaration
         _ServerType = True
         _Enabled = True
         _AutoStart = True
+        _Interface = True
         _GlobalExchangeFolder = True
+        SupportedInterfaces = New List(Of Interfaces) From {Interfaces.WarehousePro}
     End Sub
 
     Public Overrides Sub StartWorking()
