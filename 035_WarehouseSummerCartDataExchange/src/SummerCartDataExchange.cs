@@ -66,7 +66,7 @@ namespace Warehouse.SummerCartDataExchange
             ExtendedLicenseRequired = true;
 
             DocumentTypes = new List<MIOperation> { MIOperation.Sale, MIOperation.Order, };
-            SupportedInterfaces = new List<Interfaces> { Interfaces.WarehousePro };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.HTTP };
 
             Encoding.GetEncoding("utf-8");
 

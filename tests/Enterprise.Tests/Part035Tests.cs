@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using JalreTia;
@@ -46,6 +48,27 @@ namespace Enterprise.Tests
             Assert.Contains(" -object:Default", args);
             Assert.Contains("02 -used:", args);
             Assert.Contains(" -option1:lot!no", args);
+        }
+
+        // The names of the settings the host's grid shows (read as HostTests reads them).
+        static List<string> GridSettings(PropertyGrid grid)
+        {
+            GridItem root = grid.SelectedGridItem;
+            while (root.Parent != null) root = root.Parent;
+            return root.GridItems.Cast<GridItem>().SelectMany(c => c.GridItems.Cast<GridItem>()).Select(i => i.PropertyDescriptor.Name).ToList();
+        }
+
+        [Fact]
+        public void ManageNewShowsTheShopsAddressInTheGrid()
+        {
+            TestHost.Plugin("SummerCartDataExchange.dll", "Summer Cart Data Exchange");
+            using (MainForm form = new MainForm())
+            {
+                form.Show();
+                string id = form.AddServer("Summer Cart Data Exchange", "Shop");
+                Assert.Contains("HTTPAddress", GridSettings(form.Controls.OfType<PropertyGrid>().Single()));
+                form.DeleteServer(id);
+            }
         }
 
         [Fact]
