@@ -2169,7 +2169,7 @@ namespace DatecsDP500Plus
 						socket.Send(new PacketObject(Set.Program, Cop.GetTableRow, ECRLogicNumber, defString.GetBytes(askData)).GetBytes());
 						string financialData = ReceiveFromECR(socket);
 						var result = financialData.Trim('\0');
-						if (result.Contains("E000"))
+						if (result.StartsWith("E000"))
 							continue;
 						result = result.Substring(askData.Length, result.Length - askData.Length - 1);
 						operations.Add(result);

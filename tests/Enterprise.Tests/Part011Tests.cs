@@ -79,7 +79,7 @@ namespace Enterprise.Tests
             return "80;" + n + ";" + BitConverter.ToString(b).Replace("-", "") + ";";
         }
 
-        static string Bon(int n, int type, int doc, string ecr) => J(n, 0, type, 1, Date, 8, doc, 23, ecr + "  ");
+        static string Bon(int n, int type, int doc, string ecr, byte[] date = null) => J(n, 0, type, 1, date ?? Date, 8, doc, 23, ecr + "  ");
 
         // A sale of 101 x2 and 102, a pay-in of 50 and a Z report, records first..first+11.
         static string[] Journal(int first, string ecr) => new[]
@@ -149,7 +149,7 @@ namespace Enterprise.Tests
             server.StartWorking();
             server.StopWorking();
             string stored = File.ReadAllText(Logs(server) + "/dp500lastRecord.num");
-            reg.AddJournal(Bon(13, 0x15, 24, "DT000001"));
+            reg.AddJournal(Bon(13, 0x15, 24, "DT000001", new byte[] { 15, 6, 24, 9, 30, 0 })); // 09:30:00: its data holds "1E0000"
             reg.AddJournal(J(14, 0, 1, 3, 1, 4, 250, 16, 101, 32, 1000));
             reg.AddJournal(Bon(15, 0x16, 24, "DT000001"));
             server.StartWorking();
