@@ -368,7 +368,7 @@ namespace ShtrihMiniPOS
             }
         }
 
-        private void MakeArchive(string folderToArchive, string archiveFolderName, bool deleteAfterOperation)
+        private void MakeArchive(string folderToArchive, string archiveFolderName, bool deleteAfterOperation, Client client)
         {
             try
             {
@@ -385,7 +385,7 @@ namespace ShtrihMiniPOS
                     }
                     if (!Directory.Exists(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName))
                         Directory.CreateDirectory(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName);
-                    if (zip.Count > 0) zip.Save(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName + "\\" + DateTime.Now.ToString("yyyy_MM_dd_HHmmss") + ".zip");
+                    if (zip.Count > 0) zip.Save(GlobalExchangeFolder + "\\" + ArchiveDirectory + "\\" + archiveFolderName + "\\" + DateTime.Now.ToString("yyyy_MM_dd_HHmmss") + "_" + (Clients.IndexOf(client) + 1) + ".zip");
                 }
                 WaitForZip();
                 if (!deleteAfterOperation) return;
@@ -569,7 +569,7 @@ namespace ShtrihMiniPOS
                     xlsFile.Close();
                 }
 
-                MakeArchive(client.ExchangeFolderOutbox, "out", false);
+                MakeArchive(client.ExchangeFolderOutbox, "out", false, client);
             }
         }
 
@@ -650,7 +650,7 @@ namespace ShtrihMiniPOS
                     }
                 }
 
-                MakeArchive(client.ExchangeFolderInbox, "in", true);
+                MakeArchive(client.ExchangeFolderInbox, "in", true, client);
             }
 
             ServerActiveState = ServerActiveState.Idle;

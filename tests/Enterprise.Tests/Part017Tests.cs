@@ -70,7 +70,7 @@ namespace Enterprise.Tests
         }
 
         [Fact]
-        public void SalesReportsAreBookedAfterTheHandshakeAndTheInboxArchived()
+        public void SalesReportsAreBookedAfterTheHandshakeAndEachInboxArchived()
         {
             string folder = Path.Combine(Path.GetTempPath(), "p017" + Guid.NewGuid().ToString("N")), inbox = Path.Combine(folder, "in");
             DeviceServer s = Server(folder);
@@ -81,19 +81,26 @@ namespace Enterprise.Tests
                 "6;" + d + "13;1;2;1;101;1;2.50;-1;-2.50", "7;" + d + "55;1;2;1;0;0;0;0;2.50",
                 "8;" + d + "50;1;3;1;0;0;0;0;100.00", "9;" + d + "61;1;4;1;0;0;0;0;108.60" });
             File.WriteAllLines(Path.Combine(inbox, "0000.rep"), new[] { "@", "1", "Till 1", "1;" + d + "11;1;9;1;101;1;2.50;7;17.50", "2;" + d + "55;1;9;1;0;0;0;0;17.50" });
-            string flag = Path.Combine(inbox, "flagSales");
-            bool answered = false;
+            // a second POS, handled in the same second, with a report already booked: archived under its own name
+            string inbox2 = Path.Combine(folder, "in2");
+            Directory.CreateDirectory(inbox2);
+            File.WriteAllLines(Path.Combine(inbox2, "0002.rep"), new[] { "@", "2", "Till 2" });
+            s.Clients.Add(new Client("2", "", "p017", "", inbox2, Path.Combine(folder, "out2")) { Partner = "Default", Object = "Default" });
+            int answered = 0;
             var pos = new Thread(() =>
             {
-                for (int i = 0; i < 1000 && !File.Exists(flag); i++) Thread.Sleep(10);
-                answered = File.Exists(flag);
-                File.Delete(flag);
+                foreach (string flag in new[] { Path.Combine(inbox, "flagSales"), Path.Combine(inbox2, "flagSales") })
+                {
+                    for (int i = 0; i < 1000 && !File.Exists(flag); i++) Thread.Sleep(10);
+                    if (File.Exists(flag)) answered++;
+                    File.Delete(flag);
+                }
             });
             pos.Start();
             string zip = Run(s, StartTypes.DoNotStart, StartTypes.WithServerStart, "in");
             pos.Join();
 
-            Assert.True(answered);
+            Assert.Equal(2, answered);
             Assert.Equal("2/1/1/8.6;34/2/3/2.5;1011/3/4/100;1011/4/6/108.6", string.Join(";", GlobalData.WHPro.dbApp
                 .ExecuteDataset("SELECT OperType, ReceiptID, ReceiptType, Total FROM ecrreceipts WHERE ECRID = '1' ORDER BY ID", "r").Tables[0].Rows
                 .Cast<System.Data.DataRow>().Select(r => r[0] + "/" + r[1] + "/" + r[2] + "/" + r[3])));
@@ -102,6 +109,7 @@ namespace Enterprise.Tests
             Assert.Equal(1, N("SELECT COUNT(*) FROM operations WHERE OperType = 34 AND GoodID = 2 AND Qtty = 1"));
             Assert.Empty(Directory.GetFiles(inbox));
             Assert.Contains("0001.rep", zip);
+            Assert.Contains("0002.rep", zip);
             Directory.Delete(folder, true);
         }
     }
