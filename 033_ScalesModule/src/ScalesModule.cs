@@ -325,7 +325,7 @@ namespace ScalesModule
 			string uploaderPath = Path.Combine(this.DMPath(), "ScaleUploader.exe");
 			Process process = new Process();
 			process.StartInfo.FileName = uploaderPath;
-			process.StartInfo.Arguments = base.ServerName;
+			process.StartInfo.Arguments = "\"" + base.ServerName + "\"";
 			process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
 			process.StartInfo.CreateNoWindow = true;
 			Process process2 =process;

@@ -15,7 +15,7 @@ namespace Enterprise.Tests
     public class Part033Tests
     {
         static readonly string Tool = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Telbebex", "Device Test Tool");
-        static string Sent => Path.Combine(Tool, "Scales", "p033.csv");
+        static string Sent => Path.Combine(Tool, "Scales", "p033 deli.csv");
 
         // A database with goods 101, 102 in group Scales and 103 elsewhere, the tool's folder with two devices (and the
         // uploader when installed), and the plug-in set and initialised as the host does.
@@ -31,7 +31,7 @@ namespace Enterprise.Tests
             File.WriteAllLines(Path.Combine(Tool, "devices.txt"), new[] { "1;Shop scale", "2;Deli scale" });
             if (installed) File.Copy(Path.Combine(TestHost.Out, "ScaleUploader.exe"), Path.Combine(Tool, "ScaleUploader.exe"));
             DeviceServer s = TestHost.Plugin("ScalesModule.dll", "Device Manager Scales");
-            s.ServerName = "p033";
+            s.ServerName = "p033 deli";            // a name with a space: one argument
             s.Interface = Interfaces.Driver;
             s.DriverID = 2;
             s.GoodsGroupList = "Scales";
