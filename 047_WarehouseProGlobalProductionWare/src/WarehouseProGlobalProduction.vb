@@ -269,9 +269,9 @@ Public Class WarehouseProGlobalProduction
                         WHPro_dbproduction.AddOperationRow(OperationRow)
                     End If
                 Next
-                ' A document is saved only for objects that returned rows. Leaving the loop on
-                ' failed validation also skips the timer restart below.
-                If WHPro_dbdata_prod.Rows.Count > 0 Then
+                ' A document is saved only for objects that got rows (OperationRow took a good). Leaving
+                ' the loop on failed validation also skips the timer restart below.
+                If OperationRow.GoodID <> 0 Then
                     WHPro_dbproduction.DocDate = toDate
                     If Not WHPro_dbproduction.Validate Then
                         MsgBox("Error during production...", MsgBoxStyle.OkOnly, "Error")

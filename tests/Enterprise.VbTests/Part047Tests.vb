@@ -73,6 +73,16 @@ Public Class Part047Tests
     End Sub
 
     <Fact>
+    Public Sub AnObjectWhoseRecipesAllWaitGetsNoDocumentAndTheRunGoesOn()
+        Dim s = NewServer(StartTypes.WithServerStart, 5)
+        ' Salt short in the Shop: its Soup waits, the Shop's document stays empty
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO store (ObjectID, GoodID, Qtty, Price, Lot) VALUES (2, 4, -1, 0.2, ' ')")
+        Assert.Empty(TestHost.Answer(Windows.Forms.DialogResult.OK, Sub() s.StartWorking()))
+        ' the run goes on to the price recalculation and the summary of the one document saved
+        Assert.EndsWith(vbCrLf & "1 document(s)", s.ServerMessage)
+    End Sub
+
+    <Fact>
     Public Sub DuplicateGroupNamesStopTheRunWithoutDocuments()
         Dim s = NewServer(StartTypes.WithServerStart, 5)
         GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO goodsgroups (Name, Code) VALUES ('Bar', '004')")
