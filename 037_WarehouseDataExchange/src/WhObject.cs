@@ -53,7 +53,7 @@ namespace WarehouseDataExchange
                     ExportField = "Objects";
                     // SQL sring
                     SQLString =
-@"SELECT x.ID, x.Code, x.Name, Name2, IsVeryUsed, GroupID, Deleted, PriceGroup, a.Code AS Group_Code, a.Name AS Group_Name FROM Objects x, ObjectsGroups a WHERE ABS(x.GroupID) = a.ID AND x.ID IN (SELECT DISTINCT ObjectID FROM Operations WHERE Operations.OperType IN (" + docList + ",5,6,20,21,22,23,24,25) AND Operations.Date BETWEEN ? AND ?)";
+@"SELECT x.ID, x.Code, x.Name, Name2, IsVeryUsed, GroupID, Deleted, PriceGroup, a.Code AS Group_Code, a.Name AS Group_Name FROM Objects x, ObjectsGroups a WHERE ABS(x.GroupID) = a.ID AND x.ID IN (SELECT DISTINCT ObjectID FROM Operations WHERE Operations.OperType IN (" + docList + ",5,6,8,20,21,22,23,24,25) AND Operations.Date BETWEEN ? AND ?)";
                     break;
                 case MITables.Operations:
                     // Text Operations

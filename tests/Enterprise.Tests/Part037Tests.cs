@@ -17,8 +17,9 @@ namespace Enterprise.Tests
             Sql("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID) VALUES (?, ?, ?, ?, ?, 1, ?, -1, 1.5, ?, 0, 0, 0, 1, 1, ?, '', 0, ?, 0, 1)",
                 type, type == 2 && partner == 3 ? 2 : 1, good, partner, obj, qtty, priceOut, DateTime.Today, note);
 
-        // Partners P2, P3, objects O2, O3, goods G1-G3 (ids 2-4); today: a purchase, two sales (one of two rows), a transfer
-        // O2 -> O3, a recipe (21 from 20s) and a batch (23 from 22s), two invoices and two payments.
+        // Partners P2, P3, objects O2, O3, goods G1-G3 (ids 2-4; G2 a recipe of ratio 2 in group Fruit at VAT 5 %); today:
+        // a purchase, two sales (one of two rows), a transfer O2 -> O3 (O3's only document), a recipe (21 from 20s) and a
+        // batch (23 from 22s), two invoices and two payments.
         static void Seed()
         {
             TestHost.NewDatabase();
@@ -28,8 +29,11 @@ namespace Enterprise.Tests
                 Sql("INSERT INTO objects (Code, Name, Name2, PriceGroup, IsVeryUsed, GroupID, Deleted) VALUES (?, ?, ?, 2, 1, 1, 0)", o[0], o[1], o[1]);
             foreach (string[] g in new[] { new[] { "G1", "Apple" }, new[] { "G2", "Pear" }, new[] { "G3", "Jam" } })
                 Sql("INSERT INTO goods (Code, BarCode1, Name, Name2, Measure1, Measure2, Ratio, PriceIn, PriceOut1, PriceOut2, TaxGroup, GroupID, Deleted, Type, IsRecipe) VALUES (?, '', ?, ?, 'kg', 'kg', 1, 1.5, 2.5, 2.5, 1, 1, 0, 0, 0)", g[0], g[1], g[1]);
+            Sql("INSERT INTO vatgroups (ID, Code, Name, VATValue) VALUES (40, '40', 'VAT 5%', 5)");
+            Sql("INSERT INTO goodsgroups (ID, Code, Name) VALUES (2, '002', 'Fruit')");
+            Sql("UPDATE goods SET Ratio = 2, IsRecipe = -1, TaxGroup = 40, GroupID = 2 WHERE Code = 'G2'");
             Op(1, 3, 2, 2, 10, 4);
-            Op(2, 2, 2, 2, 3, 2.5); Op(2, 3, 2, 2, 1, 5); Op(2, 2, 3, 3, 4, 2.5);
+            Op(2, 2, 2, 2, 3, 2.5); Op(2, 3, 2, 2, 1, 5); Op(2, 2, 3, 2, 4, 2.5);
             Op(7, 2, 1, 2, 2, 2.5); Op(8, 2, 1, 3, 2, 2.5);
             Op(20, 2, 1, 1, 2, 0, "Jam recipe"); Op(20, 3, 1, 1, 1, 0, "Jam recipe"); Op(21, 4, 1, 1, 1, 0, "Jam recipe");
             Op(22, 2, 1, 1, 4, 0, "Jam batch"); Op(22, 3, 1, 1, 2, 0, "Jam batch"); Op(23, 4, 1, 1, 2, 0, "Jam batch");
@@ -88,7 +92,11 @@ namespace Enterprise.Tests
             string folder = Export(type);
             TestHost.NewDatabase();
             Sql("INSERT INTO partners (Code, Company, GroupID, Deleted) VALUES ('P2', 'Old name', 1, 0)");
+            Sql("INSERT INTO vatgroups (ID, Code, Name, VATValue) VALUES (70, '70', 'VAT 5%', 5)");
+            Sql("INSERT INTO goodsgroups (ID, Code, Name) VALUES (5, '005', 'Fruit')");
             Run(type, "", folder);
+            // the good's VAT group (by its value), group (by name), ratio and recipe mark
+            Assert.Equal("70/5/2/-1", Scalar("SELECT TaxGroup || '/' || GroupID || '/' || CAST(Ratio AS INT) || '/' || IsRecipe FROM goods WHERE Code = 'G2'"));
             Assert.Equal("Second Ltd", Scalar("SELECT Company FROM partners WHERE Code = 'P2'"));
             Assert.Equal("Third, \"Q\" Ltd", Scalar("SELECT Company FROM partners WHERE Code = 'P3'"));
             Assert.Equal("Store Three", Scalar("SELECT Name FROM objects WHERE Code = 'O3'"));
