@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Configuration;
 using System.IO;
@@ -84,18 +83,6 @@ namespace Enterprise.Tests
             Assert.DoesNotContain(GlobalData.ServerCollection, s => s.ServerId == id);
         }
 
-        // The names of the settings the grid shows.
-        static List<string> GridSettings(PropertyGrid grid)
-        {
-            GridItem root = grid.SelectedGridItem;
-            while (root.Parent != null) root = root.Parent;
-            List<string> names = new List<string>();
-            foreach (GridItem category in root.GridItems)
-                foreach (GridItem item in category.GridItems)
-                    names.Add(item.PropertyDescriptor.Name);
-            return names;
-        }
-
         [Fact]
         public void AGridChangeShowsTheSettingsItTurnsOn()
         {
@@ -103,14 +90,14 @@ namespace Enterprise.Tests
             {
                 string id = form.AddServer(PluginType, PluginType);
                 PropertyGrid grid = form.Controls.OfType<PropertyGrid>().Single();
-                Assert.Contains("IPAddress", GridSettings(grid));
-                Assert.DoesNotContain("GlobalExchangeFolderIn", GridSettings(grid));
+                Assert.Contains("IPAddress", TestHost.GridSettings(grid));
+                Assert.DoesNotContain("GlobalExchangeFolderIn", TestHost.GridSettings(grid));
                 ((ServerSectionConfig)grid.SelectedObject).Interface = Interfaces.File;
                 // as the grid does after the user's edit
                 typeof(PropertyGrid).GetMethod("OnPropertyValueChanged", BindingFlags.NonPublic | BindingFlags.Instance)
                     .Invoke(grid, new object[] { new PropertyValueChangedEventArgs(grid.SelectedGridItem, Interfaces.Network) });
-                Assert.Contains("GlobalExchangeFolderIn", GridSettings(grid));
-                Assert.DoesNotContain("IPAddress", GridSettings(grid));
+                Assert.Contains("GlobalExchangeFolderIn", TestHost.GridSettings(grid));
+                Assert.DoesNotContain("IPAddress", TestHost.GridSettings(grid));
                 form.DeleteServer(id);
             }
         }

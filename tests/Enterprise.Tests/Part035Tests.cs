@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
@@ -50,14 +49,6 @@ namespace Enterprise.Tests
             Assert.Contains(" -option1:lot!no", args);
         }
 
-        // The names of the settings the host's grid shows (read as HostTests reads them).
-        static List<string> GridSettings(PropertyGrid grid)
-        {
-            GridItem root = grid.SelectedGridItem;
-            while (root.Parent != null) root = root.Parent;
-            return root.GridItems.Cast<GridItem>().SelectMany(c => c.GridItems.Cast<GridItem>()).Select(i => i.PropertyDescriptor.Name).ToList();
-        }
-
         [Fact]
         public void ManageNewShowsTheShopsAddressInTheGrid()
         {
@@ -66,7 +57,7 @@ namespace Enterprise.Tests
             {
                 form.Show();
                 string id = form.AddServer("Summer Cart Data Exchange", "Shop");
-                Assert.Contains("HTTPAddress", GridSettings(form.Controls.OfType<PropertyGrid>().Single()));
+                Assert.Contains("HTTPAddress", TestHost.GridSettings(form.Controls.OfType<PropertyGrid>().Single()));
                 form.DeleteServer(id);
             }
         }

@@ -83,6 +83,18 @@ namespace Enterprise.Tests
             throw new ArgumentException(serverType + " is not in " + dll);
         }
     
+        // The names of the settings that the host's grid shows.
+        public static List<string> GridSettings(PropertyGrid grid)
+        {
+            GridItem root = grid.SelectedGridItem;
+            while (root.Parent != null) root = root.Parent;
+            List<string> names = new List<string>();
+            foreach (GridItem category in root.GridItems)
+                foreach (GridItem item in category.GridItems)
+                    names.Add(item.PropertyDescriptor.Name);
+            return names;
+        }
+
         // Runs action and answers each modal dialog (message box) it opens; gives the captions of the dialogs seen.
         public static List<string> Answer(DialogResult answer, Action action)
         {

@@ -1,5 +1,4 @@
 Option Strict Off
-Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
 Imports System.Windows.Forms
@@ -81,22 +80,13 @@ Public Class Part038Tests
         Return Directory.GetFiles(Path.Combine(f, "Documents", "Printed")).OrderBy(Function(p) p).Select(Function(p) File.ReadAllText(p)).ToArray()
     End Function
 
-    ' The names of the settings the host's grid shows (read as HostTests reads them).
-    Private Shared Function GridSettings(grid As PropertyGrid) As List(Of String)
-        Dim root = grid.SelectedGridItem
-        While root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Return root.GridItems.Cast(Of GridItem)().SelectMany(Function(c) c.GridItems.Cast(Of GridItem)()).Select(Function(i) i.PropertyDescriptor.Name).ToList()
-    End Function
-
     <Fact>
     Public Sub ManageNewAddsTheServerWithItsExchangeFolder()
         TestHost.Plugin("WarehouseProAlcoholicDeclaration.dll", Name)
         Using form As New MainForm()
             form.Show()
             Dim id = form.AddServer(Name, Name)
-            Assert.Contains("GlobalExchangeFolder", GridSettings(form.Controls.OfType(Of PropertyGrid)().Single()))
+            Assert.Contains("GlobalExchangeFolder", TestHost.GridSettings(form.Controls.OfType(Of PropertyGrid)().Single()))
             form.DeleteServer(id)
         End Using
     End Sub
