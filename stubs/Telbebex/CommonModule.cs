@@ -181,7 +181,7 @@ namespace Telbebex.Common.CommonModule
 		public bool IsRecipe;
 		/// <summary>Goods.TaxGroup: the VAT group.</summary>
 		public int VATGroupID;
-		/// <summary>VAT percentage of the good's VAT group.</summary>
+		/// <summary>VAT rate of the good's VAT group as a fraction (0.2 for the group's 20 %).</summary>
 		public double VATValue;
 		public bool IsVeryUsed;
 		public int GroupID;

@@ -179,7 +179,7 @@ namespace Telbebex.Nomenclatures
 			g.Type = (GoodType)Int(row, "Type");
 			g.IsRecipe = Int(row, "IsRecipe") != 0;
 			g.VATGroupID = Int(row, "TaxGroup");
-			g.VATValue = Dbl(row, "VATValue");
+			g.VATValue = Dbl(row, "VATValue") / 100;
 			g.IsVeryUsed = Int(row, "IsVeryUsed") != 0;
 			g.GroupID = Int(row, "GroupID");
 			g.Deleted = Int(row, "Deleted");

@@ -315,7 +315,7 @@ namespace Telbebex.Operations
 					GoodID = ToInt(r["GoodID"]), Code = (string)r["GCode"], Barcode1 = (string)r["GBarCode1"], Catalog1 = (string)r["GCatalog1"],
 					Name = (string)r["GName"], Measure = (string)r["GMeasure1"], Ratio = Convert.ToDouble(r["GRatio"]), Quantity = ToDouble(r["Qtty"]),
 					Discount = ToDouble(r["Discount"]), PriceIn = ToDouble(r["PriceIn"]), PriceOut = ToDouble(r["PriceOut"]),
-					VATValue = Convert.ToDouble(r["GVATValue"]), CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
+					VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
 					IsRecipe = ToInt(r["GIsRecipe"]) != 0, FixedPrice = Convert.ToDouble(r["GPriceOut2"]),
 					IsFixedPrice = ToInt(r["GType"]) == (int)GoodType.FixedPrice
 				});

@@ -119,10 +119,10 @@ namespace Enterprise.Tests
                 V("Recipient/Address/Town"), V("Recipient/Address/ZIP"), V("PaymentMethod/Comment"), V("PaymentMethod/BeneficiaryAccount/IBAN")));
             Assert.Equal(new[]
             {
-                "Number=1 Description=Cola CatalogueArticleNumber=K-1 MQuantity=6 Quantity=2.000 UnitPrice=6.00 Amount=12.00 VATAmount=2.40 EAN.UCC=3800010",
-                "Number=2 Description=Water Quantity=3.000 UnitPrice=2.000 Amount=6.00 VATAmount=1.20 EAN.UCC=3800011",
+                "Number=1 Description=Cola CatalogueArticleNumber=K-1 MQuantity=6 Quantity=2.000 UnitPrice=6.00 Amount=12.00 VATPercentage=20.00 VATAmount=2.40 EAN.UCC=3800010",
+                "Number=2 Description=Water Quantity=3.000 UnitPrice=2.000 Amount=6.00 VATPercentage=20.00 VATAmount=1.20 EAN.UCC=3800011",
             }, root.SelectNodes("Details/ItemList/ListLineItem").Cast<XmlNode>().Select(l => string.Join(" ", l.ChildNodes.Cast<XmlElement>()
-                .Where(e => e.GetAttribute("Usage") != "VATPercentage").Select(e => e.GetAttribute("Usage") + "=" + e.InnerText))));
+                .Select(e => e.GetAttribute("Usage") + "=" + e.InnerText))));
             Assert.Equal("18.00 21.60", V("Details/TotalVATExcludedAmount") + " " + V("TotalGrossAmount"));
         }
 

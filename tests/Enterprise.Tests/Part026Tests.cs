@@ -90,7 +90,7 @@ namespace Enterprise.Tests
             string folder = s.GlobalExchangeFolder + "/IN/", price = F(double.Parse(a1Price, System.Globalization.CultureInfo.InvariantCulture), "0.000000");
             string sales = Directory.GetFiles(folder, "BG10_Sales_*_" + seq + ".txt").Single(), prices = Directory.GetFiles(folder, "BG10_Prices_*_" + seq + ".txt").Single();
             Assert.Equal(seq, Seq);
-            Assert.Equal(new[] { "'BG10'|'D100'|'A1'|" + price + "|" + F(20, "0.000000"), "'BG10'|'D100'|'A2'|" + F(1, "0.000000") + "|" + F(9, "0.000000") }, File.ReadAllLines(prices));
+            Assert.Equal(new[] { "'BG10'|'D100'|'A1'|" + price + "|" + F(0.2, "0.000000"), "'BG10'|'D100'|'A2'|" + F(1, "0.000000") + "|" + F(0.09, "0.000000") }, File.ReadAllLines(prices));
             if (unit == GoodsUnits.Trade)
                 Assert.Equal(new[]
                 {

@@ -84,9 +84,9 @@ namespace Enterprise.Tests
 
             var wares = new XmlDocument();
             wares.Load(Path.Combine(registers, "A1", "wares.xml"));
-            Assert.Equal("1 Default  0.00 0;101 Soap 3800001 2.50 0 6:2900001;103 Cheese 2812345000000 9.00 1",
+            Assert.Equal("1 Default  0.00 20% 0;101 Soap 3800001 2.50 20% 0 6:2900001;103 Cheese 2812345000000 9.00 9% 1",
                 string.Join(";", wares.SelectNodes("//WARE").Cast<XmlElement>().Select(w => w.GetAttribute("PLU") + " " + w.GetAttribute("NAME") + " " +
-                w.GetAttribute("BARCODE") + " " + w.GetAttribute("PRICE") + " " + w.GetAttribute("WEIGHT") +
+                w.GetAttribute("BARCODE") + " " + w.GetAttribute("PRICE") + " " + w.GetAttribute("TAX") + " " + w.GetAttribute("WEIGHT") +
                 string.Concat(w.SelectNodes("BARCODE").Cast<XmlElement>().Select(b => " " + b.GetAttribute("COUNT") + ":" + b.InnerText)))));
             Assert.False(File.Exists(Path.Combine(registers, "A1", "in", "data.xml")));
             Assert.Single(Directory.GetFiles(Path.Combine(registers, "B2", "in", "old")));
