@@ -3,7 +3,8 @@
 // request, offer, proforma invoice, consignment, debit and credit notes,
 // payments). A document collects its rows in OperationTable and Save() writes them to the
 // warehouse database: one `operations` row per good (OperType, Acct = DocNumber, Sign), the store
-// quantities of the object, and for documents with payments the amount due (Mode -1) and the
+// quantities of the object (VATIn/VATOut per unit at the rate of the good's VAT group, included in the price when
+// Configuration.VATPrice is set), and for documents with payments the amount due (Mode -1) and the
 // payments made (Mode 1) in `payments`. The document number is reserved in `nextacct` ("<OperType>/<Acct>",
 // unique), so that two saves of one new number end in a ConcurrencyException.
 //
@@ -120,7 +121,8 @@ namespace Telbebex.Operations
 		public TInvalidData InvalidData { get { return invalidData; } }
 
 		/// <summary>
-		/// Total of the rows: quantity × price (purchase price for a delivery) less discount, with VAT when prices are without it.
+		/// Total of the rows: quantity × price (purchase price for a delivery) less discount, with VAT (at the rate of the
+		/// good's VAT group) when prices are without it.
 		/// </summary>
 		public double SumToPay
 		{
@@ -133,7 +135,7 @@ namespace Telbebex.Operations
 					double price = operType == 1 ? (double)row["PriceIn"] : (double)row["PriceOut"];
 					double value = (double)row["Quantity"] * price * (1 - (double)row["Discount"] / 100);
 					if (!config.VATPrice)
-						value *= 1 + (double)row["VATValue"] / 100;
+						value *= 1 + Rate((int)row["GoodID"]);
 					sum += value;
 				}
 				return Math.Round(sum, 2);
@@ -402,14 +404,30 @@ namespace Telbebex.Operations
 			ChangeStore(ObjectID, (int)row["GoodID"], sign * (double)row["Quantity"], (double)row["PriceIn"]);
 		}
 
+		/// <summary>
+		/// VAT rate of the good's VAT group, as a fraction (the column holds the percent).
+		/// </summary>
+		protected double Rate(int goodID)
+		{
+			return ToDouble(db.ExecuteScalar("SELECT VATValue FROM vatgroups WHERE ID = (SELECT TaxGroup FROM goods WHERE ID = ?)", goodID)) / 100;
+		}
+
+		/// <summary>
+		/// VAT of one unit at price: the part of it that is VAT when prices include VAT (Configuration.VATPrice), else price × rate.
+		/// </summary>
+		protected double VAT(double price, double rate)
+		{
+			return config.VATPrice ? price - price / (1 + rate) : price * rate;
+		}
+
 		protected void InsertOperation(DataRow row, int type, int objectID, int partnerID, int rowSign)
 		{
-			double vat = (double)row["VATValue"];
+			double rate = Rate((int)row["GoodID"]);
 			db.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, " +
 				"Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID, UserRealTime) " +
 				"VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ' ', 1, ?, 0, ?, ?)",
 				type, DocNumber, (int)row["GoodID"], partnerID, objectID, OperatorID, (double)row["Quantity"], rowSign, (double)row["PriceIn"],
-				(double)row["PriceOut"], (double)row["PriceIn"] * vat / 100, (double)row["PriceOut"] * vat / 100, (double)row["Discount"],
+				(double)row["PriceOut"], VAT((double)row["PriceIn"], rate), VAT((double)row["PriceOut"], rate), (double)row["Discount"],
 				(int)row["CurrencyID"], (double)row["CurrencyRate"], DocDate.Date, DocNote ?? "", config.ActiveUserID, DateTime.Now);
 		}
 

@@ -141,7 +141,9 @@ namespace Enterprise.Tests
 
             string folder = Run(Server(StartTypes.WithServerStart, StartTypes.DoNotStart));
             XmlElement invoice = Out(folder, "Invoice");
-            Assert.Equal("R5 2024-06-06 10.000 2.000", Fields(invoice, "RECADVNUMBER", "RECADVDATE", "HEAD/POSITION[1]/INVOICEDQUANTITY", "HEAD/POSITION[2]/INVOICEDQUANTITY"));
+            // the re-saved sale keeps the VAT inside its prices: 10 x (1.20 - 1.20 / 1.2)
+            Assert.Equal("R5 2024-06-06 10.000 2.000 2.00", Fields(invoice, "RECADVNUMBER", "RECADVDATE", "HEAD/POSITION[1]/INVOICEDQUANTITY", "HEAD/POSITION[2]/INVOICEDQUANTITY",
+                "HEAD/POSITION[1]/TAX/PTAXAMOUNT"));
         }
     }
 }

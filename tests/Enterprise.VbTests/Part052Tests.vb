@@ -125,10 +125,11 @@ Public Class Part052Tests
                                           End Sub)
         Assert.Equal(3, lines)
         Assert.Equal(1, seen.Count)
-        Dim rows = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct, PartnerID, GoodID, Qtty, PriceOut, Note FROM operations WHERE OperType = 19 ORDER BY ID").Tables(0)
+        ' VAT per unit is the part of the price (VAT included) at the good's rate: 2.5 at 20% holds 0.4167.
+        Dim rows = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct, PartnerID, GoodID, Qtty, PriceOut, ROUND(VATIn, 4), ROUND(VATOut, 4), Note FROM operations WHERE OperType = 19 ORDER BY ID").Tables(0)
         Assert.Equal(3, rows.Rows.Count)
-        Assert.Equal({1, 2, 2, 3.0, 2.5, "from 1 and 2"}, rows.Rows(0).ItemArray)
-        Assert.Equal({1, 2, 3, 5.0, 3.0, "from 1 and 2"}, rows.Rows(2).ItemArray)
+        Assert.Equal({1, 2, 2, 3.0, 2.5, 0.25, 0.4167, "from 1 and 2"}, rows.Rows(0).ItemArray)
+        Assert.Equal({1, 2, 3, 5.0, 3.0, 0.1239, 0.2477, "from 1 and 2"}, rows.Rows(2).ItemArray)
     End Sub
 
     <Fact>

@@ -2,7 +2,7 @@
 // members of OperationData its Operation form fills, and the operation types it names as
 // OperationData.OperType.TOperType (the same values as Telbebex.Common.CommonModule.TOperType and the
 // OperationType table). VATIn/VATOut, ItemRatio and EndDate are kept with the row as given; Save()
-// stores the VAT computed from VATValue, as for every other caller.
+// stores the VAT from the rate of the good's VAT group, as for every other caller.
 using System;
 using CommonOperType = Telbebex.Common.CommonModule.TOperType;
 
