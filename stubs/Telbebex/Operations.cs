@@ -10,7 +10,7 @@
 //
 // Operation types (Operations.OperType): 1 delivery, 2 sale, 3 waste, 4 revision, 7/8 transfer
 // (out of the source object / into the target object, same Acct), 11 write-off,
-// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 23 production (products; 20/21 hold a recipe),
+// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 23 production (products; 22 the ingredients it takes; 20/21 hold a recipe),
 // 26/27 debit/credit note (37/38 from a supplier), 34 refund.
 using System;
 using System.Data;
@@ -536,7 +536,11 @@ namespace Telbebex.Operations
 		}
 	}
 
-	/// <summary>Production (OperType 23): the products come into the object.</summary>
+	/// <summary>
+	/// Production (OperType 23): the products come into the object, and the ingredients of each product's recipe (its latest
+	/// OperType 21 row and the OperType 20 rows of that Acct) leave it as OperType 22 rows of the same number, in the recipe's
+	/// proportions: 4 made of a recipe of 2 from 1 flour take 2 flour.
+	/// </summary>
 	public partial class ProductionStandard : operations
 	{
 		public ProductionStandard(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 23, 1, false)
@@ -544,6 +548,28 @@ namespace Telbebex.Operations
 		}
 
 		protected override bool NeedsPartner { get { return false; } }
+
+		protected override void SaveRow(DataRow row)
+		{
+			base.SaveRow(row);
+			DataTable recipe = db.ExecuteDataset("SELECT Acct, Qtty FROM operations WHERE OperType = 21 AND GoodID = ? ORDER BY Acct DESC LIMIT 1",
+				"recipe", (int)row["GoodID"]).Tables[0];
+			if (recipe.Rows.Count == 0 || ToDouble(recipe.Rows[0]["Qtty"]) == 0) return;
+			DataTable ingredients = db.ExecuteDataset("SELECT o.GoodID, o.Qtty, IFNULL(g.PriceIn,0) AS PriceIn, IFNULL(g.PriceOut2,0) AS PriceOut " +
+				"FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE o.OperType = 20 AND o.Acct = ? ORDER BY o.ID", "ingredients", recipe.Rows[0]["Acct"]).Tables[0];
+			foreach (DataRow i in ingredients.Rows)
+			{
+				DataRow taken = OperationTable.NewRow();
+				taken.ItemArray = row.ItemArray;
+				taken["GoodID"] = ToInt(i["GoodID"]);
+				taken["Quantity"] = (double)row["Quantity"] * ToDouble(i["Qtty"]) / ToDouble(recipe.Rows[0]["Qtty"]);
+				taken["PriceIn"] = ToDouble(i["PriceIn"]);
+				taken["PriceOut"] = ToDouble(i["PriceOut"]);
+				taken["Discount"] = 0.0;
+				InsertOperation(taken, 22, ObjectID, PartnerID, -1);
+				ChangeStore(ObjectID, (int)taken["GoodID"], -(double)taken["Quantity"], (double)taken["PriceIn"]);
+			}
+		}
 	}
 
 	/// <summary>Request (OperType 12): the store does not change.</summary>

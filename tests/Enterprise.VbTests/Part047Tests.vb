@@ -11,7 +11,7 @@ Imports Xunit
 Public Class Part047Tests
 
     ' Groups Kitchen (2) and Bar (3); recipes: 2 Soup = 1 Stock + 0.5 Salt, 1 Stock = 2 Salt; Cocktail (Bar) has none.
-    ' Store of object 1: Soup -4, Stock stockQtty, Cocktail -1; object 2 "Shop": Soup -1.
+    ' Store of object 1: Soup -4, Stock stockQtty, Salt 10, Cocktail -1; object 2 "Shop": Soup -1, Stock 1.
     Private Shared Function NewServer(startType As StartTypes, stockQtty As Double) As DeviceServer
         TestHost.NewDatabase()
         Dim db = GlobalData.WHPro.dbApp
@@ -22,7 +22,7 @@ Public Class Part047Tests
         For Each r In {"21,1,2,2", "20,1,3,1", "20,1,4,0.5", "21,2,3,1", "20,2,4,2"}
             db.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, GoodID, Qtty, ObjectID, Sign, PriceIn, Lot, Date) VALUES (" & r & ", 1, 0, 0, ' ', '2026-01-01')")
         Next
-        db.ExecuteNonQuery("INSERT INTO store (ObjectID, GoodID, Qtty, Price, Lot) VALUES (1, 2, -4, 2, ' '), (1, 3, ?, 1.5, ' '), (1, 5, -1, 4, ' '), (2, 2, -1, 2, ' ')", stockQtty)
+        db.ExecuteNonQuery("INSERT INTO store (ObjectID, GoodID, Qtty, Price, Lot) VALUES (1, 2, -4, 2, ' '), (1, 3, ?, 1.5, ' '), (1, 4, 10, 0.2, ' '), (1, 5, -1, 4, ' '), (2, 2, -1, 2, ' '), (2, 3, 1, 1.5, ' ')", stockQtty)
         Dim s As DeviceServer = TestHost.Plugin("WarehouseProGlobalProduction.dll", "WarehousePro Global Production")
         Dim e As Text.Encoding = Text.Encoding.GetEncoding(1251)
         s.ServerEncoding = e.EncodingName & " (" & e.HeaderName & ", " & e.CodePage & ")"
@@ -33,10 +33,10 @@ Public Class Part047Tests
         Return s
     End Function
 
-    ' The production rows: Acct, ObjectID, GoodID, Qtty, PriceIn, PriceOut.
-    Private Shared Function Produced() As String
+    ' The production rows (the products, or with 22 the ingredients taken): Acct, ObjectID, GoodID, Qtty, PriceIn, PriceOut.
+    Private Shared Function Produced(Optional operType As Integer = TOperType.ProductionOutput) As String
         Dim t = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Acct, ObjectID, GoodID, Qtty, PriceIn, PriceOut FROM operations WHERE OperType = ? ORDER BY Acct, GoodID",
-                                                      CInt(TOperType.ProductionOutput)).Tables(0)
+                                                      operType).Tables(0)
         Return String.Join(";", t.Rows.Cast(Of DataRow)().Select(Function(r) String.Join(",", r.ItemArray)))
     End Function
 
@@ -53,6 +53,10 @@ Public Class Part047Tests
         Assert.Equal("1,1,2,4,0.8,6;2,2,2,1,0.8,6", Produced())
         Assert.Equal(0.0, Stock(1, 2))
         Assert.Equal(0.0, Stock(2, 2))
+        ' The ingredients leave the store as OperType 22 rows of the document: 4 Soup take 2 Stock and 1 Salt.
+        Assert.Equal("1,1,3,2,1.5,3;1,1,4,1,0.2,1;2,2,3,0.5,1.5,3;2,2,4,0.25,0.2,1", Produced(22))
+        Assert.Equal(3.0, Stock(1, 3))
+        Assert.Equal(9.0, Stock(1, 4))
         Assert.Equal(-1.0, Stock(1, 5))
         Assert.Equal("Global production was carried out successfully." & vbCrLf & "2 document(s)", s.ServerMessage)
     End Sub
@@ -65,11 +69,13 @@ Public Class Part047Tests
         Assert.Equal("1,1,3,3,0.4,3;1,1,5,1,4,9;2,2,2,1,0.8,6", Produced())
         Assert.Equal(-4.0, Stock(1, 2))
 
+        ' Nested: Stock first, then Soup, whose 4 take 2 Stock, then those 2 Stock.
         s = NewServer(StartTypes.WithServerStart, -3)
         s.BoolOption0 = True
         s.StartWorking()
-        Assert.Equal("1,1,3,3,0.4,3;2,2,2,1,0.8,6;3,1,2,4,0.8,6", Produced())
+        Assert.Equal("1,1,3,3,0.4,3;2,2,2,1,0.8,6;3,1,2,4,0.8,6;4,1,3,2,0.4,3", Produced())
         Assert.Equal(0.0, Stock(1, 2))
+        Assert.Equal(0.0, Stock(1, 3))
     End Sub
 
     <Fact>
