@@ -3,13 +3,14 @@
 // request, offer, proforma invoice, consignment, debit and credit notes,
 // payments). A document collects its rows in OperationTable and Save() writes them to the
 // warehouse database: one `operations` row per good (OperType, Acct = DocNumber, Sign), the store
-// quantities of the object, and for documents with payments the amount due (Mode -1) and the
+// quantities of the object (VATIn/VATOut per unit at the rate of the good's VAT group, included in the price when
+// Configuration.VATPrice is set), and for documents with payments the amount due (Mode -1) and the
 // payments made (Mode 1) in `payments`. The document number is reserved in `nextacct` ("<OperType>/<Acct>",
 // unique), so that two saves of one new number end in a ConcurrencyException.
 //
 // Operation types (Operations.OperType): 1 delivery, 2 sale, 3 waste, 4 revision, 7/8 transfer
 // (out of the source object / into the target object, same Acct), 11 write-off,
-// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 23 production (products; 20/21 hold a recipe),
+// 12 request, 13 offer, 14 proforma invoice, 15 consignment, 19 order, 23 production (products; 22 the ingredients it takes; 20/21 hold a recipe),
 // 26/27 debit/credit note (37/38 from a supplier), 34 refund.
 using System;
 using System.Data;
@@ -120,7 +121,8 @@ namespace Telbebex.Operations
 		public TInvalidData InvalidData { get { return invalidData; } }
 
 		/// <summary>
-		/// Total of the rows: quantity × price (purchase price for a delivery) less discount, with VAT when prices are without it.
+		/// Total of the rows: quantity × price (purchase price for a delivery) less discount, with VAT (at the rate of the
+		/// good's VAT group) when prices are without it.
 		/// </summary>
 		public double SumToPay
 		{
@@ -133,7 +135,7 @@ namespace Telbebex.Operations
 					double price = operType == 1 ? (double)row["PriceIn"] : (double)row["PriceOut"];
 					double value = (double)row["Quantity"] * price * (1 - (double)row["Discount"] / 100);
 					if (!config.VATPrice)
-						value *= 1 + (double)row["VATValue"] / 100;
+						value *= 1 + Rate((int)row["GoodID"]);
 					sum += value;
 				}
 				return Math.Round(sum, 2);
@@ -315,7 +317,7 @@ namespace Telbebex.Operations
 					GoodID = ToInt(r["GoodID"]), Code = (string)r["GCode"], Barcode1 = (string)r["GBarCode1"], Catalog1 = (string)r["GCatalog1"],
 					Name = (string)r["GName"], Measure = (string)r["GMeasure1"], Ratio = Convert.ToDouble(r["GRatio"]), Quantity = ToDouble(r["Qtty"]),
 					Discount = ToDouble(r["Discount"]), PriceIn = ToDouble(r["PriceIn"]), PriceOut = ToDouble(r["PriceOut"]),
-					VATValue = Convert.ToDouble(r["GVATValue"]), CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
+					VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
 					IsRecipe = ToInt(r["GIsRecipe"]) != 0, FixedPrice = Convert.ToDouble(r["GPriceOut2"]),
 					IsFixedPrice = ToInt(r["GType"]) == (int)GoodType.FixedPrice
 				});
@@ -402,14 +404,30 @@ namespace Telbebex.Operations
 			ChangeStore(ObjectID, (int)row["GoodID"], sign * (double)row["Quantity"], (double)row["PriceIn"]);
 		}
 
+		/// <summary>
+		/// VAT rate of the good's VAT group, as a fraction (the column holds the percent).
+		/// </summary>
+		protected double Rate(int goodID)
+		{
+			return ToDouble(db.ExecuteScalar("SELECT VATValue FROM vatgroups WHERE ID = (SELECT TaxGroup FROM goods WHERE ID = ?)", goodID)) / 100;
+		}
+
+		/// <summary>
+		/// VAT of one unit at price: the part of it that is VAT when prices include VAT (Configuration.VATPrice), else price × rate.
+		/// </summary>
+		protected double VAT(double price, double rate)
+		{
+			return config.VATPrice ? price - price / (1 + rate) : price * rate;
+		}
+
 		protected void InsertOperation(DataRow row, int type, int objectID, int partnerID, int rowSign)
 		{
-			double vat = (double)row["VATValue"];
+			double rate = Rate((int)row["GoodID"]);
 			db.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, " +
 				"Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID, UserRealTime) " +
 				"VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ' ', 1, ?, 0, ?, ?)",
 				type, DocNumber, (int)row["GoodID"], partnerID, objectID, OperatorID, (double)row["Quantity"], rowSign, (double)row["PriceIn"],
-				(double)row["PriceOut"], (double)row["PriceIn"] * vat / 100, (double)row["PriceOut"] * vat / 100, (double)row["Discount"],
+				(double)row["PriceOut"], VAT((double)row["PriceIn"], rate), VAT((double)row["PriceOut"], rate), (double)row["Discount"],
 				(int)row["CurrencyID"], (double)row["CurrencyRate"], DocDate.Date, DocNote ?? "", config.ActiveUserID, DateTime.Now);
 		}
 
@@ -518,7 +536,11 @@ namespace Telbebex.Operations
 		}
 	}
 
-	/// <summary>Production (OperType 23): the products come into the object.</summary>
+	/// <summary>
+	/// Production (OperType 23): the products come into the object, and the ingredients of each product's recipe (its latest
+	/// OperType 21 row and the OperType 20 rows of that Acct) leave it as OperType 22 rows of the same number, in the recipe's
+	/// proportions: 4 made of a recipe of 2 from 1 flour take 2 flour.
+	/// </summary>
 	public partial class ProductionStandard : operations
 	{
 		public ProductionStandard(Database db, Database dbRepl, Configuration config) : base(db, dbRepl, config, 23, 1, false)
@@ -526,6 +548,28 @@ namespace Telbebex.Operations
 		}
 
 		protected override bool NeedsPartner { get { return false; } }
+
+		protected override void SaveRow(DataRow row)
+		{
+			base.SaveRow(row);
+			DataTable recipe = db.ExecuteDataset("SELECT Acct, Qtty FROM operations WHERE OperType = 21 AND GoodID = ? ORDER BY Acct DESC LIMIT 1",
+				"recipe", (int)row["GoodID"]).Tables[0];
+			if (recipe.Rows.Count == 0 || ToDouble(recipe.Rows[0]["Qtty"]) == 0) return;
+			DataTable ingredients = db.ExecuteDataset("SELECT o.GoodID, o.Qtty, IFNULL(g.PriceIn,0) AS PriceIn, IFNULL(g.PriceOut2,0) AS PriceOut " +
+				"FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE o.OperType = 20 AND o.Acct = ? ORDER BY o.ID", "ingredients", recipe.Rows[0]["Acct"]).Tables[0];
+			foreach (DataRow i in ingredients.Rows)
+			{
+				DataRow taken = OperationTable.NewRow();
+				taken.ItemArray = row.ItemArray;
+				taken["GoodID"] = ToInt(i["GoodID"]);
+				taken["Quantity"] = (double)row["Quantity"] * ToDouble(i["Qtty"]) / ToDouble(recipe.Rows[0]["Qtty"]);
+				taken["PriceIn"] = ToDouble(i["PriceIn"]);
+				taken["PriceOut"] = ToDouble(i["PriceOut"]);
+				taken["Discount"] = 0.0;
+				InsertOperation(taken, 22, ObjectID, PartnerID, -1);
+				ChangeStore(ObjectID, (int)taken["GoodID"], -(double)taken["Quantity"], (double)taken["PriceIn"]);
+			}
+		}
 	}
 
 	/// <summary>Request (OperType 12): the store does not change.</summary>
