@@ -192,7 +192,8 @@ Public Class WarehouseProClearObligations
         If NewCode > 0 Then Me.ServerMessage = CustomServerMessagePayed & NewCode.ToString() & CustomServerMessageFor & Format(SumPays, "#.##").ToString()
         ServerActiveState = ServerActiveState.Idle
 
-        myTimer.Start()
+        ' a server stopped while this run went on stays stopped
+        If Me.Started Then myTimer.Start()
         System.GC.Collect()
 
     End Sub

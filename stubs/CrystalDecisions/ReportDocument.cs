@@ -2,9 +2,9 @@
 // can't be had here. Only the members the parts call. A ReportDocument loads a report template file
 // (the parts' .rpt files are blank placeholders), takes the data table to show, and "prints" it:
 // each print job writes the report's data as text to a new file in the folder "Printed" beside the
-// template, named <template>_<printer>_<time>_<n>.txt ("default" for the default printer), so that a
-// run shows what would have been printed: template, printer, copies, then one tab-separated line per
-// data row under a line of column names.
+// template, named <template>_<printer>_<time>_<nnnn>.txt ("default" for the default printer; nnnn the job number,
+// so that the names sort in print order), so that a run shows what would have been printed: template, printer,
+// copies, then one tab-separated line per data row under a line of column names.
 using System;
 using System.Data;
 using System.Globalization;
@@ -78,7 +78,7 @@ namespace CrystalDecisions.CrystalReports.Engine
 			foreach (char c in Path.GetInvalidFileNameChars())
 				safe = safe.Replace(c, '_');
 			string file = Path.Combine(folder, Path.GetFileNameWithoutExtension(FileName) + "_" + safe.Replace('\\', '_') + "_" +
-				DateTime.Now.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture) + "_" + Interlocked.Increment(ref jobs) + ".txt");
+				DateTime.Now.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture) + "_" + Interlocked.Increment(ref jobs).ToString("0000") + ".txt");
 
 			StringBuilder sb = new StringBuilder();
 			sb.AppendLine("Report: " + FileName);

@@ -99,6 +99,9 @@ Public Class Part040Tests
         Assert.True(s.Started)
         s.StopWorking()
         Assert.EndsWith(";7,2,3,5.5,1,1,2,1,2026-11-21", Settled())
+        ' a tick's run that ends after the stop does not start the timer again
+        s.GetType().GetMethod("ClearObligations", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(s, Nothing)
+        Assert.False(timer.Enabled)
     End Sub
 
     <Fact>
