@@ -164,7 +164,7 @@ namespace JalreTia
                 types.Items.AddRange(new List<string>(GlobalData.ServerDictionary.Keys).ToArray());
                 // the server's name, the type's name unless the user gives another
                 TextBox name = new TextBox { Dock = DockStyle.Top };
-                types.SelectedIndexChanged += delegate { name.Text = (string)types.SelectedItem; };
+                types.SelectedIndexChanged += delegate { if (!name.Modified) name.Text = (string)types.SelectedItem; };
                 Button ok = new Button { Text = L("Ok"), DialogResult = DialogResult.OK, Dock = DockStyle.Bottom };
                 dialog.Text = L("New");
                 dialog.ClientSize = new Size(320, 84);
