@@ -28,13 +28,22 @@ namespace Enterprise.Tests
             }
         }
 
+        // The host's working folder, as its start sets it.
+        static string WorkingFolder;
+
         // The host's start; a database is registered first, as on a machine with the warehouse program installed.
         public static void Start()
         {
             if (GlobalData.Config == null)
             {
+                // the host loads every plug-in beside the test host: those that an earlier run's host tests copied there
+                // would be loaded instead of this build's (and the host tests' copy would overwrite a loaded file)
+                string drivers = Path.Combine(Application.StartupPath, "DeviceDrivers");
+                if (Directory.Exists(drivers))
+                    foreach (string dll in Directory.GetFiles(drivers, "*.dll")) File.Delete(dll);
                 MakeDatabase();
                 GlobalData.Instance(new string[0]);
+                WorkingFolder = GlobalData.AppWorkingFolder;
             }
             // each test runs in an execution context of its own, which keeps the UI culture the test runner began with:
             // it takes the one that the host's start gives its threads
@@ -45,6 +54,8 @@ namespace Enterprise.Tests
         public static string NewDatabase()
         {
             Start();
+            // some tests give the host a working folder of their own: each new database starts in the host's
+            GlobalData.AppWorkingFolder = WorkingFolder;
             string file = MakeDatabase();
             typeof(GlobalData).GetField("_whproInitComplete", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, false);
             GlobalData.WHProInit(false);
