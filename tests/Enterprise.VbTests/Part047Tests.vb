@@ -106,7 +106,8 @@ Public Class Part047Tests
         Assert.Equal(60000.0, timer.Interval)
         timer.Interval = 300
         Dim until = DateTime.Now.AddSeconds(10)
-        While Produced() = "" AndAlso DateTime.Now < until
+        ' the stock is changed once the tick is over (its thread uses the same database connection)
+        While (Produced() = "" OrElse s.ServerActiveState <> ServerActiveState.Idle) AndAlso DateTime.Now < until
             Thread.Sleep(100)
         End While
         GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE store SET Qtty = -2 WHERE ObjectID = 1 AND GoodID = 2")
