@@ -62,18 +62,12 @@ Public Class Part046Tests
         Assert.Equal("beta", File.ReadAllText(Path.Combine(dir, "ARCHIVE", "b.txt")))
     End Sub
 
-    ' Each run's stand-in takes a port of its own (40463 on): the part never closes a refused request's response, and
-    ' a later request to the same port may wait on that connection.
-    Private Shared davRuns As Integer
-
     ' Points the WebDAV service the part calls at the stand-in (the settings GlobalData keeps), runs action, restores them.
     Private Shared Sub WithDav(folder As String, action As Action)
-        davRuns += 1
-        Dim port = DavPort + davRuns
         GlobalData.UpdateProperty("FileSchedulerYandexDiskAddress", "http://127.0.0.1/")
-        GlobalData.UpdateProperty("FileSchedulerYandexDiskPort", port.ToString())
+        GlobalData.UpdateProperty("FileSchedulerYandexDiskPort", DavPort.ToString())
         Dim script = Path.Combine(TestHost.Out, "..", "stubs", "WebDavServer", "webdav_server.py")
-        Dim dav = Listen("""" & script & """ " & port & " """ & folder & """ user secret", port)
+        Dim dav = Listen("""" & script & """ " & DavPort & " """ & folder & """ user secret", DavPort)
         Try
             action()
         Finally
