@@ -19,8 +19,8 @@ namespace Enterprise.Tests
         static DeviceServer Server(string folder)
         {
             TestHost.NewDatabase();
-            // its archives go to the host's Exchange/ARCHIVE, which 024 makes as Exchange/Archive: under MONO_IOMAP the
-            // second case made becomes a folder of its own, where 024's zip fails, so this part works in a folder of its own
+            // its archives go to the host's Exchange/ARCHIVE; where that is made first, 024's Exchange/Archive becomes a
+            // second folder under MONO_IOMAP and 024's zip fails (README, 024): this part works in a folder of its own
             GlobalData.AppWorkingFolder = folder + "/";
             GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO goods (Code, BarCode1, BarCode2, Name, PriceOut2, TaxGroup, GroupID) VALUES ('101','3800001','2900001','Soap',2.5,1,1)");
             GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO goods (Code, BarCode1, Name, PriceOut2, TaxGroup, GroupID) VALUES ('102','3800002','Tea',4,2,1)");
