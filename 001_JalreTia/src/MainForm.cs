@@ -33,6 +33,8 @@ namespace JalreTia
             MainMenuStrip = menu;
             Translate();
             RefreshList();
+            // the grid's names and categories are taken in the language of the moment
+            propertyGrid.Refresh();
         }
 
         private static string L(string key)
@@ -95,6 +97,8 @@ namespace JalreTia
             GlobalData.UpdateProperty("Culture", GlobalData.TranslateManager.supportedCultures[culture].Name);
             Translate();
             RefreshList();
+            // the grid's names and categories are taken in the language of the moment
+            propertyGrid.Refresh();
         }
 
         private DeviceServer Selected()

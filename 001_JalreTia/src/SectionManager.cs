@@ -92,7 +92,8 @@ namespace JalreTia
             {
               try
               {
-                toRemove.Add(cs.SectionInformation.Name);
+                // the section's name is its device's record id (Mono names no section added since the file was read)
+                toRemove.Add(cs.ElementInformation.Properties["recordId"].Value.ToString());
               }
               catch (Exception e)
               {
@@ -103,12 +104,19 @@ namespace JalreTia
       }
       foreach (var s in toRemove)
       {
+        // Mono goes on returning a removed section and adds none under its name: a device still listed keeps its section
+        if (GlobalData.CurrentClientCollection.Exists(c => c.RecordId == s)) continue;
         _config.Sections.Remove(s);
       }
       foreach (Client client in GlobalData.CurrentClientCollection)
       {
         CreateSection(client.RecordId, client.ECRSerialNumber, client.Liter, client.ServerId, client.RecordId, client.Partner, client.Object, client.ExchangeFolderInbox, client.ExchangeFolderOutbox);  
+        ClientConf cs = (ClientConf)_config.Sections[client.RecordId];
+        cs.ECRSerialNumber = client.ECRSerialNumber; cs.Liter = client.Liter; cs.Partner = client.Partner; cs.Object = client.Object;
+        cs.ExchangeFolderInbox = client.ExchangeFolderInbox; cs.ExchangeFolderOutBox = client.ExchangeFolderOutbox;
       }
+      // a full save, as in DeleteSection, leaves the removed sections out under Mono
+      _config.Save(ConfigurationSaveMode.Full);
       
     }
     public void ClearAll()

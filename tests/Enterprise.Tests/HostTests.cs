@@ -1,9 +1,14 @@
 using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.ComponentModel.Design;
 using System.Configuration;
+using System.Drawing.Design;
 using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
+using System.Windows.Forms.Design;
 using JalreTia;
 using Microsoft.Win32;
 using Xunit;
@@ -18,12 +23,13 @@ namespace Enterprise.Tests
         const string PluginDll = "DatecsDP500Plus.dll";
         const string PluginType = "Datecs DP 500+";
 
-        static MainForm StartHost()
+        static MainForm StartHost(params string[] plugins)
         {
             TestHost.NewDatabase();
             string drivers = Path.Combine(Application.StartupPath, "DeviceDrivers");
             Directory.CreateDirectory(drivers);
-            File.Copy(Path.Combine(TestHost.Out, "DeviceDrivers", PluginDll), Path.Combine(drivers, PluginDll), true);
+            foreach (string dll in plugins.Concat(new[] { PluginDll }))
+                File.Copy(Path.Combine(TestHost.Out, "DeviceDrivers", dll), Path.Combine(drivers, dll), true);
             GlobalData.Instance(new string[0]);
             GlobalData.UpdateProperty("Culture", "en-US");
             MainForm form = new MainForm();
@@ -46,11 +52,16 @@ namespace Enterprise.Tests
             {
                 Assert.Contains(PluginType, GlobalData.ServerDictionary.Keys);
                 Assert.Equal("Start all", Caption(form, "StartAll"));
+                string id = form.AddServer(PluginType, PluginType);
+                PropertyGrid grid = form.Controls.OfType<PropertyGrid>().Single();
+                string settings = string.Join(",", TestHost.GridItems(grid).Select(i => i.Label));
                 form.SetCulture("ru");
                 Assert.Equal("ru-RU", GlobalData.GetApplicationProperty("Culture", "en"));
                 Assert.Equal(GlobalData.TranslateManager.Localize("StartAll"), Caption(form, "StartAll"));
                 Assert.NotEqual("Start all", Caption(form, "StartAll"));
+                Assert.NotEqual(settings, string.Join(",", TestHost.GridItems(grid).Select(i => i.Label)));
                 form.SetCulture("en");
+                form.DeleteServer(id);
             }
         }
 
@@ -98,6 +109,51 @@ namespace Enterprise.Tests
                     .Invoke(grid, new object[] { new PropertyValueChangedEventArgs(grid.SelectedGridItem, Interfaces.Network) });
                 Assert.Contains("GlobalExchangeFolderIn", TestHost.GridSettings(grid));
                 Assert.DoesNotContain("IPAddress", TestHost.GridSettings(grid));
+                form.DeleteServer(id);
+            }
+        }
+
+        // Opens the device list of the grid's server in its editor, as the grid's button does, after edit has changed
+        // the list (as the user does in the editor), and closes the editor with the button named.
+        static void EditDevices(PropertyGrid grid, string button, Action<List<Client>> edit)
+        {
+            GridItem devices = TestHost.GridItems(grid).Single(i => i.PropertyDescriptor.Name == "Clients");
+            List<Client> list = (List<Client>)devices.Value;
+            edit(list);
+            Func<Control, IEnumerable<Control>> all = null;
+            all = c => new[] { c }.Concat(c.Controls.Cast<Control>().SelectMany(all));
+            var services = new ServiceContainer();
+            services.AddService(typeof(IWindowsFormsEditorService), all(grid).OfType<IWindowsFormsEditorService>().Single());
+            Timer timer = new Timer { Interval = 100 };
+            timer.Tick += delegate
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    all(f).OfType<Button>().Single(b => b.Text == button).PerformClick();
+            };
+            timer.Start();
+            using (timer)
+                ((UITypeEditor)devices.PropertyDescriptor.GetEditor(typeof(UITypeEditor))).EditValue((ITypeDescriptorContext)devices, services, list);
+        }
+
+        [Fact]
+        public void DevicesEditedInTheGridAreSavedAndReadAfterRestart()
+        {
+            // a plug-in with a device list
+            string[] mercury = { "IncotexMercuryECROffline.dll", "MercuryCOM.dll" };
+            string id;
+            using (MainForm form = StartHost(mercury))
+            {
+                id = form.AddServer("Incotex Mercury ECR Offline", "Till 2");
+                PropertyGrid grid = form.Controls.OfType<PropertyGrid>().Single();
+                EditDevices(grid, "OK", list => { list.Add(new Client("A1", "", "", "", "", "")); list.Add(new Client("B2", "", "", "", "", "")); });
+                // a device kept in the list keeps its settings section; one taken out loses it
+                EditDevices(grid, "OK", list => { list.RemoveAll(c => c.ECRSerialNumber == "B2"); list[0].Partner = list[0].Object = "Default"; });
+            }
+            using (MainForm form = StartHost(mercury))
+            {
+                List<Client> devices = ((ServerSectionConfig)GlobalData.Config.GetSection(id)).Clients;
+                Assert.Equal(new[] { "A1 Default Default " + id }, devices.Select(c => c.ECRSerialNumber + " " + c.Partner + " " + c.Object + " " + c.ServerId));
+                GlobalData.SectionManager.DeleteSection(devices[0].RecordId);
                 form.DeleteServer(id);
             }
         }

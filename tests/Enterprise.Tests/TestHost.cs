@@ -97,13 +97,20 @@ namespace Enterprise.Tests
         // The names of the settings that the host's grid shows.
         public static List<string> GridSettings(PropertyGrid grid)
         {
+            List<string> names = new List<string>();
+            foreach (GridItem item in GridItems(grid))
+                names.Add(item.PropertyDescriptor.Name);
+            return names;
+        }
+
+        // The settings that the host's grid shows, by category.
+        public static IEnumerable<GridItem> GridItems(PropertyGrid grid)
+        {
             GridItem root = grid.SelectedGridItem;
             while (root.Parent != null) root = root.Parent;
-            List<string> names = new List<string>();
             foreach (GridItem category in root.GridItems)
                 foreach (GridItem item in category.GridItems)
-                    names.Add(item.PropertyDescriptor.Name);
-            return names;
+                    yield return item;
         }
 
         // Runs action and answers each modal dialog (message box) it opens; gives the captions of the dialogs seen.

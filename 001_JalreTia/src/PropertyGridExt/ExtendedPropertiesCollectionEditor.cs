@@ -12,7 +12,7 @@ namespace JalreTia.PropertyGridExt
     /// </summary>
     public class ExtendedPropertiesCollectionEditor : CollectionEditor
     {
-        private bool _accepted;
+        private List<Client> _accepted;
 
         public ExtendedPropertiesCollectionEditor()
             : this(typeof(List<Client>))
@@ -33,20 +33,25 @@ namespace JalreTia.PropertyGridExt
         {
             CollectionForm form = base.CreateCollectionForm();
             form.Text = GridText.Localize("DeviceCollection");
-            form.FormClosed += delegate { _accepted = form.DialogResult == DialogResult.OK; };
+            // Mono's OK button closes the form without a DialogResult (its Cancel button gives Cancel), and the grid's
+            // repaint that follows refills the edited list from the settings: the list is taken as the form closes
+            form.FormClosed += delegate
+            {
+                _accepted = form.DialogResult != DialogResult.Cancel && form.EditValue is IEnumerable<Client>
+                    ? new List<Client>((IEnumerable<Client>)form.EditValue) : null;
+            };
             return form;
         }
 
         public override object EditValue(ITypeDescriptorContext context, IServiceProvider provider, object value)
         {
-            _accepted = false;
+            _accepted = null;
             object result = base.EditValue(context, provider, value);
-            IEnumerable<Client> clients = result as IEnumerable<Client>;
-            if (_accepted && clients != null)
+            if (_accepted != null)
             {
                 try
                 {
-                    GlobalData.CurrentClientCollection = new List<Client>(clients);
+                    GlobalData.CurrentClientCollection = _accepted;
                     if (GlobalData.SectionManager != null) GlobalData.SectionManager.RefreshConfig();
                 }
                 catch (Exception ex)
