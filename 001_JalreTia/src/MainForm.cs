@@ -82,7 +82,7 @@ namespace JalreTia
             }
             ToolStripMenuItem settings = Item("Settings", null);
             settings.DropDownItems.AddRange(new ToolStripItem[] {
-                Item("DeviceProperties", delegate { DeviceServer ds = Selected(); if (ds != null) ds.ConfigServer(); }),
+                Item("DeviceProperties", delegate { DeviceServer ds = Selected(); if (ds != null) ds.ConfigServer(); propertyGrid.Refresh(); }),
                 Item("Driver", delegate { DeviceServer ds = Selected(); if (ds != null) ds.OpenDriverSettings(); }),
                 language,
                 Item("Licensing", delegate { new LicenseForm().ShowDialog(this); }) });

@@ -62,8 +62,16 @@ namespace Enterprise.Tests
             Assert.False(s.OpenDriverSettings());
             Assert.Equal(ServerActiveState.NotConfigured, s.ServerActiveState);
 
+            // Settings -> Device properties on the stopped server, with the driver's program in the working folder
+            string folder = Path.GetDirectoryName(registers), setup = Path.Combine(folder, "Third Party Drivers", "Incotex");
+            Directory.CreateDirectory(setup);
+            File.Copy(Path.Combine(TestHost.Out, "Third Party Drivers", "Incotex", "MercuryCOM.exe"), Path.Combine(setup, "MercuryCOM.exe"));
+            GlobalData.AppWorkingFolder = folder + "/";
             GlobalData.CurrentSection = s.ServerId;
-            Run(s, registers, StartTypes.Cycle, StartTypes.DoNotStart, () => { s.ConfigServer(); s.StopWorking(); });
+            string cwd = Directory.GetCurrentDirectory();
+            Directory.SetCurrentDirectory(folder);
+            try { s.ConfigServer(); }
+            finally { Directory.SetCurrentDirectory(cwd); }
 
             Assert.Equal(new[] { "A1 " + Path.Combine(registers, "A1", "in") + " " + Path.Combine(registers, "A1", "out"), "B2 " + Path.Combine(registers, "B2", "in") + " " + Path.Combine(registers, "B2", "out") },
                 s.Clients.Select(c => c.ECRSerialNumber + " " + c.ExchangeFolderInbox + " " + c.ExchangeFolderOutbox).OrderBy(c => c));
