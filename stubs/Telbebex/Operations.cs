@@ -312,12 +312,14 @@ namespace Telbebex.Operations
 			OperatorID = ToInt(first["OperatorID"]);
 			foreach (DataRow r in rows.Rows)
 			{
+				// the list price back from the stored price after the discount (see InsertOperation)
+				double discounted = 1 - ToDouble(r["Discount"]) / 100;
 				AddOperationRow(new OperationData
 				{
 					GoodID = ToInt(r["GoodID"]), Code = (string)r["GCode"], Barcode1 = (string)r["GBarCode1"], Catalog1 = (string)r["GCatalog1"],
 					Name = (string)r["GName"], Measure = (string)r["GMeasure1"], Ratio = Convert.ToDouble(r["GRatio"]), Quantity = ToDouble(r["Qtty"]),
-					Discount = ToDouble(r["Discount"]), PriceIn = ToDouble(r["PriceIn"]), PriceOut = ToDouble(r["PriceOut"]),
-					VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
+					Discount = ToDouble(r["Discount"]), PriceIn = ToDouble(r["PriceIn"]) / (operType == 1 ? discounted : 1),
+					PriceOut = ToDouble(r["PriceOut"]) / (operType == 1 ? 1 : discounted), VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
 					IsRecipe = ToInt(r["GIsRecipe"]) != 0, FixedPrice = Convert.ToDouble(r["GPriceOut2"]),
 					IsFixedPrice = ToInt(r["GType"]) == (int)GoodType.FixedPrice
 				});
@@ -420,14 +422,19 @@ namespace Telbebex.Operations
 			return config.VATPrice ? price - price / (1 + rate) : price * rate;
 		}
 
+		/// <summary>
+		/// Writes one row to `operations`. The price that the document's sum is taken from (a delivery's PriceIn, else
+		/// PriceOut) is stored after the row's discount, with the VAT of that price.
+		/// </summary>
 		protected void InsertOperation(DataRow row, int type, int objectID, int partnerID, int rowSign)
 		{
-			double rate = Rate((int)row["GoodID"]);
+			double rate = Rate((int)row["GoodID"]), discounted = 1 - (double)row["Discount"] / 100;
+			double priceIn = (double)row["PriceIn"] * (type == 1 ? discounted : 1), priceOut = (double)row["PriceOut"] * (type == 1 ? 1 : discounted);
 			db.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, " +
 				"Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID, UserRealTime) " +
 				"VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ' ', 1, ?, 0, ?, ?)",
-				type, DocNumber, (int)row["GoodID"], partnerID, objectID, OperatorID, (double)row["Quantity"], rowSign, (double)row["PriceIn"],
-				(double)row["PriceOut"], VAT((double)row["PriceIn"], rate), VAT((double)row["PriceOut"], rate), (double)row["Discount"],
+				type, DocNumber, (int)row["GoodID"], partnerID, objectID, OperatorID, (double)row["Quantity"], rowSign, priceIn,
+				priceOut, VAT(priceIn, rate), VAT(priceOut, rate), (double)row["Discount"],
 				(int)row["CurrencyID"], (double)row["CurrencyRate"], DocDate.Date, DocNote ?? "", config.ActiveUserID, DateTime.Now);
 		}
 

@@ -46,25 +46,10 @@ class Handler(BaseHTTPRequestHandler):
         return self.headers.get('Authorization', '') == 'Basic ' + expected
 
     def do_PUT(self):
-        if self.headers.get('Expect', '').lower() == '100-continue' and self.authorised():
-            self.send_response_only(100)
-            self.end_headers()
-        if not self.authorised():
-            if self.headers.get('Expect', '').lower() != '100-continue':
-                self.read_body()
-            self.close_connection = True
-            self.answer(401, [('WWW-Authenticate', 'Basic realm="webdav"'), ('Connection', 'close')])
-            self.wfile.flush()
-            # A client that sends the body without waiting for "100 Continue" may still be writing: take what it
-            # sends until it stops (1 s), so that it can read the answer and send the request again with credentials.
-            self.connection.settimeout(1.0)
-            try:
-                while self.connection.recv(65536):
-                    pass
-            except OSError:
-                pass
-            return
         body = self.read_body()
+        if not self.authorised():
+            self.answer(401, [('WWW-Authenticate', 'Basic realm="webdav"')])
+            return
         path = urllib.parse.unquote(urllib.parse.urlparse(self.path).path).lstrip('/')
         target = os.path.normpath(os.path.join(self.server.folder, path))
         if not target.startswith(self.server.folder + os.sep) or not os.path.isdir(os.path.dirname(target)):

@@ -115,7 +115,7 @@ namespace Enterprise.Tests
 
             Assert.Equal(3, N("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND Discount = 10"));
             Assert.Equal(2, N("SELECT COUNT(*) FROM goods WHERE ID = 1 AND TaxGroup = 2")
-                + N("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND GoodID = 1 AND PriceOut = 3"));
+                + N("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND GoodID = 1 AND PriceOut = 2.7"));
             Assert.Equal(1, N("SELECT COUNT(*) FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE OperType = 34 AND g.Code = '102' AND Qtty = 1 AND PriceOut = 5"));
             Assert.Equal(1, N("SELECT COUNT(*) FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE OperType = 34 AND g.Code = '101'"));
             Assert.Equal("2/7/1/19;34/7/1/5;34/8/3/2.5", string.Join(";", GlobalData.WHPro.dbApp

@@ -73,7 +73,7 @@ namespace Enterprise.Tests
                     .ExecuteDataset("SELECT OperType, ReceiptID, ReceiptType, Total, ECRID FROM ecrreceipts ORDER BY ID", "r").Tables[0].Rows
                     .Cast<System.Data.DataRow>().Select(r => r[0] + "/" + r[1] + "/" + r[2] + "/" + r[3] + (r[4].ToString() == "000000000022" ? "" : "?"))));
                 Assert.Equal(2, N("SELECT COUNT(*) FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE OperType = 2 AND " +
-                    "((g.Code = '101' AND Qtty = 2 AND PriceOut = 2.5 AND Discount = 10) OR (g.Code = '102' AND Qtty = 1 AND Discount = 0))"));
+                    "((g.Code = '101' AND Qtty = 2 AND PriceOut = 2.25 AND Discount = 10) OR (g.Code = '102' AND Qtty = 1 AND Discount = 0))"));
                 Assert.Equal(1, N("SELECT COUNT(*) FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE OperType = 34 AND g.Code = '102' AND Qtty = 1"));
             }
             finally { reg.Stop(); }

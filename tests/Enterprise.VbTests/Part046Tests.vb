@@ -63,7 +63,11 @@ Public Class Part046Tests
     End Sub
 
     ' Points the WebDAV service the part calls at the stand-in (the settings GlobalData keeps), runs action, restores them.
+    ' The action runs without the thread's synchronization context: with it, Mono's HTTP client, asked for credentials,
+    ' at times waits for ever in closing the request stream (it waits for work posted to the thread it blocks).
     Private Shared Sub WithDav(folder As String, action As Action)
+        Dim context = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(Nothing)
         GlobalData.UpdateProperty("FileSchedulerYandexDiskAddress", "http://127.0.0.1/")
         GlobalData.UpdateProperty("FileSchedulerYandexDiskPort", DavPort.ToString())
         Dim script = Path.Combine(TestHost.Out, "..", "stubs", "WebDavServer", "webdav_server.py")
@@ -71,6 +75,7 @@ Public Class Part046Tests
         Try
             action()
         Finally
+            SynchronizationContext.SetSynchronizationContext(context)
             Stop_(dav)
             GlobalData.Config.AppSettings.Settings.Remove("FileSchedulerYandexDiskAddress")
             GlobalData.Config.AppSettings.Settings.Remove("FileSchedulerYandexDiskPort")

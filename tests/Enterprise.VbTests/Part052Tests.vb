@@ -133,6 +133,24 @@ Public Class Part052Tests
     End Sub
 
     <Fact>
+    Public Sub ADiscountedLineIsShownAtItsListPriceAndSavedAfterItsDiscount()
+        Seed()
+        ' sale 5: 2 Apples at 2.5 less 10 %, kept at its price after the discount
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, PartnerID, GoodID, Qtty, PriceIn, PriceOut, Discount, ObjectID, OperatorID, Sign, Date) VALUES (2, 5, 3, 2, 2, 1.5, 2.25, 10, 1, 1, -1, ?)", Today)
+        Dim f = NewMain()
+        Ctl(f, "ComboFromOperation").SelectedValue = 2
+        Tick(f, 5)
+        Dim price As Double
+        Transform(f, 19, DialogResult.OK, Sub(o)
+                                              price = Ctl(o, "DataGridView1").Rows(0).Cells(6).Value
+                                              Answer(DialogResult.OK, Sub() Ctl(o, "ButtSave").PerformClick())
+                                          End Sub)
+        Assert.Equal(2.5, price)
+        Dim row = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT PriceOut, Discount, ROUND(VATOut, 4) FROM operations WHERE OperType = 19").Tables(0).Rows(0)
+        Assert.Equal({2.25, 10.0, 0.375}, row.ItemArray)
+    End Sub
+
+    <Fact>
     Public Sub RefusesAPaymentAboveTheDocumentsSumAndSavesTheSaleWithItsPayment()
         Seed()
         Dim f = NewMain()
