@@ -319,7 +319,8 @@ namespace Telbebex.Operations
 					GoodID = ToInt(r["GoodID"]), Code = (string)r["GCode"], Barcode1 = (string)r["GBarCode1"], Catalog1 = (string)r["GCatalog1"],
 					Name = (string)r["GName"], Measure = (string)r["GMeasure1"], Ratio = Convert.ToDouble(r["GRatio"]), Quantity = ToDouble(r["Qtty"]),
 					Discount = ToDouble(r["Discount"]), PriceIn = ToDouble(r["PriceIn"]) / (operType == 1 ? discounted : 1),
-					PriceOut = ToDouble(r["PriceOut"]) / (operType == 1 ? 1 : discounted), VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
+					PriceOut = ToDouble(r["PriceOut"]) / (operType == 1 ? 1 : discounted),
+					VATValue = Convert.ToDouble(r["GVATValue"]) / 100, CurrencyID = ToInt(r["CurrencyID"]), CurrencyRate = ToDouble(r["CurrencyRate"]),
 					IsRecipe = ToInt(r["GIsRecipe"]) != 0, FixedPrice = Convert.ToDouble(r["GPriceOut2"]),
 					IsFixedPrice = ToInt(r["GType"]) == (int)GoodType.FixedPrice
 				});
