@@ -33,8 +33,6 @@ namespace JalreTia
             MainMenuStrip = menu;
             Translate();
             RefreshList();
-            // the grid's names and categories are taken in the language of the moment
-            propertyGrid.Refresh();
         }
 
         private static string L(string key)
