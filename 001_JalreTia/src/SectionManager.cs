@@ -112,8 +112,12 @@ namespace JalreTia
       {
         CreateSection(client.RecordId, client.ECRSerialNumber, client.Liter, client.ServerId, client.RecordId, client.Partner, client.Object, client.ExchangeFolderInbox, client.ExchangeFolderOutbox);  
         ClientConf cs = (ClientConf)_config.Sections[client.RecordId];
-        cs.ECRSerialNumber = client.ECRSerialNumber; cs.Liter = client.Liter; cs.Partner = client.Partner; cs.Object = client.Object;
-        cs.ExchangeFolderInbox = client.ExchangeFolderInbox; cs.ExchangeFolderOutBox = client.ExchangeFolderOutbox;
+        cs.ECRSerialNumber = client.ECRSerialNumber;
+        cs.Liter = client.Liter;
+        cs.Partner = client.Partner;
+        cs.Object = client.Object;
+        cs.ExchangeFolderInbox = client.ExchangeFolderInbox;
+        cs.ExchangeFolderOutBox = client.ExchangeFolderOutbox;
       }
       // a full save, as in DeleteSection, leaves the removed sections out under Mono
       _config.Save(ConfigurationSaveMode.Full);
