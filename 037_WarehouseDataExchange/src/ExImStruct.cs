@@ -1460,8 +1460,10 @@ namespace WarehouseDataExchange
                         op.Note = ((int)newOperType).ToString("00") + newAcct.ToString("0000000000");
                         if (currPriceR == 0)
                             op.AddByID(goodID, currQtty, (currPriceOut / (1 - (currDiscount / 100))), currDiscount);
-                        else
+                        else if (newOperType == MIOperation.Purchase)
                             op.AddByID(goodID, currQtty, currPriceR, currDiscount, (currPriceOut / (1 - (currDiscount / 100))));
+                        else
+                            op.AddByID(goodID, currQtty, (currPriceOut / (1 - (currDiscount / 100))), currDiscount, Convert.ToDouble(operRow["PriceIn"]));
                     }
                 }
                 else
@@ -1485,8 +1487,10 @@ namespace WarehouseDataExchange
                         op.Note =  ((int)newOperType).ToString("00") + newAcct.ToString("0000000000");
                         if (currPriceR == 0)
                             op.AddByID(goodID, currQtty, (currPriceOut / (1 - (currDiscount / 100))), currDiscount);
-                        else
+                        else if (newOperType == MIOperation.Purchase)
                             op.AddByID(goodID, currQtty, currPriceR, currDiscount, (currPriceOut / (1 - (currDiscount / 100))));
+                        else
+                            op.AddByID(goodID, currQtty, (currPriceOut / (1 - (currDiscount / 100))), currDiscount, Convert.ToDouble(operRow["PriceIn"]));
                     }
                 }
                 if (rowNum == dt.Rows.Count - 1)

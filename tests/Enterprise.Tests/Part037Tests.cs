@@ -13,12 +13,12 @@ namespace Enterprise.Tests
         static void Sql(string sql, params object[] p) => GlobalData.WHPro.dbApp.ExecuteNonQuery(sql, p);
         static int Count(string where) => Convert.ToInt32(Scalar("SELECT COUNT(*) FROM operations WHERE " + where));
 
-        static void Op(int type, int good, int partner, int obj, double qtty, double priceOut, string note = "") =>
-            Sql("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID) VALUES (?, ?, ?, ?, ?, 1, ?, -1, 1.5, ?, 0, 0, 0, 1, 1, ?, '', 0, ?, 0, 1)",
-                type, type == 2 && partner == 3 ? 2 : 1, good, partner, obj, qtty, priceOut, DateTime.Today, note);
+        static void Op(int type, int good, int partner, int obj, double qtty, double priceOut, string note = "", double discount = 0) =>
+            Sql("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, Sign, PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, Date, Lot, LotID, Note, SrcDocID, UserID) VALUES (?, ?, ?, ?, ?, 1, ?, -1, 1.5, ?, 0, 0, ?, 1, 1, ?, '', 0, ?, 0, 1)",
+                type, type == 2 && partner == 3 ? 2 : 1, good, partner, obj, qtty, priceOut, discount, DateTime.Today, note);
 
         // Partners P2, P3, objects O2, O3, goods G1-G3 (ids 2-4; G2 a recipe of ratio 2 in group Fruit at VAT 5 %); today:
-        // a purchase, two sales (one of two rows), a transfer O2 -> O3 (O3's only document), a recipe (21 from 20s) and a
+        // a purchase, two sales (one of two rows; the other stored at 2.25 after its 10 % discount), a transfer O2 -> O3 (O3's only document), a recipe (21 from 20s) and a
         // batch (23 from 22s), two invoices and two payments.
         static void Seed()
         {
@@ -33,7 +33,7 @@ namespace Enterprise.Tests
             Sql("INSERT INTO goodsgroups (ID, Code, Name) VALUES (2, '002', 'Fruit')");
             Sql("UPDATE goods SET Ratio = 2, IsRecipe = -1, TaxGroup = 40, GroupID = 2 WHERE Code = 'G2'");
             Op(1, 3, 2, 2, 10, 4);
-            Op(2, 2, 2, 2, 3, 2.5); Op(2, 3, 2, 2, 1, 5); Op(2, 2, 3, 2, 4, 2.5);
+            Op(2, 2, 2, 2, 3, 2.5); Op(2, 3, 2, 2, 1, 5); Op(2, 2, 3, 2, 4, 2.25, "", 10);
             Op(7, 2, 1, 2, 2, 2.5); Op(8, 2, 1, 3, 2, 2.5);
             Op(20, 2, 1, 1, 2, 0, "Jam recipe"); Op(20, 3, 1, 1, 1, 0, "Jam recipe"); Op(21, 4, 1, 1, 1, 0, "Jam recipe");
             Op(22, 2, 1, 1, 4, 0, "Jam batch"); Op(22, 3, 1, 1, 2, 0, "Jam batch"); Op(23, 4, 1, 1, 2, 0, "Jam batch");
@@ -102,6 +102,8 @@ namespace Enterprise.Tests
             Assert.Equal("Store Three", Scalar("SELECT Name FROM objects WHERE Code = 'O3'"));
             Assert.Equal(1, Count("OperType = 1 AND Note = '010000000001' AND Qtty = 10"));
             Assert.Equal(3, Count("OperType = 2 AND Note IN ('020000000001', '020000000002')"));
+            // the discounted sale line as it was stored: price after the discount, its own PriceIn
+            Assert.Equal("2.25/1.5/10", Scalar("SELECT ROUND(PriceOut, 6) || '/' || PriceIn || '/' || CAST(Discount AS INT) FROM operations WHERE Note = '020000000002'"));
             // the transfer keeps its direction: leaves O2 (7), reaches O3 (8)
             Assert.Equal("O2", Scalar("SELECT o.Code FROM operations x, objects o WHERE x.ObjectID = o.ID AND OperType = 7"));
             Assert.Equal("O3", Scalar("SELECT o.Code FROM operations x, objects o WHERE x.ObjectID = o.ID AND OperType = 8"));
