@@ -18,8 +18,8 @@ namespace Enterprise.Tests
                 type, type == 2 && partner == 3 ? 2 : 1, good, partner, obj, qtty, priceOut, discount, DateTime.Today, note);
 
         // Partners P2, P3, objects O2, O3, goods G1-G3 (ids 2-4; G2 a recipe of ratio 2 in group Fruit at VAT 5 %); today:
-        // a purchase, two sales (one of two rows; the other stored at 2.25 after its 10 % discount), a transfer O2 -> O3 (O3's only document), a recipe (21 from 20s) and a
-        // batch (23 from 22s), two invoices and two payments.
+        // a purchase, two sales (one of two rows; the other stored at 2.25 after its 10 % discount), a transfer O2 -> O3
+        // (O3's only document), a recipe (21 from 20s) and a batch (23 from 22s), two invoices and two payments.
         static void Seed()
         {
             TestHost.NewDatabase();
