@@ -110,6 +110,7 @@ namespace Enterprise.Tests
             dynamic s = Server(dll, "Purchase;");
             s.StartTypeSendData = type;
             s.SendDataInterval = 1;
+            while (DateTime.Now.Second >= 55) Thread.Sleep(100);
             s.TimeToSendData = DateTime.Now.AddHours(hoursAhead);
             TestHost.Answer(DialogResult.OK, () =>
             {

@@ -76,6 +76,7 @@ namespace Enterprise.Tests
         [InlineData(StartTypes.ExactDateTime, 0, 2, false)]
         public void EachStartTypeSendsOnItsTick(StartTypes type, int hoursAway, int sent, bool timerRunsOn)
         {
+            while (DateTime.Now.Second >= 55) Thread.Sleep(100);
             dynamic server = Server(type, DateTime.Now.AddHours(hoursAway));
             try
             {
