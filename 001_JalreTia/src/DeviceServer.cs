@@ -262,7 +262,10 @@ namespace JalreTia
                         {
                             string safeName = cs.Replace("'", "''");
                             partnerGroup = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 Code FROM partnersgroups WHERE Name = '" + safeName + "' AND LEN(Code) = 3");
-                            ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM partnersgroups WHERE Code LIKE  '" + partnerGroup.ToString().Replace("'", "''") + "%' OR Name = '" + safeName + "'", "partnersgroups");
+                            if (partnerGroup == null || partnerGroup == DBNull.Value)
+                                ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM partnersgroups WHERE Name = ?", "partnersgroups", cs);
+                            else
+                                ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM partnersgroups WHERE Code LIKE  '" + partnerGroup.ToString().Replace("'", "''") + "%' OR Name = '" + safeName + "'", "partnersgroups");
                             if (ds != null)
                                 foreach (DataRow drds in ds.Tables[0].Rows)
                                 {
