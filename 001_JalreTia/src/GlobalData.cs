@@ -269,6 +269,7 @@ namespace JalreTia
             Logger.Instance();
 
 
+            if (TranslateManager == null) TranslateManager = new DictionaryResource();
             WHProInit(true);
 
             return m_DATA;

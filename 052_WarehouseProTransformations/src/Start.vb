@@ -8,7 +8,6 @@ Module Start
     <STAThread()> _
     Sub Main()
         Application.EnableVisualStyles()
-        GlobalData.TranslateManager = New DictionaryResource()
         GlobalData.COMInstance()
         If GlobalData.WHPro Is Nothing Then Exit Sub
         Dim frm As New Main
