@@ -274,7 +274,7 @@ namespace JalreTia.Operations
             if (whPro.sale.DocNumber == 0) whPro.sale.DocNumber = supposedNextAcct;
 
             int index;
-            if (whPro.sale.Payment == null)
+            if (whPro.sale.Payment == null || whPro.sale.Payment.PaymentTable.Rows.Count == 0)
             {
                 whPro.sale.InitPayment(true, supposedNextAcct);
                 index = whPro.sale.Payment.PaymentTable.Rows.Count - 1;
