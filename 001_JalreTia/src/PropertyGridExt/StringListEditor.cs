@@ -42,10 +42,7 @@ namespace JalreTia.PropertyGridExt
 
                 foreach (ListViewItem li in listView.Items)
                 {
-                    if (value != null && value.ToString().Contains(li.Text))
-                    {
-                        li.Checked = true;
-                    }
+                    li.Checked = value != null && value.ToString().Contains(li.Text);
                 }
  
 
