@@ -321,7 +321,7 @@ namespace JalreTia
         }
       }
       if (serverWasStarted) return;
-      AddServer(serverId);
+      if (AddServer(serverId) == null) return;
       InitializeServer(serverId);
       if (GlobalData.ServerCollection.Count > 0)
       {
