@@ -304,6 +304,7 @@ namespace JalreTia
                 RequestInterval = _currentDeviceServer.DefaultRequestInterval;
                 IPPort = _currentDeviceServer.DefaultPort;
                 FTPServerPort = _currentDeviceServer.DefaultPort;
+                DocumentTypesList = "";
                 if (_currentDeviceServer.DocumentTypes == null) return;
                 for (int i = 0; i < _currentDeviceServer.DocumentTypes.Count; i++)
                 {
