@@ -111,7 +111,7 @@ namespace ExcelExport
             ArrayList columns = new ArrayList();
             DataGridTableStyle style;
 
-            if (dg.TableStyles.Count == 0)
+            if (dg.TableStyles.Count == 0 || dg.TableStyles[dv.Table.TableName] == null)
             {
                 foreach (DataColumn dc in dv.Table.Columns)
                     columns.Add(new Column(dc.ColumnName, dc.ColumnName));
