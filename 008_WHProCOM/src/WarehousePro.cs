@@ -226,6 +226,7 @@ namespace WHProCOM
             if (res != WhProInitResult.Normal)
             {
                 System.Windows.Forms.MessageBox.Show(res.ToString());
+                throw new InvalidOperationException(res.ToString());
             }
             else
             {
