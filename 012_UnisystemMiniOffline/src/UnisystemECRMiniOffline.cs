@@ -224,6 +224,8 @@ namespace UnisystemMiniOffline
                         SendItems();
                         SendDataTimer.Tag = true;
                     }
+                    else
+                        SendDataTimer.Start();
                     break;
             }
             deviceBusy = false;
@@ -258,6 +260,8 @@ namespace UnisystemMiniOffline
 
                         GetDataTimer.Tag = true;
                     }
+                    else
+                        GetDataTimer.Start();
                     break;
             }
             deviceBusy = false;
