@@ -83,7 +83,7 @@ namespace Lanvarel.alpha400Net
                     // should thus display customized values
                     //
                     List<string> fieldNames = new List<string>();
-                    foreach (FieldInfo fieldInf in enumType.GetFields())
+                    foreach (FieldInfo fieldInf in enumType.GetFields(BindingFlags.Static | BindingFlags.Public))
                     {
                         DescriptionAttribute attribute = (DescriptionAttribute)Attribute.GetCustomAttribute(fieldInf, typeof(DescriptionAttribute));
                         if (attribute != null)
@@ -99,11 +99,12 @@ namespace Lanvarel.alpha400Net
 
                     // Get the option values
                     List<ulong> valuesList = new List<ulong>();
-                    foreach (byte b in  Enum.GetValues(enumType))
+                    foreach (FieldInfo fieldInf in enumType.GetFields(BindingFlags.Static | BindingFlags.Public))
                     {
-                        valuesList.Add((ulong)b);
+                        valuesList.Add(ToUInt64(fieldInf.GetValue(null)));
                     }
                     values = valuesList.ToArray();
+                    Array.Sort(values, names);
                 }
                 else
                 {
