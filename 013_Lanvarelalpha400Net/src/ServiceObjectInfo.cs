@@ -39,6 +39,7 @@ namespace Lanvarel.alpha400Net
 			this.name = soi.name;
 			this.version = soi.version;
 			this._class = soi._class;
+			this.assembly = soi.assembly;
 			hardwareIds = new ArrayList();
 			this.hardwareIds = (ArrayList)soi.HardwareIds.Clone();
 		}
