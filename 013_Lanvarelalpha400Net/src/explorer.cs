@@ -339,6 +339,7 @@ namespace Lanvarel.alpha400Net
 
                         // New device.  Create an instance and determine if it works.
                         Device deviceWithVersionExact = null;
+                        int safeCountBefore = safeDevices.Count;
 
                         foreach (Device info in linkedPhysicalDevice.devices)
                         {
@@ -370,7 +371,7 @@ namespace Lanvarel.alpha400Net
                                 }
                             }
                         }
-                        if (safeDevices.Count == 0 && deviceWithVersionExact != null)
+                        if (safeDevices.Count == safeCountBefore && deviceWithVersionExact != null)
                         {
                             safeDevices.Add(deviceWithVersionExact);
                         }
