@@ -205,6 +205,7 @@ namespace ShtrihMiniPOS
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                     default:
                         break;
@@ -247,6 +248,7 @@ namespace ShtrihMiniPOS
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                     default:
                         break;
