@@ -232,6 +232,7 @@ namespace LanvarelAlphaECROffline
                             SendItems();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
             }
@@ -274,6 +275,7 @@ namespace LanvarelAlphaECROffline
                             GetOperations();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
             }
