@@ -1167,7 +1167,7 @@ namespace alpha400NetSO
                     while (stream.Length < Pos + Offset)
                     {
                         int pptr = (int)(Math.Floor((double)(stream.Length / BUFFER_SIZE) * BUFFER_SIZE) % BANK_SIZE) + BANK_BASE;
-                        Bank bank_data = (Bank)readFlashDelegate(bank, pptr, typeof(Bank), bCount, ref nOffset, what);
+                        Bank bank_data = (Bank)readFlashDelegate(FST_BANK + (int)(stream.Length / BANK_SIZE), pptr, typeof(Bank), bCount, ref nOffset, what);
 
                         stream.Position = stream.Length;
                         stream.Write(bank_data.Buffer, 0, bank_data.Buffer.Length);
@@ -1217,6 +1217,8 @@ namespace alpha400NetSO
 
         private object asyncResult;
 
+        private Exception asyncError;
+
         protected object AsyncResult
         {
             get
@@ -1261,8 +1263,7 @@ namespace alpha400NetSO
 
             public override object InvokeMethod()
             {
-                ((SetDelegate)method).Invoke(arglist);
-                return null;
+                return ((SetDelegate)method).Invoke(arglist);
 
             }
         }
@@ -1311,6 +1312,7 @@ namespace alpha400NetSO
 
         protected void DoWork(Object argument)
         {
+            asyncError = null;
             m_Worker.RunWorkerAsync(argument);
         }
 
@@ -1327,7 +1329,7 @@ namespace alpha400NetSO
                 if (e.Argument is MethodHelper)
                 {
                     MethodHelper helper = (MethodHelper)e.Argument;
-                    helper.InvokeMethod();
+                    e.Result = helper.InvokeMethod();
                 }
             }
             catch
@@ -1379,6 +1381,9 @@ namespace alpha400NetSO
 
                 while (m_Worker.IsBusy)
                     Application.DoEvents();
+
+                if (asyncError != null)
+                    throw asyncError;
             }
         }
 
@@ -1391,6 +1396,9 @@ namespace alpha400NetSO
 
                 while (m_Worker.IsBusy)
                     Application.DoEvents();
+
+                if (asyncError != null)
+                    throw asyncError;
             }
         }
 
@@ -1403,6 +1411,9 @@ namespace alpha400NetSO
 
                 while (m_Worker.IsBusy)
                     Application.DoEvents();
+
+                if (asyncError != null)
+                    throw asyncError;
             }
 
             return (Lanvarel.alpha400Net.PluRecord)AsyncResult;
@@ -1422,6 +1433,9 @@ namespace alpha400NetSO
 
                 while (m_Worker.IsBusy)
                     Application.DoEvents();
+
+                if (asyncError != null)
+                    throw asyncError;
             }
         }
 
@@ -1835,7 +1849,7 @@ namespace alpha400NetSO
                             {
                                 if (dimensions != null)
                                 {
-                                    Marshal.ReleaseComObject(dimensions);
+                                    if (Marshal.IsComObject(dimensions)) Marshal.ReleaseComObject(dimensions);
                                 }
                             }
                         }
@@ -1844,7 +1858,7 @@ namespace alpha400NetSO
                     {
                         if (worksheet != null)
                         {
-                            Marshal.ReleaseComObject(worksheet);
+                            if (Marshal.IsComObject(worksheet)) Marshal.ReleaseComObject(worksheet);
                         }
                     }
                 }
@@ -1859,9 +1873,9 @@ namespace alpha400NetSO
                 if (workbook != null)
                 {
                     workbook.Close();
-                    Marshal.ReleaseComObject(workbook);
+                    if (Marshal.IsComObject(workbook)) Marshal.ReleaseComObject(workbook);
                 }
-                Marshal.ReleaseComObject(wbEngine);
+                if (Marshal.IsComObject(wbEngine)) Marshal.ReleaseComObject(wbEngine);
                 wbEngine = null;
             }
 
@@ -1964,7 +1978,7 @@ namespace alpha400NetSO
                     {
                         if (worksheet != null)
                         {
-                            Marshal.ReleaseComObject(worksheet);
+                            if (Marshal.IsComObject(worksheet)) Marshal.ReleaseComObject(worksheet);
                         }
                     }
                 }
@@ -1979,9 +1993,9 @@ namespace alpha400NetSO
                 if (workbook != null)
                 {
                     workbook.Close();
-                    Marshal.ReleaseComObject(workbook);
+                    if (Marshal.IsComObject(workbook)) Marshal.ReleaseComObject(workbook);
                 }
-                Marshal.ReleaseComObject(wbEngine);
+                if (Marshal.IsComObject(wbEngine)) Marshal.ReleaseComObject(wbEngine);
                 wbEngine = null;
             }
         }
@@ -2019,6 +2033,8 @@ namespace alpha400NetSO
 
         private void m_Worker_RunWorkerCompleted(Object sender, RunWorkerCompletedEventArgs e)
         {
+            asyncError = e.Error;
+
             if (e.Cancelled)
                 AsyncResult = null;
 
@@ -2060,6 +2076,9 @@ namespace alpha400NetSO
 
                 while (m_Worker.IsBusy)
                     Application.DoEvents();
+
+                if (asyncError != null)
+                    throw asyncError;
             }
         }
 
