@@ -119,6 +119,8 @@ namespace alpha400NetSO
 )
             {
                 this.value = system_options.GetValue();
+                if (system_options is SYSTEM_OPTIONS_1_0_42)
+                    return;
 
                 BeepFunctionKeys = true;
                 BeepNumericKeys = false;
