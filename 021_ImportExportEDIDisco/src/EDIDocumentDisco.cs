@@ -488,7 +488,7 @@ namespace ImportExportEDIDisco
                 long sub_id = GetAlternativePartnerID(order.OutletCode, order.DistributorOutletCode);
                 if (sub_id > 1)
                 {
-                    if (GlobalData.WHPro.partners.Find(GetPartnerID(order.OutletCode)) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.OK) continue;
+                    if (GlobalData.WHPro.partners.Find(sub_id) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.OK) continue;
                 }
                 else
                 {
