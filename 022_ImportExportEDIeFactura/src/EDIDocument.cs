@@ -191,7 +191,7 @@ namespace ImportExportEDIeFactura
             catch { }
             Invoice.Supplier.Address = Invoice.Biller.Address;
 
-            Invoice.PaymentMethod.Comment = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 paymenttypes.Name FROM payments, paymenttypes WHERE payments.Type = paymenttypes.ID AND payments.Mode = -1 AND payments.Acct = ? AND payments.OperType = ? ORDER BY payments.ID DESC", new object[] { Account, (int)CommonModule.TOperType.Sale }).ToString();
+            Invoice.PaymentMethod.Comment = Convert.ToString(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT TOP 1 paymenttypes.Name FROM payments, paymenttypes WHERE payments.Type = paymenttypes.ID AND payments.Mode = -1 AND payments.Acct = ? AND payments.OperType = ? ORDER BY payments.ID DESC", new object[] { Account, (int)CommonModule.TOperType.Sale }));
             Invoice.PaymentMethod.BeneficiaryAccount.BankName = drRegistration["BankName"].ToString();
             Invoice.PaymentMethod.BeneficiaryAccount.BIC = drRegistration["BankCode"].ToString();
             Invoice.PaymentMethod.BeneficiaryAccount.Currency = "BGN";
@@ -379,6 +379,7 @@ namespace ImportExportEDIeFactura
 
         private int GetGoodID(string parameter)
         {
+            if (string.IsNullOrEmpty(parameter)) return 1;
             object id = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT goods.ID as ID FROM goods WHERE Barcode1 = ? OR  Barcode2 = ? OR Barcode3 LIKE ?", new object[] { parameter ?? "", parameter ?? "", "%" + parameter + "%" });
             if (id == null || id is DBNull) return 1;
             return Convert.ToInt32(id);
@@ -704,10 +705,14 @@ namespace ImportExportEDIeFactura
                     fieldname = childNode.Name;
                     if (childNode.Name == "ListElement")
                     {
-                        fieldname = childNode.Attributes["Usage"].Value;
+                        XmlAttribute usage = childNode.Attributes["Usage"];
+                        if (usage == null) continue;
+                        fieldname = usage.Value;
                         if (fieldname == "EAN.UCC") fieldname = "BarCode";
                     }
-                    Type t = baseObject.GetType().GetField(fieldname).FieldType;
+                    FieldInfo fi = baseObject.GetType().GetField(fieldname);
+                    if (fi == null) continue;
+                    Type t = fi.FieldType;
 
                     if (IsMyType(t))
                     {

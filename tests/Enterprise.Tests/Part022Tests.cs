@@ -126,6 +126,19 @@ namespace Enterprise.Tests
             Assert.Equal("18.00 21.60", V("Details/TotalVATExcludedAmount") + " " + V("TotalGrossAmount"));
         }
 
+        // A sale that has no payment is sent and marked as well.
+        [Fact]
+        public void SalesInvoiceWithoutPaymentIsWrittenAndMarked()
+        {
+            Seed();
+            X("INSERT INTO documents (Acct, InvoiceNumber, OperType, InvoiceDate, Provider, TaxDate) VALUES (1, '0000000042', 2, '2024-06-05', 'Ann', '2024-06-05')");
+            X("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, PriceIn, PriceOut, VATIn, VATOut, Discount, Date, Note) " +
+              "VALUES (2, 1, 10, 7, 2, 1, 12, 0, 1.2, 0, 0.2, 0, '2024-06-04', '')");
+            string folder = Run(Server(StartTypes.WithServerStart, StartTypes.DoNotStart));
+            Assert.Contains("Invoice_", Encoding.ASCII.GetString(File.ReadAllBytes(Directory.GetFiles(folder + "/OUT", "*.zip").Single())));
+            Assert.Equal(1, N("SELECT COUNT(*) FROM operations WHERE Note LIKE 'INVOICE%'"));
+        }
+
         [Fact]
         public void NeitherJobRunsWhenBothAreNotStarted()
         {
