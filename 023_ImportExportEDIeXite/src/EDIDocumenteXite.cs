@@ -286,8 +286,8 @@ namespace ImportExportEDIeXite
                         myCondition.SPECIALSERVICES = "DI";
                         myCondition.CALCULATIONSEQUENCE = "";
                         myCondition.TYPE = (discount > 0) ? "A" : "C";
-                        myCondition.AMOUNT = ((Convert.ToDouble((Convert.ToDouble(row["PriceOut"]) - VATOut) / (1 - discount / 100)) * Convert.ToDouble(myItem.INVOICEDQUANTITY)
-                                            - Convert.ToDouble(Convert.ToDouble(row["Quantity"]) * (Convert.ToDouble(row["PriceOut"]) - VATOut))
+                        myCondition.AMOUNT = (((Convert.ToDouble((Convert.ToDouble(row["PriceOut"]) - VATOut) / (1 - discount / 100)) * Convert.ToDouble(myItem.INVOICEDQUANTITY)
+                                            - Convert.ToDouble(Convert.ToDouble(row["Quantity"]) * (Convert.ToDouble(row["PriceOut"]) - VATOut)))
                                             * ((discount > 0) ? 1 : -1))).ToString("0.00");
                         myCondition.PERCENTAGE = discount.ToString("0.00");
                         myItem.CONDITION.Add(myCondition);
@@ -477,7 +477,7 @@ namespace ImportExportEDIeXite
             foreach (_DISCOUNTS Item in DISCOUNTS)
             {
                 //Започване запис на списъка с данни
-                xmlWriter.WriteStartElement("DISCOUNT>");
+                xmlWriter.WriteStartElement("DISCOUNT");
                 _xmlObj.WriteElementString("DISCOUNT", Item.DISCOUNT);
                 _xmlObj.WriteElementString("DAYS", Item.DAYS);
                 //Завършване запис на списъка с данни
@@ -707,7 +707,10 @@ namespace ImportExportEDIeXite
             foreach(XmlNode xmlChildNode in xmlNode.ChildNodes)
             {
                 //Дефиниране на тип из данните
-                Type type = baseObject.GetType().GetField(xmlChildNode.Name).FieldType;
+                FieldInfo field = baseObject.GetType().GetField(xmlChildNode.Name);
+                if (field == null)
+                    continue;
+                Type type = field.FieldType;
                 //Проверка за потребителски тип
                 if (IsMyType(type))
                 {
