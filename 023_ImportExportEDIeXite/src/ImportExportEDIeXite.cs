@@ -21,6 +21,8 @@ namespace ImportExportEDIeXite
         private Timer GetDataTimer;
         private Timer ThreadTimer;
         private bool deviceBusy;
+        private DateTime lastDailySendCheck;
+        private DateTime lastDailyGetCheck;
 
         public string XmlDatabaseFolder;
         private string ArchiveDirectory = "ARCHIVE";
@@ -191,6 +193,7 @@ namespace ImportExportEDIeXite
 
         private void InitializeSendTimer()
         {
+            lastDailySendCheck = DateTime.Now;
             SendDataTimer = new Timer()
             {
                 Interval = (StartTypeSendData == StartTypes.Cycle) ? SendDataInterval * 1000 * 60 : 60000,
@@ -205,6 +208,7 @@ namespace ImportExportEDIeXite
 
         private void InitializeGetTimer()
         {
+            lastDailyGetCheck = DateTime.Now;
             GetDataTimer = new Timer()
             {
                 Interval = (StartTypeGetData == StartTypes.Cycle) ? GetDataInterval * 1000 * 60 : 60000,
@@ -237,7 +241,7 @@ namespace ImportExportEDIeXite
                         SendDataTimer.Start();
                         break;
                     case StartTypes.EveryDayAtExactTime:
-                        if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
+                        if (DailyTimeReached(TimeToSendData, ref lastDailySendCheck))
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
@@ -247,6 +251,7 @@ namespace ImportExportEDIeXite
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -276,7 +281,7 @@ namespace ImportExportEDIeXite
                         GetDataTimer.Start();
                         break;
                     case StartTypes.EveryDayAtExactTime:
-                        if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
+                        if (DailyTimeReached(TimeToGetData, ref lastDailyGetCheck))
                             GetDataFromERP();
                         GetDataTimer.Start();
                         break;
@@ -286,6 +291,7 @@ namespace ImportExportEDIeXite
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -308,6 +314,16 @@ namespace ImportExportEDIeXite
                 StopWorking();
             }
             else ThreadTimer.Start();
+        }
+
+        private bool DailyTimeReached(DateTime time, ref DateTime lastCheck)
+        {
+            DateTime now = DateTime.Now;
+            DateTime at = now.Date.AddHours(time.Hour).AddMinutes(time.Minute);
+            if (at > now) at = at.AddDays(-1);
+            bool reached = lastCheck < at;
+            lastCheck = now;
+            return reached;
         }
 
         private void WaitForZip()
@@ -547,8 +563,10 @@ namespace ImportExportEDIeXite
         private void GetDataFromERP()
         {
             JalreTia.GlobalData.WHProInit(true);
+            string[] inboxFiles = new string[0];
             if (Directory.Exists(folderToWatch))
             {
+                inboxFiles = Directory.GetFiles(folderToWatch);
                 string[] fileEntries = Directory.GetFiles(folderToWatch, "*.xml");
 
                 string fname = "";
@@ -566,7 +584,8 @@ namespace ImportExportEDIeXite
                 }
 
             }
-            MakeArchive("IN", true);
+            MakeArchive("IN", false);
+            foreach (string inboxFile in inboxFiles) File.Delete(inboxFile);
             ServerActiveState = ServerActiveState.Stopped;
             ServerMessage += string.Format("\r\nПоръчки {0}", ordersCount);
         }
