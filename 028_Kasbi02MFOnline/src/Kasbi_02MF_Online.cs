@@ -295,7 +295,7 @@ namespace Kasbi_02MF_Online
         {
             byte[] packetBuffer = new byte[qbytes];
             string format = "{0:X" + (qbytes * 2).ToString() + "}";
-            string strValue = string.Format(format, (long)(value * Math.Pow(10, power)));
+            string strValue = string.Format(format, (long)Math.Round(value * Math.Pow(10, power)));
             for (int i = 0; i < qbytes; i++)
             {
                 packetBuffer[i] = Convert.ToByte(strValue.Substring(i * 2, 2), 16);
@@ -1159,7 +1159,7 @@ namespace Kasbi_02MF_Online
                             {
                                 PopulateItem(null);
                                 _decodedRequest = new RequestStruct();
-                                _item = new ItemStruct();
+                                _item = new ItemStruct { ErrorCode = ErrorCodes.SaleRestricted };
                                 ResetParms();
                                 if (Operation.InvalidData != null) //if so, means that there was error while saving operation and Telbebex.Database.Data exeption created
                                 {

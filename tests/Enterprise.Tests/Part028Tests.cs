@@ -79,17 +79,19 @@ namespace Enterprise.Tests
         [Fact]
         public void PollsTheClientsRegistersAndAnswersLookUpsByCodeAndBarcode()
         {
-            List<string> got = Run(280, new[] { 1, 2, 3 }, new[] { 1, 2 }, 3, reg =>
+            List<string> got = Run(280, new[] { 1, 2, 3 }, new[] { 1, 2 }, 4, reg =>
             {
                 reg.Lookup(1, "101", 1.0);
                 reg.LookupBarcode(2, "3800002", 2.0);
                 reg.Lookup(1, "999", 1.0);       // unknown code: refused
+                reg.Lookup(1, "101", 1.001);     // 10010 ten-thousandths, though 1.001 * 10^4 is just below it in binary
             });
 
             Assert.Equal(new[] {
                 "01 08 00-00-00-FA-" + Name("Soap") + "-01-00-00-27-10",
                 "02 09 00-00-01-90-" + Name("Tea") + "-02-00-00-4E-20",
                 "01 08 02",
+                "01 08 00-00-00-FA-" + Name("Soap") + "-01-00-00-27-1A",
                 "polled 1,2" }, got);
         }
 
