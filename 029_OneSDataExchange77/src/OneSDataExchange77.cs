@@ -1025,6 +1025,8 @@ namespace OneSDataExchange77
                             SendDataToERP();
                             SendDataTimer.Tag = true; // Force stop on Tick
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -2933,7 +2935,7 @@ namespace OneSDataExchange77
                 result.ToString(((int)result == result) ? "0" : "0.00") :
                 value.ToString();
 
-                _modifiersValues.Remove(dov);
+                _modifiersValues.RemoveAll(x => x.ID == dov.ID && x.Modifier == dObj);
                 _modifiersValues.Add(dov);
             }
         }
@@ -2963,7 +2965,7 @@ namespace OneSDataExchange77
                     result.ToString(((int)result == result) ? "0" : "0.00") :
                     value.ToString();
 
-                _modifiersValues.Remove(dov);
+                _modifiersValues.RemoveAll(x => x.ID == dov.ID && x.Modifier == dObj);
                 _modifiersValues.Add(dov);
             }
         }
