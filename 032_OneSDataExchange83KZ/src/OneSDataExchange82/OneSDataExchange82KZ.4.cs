@@ -205,9 +205,12 @@ namespace OneSDataExchange82
 							documentItem.SumOut = (Convert.ToDouble(documentItem.SumOut) + Convert.ToDouble(docItem.SumOut)).ToString("0.0000");
 							documentItem.VATIn = (Convert.ToDouble(documentItem.VATIn) + Convert.ToDouble(docItem.VATIn)).ToString("0.0000");
 							documentItem.VATOut = (Convert.ToDouble(documentItem.VATOut) + Convert.ToDouble(docItem.VATOut)).ToString("0.0000");
-							documentItem.Price = (Convert.ToDouble(documentItem.Sum) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
-							documentItem.PriceIn = (Convert.ToDouble(documentItem.SumIn) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
-							documentItem.PriceOut = (Convert.ToDouble(documentItem.SumOut) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
+							if (Convert.ToDouble(documentItem.Qtty) != 0.0)
+							{
+								documentItem.Price = (Convert.ToDouble(documentItem.Sum) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
+								documentItem.PriceIn = (Convert.ToDouble(documentItem.SumIn) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
+								documentItem.PriceOut = (Convert.ToDouble(documentItem.SumOut) / Convert.ToDouble(documentItem.Qtty)).ToString("0.0000");
+							}
 							document.Items.Add(documentItem);
 						}
 						else
