@@ -649,6 +649,8 @@ namespace OneSDataExchange82
                             SendDataToERP();
                             ((Timer)SendDataTimer).Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
 
@@ -692,6 +694,8 @@ namespace OneSDataExchange82
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
 
