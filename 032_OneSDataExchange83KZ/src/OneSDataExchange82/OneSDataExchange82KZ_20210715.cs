@@ -31,7 +31,7 @@ namespace OneSDataExchange82
 
                 doc.Items = new List<DocumentItem>();
                 doc.Number = _prefix + ((int)OpType).ToString("00") + Acct.ToString("000000")
-                    + String.Join(null, Convert.ToInt32(srcRow["ID"]).ToString().Substring(Convert.ToInt32(srcRow["ID"]).ToString().Length - 2, 2));
+                    + String.Join(null, Convert.ToInt32(srcRow["ID"]).ToString("00").Substring(Convert.ToInt32(srcRow["ID"]).ToString("00").Length - 2, 2));
                 doc.Firm = _prefix + RegistrationFirm(srcRow);
                 doc.Date = ((DateTime)srcRow["Date"]).ToString("yyyy-MM-dd") + ((DateTime)srcRow["UserRealTime"]).ToString("THH:mm:ss");
                 doc.Comments = srcRow["Note"].ToString();
