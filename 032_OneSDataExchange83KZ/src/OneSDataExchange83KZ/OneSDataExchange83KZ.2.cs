@@ -286,7 +286,7 @@ namespace OneSDataExchange83KZ
             XMLObject xmlObject = new XMLObject(__xmlWriter);
 
             this.LinkNumber++;
-            this.DictFirm.Add(firm.Code, @"<Ссылка Нпп=""" + LinkNumber.ToString() + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>" + firm.Name + "</Значение>" + "</Свойство></Ссылка>");
+            this.DictFirm.Add(firm.Code, @"<Ссылка Нпп=""" + LinkNumber.ToString() + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>" + System.Security.SecurityElement.Escape(firm.Name) + "</Значение>" + "</Свойство></Ссылка>");
             this.LinkNumber++;
         }
 
