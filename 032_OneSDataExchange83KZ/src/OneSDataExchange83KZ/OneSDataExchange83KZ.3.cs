@@ -224,7 +224,7 @@ namespace OneSDataExchange83KZ
             DictPartnerGroups = new DictionaryW<string, string>();
             DictPartnerGroups.Add("", "");
 
-           DataSet dataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups", "goodsgroups");
+           DataSet dataSet = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups ORDER BY CODE ASC", "goodsgroups");
             Dictionary<string, string> dict = new Dictionary<string, string>();
             dict.Add("", "");
             foreach (DataRow dataRow in dataSet.Tables[0].Rows)
@@ -260,7 +260,7 @@ namespace OneSDataExchange83KZ
             string parentGroup = DictPartnerGroups[group.Parent];
             if (string.IsNullOrEmpty(parentGroup))
                 parentGroup = "<Пусто/>";
-            DictPartnerGroups.Add(group.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"ЭтоГруппа\" Тип=\"Булево\"><Значение>" + group.IsGroup + "</Значение></Свойство><Свойство Имя=\"Родитель\" Тип=\"СправочникСсылка.Номенклатура\">" + parentGroup + "</Свойство><Свойство Имя=\"Код\" Тип=\"Строка\"><Значение>" + group.Code + "</Значение></Свойство></Ссылка>");
+            DictPartnerGroups.Add(group.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"ЭтоГруппа\" Тип=\"Булево\"><Значение>" + group.IsGroup + "</Значение></Свойство><Свойство Имя=\"Родитель\" Тип=\"" + Guides["Partner"] + "\">" + parentGroup + "</Свойство><Свойство Имя=\"Код\" Тип=\"Строка\"><Значение>" + group.Code + "</Значение></Свойство></Ссылка>");
         }
 
         private void SelectCurrencies()
