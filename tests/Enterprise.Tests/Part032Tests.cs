@@ -35,10 +35,12 @@ namespace Enterprise.Tests
             X("INSERT INTO documents (Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, Description, Place) VALUES (2, '0000000102', 1, '2024-03-05', 1, 'bought', 'Astana')");
         }
 
-        // Starts the plug-in of the given class with the given start type of sending and document types; gives the text of the file it wrote.
-        static string Export(string cls, StartTypes start, string types = "")
+        // Starts the plug-in of the given class with the given start type of sending and document types, on the seed and
+        // what more adds to it; gives the text of the file it wrote.
+        static string Export(string cls, StartTypes start, string types = "", Action more = null)
         {
             Seed();
+            more?.Invoke();
             string folder = Path.Combine(Path.GetTempPath(), "p032" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder + "/out");
             GlobalData.AppWorkingFolder = folder + "/";
@@ -90,6 +92,17 @@ namespace Enterprise.Tests
             Assert.NotNull(f.Elements("Объект").FirstOrDefault(o => (string)o.Attribute("Тип") == "ДокументСсылка.СчетФактураПолученный"));
             Assert.Equal("14.0000", sum("ДокументСсылка.СчетФактураВыданный"));
             Assert.Equal(sum("ДокументСсылка.РеализацияТоваровУслуг"), sum("ДокументСсылка.СчетФактураВыданный"));
+        }
+
+        // A payment whose type is missing from the payment types is written as another type of payment.
+        [Fact]
+        public void PaymentOfAnUnknownTypeIsWritten()
+        {
+            string xml = Export("OneSDataExchange83KZ.OneSDataExchange83KZ", StartTypes.WithServerStart, "", () =>
+                X("INSERT INTO payments (Acct, OperType, PartnerID, Qtty, Mode, Sign, Date, UserID, ObjectID, UserRealTime, Type, TransactionNumber, EndDate) " +
+                  "VALUES (2, 1, 8, 5, 1, -1, '2024-03-05', 1, 2, '2024-03-05 10:00:00', 9, 't1', '2024-03-05')"));
+            XDocument.Parse(xml);
+            Assert.Contains("Другой тип платежа", xml);
         }
 
         // Sending switched off in the grid: the server stops without writing a file.

@@ -26,7 +26,7 @@ namespace OneSDataExchange83KZ
                 description = "Другой тип платежа";
             }
 
-            switch (Convert.ToInt32(paymentTypesByID.Tables[0].Rows[0]["PaymentMethod"]))
+            switch (paymentTypesByID.Tables[0].Rows.Count > 0 ? Convert.ToInt32(paymentTypesByID.Tables[0].Rows[0]["PaymentMethod"]) : 0)
             {
                 case 1:
                     result = Convert.ToInt32(dataRow["Sign"]) == 1 ? MIOperation.MoneyIn : MIOperation.MoneyOut;
