@@ -479,7 +479,7 @@ namespace OneSDataExchange83KZ
             }
             else
             {
-                if (((Nomenclature)GlobalData.WHPro.objects).Find(objectName, false) != INomenclature.SearchResultsType.srtEmpty)
+                if (((Nomenclature)GlobalData.WHPro.objects).Find(objectName, false) == INomenclature.SearchResultsType.srtEmpty)
                     CreateObject(objectID, objectName);
 
             }
@@ -512,7 +512,7 @@ namespace OneSDataExchange83KZ
             }
             else
             {
-                if (((Nomenclature)GlobalData.WHPro.partners).Find(partnerName, false) != INomenclature.SearchResultsType.srtEmpty)
+                if (((Nomenclature)GlobalData.WHPro.partners).Find(partnerName, false) == INomenclature.SearchResultsType.srtEmpty)
                     CreatePartner(partnerID, partnerName);
 
             }
