@@ -943,6 +943,10 @@ namespace OneSDataExchange83KZ
 							SendDataToERP();
 							SendDataTimer.Tag = true;
 						}
+						else
+						{
+							SendDataTimer.Start();
+						}
 						break;
 					}
 					deviceBusy = false;
@@ -985,6 +989,10 @@ namespace OneSDataExchange83KZ
 						{
 							GetDataFromERP();
 							GetDataTimer.Tag = true;
+						}
+						else
+						{
+							GetDataTimer.Start();
 						}
 						break;
 					}
