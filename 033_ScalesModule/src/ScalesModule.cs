@@ -212,6 +212,10 @@ namespace ScalesModule
 							this.SendDataToERP();
 							this.SendDataTimer.Tag = true;
 						}
+						else
+						{
+							this.SendDataTimer.Start();
+						}
 						break;
 					}
 					}
@@ -220,6 +224,7 @@ namespace ScalesModule
 			}
 			catch (Exception ex)
 			{
+				this.deviceBusy = false;
 				Logger.RegisterMessage(this, ex);
 				this.StopWorking();
 			}
@@ -261,6 +266,10 @@ namespace ScalesModule
 							this.GetDataFromERP();
 							this.GetDataTimer.Tag = true;
 						}
+						else
+						{
+							this.GetDataTimer.Start();
+						}
 						break;
 					}
 					}
@@ -269,6 +278,7 @@ namespace ScalesModule
 			}
 			catch (Exception ex)
 			{
+				this.deviceBusy = false;
 				Logger.RegisterMessage(this, ex);
 				this.StopWorking();
 			}
