@@ -251,6 +251,8 @@ namespace Warehouse.SummerCartDataExchange
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
 
                         break;
                 }
