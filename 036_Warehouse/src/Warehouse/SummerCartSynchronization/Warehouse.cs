@@ -236,19 +236,19 @@ namespace Warehouse.SummerCartSynchronization
                     case Telbebex.Common.TDBAccessType.AzureSQL:
                         dbApp = new Database(config.ServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MSSQL);
                             if (config.ReplicationServerName.Trim() != string.Empty)
-                                dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MSSQL);
+                                dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MSSQL);
                         break;
                     case Telbebex.Common.TDBAccessType.MySQL:
                         dbApp = new Database(config.ServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MyQSL);
                             if (config.ReplicationServerName.Trim() != string.Empty)
-                                dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MyQSL);
+                                dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.MyQSL);
                         break;
                     case Telbebex.Common.TDBAccessType.Oracle:
                         if (config.UserName != config.DatabaseName && config.DatabaseName != string.Empty)
                             config.UserName = config.DatabaseName;
                              dbApp = new Database(config.ServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.Oracle, config.OracleSID);
                             if (config.ReplicationServerName.Trim() != string.Empty)
-                                dbApp = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.Oracle, config.OracleSID);
+                                dbRepl = new Database(config.ReplicationServerName, config.UserName, config.UserPassword, config.DatabaseName, Database.DatabaseTypes.Oracle, config.OracleSID);
                         break;
                 }
 
@@ -257,7 +257,7 @@ namespace Warehouse.SummerCartSynchronization
                 {
                     if (config.DatabaseType != Telbebex.Common.TDBAccessType.FileMDB && config.ReplicationServerName.Trim() != string.Empty)
                     {
-                        connected = dbApp.TestConnection();
+                        connected = dbRepl.TestConnection();
                     }
                 }
 
