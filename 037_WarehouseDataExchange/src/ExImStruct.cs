@@ -915,8 +915,9 @@ namespace WarehouseDataExchange
 
                 this.GetType().GetField(strFieldName).SetValue(this, listObject);
             }
-            catch
+            catch (Exception exp)
             {
+                JalreTia.Managers.Logger.RegisterMessage(this, exp);
             }
         }
 
@@ -1397,7 +1398,7 @@ namespace WarehouseDataExchange
 
                 int goodID = 1;
 
-                if (!int.TryParse(GetValue("ID", "Code", operRow["Good_Code"].ToString(), "goods").ToString(), out goodID)) goodID = 1;
+                if (!int.TryParse(GetValue("ID", "Code", operRow["Good_Code"].ToString(), "goods").ToString(), out goodID) || goodID == 0) goodID = 1;
 
                 double currPriceOut = Convert.ToDouble(operRow["PriceOut"].ToString());
                 double currPriceR = Convert.ToDouble(operRow["PriceOut"].ToString());

@@ -124,6 +124,17 @@ namespace Enterprise.Tests
             Assert.Equal(6, Count("OperType IN (1, 2, 7, 8)"));
         }
 
+        // A document line whose good is not in the database is booked on the default good 1, as a production's line is.
+        [Fact]
+        public void ImportBooksLinesOfUnknownGoodsOnTheDefaultGood()
+        {
+            string folder = Export(FileTypes.XML);
+            File.Delete(Path.Combine(folder, "Goods.xml"));
+            TestHost.NewDatabase();
+            Run(FileTypes.XML, "", folder);
+            Assert.Equal(2, Convert.ToInt32(Scalar("SELECT COUNT(DISTINCT Note) FROM operations WHERE OperType = 2 AND GoodID = 1")));
+        }
+
         // Files of another type than the one set: nothing is read, not even this database's own rows.
         [Fact]
         public void ImportWithoutFilesOfTheTypeSetChangesNothing()
