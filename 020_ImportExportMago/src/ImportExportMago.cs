@@ -249,6 +249,8 @@ namespace ImportExportMago
 
                                 SendDataTimer.Tag = true;
                             }
+                            else
+                                SendDataTimer.Start();
 
                             break;
                         }
@@ -310,6 +312,8 @@ namespace ImportExportMago
 
                                 GetDataTimer.Tag = true;
                             }
+                            else
+                                GetDataTimer.Start();
 
                             break;
                         }

@@ -238,6 +238,8 @@ namespace ImportExportEDIDisco
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                     #endregion
                 }
@@ -287,6 +289,8 @@ namespace ImportExportEDIDisco
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                     #endregion
                 }

@@ -231,6 +231,8 @@ namespace ImportExportEDIeFactura
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
 
@@ -272,6 +274,8 @@ namespace ImportExportEDIeFactura
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
 

@@ -312,6 +312,8 @@ namespace ImportExportEDINAV
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -353,6 +355,8 @@ namespace ImportExportEDINAV
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;

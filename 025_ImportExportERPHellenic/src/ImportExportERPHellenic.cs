@@ -381,6 +381,8 @@ namespace ImportExportERPHellenic
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                     default:
                         break;
@@ -433,6 +435,8 @@ namespace ImportExportERPHellenic
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                     default:
                         break;

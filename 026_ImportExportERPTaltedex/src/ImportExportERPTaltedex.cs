@@ -788,6 +788,8 @@ namespace ImportExportERPTaltedex
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -826,6 +828,8 @@ namespace ImportExportERPTaltedex
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;

@@ -257,6 +257,8 @@ namespace IncotexMercuryECROffline
                             SendItems();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                     }
             }
@@ -300,6 +302,8 @@ namespace IncotexMercuryECROffline
                             GetOperations();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                     }
             }

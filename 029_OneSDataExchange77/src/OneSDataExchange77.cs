@@ -1075,6 +1075,8 @@ namespace OneSDataExchange77
                             GetDataFromERP();
                             GetDataTimer.Tag = true; // Force stop on Tick
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;

@@ -517,6 +517,8 @@ namespace OneSDataExchange81
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -557,6 +559,8 @@ namespace OneSDataExchange81
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;

@@ -542,6 +542,8 @@ namespace OneSDataExchange82
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
 
@@ -589,6 +591,8 @@ namespace OneSDataExchange82
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
 

@@ -147,7 +147,7 @@ namespace Enterprise.Tests
         }
 
         // A timer tick of the send schedule at "now" for a start time of "now" shifted by the given days: whether the export
-        // ran, and whether the server goes on (a one-shot schedule stops it once done; not looked at for the daily one).
+        // ran (if not, its timer waits on), and whether the server goes on (a one-shot schedule stops it once done; not looked at for the daily one).
         [Theory]
         [InlineData(StartTypes.Cycle, 0, true, true)]
         [InlineData(StartTypes.EveryDayAtExactTime, -3, true, null)]
@@ -165,6 +165,7 @@ namespace Enterprise.Tests
             Assert.Equal(type == StartTypes.Cycle ? 300000 : 60000, timer.Interval);
             server.GetType().GetMethod("SendDataTimerTick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(server, new object[] { timer, EventArgs.Empty });
             Assert.Equal(runs, Directory.GetFiles(s.GlobalExchangeFolder + "/OUT", "HEL_PRODUCTS_*.xml").Length == 1);
+            if (!runs) Assert.True(timer.Enabled);
             if (goesOn != false)
             {
                 Thread.Sleep(1500);

@@ -529,6 +529,8 @@ namespace ImportExportDMSTelnevex
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                
@@ -581,6 +583,8 @@ namespace ImportExportDMSTelnevex
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
