@@ -2692,7 +2692,7 @@ namespace OneSDataExchange82
                 temp.ID = Prefix + ((int)operType).ToString("00") + acct.ToString("000000");
                 double d;
                 temp.Value = Double.TryParse(o.ToString(), out d) ? d.ToString((int)d == d ? "0" : "0.00") : o.ToString();
-                _modifiersValues.Remove(temp);
+                _modifiersValues.RemoveAll(x => x.ID == temp.ID && x.Modifier == item);
                 _modifiersValues.Add(temp);
             }
         }
@@ -2710,7 +2710,7 @@ namespace OneSDataExchange82
                 temp.ID = Prefix + ((int)operType).ToString("00") + acct.ToString("000000") + goodCode;
                 double d;
                 temp.Value = Double.TryParse(o.ToString(), out d) ? d.ToString((int)d == d ? "0" : "0.00") : o.ToString();
-                _modifiersValues.Remove(temp);
+                _modifiersValues.RemoveAll(x => x.ID == temp.ID && x.Modifier == item);
                 _modifiersValues.Add(temp);
             }
         }

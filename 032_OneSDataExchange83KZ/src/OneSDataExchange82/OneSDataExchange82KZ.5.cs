@@ -482,7 +482,7 @@ namespace OneSDataExchange82 {
 
 				double k;
 				v.Value = double.TryParse(obj.ToString(), out k) ? k.ToString((int)k == k ? "0" : "0.00") : obj.ToString();
-				_modifiersValues.Remove(v);
+				_modifiersValues.RemoveAll(x => x.ID == v.ID && x.Modifier == modifier);
 				_modifiersValues.Add(v);
 
 			}
@@ -503,7 +503,7 @@ namespace OneSDataExchange82 {
 				double k;
 				v.Value = double.TryParse(obj.ToString(), out k) ? k.ToString((int)k == k ? "0" : "0.00") : obj.ToString();
 
-				_modifiersValues.Remove(v);
+				_modifiersValues.RemoveAll(x => x.ID == v.ID && x.Modifier == modifier);
 				_modifiersValues.Add(v);
 
 			}

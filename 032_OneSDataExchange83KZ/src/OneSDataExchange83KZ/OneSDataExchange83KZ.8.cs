@@ -265,7 +265,7 @@ namespace OneSDataExchange83KZ
                         docValue.ID = ((int)operType).ToString("00") + acct.ToString("000000");
                         double j = 0;
                         docValue.Value = double.TryParse(value.ToString(), out j) ? j.ToString(((int)j == j) ? "0" : "0.00") : value.ToString();
-                        _modifiersValues.Remove(docValue);
+                        _modifiersValues.RemoveAll(x => x.ID == docValue.ID && x.Modifier == DocObj);
                         _modifiersValues.Add(docValue);
                     }
                 }
@@ -289,7 +289,7 @@ namespace OneSDataExchange83KZ
                         docValue.ID = ((int)operType).ToString("00") + acct.ToString("000000") + goodCode;
                         double j = 0;
                         docValue.Value = double.TryParse(value.ToString(), out j) ? j.ToString(((int)j == j) ? "0" : "0.00") : value.ToString();
-                        _modifiersValues.Remove(docValue);
+                        _modifiersValues.RemoveAll(x => x.ID == docValue.ID && x.Modifier == DocObj);
                         _modifiersValues.Add(docValue);
                     }
                 }
