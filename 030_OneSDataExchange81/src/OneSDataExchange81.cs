@@ -1587,7 +1587,7 @@ namespace OneSDataExchange81
             DictPartnerGroups = new DictionaryW<string, string>();
             DictPartnerGroups.Add("", ""); // empty value is to be used at multi combobox
             Group group;
-            var ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups", "goodsgroups");
+            var ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups ORDER BY CODE ASC", "goodsgroups");
             Dictionary<string, string> ids = new Dictionary<string, string>();
             ids.Add("", "");
             // Add partner groups to ids dictionary

@@ -1324,7 +1324,7 @@ namespace OneSDataExchange82
             DictPartnerGroups = new DictionaryW<string, string>();
             DictPartnerGroups.Add("", "");
             Group item;
-            var dataSet = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups", "goodsgroups");
+            var dataSet = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups ORDER BY CODE ASC", "goodsgroups");
             var codesDict = new Dictionary<string, string>();
             codesDict.Add("", "");
             foreach (DataRow dataRow in dataSet.Tables[0].Rows)

@@ -98,7 +98,7 @@ namespace OneSDataExchange82
                 this.DictPartnerGroups.Add("", "");
                 OneSDataExchange82KZ.Group groupsData;
 
-                DataSet dsGroups = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups", "goodsgroups");
+                DataSet dsGroups = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID+100000 AS ID,Name,Code FROM partnersgroups ORDER BY CODE ASC", "goodsgroups");
                 Dictionary<string, string> IdMap = new Dictionary<string, string>();
                 IdMap.Add("", "");
                 foreach (DataRow rGroup in dsGroups.Tables[0].Rows)
