@@ -1018,7 +1018,7 @@ namespace OneSDataExchange81
                 firm.Code, 
                 "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\">"
                 + "<Свойство Имя=\"Наименование\" Тип=\"Строка\">"
-                + "<Значение>" + firm.Name + "</Значение>"
+                + "<Значение>" + System.Security.SecurityElement.Escape(firm.Name) + "</Значение>"
                 + "</Свойство>"
                 +"</Ссылка>"
                 );

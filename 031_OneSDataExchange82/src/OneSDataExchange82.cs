@@ -930,7 +930,7 @@ namespace OneSDataExchange82
             object1C.WriteProperty("ПометкаУдаления", "Булево", firm.Deleted);
             object1C.WriteObjectEndElement();
 
-            DictFirm.Add(firm.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"Наименование\" Тип=\"Строка\"><Значение>" + firm.Name + "</Значение></Свойство></Ссылка>");
+            DictFirm.Add(firm.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"Наименование\" Тип=\"Строка\"><Значение>" + System.Security.SecurityElement.Escape(firm.Name) + "</Значение></Свойство></Ссылка>");
         }
 
         private void SelectCountry()

@@ -366,7 +366,7 @@ namespace OneSDataExchange82
 
             // начало записи данных
             this.LinkNumber++;
-            DictFirm.Add(firm.Code, "<Ссылка Нпп="+'"'+this.LinkNumber.ToString()+'"'+"><Свойство Имя="+'"'+"Наименование"+'"'+" Тип="+'"'+"Строка" + '"' +"><Значение>" + firm.Name + "</Значение></Свойство></Ссылка>");
+            DictFirm.Add(firm.Code, "<Ссылка Нпп="+'"'+this.LinkNumber.ToString()+'"'+"><Свойство Имя="+'"'+"Наименование"+'"'+" Тип="+'"'+"Строка" + '"' +"><Значение>" + System.Security.SecurityElement.Escape(firm.Name) + "</Значение></Свойство></Ссылка>");
 
             this.LinkNumber++;
 
