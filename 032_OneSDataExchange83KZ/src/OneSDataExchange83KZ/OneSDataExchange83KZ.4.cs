@@ -440,9 +440,12 @@ namespace OneSDataExchange83KZ
                         docItem2.SumOut = (Convert.ToDouble(docItem2.SumOut) + Convert.ToDouble(docItem.SumOut)).ToString("0.0000");
                         docItem2.VATIn = (Convert.ToDouble(docItem2.VATIn) + Convert.ToDouble(docItem.VATIn)).ToString("0.0000");
                         docItem2.VATOut = (Convert.ToDouble(docItem2.VATOut) + Convert.ToDouble(docItem.VATOut)).ToString("0.0000");
-                        docItem2.Price = (Convert.ToDouble(docItem2.Sum) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
-                        docItem2.PriceIn = (Convert.ToDouble(docItem2.SumIn) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
-                        docItem2.PriceOut = (Convert.ToDouble(docItem2.SumOut) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
+                        if (Convert.ToDouble(docItem2.Qtty) != 0.0)
+                        {
+                            docItem2.Price = (Convert.ToDouble(docItem2.Sum) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
+                            docItem2.PriceIn = (Convert.ToDouble(docItem2.SumIn) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
+                            docItem2.PriceOut = (Convert.ToDouble(docItem2.SumOut) / Convert.ToDouble(docItem2.Qtty)).ToString("0.0000");
+                        }
 
                         doc.Items.Add(docItem2);
                     }
