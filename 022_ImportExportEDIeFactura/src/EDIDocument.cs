@@ -315,7 +315,7 @@ namespace ImportExportEDIeFactura
             long ReceipentID = GetAlternativePartnerID(Invoice.Biller.RecipientsBillerID, Invoice.Biller.RecipientsBillerID);
             if (ReceipentID > 1)
             {
-                if (GlobalData.WHPro.partners.Find(GetPartnerID(Invoice.Biller.RecipientsBillerID)) != INomenclature.SearchResultsType.Success) return;
+                if (GlobalData.WHPro.partners.Find(ReceipentID) != INomenclature.SearchResultsType.Success) return;
             }
             else
             {

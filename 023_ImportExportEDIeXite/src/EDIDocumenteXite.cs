@@ -829,7 +829,7 @@ namespace ImportExportEDIeXite
             long id = GetAlternativePartnerID(HEAD.DELIVERYPLACE, HEAD.BUYER);
             if (id > 1)
             {
-                if (JalreTia.GlobalData.WHPro.partners.Find(GetPartnerID(HEAD.DELIVERYPLACE)) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found)
+                if (JalreTia.GlobalData.WHPro.partners.Find(id) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Found)
                     return;
             }
             else
