@@ -515,8 +515,10 @@ namespace ImportExportEDIDisco
         #region GetDataFromERP
         void GetDataFromERP()
         {           
+            string[] inboxFiles = new string[0];
             if (Directory.Exists(folderToWatch))
             {
+                inboxFiles = Directory.GetFiles(folderToWatch);
                 string[] files = Directory.GetFiles(folderToWatch, "*.xml");
                 EDIDocumentDisco edi;
                 foreach (string file in files)
@@ -532,7 +534,8 @@ namespace ImportExportEDIDisco
                     Application.DoEvents();
                 }
             }
-            MakeArchive("IN", true);
+            MakeArchive("IN", false);
+            foreach (string inboxFile in inboxFiles) File.Delete(inboxFile);
             ServerActiveState = ServerActiveState.Working;
             ServerMessage += string.Format("\r\nПоръчки {0}", ordersCount);
         }

@@ -452,8 +452,10 @@ namespace ImportExportEDIeFactura
         private void GetDataFromERP()
         {
             //Select and procces files from folder IN
+            string[] inboxFiles = new string[0];
             if (Directory.Exists(folderToWatch))
             {
+                inboxFiles = Directory.GetFiles(folderToWatch);
                 string[] subFolders = Directory.GetFiles(folderToWatch, "*.xml");
 
                 foreach (string filename in subFolders)
@@ -470,7 +472,8 @@ namespace ImportExportEDIeFactura
                 }
             }
 
-            MakeArchive("IN", true);
+            MakeArchive("IN", false);
+            foreach (string inboxFile in inboxFiles) File.Delete(inboxFile);
             ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nПоръчки {0}", ordersCount);
         }

@@ -963,8 +963,10 @@ namespace ImportExportERPHellenic
         private void GetDataFromERP()
         {
             GlobalData.WHProInit(true);
+            String[] inboxFiles = new String[0];
             if(System.IO.Directory.Exists(folderToWatch))
             {
+                inboxFiles = System.IO.Directory.GetFiles(folderToWatch);
                 String[] txtFiles = System.IO.Directory.GetFiles(folderToWatch, @"*.xml");
                 String line = "";
                 foreach(String workingFile in txtFiles)
@@ -981,7 +983,8 @@ namespace ImportExportERPHellenic
                     ProcessOrders();
                 }
             }
-            MakeArchive("IN", true);
+            MakeArchive("IN", false);
+            foreach (String inboxFile in inboxFiles) System.IO.File.Delete(inboxFile);
             ServerActiveState = ServerActiveState.Idle;
             ServerMessage += String.Format("\r\nПоръчки {0}", ordersCount);      
         }
