@@ -474,9 +474,9 @@ namespace JalreTia
             ServerActiveState = JalreTia.ServerActiveState.Idle;
             ServerMessage = "";
             // Start script before the server
-            string beforeSript = "before" + this.ServerName + ".cmd";
-            if (File.Exists(beforeSript))
-                this.StartScript(beforeSript);
+            string beforeScript = "before" + this.ServerName + ".cmd";
+            if (File.Exists(beforeScript))
+                this.StartScript(beforeScript);
         }
         
         // Stop the working of plugin server

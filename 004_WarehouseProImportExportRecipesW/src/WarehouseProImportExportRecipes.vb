@@ -26,7 +26,7 @@ Public Class WarehouseProImportExportRecipes
     Private MsgSuccExportStringRO As String = "Exporturile de succes "
     Private MsgSuccExportStringRU As String = "Успешный экспорт "
 
-    Private MsgSuccImporttString As String = ""
+    Private MsgSuccImportString As String = ""
     Private MsgSuccImportStringBG As String = "Успешен импорт "
     Private MsgSuccImportStringEN As String = "Succesfull import "
     Private MsgSuccImportStringRO As String = "De succes de import "
@@ -425,7 +425,7 @@ NextRow:
                 End Try
                 ' Counters are reset for each file, so this message reports only the last file
                 ' handled.
-                ServerMessage = MsgSuccImporttString & ImportFileName.ToString & vbNewLine & NewGoodsAdded.ToString & Me.MsgNewGoodsAddedString & vbNewLine & NewSampleRecipesAdded.ToString & Me.MsgNewRecipesAddedString
+                ServerMessage = MsgSuccImportString & ImportFileName.ToString & vbNewLine & NewGoodsAdded.ToString & Me.MsgNewGoodsAddedString & vbNewLine & NewSampleRecipesAdded.ToString & Me.MsgNewRecipesAddedString
                 ' HaveImport is set only after a file is fully handled. When IN has no
                 ' matching files, it stays False and StartWorking exports instead.
                 HaveImport = True
@@ -496,7 +496,7 @@ DoWeNeedExport:
         If Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "bg" Then
             MsgDublicatedRecipesFixed = MsgDublicatedRecipesFixedBG
             MsgSuccExportString = MsgSuccExportStringBG
-            MsgSuccImporttString = MsgSuccImportStringBG
+            MsgSuccImportString = MsgSuccImportStringBG
             MsgNewGoodsAddedString = MsgNewGoodsAddedStringBG
             MsgNewRecipesAddedString = MsgNewRecipesAddedStringBG
         End If
@@ -504,7 +504,7 @@ DoWeNeedExport:
         If Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "en" Then
             MsgDublicatedRecipesFixed = MsgDublicatedRecipesFixedEN
             MsgSuccExportString = MsgSuccExportStringEN
-            MsgSuccImporttString = MsgSuccImportStringEN
+            MsgSuccImportString = MsgSuccImportStringEN
             MsgNewGoodsAddedString = MsgNewGoodsAddedStringEN
             MsgNewRecipesAddedString = MsgNewRecipesAddedStringEN
         End If
@@ -512,7 +512,7 @@ DoWeNeedExport:
         If Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "ru" Then
             MsgDublicatedRecipesFixed = MsgDublicatedRecipesFixedRU
             MsgSuccExportString = MsgSuccExportStringRU
-            MsgSuccImporttString = MsgSuccImportStringRU
+            MsgSuccImportString = MsgSuccImportStringRU
             MsgNewGoodsAddedString = MsgNewGoodsAddedStringRU
             MsgNewRecipesAddedString = MsgNewRecipesAddedStringRU
         End If
@@ -520,7 +520,7 @@ DoWeNeedExport:
         If Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "ro" Then
             MsgDublicatedRecipesFixed = MsgDublicatedRecipesFixedRO
             MsgSuccExportString = MsgSuccExportStringRO
-            MsgSuccImporttString = MsgSuccImportStringRO
+            MsgSuccImportString = MsgSuccImportStringRO
             MsgNewGoodsAddedString = MsgNewGoodsAddedStringRO
             MsgNewRecipesAddedString = MsgNewRecipesAddedStringRO
         End If

@@ -446,9 +446,9 @@ namespace Lanvarel.alpha400Net
 			[DisplayName("Кассир")]
 			public abstract int User { get; }
 			[DisplayName("Тип отчета")]
-			public abstract XReportTypeEnum PeportType { get; }
+			public abstract XReportTypeEnum ReportType { get; }
 			[DisplayName("Номер отчета")]
-			public abstract int PeportNum { get; }
+			public abstract int ReportNum { get; }
 			[DisplayName("Тип сторно")]
 			public abstract ReceiptType StornoType { get; }
 			[DisplayName("Позиции")]

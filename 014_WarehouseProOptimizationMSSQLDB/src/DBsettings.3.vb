@@ -113,7 +113,7 @@ ALTER DATABASE [" + QuoteIdentifier(database) + "] SET RECOVERY FULL;"
         Return True
     End Function
 
-    Private Sub OtimizeButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptimizeButton.Click
+    Private Sub OptimizeButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptimizeButton.Click
         Dim oldbasenotvalid As String = ""
         Dim newbasenotname As String = ""
         Dim choosebase As String = ""

@@ -157,7 +157,7 @@ namespace alpha400NetSO
                     }
                 }
 
-                public override XReportTypeEnum PeportType
+                public override XReportTypeEnum ReportType
                 {
                     get
                     {
@@ -167,7 +167,7 @@ namespace alpha400NetSO
                     }
                 }
 
-                public override int PeportNum
+                public override int ReportNum
                 {
                     get
                     {
@@ -401,7 +401,7 @@ namespace alpha400NetSO
             
             private Dictionary<string, PluRecordInt> hashTable;
 
-            private Dictionary<ushort, PluRecordInt> pluRawCash;
+            private Dictionary<ushort, PluRecordInt> pluRawCache;
 
             private List<int> fullPagesList;
 
@@ -414,16 +414,16 @@ namespace alpha400NetSO
                 fullPagesList = new List<int>();
             }
 
-            internal void ClearRawCash()
+            internal void ClearRawCache()
             {
-                if (pluRawCash != null)
-                    pluRawCash.Clear();
+                if (pluRawCache != null)
+                    pluRawCache.Clear();
             }
 
             public override PluRecord GetRawPluRecord(UInt16 index)
             {
-                if (pluRawCash == null)
-                    pluRawCash = new Dictionary<ushort, PluRecordInt>();
+                if (pluRawCache == null)
+                    pluRawCache = new Dictionary<ushort, PluRecordInt>();
                 
                 PluRecordInt pr;
 
@@ -431,13 +431,13 @@ namespace alpha400NetSO
                     if (v.RawIndex == index)
                         return v;
                 
-                if (!pluRawCash.TryGetValue(index, out pr))
+                if (!pluRawCache.TryGetValue(index, out pr))
                 {
                     UInt16 sRawIndex = RecordsPage.GetPage(index);
                     int nOffset = 0;
                     RecordsPageDescriptor page = new RecordsPageDescriptor((int)RecordsPage.GetOffset(sRawIndex), (RecordsPage)ReadPage(RecordsPage.GetOffset(sRawIndex), typeof(RecordsPage), 0, 0, ref nOffset, String.Empty));
                     pr = (PluRecordInt)(page[index % 8]);
-                    pluRawCash.Add(index, pr);
+                    pluRawCache.Add(index, pr);
                 }
                 
                 return pr;
@@ -478,7 +478,7 @@ namespace alpha400NetSO
                     indexParser.Add(pd);
                 }
 
-                this.ClearRawCash();                
+                this.ClearRawCache();                
 
                 base.SaveGoods();
             }
@@ -653,7 +653,7 @@ namespace alpha400NetSO
                     hashTable.Add(pr.BarCode, pr);
 
                     base.Add(item);
-                    ClearRawCash();
+                    ClearRawCache();
                     NotifyPropertyChanged(String.Empty);
                 }
             }
@@ -669,7 +669,7 @@ namespace alpha400NetSO
 
                         hashTable.Remove(item.BarCode);
                         fullPagesList.Remove((int)RecordsPage.GetPage((UInt16)pr.Page.PageIndex));
-                        ClearRawCash();
+                        ClearRawCache();
                         NotifyPropertyChanged(String.Empty);
                         return true;
                     }
@@ -688,7 +688,7 @@ namespace alpha400NetSO
 
                 hashTable.Clear();
                 fullPagesList.Clear();
-                ClearRawCash();
+                ClearRawCache();
 
                 NotifyPropertyChanged(String.Empty);
             }

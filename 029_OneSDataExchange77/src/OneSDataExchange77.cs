@@ -2327,8 +2327,8 @@ namespace OneSDataExchange77
                     continue; // No resources to this product/material
                 Document document = new Document();
                 document.Items = new List<DocumentItem>();
-                string nubr = Convert.ToInt32(dr["ID"]).ToString("00000000");
-                document.Number =  Prefix + nubr;
+                string number = Convert.ToInt32(dr["ID"]).ToString("00000000");
+                document.Number =  Prefix + number;
                 document.Date = ((DateTime)dr["Date"]).ToString("yyyy-MM-dd") + ((DateTime)dr["UserRealTime"]).ToString("THH:mm:ss");
                 document.Comments = dr["Note"].ToString();
                 //Seting properies
@@ -2384,8 +2384,8 @@ namespace OneSDataExchange77
                     continue; // No resources to this product/material
                 Document document = new Document();
                 document.Items = new List<DocumentItem>();
-                string nubr = Convert.ToInt32(dr["ID"]).ToString("00000000");
-                document.Number = Prefix + nubr;
+                string number = Convert.ToInt32(dr["ID"]).ToString("00000000");
+                document.Number = Prefix + number;
                 document.Date = ((DateTime)dr["Date"]).ToString("yyyy-MM-dd") + ((DateTime)dr["UserRealTime"]).ToString("THH:mm:ss");
                 document.Comments = dr["Note"].ToString();
                 //Seting properies

@@ -1298,11 +1298,11 @@ namespace OneSDataExchange81
                     vatName = "НДС18";
                     break;
             }
-            bool exits = DictVAT.TryGetValue(vat.Code, out vatNameKey);
-            if (!exits) DictVAT.Add(vat.Code, vatName);
+            bool exists = DictVAT.TryGetValue(vat.Code, out vatNameKey);
+            if (!exists) DictVAT.Add(vat.Code, vatName);
 
-            exits = DictVAT.TryGetValue(vat.VATValue, out vatNameKey);
-            if (!exits) DictVAT.Add(vat.VATValue, vatName);
+            exists = DictVAT.TryGetValue(vat.VATValue, out vatNameKey);
+            if (!exists) DictVAT.Add(vat.VATValue, vatName);
         }
 
         private void SelectItems()
@@ -2967,8 +2967,8 @@ namespace OneSDataExchange81
             (10000000 + operTypeNum).ToString("00000000") + ((int)operType).ToString("00") :
             (1000000000 + (int)operType).ToString("0000000000");
             string contract = "";
-            bool exits = DictContracts.TryGetValue(contractId, out contract);
-            if (!exits)
+            bool exists = DictContracts.TryGetValue(contractId, out contract);
+            if (!exists)
             {
                 LinkNumber++;
                 int linkNumber = LinkNumber;

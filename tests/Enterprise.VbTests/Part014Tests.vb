@@ -47,7 +47,7 @@ Public Class Part014Tests
     Public Sub OptimizeNeedsAnOldDatabaseAndAnotherNewName()
         Dim f As Object = Activator.CreateInstance(Assembly.LoadFrom(IO.Path.Combine(Enterprise.Tests.TestHost.Out, "DeviceDrivers", Dll)).GetType("WarehouseProOptimizationMSSQLDB.DBsettings"))
         f.Language = "en"
-        Dim click As MethodInfo = f.GetType().GetMethod("OtimizeButton_Click", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim click As MethodInfo = f.GetType().GetMethod("OptimizeButton_Click", BindingFlags.NonPublic Or BindingFlags.Instance)
         Using d As New MsgBoxes()
             click.Invoke(f, New Object() {Nothing, EventArgs.Empty})
             Dim box As ComboBox = f.GetType().GetProperty("ComboBox1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)
