@@ -388,20 +388,20 @@ namespace ImportExportEDIDisco
             string dataFile = "";
             string invoiceNumber = "";
             string partnerCode = "";
-            string fnameGroup = GoodsGroupsIDList.Substring(1, GoodsGroupsIDList.Length - 2);
+            string goodsGroupIDs = GoodsGroupsIDList.Substring(1, GoodsGroupsIDList.Length - 2);
 
             DataSet ds =
                 GlobalData.WHPro.dbApp.ExecuteDataset(
                     "SELECT DISTINCT documents.ID, documents.Acct, documents.OperType, documents.Description "+
                     "FROM documents, operations WHERE  operations.Note NOT LIKE 'INVOICE%' "+
                     "AND operations.OperType = 2 AND operations.Acct = documents.Acct AND operations.OperType = documents.OperType "+
-                    "AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + fnameGroup + ")))" +
+                    "AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodsGroupIDs + ")))" +
                     "UNION " +
                     "SELECT DISTINCT -1 as ID, operations.Acct, operations.OperType, ' ' AS Description "+
                     "FROM operations WHERE  operations.Note NOT LIKE 'INVOICE%' " +
                     "AND operations.OperType = 2 AND operations.Acct NOT IN"+
                     "(SELECT documents.Acct FROM documents WHERE documents.OperType = 2) "+
-                    "AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + fnameGroup + ")))", "operations");
+                    "AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodsGroupIDs + ")))", "operations");
 
             if (ds.Tables[0].Rows.Count < 1) return;
 
@@ -420,7 +420,7 @@ namespace ImportExportEDIDisco
                 edi.mainOperationType = MIOperation.Sale;
                 edi.mainDocumentID = Convert.ToInt32(rw["ID"]);    
                 edi.XmlDatabaseFolder = XmlDatabaseFolder;
-                edi.GoodsGroups = fnameGroup;
+                edi.GoodsGroups = goodsGroupIDs;
                 edi.FillOperation();
 
                 // Read operations for invoice 

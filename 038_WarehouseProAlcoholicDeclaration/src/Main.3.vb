@@ -8,9 +8,8 @@ Partial Public Class Main
     ''' clears ds1 before the next page.
     ''' </summary>
     Private Sub ExportDekl()
-        ' Despite its name, this holds the quarter number 1–4, which is written to the Kvartal
-        ' column of the title page.
-        Dim Month As Integer = ComboPeriod.SelectedIndex + 1
+        ' The quarter number 1–4, which is written to the Kvartal column of the title page.
+        Dim quarter As Integer = ComboPeriod.SelectedIndex + 1
         ' Index 0 maps to 2012, then one year per step up to 2020. Any other index leaves godina
         ' as it was.
         Select Case ComboYear.SelectedIndex
@@ -101,7 +100,7 @@ Partial Public Class Main
                     adddecl = "1"
                     correctionnumber = BoxCorrectionNumber.Text
                 End If
-                ds1.Tables(0).Rows(0)(5) = Month
+                ds1.Tables(0).Rows(0)(5) = quarter
                 ds1.Tables(0).Rows(0)(6) = godina
                 ' The Type field packs the declaration title, the first-declaration flag, the
                 ' additional-declaration flag and the correction number, separated by " ^ ". For
@@ -281,7 +280,7 @@ Partial Public Class Main
                     adddecl = "1"
                     correctionnumber = BoxCorrectionNumber.Text
                 End If
-                ds1.Tables(0).Rows(0)(5) = Month
+                ds1.Tables(0).Rows(0)(5) = quarter
                 ds1.Tables(0).Rows(0)(6) = godina
                 ds1.Tables(0).Rows(0)(9) = "об объеме розничной продажи пива и пивных напитков ^ " & firstdecl.ToString & " ^ " & adddecl.ToString & " ^ " & correctionnumber.ToString & ""
                 report.Load(namerep)

@@ -37,18 +37,18 @@ Partial Public Class Main
         Dim UploadFileAlcoholic, UniqueName, Year As String
         Dim TimePeriod As Integer
         Dim MOLArray() As String
-        Dim q, q1, q3, ValueOfMonth, period1, Oborot As Integer
+        Dim q, q1, q3, quarter, period1, Oborot As Integer
         Dim DocumentTraking As XmlTextWriter
         Dim xset As XmlWriterSettings
 
         Dim iDocument, iProducts, q7 As Integer
         Try
-            ValueOfMonth = (ComboPeriod.SelectedIndex + 1)
+            quarter = (ComboPeriod.SelectedIndex + 1)
             TimePeriod = 0
 
             ' Quarters 1 to 4 map to period codes 3, 6, 9 and 0. With no quarter selected,
-            ' ValueOfMonth is 0 and TimePeriod stays 0.
-            Select Case ValueOfMonth
+            ' quarter is 0 and TimePeriod stays 0.
+            Select Case quarter
                 Case 1
                     TimePeriod = 3
                 Case 2
@@ -59,7 +59,7 @@ Partial Public Class Main
                     TimePeriod = 0
             End Select
             Year = ""
-            period1 = ValueOfMonth - 1
+            period1 = quarter - 1
             If (period1 = 0) Then period1 = 4
             ' Combo indices 0–8 map to the years 2012–2020. Year is a String, so 2014 becomes
             ' "2014". Any other index leaves Year empty, and it is pasted into every date
@@ -153,7 +153,7 @@ Partial Public Class Main
             ' ПризПериодОтч gets the period code from TimePeriod, and ПризФОтч gets the quarter
             ' number 1–4.
             AddElement("ПризПериодОтч", TimePeriod, DocumentTraking)
-            AddElement("ПризФОтч", ValueOfMonth, DocumentTraking)
+            AddElement("ПризФОтч", quarter, DocumentTraking)
             AddElement("ГодПериодОтч", Year, DocumentTraking)
 
 

@@ -119,8 +119,8 @@ Public Class WarehouseProExportToWorkFlow
 
         ' Not an invoice number. It is a 0/1 multiplier that is written into the SQL text as a
         ' plain digit, so CStr adds no decimal separator.
-        Dim invoicenumber As Double = 0
-        Dim vat As Double = 1
+        Dim vatIncluded As Double = 0
+        Dim vatExcluded As Double = 1
 
 
         ' Only database type 1 is exported. Otherwise the server is stopped the same way as
@@ -148,14 +148,14 @@ Public Class WarehouseProExportToWorkFlow
                     Managers.Logger.RegisterMessage(Me, "Started")
                     ServerActiveState = ServerActiveState.Working
 
-                    ' With VATPrice set, stored prices already include VAT, so invoicenumber = 1
-                    ' subtracts VAT to get the net value and vat = 0 adds nothing to the gross.
+                    ' With VATPrice set, stored prices already include VAT, so vatIncluded = 1
+                    ' subtracts VAT to get the net value and vatExcluded = 0 adds nothing to the gross.
                     ' Otherwise prices are net and the multipliers swap. Example with qtty 3,
                     ' price 12, VAT 2: VAT-inclusive gives net 3*(12-2)=30 and gross 36. Net
                     ' pricing gives net 36 and gross 3*(12+2)=42.
                     If GlobalData.WHPro.config.VATPrice = True Then
-                        invoicenumber = 1
-                        vat = 0
+                        vatIncluded = 1
+                        vatExcluded = 0
                     End If
 
                     ' One header row per invoice. Column 0 must stay the invoice number because
@@ -163,13 +163,13 @@ Public Class WarehouseProExportToWorkFlow
                     ' negated so their sums come out below zero. Both date bounds are inclusive.
                     ' Style 104 writes dates as dd.mm.yyyy.
                     ds = GlobalData.WHPro.dbApp.ExecuteDataset("select d.invoicenumber,1 as Oper,d.invoicenumber,convert(nvarchar(10),d.InvoiceDate,104) as invoicedate," _
-                                                                + "(case d.opertype when 2 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2) " _
-                                                                + "when 1 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2) " _
-                                                                + " when 16 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)" _
-                                                                + " when 26 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)" _
-                                                                + " when 27 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)*-1" _
-                                                                + " when 37 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2)*-1" _
-                                                                + " when 38 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2) " _
+                                                                + "(case d.opertype when 2 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2) " _
+                                                                + "when 1 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2) " _
+                                                                + " when 16 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)" _
+                                                                + " when 26 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)" _
+                                                                + " when 27 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)*-1" _
+                                                                + " when 37 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2)*-1" _
+                                                                + " when 38 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2) " _
                                                                 + " else 0 end) as sumabezdds," _
                                                                 + "(case d.opertype" _
                                                                 + " when 2 then round(SUM(o.qtty*o.Vatout),2)" _
@@ -181,13 +181,13 @@ Public Class WarehouseProExportToWorkFlow
                                                                 + " when 38 then round(SUM(o.qtty*o.Vatin),2) " _
                                                                 + " else 0 end) as SumVat," _
                                                                 + "(case d.opertype" _
-                                                                + " when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
-                                                                + " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2) " _
-                                                                + " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
-                                                                + " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)" _
-                                                                + " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vat) + ")),2)*-1" _
-                                                                + " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2)*-1" _
-                                                                + " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vat) + ")),2) " _
+                                                                + " when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vatExcluded) + ")),2)" _
+                                                                + " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vatExcluded) + ")),2) " _
+                                                                + " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vatExcluded) + ")),2)" _
+                                                                + " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vatExcluded) + ")),2)" _
+                                                                + " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" + CStr(vatExcluded) + ")),2)*-1" _
+                                                                + " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vatExcluded) + ")),2)*-1" _
+                                                                + " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" + CStr(vatExcluded) + ")),2) " _
                                                                 + " else 0 end) as SumWithVat,p.company,p.bulstat,p.TaxNo," _
                                                                 + "(case d.opertype" _
                                                                 + " when 2 then 'ФАКТУРА'" _
@@ -238,23 +238,23 @@ Public Class WarehouseProExportToWorkFlow
                     ' ordering must match the header query, because the writer walks both result
                     ' sets in the same order.
                     ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("select d.invoicenumber,2 as oper,(case d.opertype" _
-                                                                 + " when 2 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)" _
-                                                                 + " when 1 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2) " _
-                                                                 + " when 16 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)" _
-                                                                 + " when 26 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)" _
-                                                                 + " when 27 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(invoicenumber) + ")),2)*-1" _
-                                                                 + " when 37 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2)*-1" _
-                                                                 + " when 38 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(invoicenumber) + ")),2) " _
+                                                                 + " when 2 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)" _
+                                                                 + " when 1 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2) " _
+                                                                 + " when 16 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)" _
+                                                                 + " when 26 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)" _
+                                                                 + " when 27 then round(SUM(o.qtty*(o.priceout-o.vatout*" + CStr(vatIncluded) + ")),2)*-1" _
+                                                                 + " when 37 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2)*-1" _
+                                                                 + " when 38 then round(SUM(o.qtty*(o.pricein-o.vatin*" + CStr(vatIncluded) + ")),2) " _
                                                                  + " else 0 end) as [Ст-ст]," _
                                                                  + "g.name as [Наименование],g.Measure1 as [Мярка],(case g.Catalog1 when 'U' then 'U' else 'M' end) as [Вид на ресурса]," _
                                                                  + " (case d.opertype" _
-                                                                 + " when 2 then round((o.priceout-o.vatout*" + CStr(invoicenumber) + "),2)" _
-                                                                 + " when 1 then round((o.pricein-o.vatin*" + CStr(invoicenumber) + "),2) " _
-                                                                 + " when 16 then round((o.priceout-o.vatout*" + CStr(invoicenumber) + "),2)" _
-                                                                 + " when 26 then round((o.priceout-o.vatout*" + CStr(invoicenumber) + "),2)" _
-                                                                 + " when 27 then round((o.priceout-o.vatout*" + CStr(invoicenumber) + "),2)*-1" _
-                                                                 + " when 37 then round((o.pricein-o.vatin*" + CStr(invoicenumber) + "),2)*-1" _
-                                                                 + " when 38 then round((o.pricein-o.vatin*" + CStr(invoicenumber) + "),2) " _
+                                                                 + " when 2 then round((o.priceout-o.vatout*" + CStr(vatIncluded) + "),2)" _
+                                                                 + " when 1 then round((o.pricein-o.vatin*" + CStr(vatIncluded) + "),2) " _
+                                                                 + " when 16 then round((o.priceout-o.vatout*" + CStr(vatIncluded) + "),2)" _
+                                                                 + " when 26 then round((o.priceout-o.vatout*" + CStr(vatIncluded) + "),2)" _
+                                                                 + " when 27 then round((o.priceout-o.vatout*" + CStr(vatIncluded) + "),2)*-1" _
+                                                                 + " when 37 then round((o.pricein-o.vatin*" + CStr(vatIncluded) + "),2)*-1" _
+                                                                 + " when 38 then round((o.pricein-o.vatin*" + CStr(vatIncluded) + "),2) " _
                                                                  + " else 0 end) as [Ед. Цена],o.Qtty as [К-во]" _
                                                                  + " from Operations o" _
                                                                  + " left join Goods g on o.GoodID=g.id" _
