@@ -467,7 +467,7 @@ Public Class WarehouseProExportWizCount
                     Select Case Me.StartTypeSendData
                         ' Runs the export once on the calling thread, then stops, with no timer
                         ' left running.
-                        Case 0
+                        Case StartTypes.WithServerStart
                             Me.ExporttoWizCount()
                             ' The export restarts the timer when it finishes, so it is stopped
                             ' again here to keep this mode to one run.
@@ -478,18 +478,18 @@ Public Class WarehouseProExportWizCount
 
                             Exit Sub
 
-                        Case 2
+                        Case StartTypes.Cycle
                             ' SendDataInterval is in minutes, so 15 gives 900000 ms.
                             myTimer.Interval = If(Me.StartTypeSendData = StartTypes.Cycle, Me.SendDataInterval * 60000, 60000)
                             myTimer.Enabled = True
                             Me.myTimer.Start()
-                        Case 1
+                        Case StartTypes.EveryDayAtExactTime
                             ' One-second ticks give the to-the-second comparisons in the Elapsed
                             ' handler a chance to match.
                             myTimer.Interval = 1000
                             myTimer.Enabled = True
                             Me.myTimer.Start()
-                        Case 3
+                        Case StartTypes.ExactDateTime
                             myTimer.Interval = 1000
                             myTimer.Enabled = True
                             Me.myTimer.Start()

@@ -628,16 +628,16 @@ namespace LanvarelAlphaECROffline
 
                                             Operation = new RefundOperation(GlobalData.WHPro);
                                             ((RefundOperation)Operation).Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
-                                            OperType = 34;
-                                            ReceiptType = 3;
+                                            OperType = (int)MIOperation.Refund;
+                                            ReceiptType = (int)MIReceiptType.Refund;
                                             recordID = Operation.whPro.refund.GetSupposedNextAcct();
                                             break;
                                         case ReceiptFlagsEnum.Normal:
 
                                             Operation = new SaleOperation(GlobalData.WHPro);
                                             ((SaleOperation)Operation).Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
-                                            OperType = 2;
-                                            ReceiptType = 1;
+                                            OperType = (int)MIOperation.Sale;
+                                            ReceiptType = (int)MIReceiptType.Sale;
                                             recordID = Operation.whPro.sale.GetSupposedNextAcct();
                                             break;
                                         default:

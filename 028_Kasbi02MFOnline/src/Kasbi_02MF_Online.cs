@@ -842,7 +842,7 @@ namespace Kasbi_02MF_Online
                     {
                         if (originalPacket.Count > 2) packetSize = ((originalPacket[1]) + 4);
                         if (originalPacket.Count > 3) commandCode = originalPacket[2];
-                        if ((originalPacket.Count >= packetSize) && (commandCode == 24))
+                        if ((originalPacket.Count >= packetSize) && (commandCode == (int)OperationCode.Scan))
                         {
                             ResetParms();
                             return;
@@ -1030,7 +1030,7 @@ namespace Kasbi_02MF_Online
             {
                 if (GlobalData.WHPro.objects.Find(ECR[ECRCurrentIndex].Object) != INomenclature.SearchResultsType.Found) return;
                 if (GlobalData.WHPro.partners.Find(ECR[ECRCurrentIndex].Partner) != INomenclature.SearchResultsType.Found) return;
-                if (!ECRLastOperation.TryGetValue(ECR[ECRCurrentIndex], out Operation) && commandCode != 33)
+                if (!ECRLastOperation.TryGetValue(ECR[ECRCurrentIndex], out Operation) && commandCode != (int)OperationCode.CloseReceipt)
                 {
                     Logger.RegisterMessage(this, "OpenReceipt");
                     if (_decodedRequest.CommandCode == 2)
@@ -1051,7 +1051,7 @@ namespace Kasbi_02MF_Online
                     }
                 }
 
-                if (commandCode != 33)
+                if (commandCode != (int)OperationCode.CloseReceipt)
                 switch ((ECROperType)_decodedRequest.CommandCode)
                 {
                     case ECROperType.Sale:
@@ -1114,7 +1114,7 @@ namespace Kasbi_02MF_Online
                 }
                 Logger.RegisterMessage(this, ((ECROperType)_decodedRequest.CommandCode).ToString());
             _item = new ItemStruct();
-            if (commandCode == 33)
+            if (commandCode == (int)OperationCode.CloseReceipt)
             {
                     Logger.RegisterMessage(this, OperationCode.CloseReceipt.ToString());
                 _op[ECRCurrentIndex].total = _decodedRequest.PaymentSum;
@@ -1625,7 +1625,7 @@ namespace Kasbi_02MF_Online
                     {
                         if (originalPacket.Count > 2) packetSize = ((originalPacket[1]) + 4);
                         if (originalPacket.Count > 3) commandCode = originalPacket[2];
-                    if (originalPacket.Count > packetSize && commandCode == 0x18)
+                    if (originalPacket.Count > packetSize && commandCode == (int)OperationCode.Scan)
                     {
                         originalPacket.RemoveRange(0, 5);
                         if (originalPacket.Count > 2) packetSize = ((originalPacket[1]) + 4);

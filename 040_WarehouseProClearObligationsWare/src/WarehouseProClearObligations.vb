@@ -104,17 +104,17 @@ Public Class WarehouseProClearObligations
         Try
             Select Case StartTypeSendData
                 ' Run-once mode settles once, then stops the server.
-                Case 0 'Work one time
+                Case StartTypes.WithServerStart 'Work one time
                     ClearObligations()
                     Me.StopWorking()
 
-                Case 2 'START_INTERVAL
+                Case StartTypes.Cycle 'START_INTERVAL
                     ClearObligations()
 
-                Case 1 'HH:mm:ss
+                Case StartTypes.EveryDayAtExactTime 'HH:mm:ss
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then ClearObligations()
 
-                Case 3 'dd/MM/yyyy HH:mm:ss
+                Case StartTypes.ExactDateTime 'dd/MM/yyyy HH:mm:ss
                     If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then ClearObligations()
             End Select
         Catch exp As Exception

@@ -143,13 +143,13 @@ Public Class WarehouseProFileScheduler
             ' TimeToSendData, 3 runs once at a full date and time, and any other value does
             ' nothing.
             Select Case StartTypeSendData
-                Case 2
+                Case StartTypes.Cycle
                     WorkWithFiles()
-                Case 1
+                Case StartTypes.EveryDayAtExactTime
                     ' Runs only on a tick whose wall-clock second equals TimeToSendData's, so the
                     ' timer must tick at least once a second for the run to happen.
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then WorkWithFiles()
-                Case 3
+                Case StartTypes.ExactDateTime
                     ' Date and time must match to the second, so this fires at most once.
                     If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then WorkWithFiles()
                 Case Else
@@ -590,7 +590,7 @@ Public Class WarehouseProFileScheduler
                         ' ServerError; 2 repeats every SendDataInterval minutes; 1 and 3 poll each
                         ' second for the send-time checks.
                         Select Case StartTypeSendData
-                            Case 0
+                            Case StartTypes.WithServerStart
 
 
                                 WorkWithFiles()
@@ -600,18 +600,18 @@ Public Class WarehouseProFileScheduler
                                 StopWorking()
                                 ServerActiveState = ServerActiveState.ServerError
                                 Exit Sub
-                            Case 2
-                                ' Inside Case 2 the If always takes the first branch, e.g.
+                            Case StartTypes.Cycle
+                                ' Inside the Cycle case the If always takes the first branch, e.g.
                                 ' SendDataInterval 5 gives 300,000 ms.
-                                myTimer.Interval = If(StartTypeSendData = 2, SendDataInterval * 60000, 60000)
+                                myTimer.Interval = If(StartTypeSendData = StartTypes.Cycle, SendDataInterval * 60000, 60000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case 1
+                            Case StartTypes.EveryDayAtExactTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
 
-                            Case 3
+                            Case StartTypes.ExactDateTime
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()

@@ -479,16 +479,16 @@ Public Class WarehouseProLightAdvertising
     Handles myTimer.Elapsed
         Try
             Select Case StartTypeGetData
-                Case 2
+                Case StartTypes.Cycle
                     ExportData()
-                Case 1
+                Case StartTypes.EveryDayAtExactTime
                     ' Both sides are formatted to the second, so the export runs only on a
                     ' tick that falls inside that second; this relies on ticks no more than
                     ' 1000 ms apart.
                     If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
                         ExportData()
                     End If
-                Case 3
+                Case StartTypes.ExactDateTime
                     ' Same match to the second, but the date must match too, so this fires at
                     ' most once.
                     If TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") Then
