@@ -69,12 +69,10 @@ namespace ScalesModule
 		{
 			try
 			{
-				bool flag = this.Started;
-				if (!flag)
+				if (!this.Started)
 				{
 					GlobalData.WHProInit(true);
-					flag = ((GlobalData.WHPro == null) == false);
-					if (!flag)
+					if (GlobalData.WHPro == null)
 					{
 						return;
 					}
@@ -104,8 +102,7 @@ namespace ScalesModule
 		{
 			try
 			{
-				bool flag = this.Started;
-				if (flag)
+				if (this.Started)
 				{
 					this.Started = false;
 					base.StopWorking();
@@ -136,14 +133,12 @@ namespace ScalesModule
 				Interval = ((base.StartTypeSendData == StartTypes.Cycle) ? (base.SendDataInterval * 60000) : 60000),
 				Tag = false
 			};
-			bool flag = base.StartTypeSendData != StartTypes.WithServerStart;
-			if (!flag)
+			if (base.StartTypeSendData == StartTypes.WithServerStart)
 			{
 				this.SendDataTimer.Interval = 1000;
 			}
 			this.SendDataTimer.Tick += new System.EventHandler(this.SendDataTimerTick);
-			flag = (base.StartTypeSendData == StartTypes.DoNotStart);
-			if (!flag)
+			if (base.StartTypeSendData != StartTypes.DoNotStart)
 			{
 				this.SendDataTimer.Start();
 			}
@@ -159,14 +154,12 @@ namespace ScalesModule
 				Interval = ((base.StartTypeGetData == StartTypes.Cycle) ? (base.GetDataInterval * 60000) : 60000),
 				Tag = false
 			};
-			bool flag = base.StartTypeGetData != StartTypes.WithServerStart;
-			if (!flag)
+			if (base.StartTypeGetData == StartTypes.WithServerStart)
 			{
 				this.GetDataTimer.Interval = 1000;
 			}
 			this.GetDataTimer.Tick += new System.EventHandler(this.GetDataTimerTick);
-			flag = (base.StartTypeGetData == StartTypes.DoNotStart);
-			if (!flag)
+			if (base.StartTypeGetData != StartTypes.DoNotStart)
 			{
 				this.GetDataTimer.Start();
 			}
@@ -179,8 +172,7 @@ namespace ScalesModule
 		{
 			try
 			{
-				bool flag = this.deviceBusy;
-				if (!flag)
+				if (!this.deviceBusy)
 				{
 					this.deviceBusy = true;
 					this.SendDataTimer.Stop();
@@ -196,8 +188,7 @@ namespace ScalesModule
 						break;
 					case StartTypes.EveryDayAtExactTime:
 					{
-						flag = !(DateTime.Now.ToString("HH:mm") == base.TimeToSendData.ToString("HH:mm"));
-						if (!flag)
+						if (DateTime.Now.ToString("HH:mm") == base.TimeToSendData.ToString("HH:mm"))
 						{
 							this.SendDataToERP();
 						}
@@ -206,8 +197,7 @@ namespace ScalesModule
 					}
 					case StartTypes.ExactDateTime:
 					{
-						flag = !(DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToSendData.ToString("dd/MM/yyyy HH:mm"));
-						if (!flag)
+						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							this.SendDataToERP();
 							this.SendDataTimer.Tag = true;
@@ -233,8 +223,7 @@ namespace ScalesModule
 		{
 			try
 			{
-				bool flag = this.deviceBusy;
-				if (!flag)
+				if (!this.deviceBusy)
 				{
 					this.deviceBusy = true;
 					this.GetDataTimer.Stop();
@@ -250,8 +239,7 @@ namespace ScalesModule
 						break;
 					case StartTypes.EveryDayAtExactTime:
 					{
-						flag = !(DateTime.Now.ToString("HH:mm") == base.TimeToGetData.ToString("HH:mm"));
-						if (!flag)
+						if (DateTime.Now.ToString("HH:mm") == base.TimeToGetData.ToString("HH:mm"))
 						{
 							this.GetDataFromERP();
 						}
@@ -260,8 +248,7 @@ namespace ScalesModule
 					}
 					case StartTypes.ExactDateTime:
 					{
-						flag = !(DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToGetData.ToString("dd/MM/yyyy HH:mm"));
-						if (!flag)
+						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							this.GetDataFromERP();
 							this.GetDataTimer.Tag = true;
@@ -286,8 +273,7 @@ namespace ScalesModule
 		private void ThreadTimerTick(object sender, EventArgs e)
 		{
 			this.ThreadTimer.Stop();
-			bool flag = !(bool)this.SendDataTimer.Tag || !(bool)this.GetDataTimer.Tag;
-			if (!flag)
+			if ((bool)this.SendDataTimer.Tag && (bool)this.GetDataTimer.Tag)
 			{
 				this.StopWorking();
 			}
@@ -298,14 +284,12 @@ namespace ScalesModule
 		}
 		private string DMPath()
 		{
-			bool flag = string.IsNullOrEmpty(this.dmPath);
-			if (flag)
+			if (string.IsNullOrEmpty(this.dmPath))
 			{
 				string folderPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
 				this.dmPath = Path.Combine(folderPath, "Telbebex\\Device Test Tool");
 			}
-			flag = !Directory.Exists(this.dmPath);
-			if (flag)
+			if (!Directory.Exists(this.dmPath))
 			{
 				Directory.CreateDirectory(this.dmPath);
 			}

@@ -632,7 +632,7 @@ namespace OneSDataExchange82
                 {
                     case StartTypes.WithServerStart:
                         SendDataToERP();
-                        ((Timer)SendDataTimer).Tag = true;
+                        SendDataTimer.Tag = true;
                         break;
                     case StartTypes.Cycle:
                         SendDataToERP();
@@ -647,7 +647,7 @@ namespace OneSDataExchange82
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
-                            ((Timer)SendDataTimer).Tag = true;
+                            SendDataTimer.Tag = true;
                         }
                         else
                             SendDataTimer.Start();
