@@ -425,10 +425,10 @@ namespace UnisystemMiniOffline
 
             TPartner partner = GlobalData.WHPro.partners.Partner;
 
-            SaleOperation expenseOperation = new SaleOperation(GlobalData.WHPro);      
-            expenseOperation.Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
-            RefundOperation returnOperation = new RefundOperation(GlobalData.WHPro);
-            returnOperation.Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
+            SaleOperation saleOperation = new SaleOperation(GlobalData.WHPro);      
+            saleOperation.Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
+            RefundOperation refundOperation = new RefundOperation(GlobalData.WHPro);
+            refundOperation.Init(GlobalData.WHPro.partners.Partner, GlobalData.WHPro.objects.Object);
 
             int articCode = 0;
             try
@@ -461,32 +461,32 @@ namespace UnisystemMiniOffline
 
                     if (item.Qnt_Sale > 0)
                     {                        
-                        expenseOperation.AddByID(Convert.ToInt32(row["ID"]), item.Qnt_Sale, (item.Sum_Sale/item.Qnt_Sale));
+                        saleOperation.AddByID(Convert.ToInt32(row["ID"]), item.Qnt_Sale, (item.Sum_Sale/item.Qnt_Sale));
                     }
 
 
                     
                     if (item.Qnt_Disburse > 0)
                     {                        
-                        returnOperation.AddByID(Convert.ToInt32(row["ID"]), item.Qnt_Disburse, (item.Sum_Disburse / item.Qnt_Disburse));   
+                        refundOperation.AddByID(Convert.ToInt32(row["ID"]), item.Qnt_Disburse, (item.Sum_Disburse / item.Qnt_Disburse));   
                     }
                 }
 
-                if (expenseOperation.RowCount > 0)
+                if (saleOperation.RowCount > 0)
                 {
-                    expenseOperation.Note = _ecr.GetEcrNumber_();
-                    if (string.IsNullOrEmpty(expenseOperation.Note))
-                        expenseOperation.Note = " ";
+                    saleOperation.Note = _ecr.GetEcrNumber_();
+                    if (string.IsNullOrEmpty(saleOperation.Note))
+                        saleOperation.Note = " ";
 
-                    expenseOperation.Save();
+                    saleOperation.Save();
                 }
-                if (returnOperation.RowCount > 0)
+                if (refundOperation.RowCount > 0)
                 {
-                    returnOperation.Note = _ecr.GetEcrNumber_();
-                    if (string.IsNullOrEmpty(returnOperation.Note))
-                        returnOperation.Note = " ";
+                    refundOperation.Note = _ecr.GetEcrNumber_();
+                    if (string.IsNullOrEmpty(refundOperation.Note))
+                        refundOperation.Note = " ";
 
-                    returnOperation.Save();
+                    refundOperation.Save();
                 }
                 
             }
@@ -494,8 +494,8 @@ namespace UnisystemMiniOffline
             {
                 Logger.RegisterMessage(this, ex);
                 _ecr.CloseSes_(user, pass);
-                expenseOperation.Clear();
-                returnOperation.Clear();
+                saleOperation.Clear();
+                refundOperation.Clear();
             }
 
             _ecr.CloseSes_(user, pass);

@@ -245,27 +245,27 @@ ALTER DATABASE [" + QuoteIdentifier(database) + "] SET RECOVERY FULL;"
     End Sub
 
     Private Sub OptimizeAll_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles OptimizeAll.RunWorkerCompleted
-        Dim zavarshen As String = ""
-        Dim zavarshen1 As String = ""
+        Dim completedMessage As String = ""
+        Dim completedTitle As String = ""
         If Language = "bg" Then
-            zavarshen = "Създаването на оптимизирана база данни и прехвърлянето на данните от старата база завърши успешно!!!!"
+            completedMessage = "Създаването на оптимизирана база данни и прехвърлянето на данните от старата база завърши успешно!!!!"
         End If
         If Language = "en" Then
-            zavarshen = "Creating optimized database and transfer data from the old database completed successfully!!!!"
+            completedMessage = "Creating optimized database and transfer data from the old database completed successfully!!!!"
         End If
         If Language = "ru" Then
-            zavarshen = "Создание оптимизированной базы данных и передача данных из старой базы данных успешно завершена!!!"
+            completedMessage = "Создание оптимизированной базы данных и передача данных из старой базы данных успешно завершена!!!"
         End If
         If Language = "bg" Then
-            zavarshen1 = "Информация"
+            completedTitle = "Информация"
         End If
         If Language = "en" Then
-            zavarshen1 = "Infromation"
+            completedTitle = "Infromation"
         End If
         If Language = "ru" Then
-            zavarshen1 = "Информация"
+            completedTitle = "Информация"
         End If
-        MsgBox(zavarshen, MsgBoxStyle.Information, zavarshen1)
+        MsgBox(completedMessage, MsgBoxStyle.Information, completedTitle)
         ' Closing the form ends the run. The controls disabled before the worker started are never
         ' enabled again.
         Me.Close()

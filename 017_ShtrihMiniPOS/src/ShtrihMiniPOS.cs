@@ -525,18 +525,18 @@ namespace ShtrihMiniPOS
                         if (GlobalData.WHPro.goods.Find(Convert.ToInt32(row["ID"])) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.FoundByID) continue;
                         ware = GlobalData.WHPro.goods.Good;
                         if (string.IsNullOrEmpty(ware.Code)) continue;
-                        var vat = ware.VATGroupID;
+                        var department = ware.VATGroupID;
                         var deptID = 0;
                         var codeType = GlobalData.WHPro.objects.Object.Code.GetTypeCode();
 
                         if (!string.IsNullOrEmpty(GlobalData.WHPro.objects.Object.Code) &&
                             int.TryParse(GlobalData.WHPro.objects.Object.Code, out deptID))
                         {
-                            vat = deptID;
+                            department = deptID;
                         }
                         if (!string.IsNullOrEmpty(ware.Description) && ware.Description.Contains("Dep="))
                         {
-                            vat = ((byte) ware.Description[ware.Description.LastIndexOf("Dep=") + 4]) - 64;
+                            department = ((byte) ware.Description[ware.Description.LastIndexOf("Dep=") + 4]) - 64;
                         }
                         var qttyData =
                             GlobalData.WHPro.dbApp.ExecuteScalar("SELECT SUM(Qtty) FROM Store WHERE GoodID = ? AND ObjectID = ?", ware.ID, GlobalData.WHPro.objects.Object.ID);
@@ -547,7 +547,7 @@ namespace ShtrihMiniPOS
                         xlsWorker.WriteLine(string.Format("{0};{1};{2};{3};{4:F2};{5:F3};{6};{7};{8};{9};{10};{11};{12};{13};{14};{15};{16};",
                             ware.Code, ware.BarCode1.Replace("ww.wwwc", ""),
                             Left(ware.Name, 100), Left(ware.DisplayName, 100),
-                            ware.PriceOut2, qty > 0 ? qty : 0.0, 0, "", vat, "", ware.VATGroupID, "", "", "", "", Math.Abs(ware.GroupID) * 100000, 1));
+                            ware.PriceOut2, qty > 0 ? qty : 0.0, 0, "", department, "", ware.VATGroupID, "", "", "", "", Math.Abs(ware.GroupID) * 100000, 1));
 
                         var barcodes = "";
                         if (!string.IsNullOrEmpty(ware.BarCode2)) barcodes += ware.BarCode2.Replace("ww.wwwc", "") + ",";

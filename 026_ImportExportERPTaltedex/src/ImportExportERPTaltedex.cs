@@ -1081,9 +1081,9 @@ namespace ImportExportERPTaltedex
         private void SelectPrices()
         {
             prices = new List<Prices>();
-            DataSet depotId = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT TOP 1 operations.ObjectID FROM operations WHERE (operations.OperType = 19 OR operations.OperType = 2)", "operations");
-            if (depotId.Tables[0].Rows.Count < 1) return;
-            GlobalData.WHPro.objects.Find((long)(int)depotId.Tables[0].Rows[0]["ObjectID"]);
+            DataSet depotRows = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT TOP 1 operations.ObjectID FROM operations WHERE (operations.OperType = 19 OR operations.OperType = 2)", "operations");
+            if (depotRows.Tables[0].Rows.Count < 1) return;
+            GlobalData.WHPro.objects.Find((long)(int)depotRows.Tables[0].Rows[0]["ObjectID"]);
             string depotCode = GlobalData.WHPro.objects.Object.Code;
             try
             {

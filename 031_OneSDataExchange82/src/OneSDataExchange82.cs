@@ -1100,25 +1100,25 @@ namespace OneSDataExchange82
         }
         private void WriteVAT(VAT vat)
         {
-            string valid, temp;
+            string vatName, temp;
             switch (vat.VATValue)
             {
                 case "0":
-                    valid = "БезНДС";
+                    vatName = "БезНДС";
                     break;
 
                 case "10":
-                    valid = "НДС10";
+                    vatName = "НДС10";
                     break;
                 default:
-                    valid = "НДС18";
+                    vatName = "НДС18";
                     break;
             }
 
             if (!DictVAT.TryGetValue(vat.Code, out temp))
-                DictVAT.Add(vat.Code, valid);
+                DictVAT.Add(vat.Code, vatName);
             if (!DictVAT.TryGetValue(vat.VATValue, out temp))
-                DictVAT.Add(vat.VATValue, valid);
+                DictVAT.Add(vat.VATValue, vatName);
         }
         private void SelectItems()
         {
@@ -1263,19 +1263,19 @@ namespace OneSDataExchange82
             object1C.WriteObjectStartElement((LinkNumber += 1).ToString(), Guides["Nomenclature"], ExchangeRules[Guides["Nomenclature"]]);
             object1C.WriteLinkStartElement(LinkNumber.ToString());
             object1C.WriteProperty("ЭтоГруппа", "Булево", group.IsGroup);
-            var valid = "";
+            var parentGroup = "";
             object1C.WritePropertyRaw("Родитель", Guides["Nomenclature"], DictItemGroups[group.Parent]);
             object1C.WriteProperty("Код", "Строка", group.Code);
             object1C.WriteLinkEndElement();
             object1C.WriteProperty("Наименование", "Строка", group.Name);
             object1C.WriteProperty("ПометкаУдаления", "Булево", group.Deleted);
             object1C.WriteObjectEndElement();
-            valid = DictItemGroups[group.Parent];
-            if (String.IsNullOrEmpty(valid))
+            parentGroup = DictItemGroups[group.Parent];
+            if (String.IsNullOrEmpty(parentGroup))
             {
-                valid = "<Пусто/>";
+                parentGroup = "<Пусто/>";
             }
-            DictItemGroups.Add(group.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"ЭтоГруппа\" Тип=\"Булево\"><Значение>" + group.IsGroup + "</Значение></Свойство><Свойство Имя=\"Родитель\" Тип=\"СправочникСсылка.Номенклатура\">" + valid + "</Свойство><Свойство Имя=\"Код\" Тип=\"Строка\"><Значение>" + group.Code + "</Значение></Свойство></Ссылка>");
+            DictItemGroups.Add(group.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"ЭтоГруппа\" Тип=\"Булево\"><Значение>" + group.IsGroup + "</Значение></Свойство><Свойство Имя=\"Родитель\" Тип=\"СправочникСсылка.Номенклатура\">" + parentGroup + "</Свойство><Свойство Имя=\"Код\" Тип=\"Строка\"><Значение>" + group.Code + "</Значение></Свойство></Ссылка>");
         }
         /// <summary>
         /// используется только для выборки группы товаров в одну строку

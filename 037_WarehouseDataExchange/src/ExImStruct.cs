@@ -535,11 +535,11 @@ namespace WarehouseDataExchange
 
             public void SetValue(string StoreID, string GoodID)
             {
-                DataSet test = whpro.dbApp.ExecuteDataset("SELECT TOP 1 Objects.Code, Store.Qtty FROM Objects, Store WHERE Objects.ID = Store.ObjectID AND Store.GoodID = " + GoodID + " AND ObjectID = " + StoreID);
-                if (test.Tables[0].Rows.Count > 0)
+                DataSet storeRows = whpro.dbApp.ExecuteDataset("SELECT TOP 1 Objects.Code, Store.Qtty FROM Objects, Store WHERE Objects.ID = Store.ObjectID AND Store.GoodID = " + GoodID + " AND ObjectID = " + StoreID);
+                if (storeRows.Tables[0].Rows.Count > 0)
                 {
-                    StoreCode = test.Tables[0].Rows[0]["Code"].ToString();
-                    ItemQuantity = Convert.ToDecimal(test.Tables[0].Rows[0]["Qtty"]).ToString("0.000");
+                    StoreCode = storeRows.Tables[0].Rows[0]["Code"].ToString();
+                    ItemQuantity = Convert.ToDecimal(storeRows.Tables[0].Rows[0]["Qtty"]).ToString("0.000");
                 }
             }
 

@@ -132,20 +132,20 @@ Public Class WarehouseProClearObligations
         ' successful commit.
         myTimer.Stop()
         Dim WHProNomenclature As Objects
-        Dim Umovi As String
-        Dim NewCode As Integer
-        Dim SumPays As Double = 0.0
+        Dim partnerGroupIds As String
+        Dim settledCount As Integer
+        Dim settledTotal As Double = 0.0
 
         ' Drops the first character and, if more than one remains, the last one, then keeps only
         ' digits, commas and minus signs. For example, "[3,7]" becomes "3,7" for the IN list.
-        Umovi = Me.PartnersGroupsIDList.Remove(0, 1)
-        If Len(Umovi) > 1 Then Umovi = Umovi.Remove(Umovi.Length - 1, 1)
-        Umovi = New String(Umovi.Where(Function(ch) Char.IsDigit(ch) OrElse ch = ","c OrElse ch = "-"c).ToArray())
+        partnerGroupIds = Me.PartnersGroupsIDList.Remove(0, 1)
+        If Len(partnerGroupIds) > 1 Then partnerGroupIds = partnerGroupIds.Remove(partnerGroupIds.Length - 1, 1)
+        partnerGroupIds = New String(partnerGroupIds.Where(Function(ch) Char.IsDigit(ch) OrElse ch = ","c OrElse ch = "-"c).ToArray())
 
         ServerActiveState = ServerActiveState.Working
 
-        SumPays = 0.0
-        NewCode = 0
+        settledTotal = 0.0
+        settledCount = 0
 
         WHProNomenclature = New Objects(GlobalData.WHPro.dbApp, GlobalData.WHPro.dbApp, GlobalData.WHPro.config)
 
@@ -156,7 +156,7 @@ Public Class WarehouseProClearObligations
         ' Each group of account, partner, operation type, object and end date with a net balance
         ' below -0.005 gives one row. Column 3 is that balance negated, so it is positive: a net
         ' of -120.40 yields 120.40, which offsets it to zero.
-        mytables = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Payments.Acct,Payments.opertype,Payments.PartnerID,sum(Payments.Qtty*Payments.Mode*Payments.Sign)*-1,1,1,getdate(),1,Payments.objectid,GETDATE(),1,'Payed in MUC',Payments.EndDate FROM Payments join Partners on Payments.PartnerID=Partners.ID join PartnersGroups on Partners.GroupID=PartnersGroups.ID where PartnersGroups.id in (" & Umovi & ") and (Payments.OperType=2 or Payments.OperType=16) and payments.ObjectID=" & GlobalData.WHPro.objects.Object.ID.ToString() & " group by Payments.Acct,Payments.partnerid,Payments.opertype,Payments.objectid,Payments.EndDate,PartnersGroups.code having(sum(Qtty * Mode * Sign) < -0.005)")
+        mytables = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Payments.Acct,Payments.opertype,Payments.PartnerID,sum(Payments.Qtty*Payments.Mode*Payments.Sign)*-1,1,1,getdate(),1,Payments.objectid,GETDATE(),1,'Payed in MUC',Payments.EndDate FROM Payments join Partners on Payments.PartnerID=Partners.ID join PartnersGroups on Partners.GroupID=PartnersGroups.ID where PartnersGroups.id in (" & partnerGroupIds & ") and (Payments.OperType=2 or Payments.OperType=16) and payments.ObjectID=" & GlobalData.WHPro.objects.Object.ID.ToString() & " group by Payments.Acct,Payments.partnerid,Payments.opertype,Payments.objectid,Payments.EndDate,PartnersGroups.code having(sum(Qtty * Mode * Sign) < -0.005)")
         Dim rowsFirstTable As DataRow
         Dim dateq As String
 
@@ -173,8 +173,8 @@ Public Class WarehouseProClearObligations
                 ' with the invariant culture so the decimal separator is always a dot.
                 GlobalData.WHPro.dbApp.ExecuteNonQuery("insert into payments values(" & rowsFirstTable(0).ToString & "," & rowsFirstTable(1).ToString & "," & rowsFirstTable(2).ToString & "," & Convert.ToString(rowsFirstTable(3), System.Globalization.CultureInfo.InvariantCulture) & "," & rowsFirstTable(4).ToString & "," & rowsFirstTable(5).ToString & ",getdate()," & rowsFirstTable(7).ToString & "," & rowsFirstTable(8).ToString & ",getdate()," & rowsFirstTable(10).ToString & ",'" & rowsFirstTable(11).ToString & "','" & dateq & "')")
 
-                SumPays = SumPays + rowsFirstTable(3)
-                NewCode = NewCode + 1
+                settledTotal = settledTotal + rowsFirstTable(3)
+                settledCount = settledCount + 1
             Next
 
             GlobalData.WHPro.dbApp.CommitTransaction()
@@ -189,7 +189,7 @@ Public Class WarehouseProClearObligations
 
         ' No message is set when nothing was settled. "#.##" rounds to two decimals, so 1234.567
         ' shows as "1234.57".
-        If NewCode > 0 Then Me.ServerMessage = CustomServerMessagePayed & NewCode.ToString() & CustomServerMessageFor & Format(SumPays, "#.##").ToString()
+        If settledCount > 0 Then Me.ServerMessage = CustomServerMessagePayed & settledCount.ToString() & CustomServerMessageFor & Format(settledTotal, "#.##").ToString()
         ServerActiveState = ServerActiveState.Idle
 
         ' a server stopped while this run went on stays stopped

@@ -326,37 +326,37 @@ Public Class WarehouseProOrdersReceived
         Dim dbType As Integer = GlobalData.WHPro.dbApp.DatabaseType
         Dim ds As New DataSet
         Dim ds1 As New DataSet
-        Dim srv As String
-        Dim reval As String
+        Dim objectFilter As String
+        Dim partnerFilter As String
         Dim operation As Integer = 0
-        Dim filtr As String
+        Dim groupFilter As String
 
-        srv = ServerObject
+        objectFilter = ServerObject
         Dim dr As DataRow
         ' An empty or single-space object setting becomes "%", so the LIKE matches every object.
         ' The partner setting below works the same way.
         If ServerObject = " " Or ServerObject = "" Then
-            srv = "%"
+            objectFilter = "%"
         End If
-        reval = ServerPartner
+        partnerFilter = ServerPartner
 
         If ServerPartner.ToString = " " Or ServerPartner.ToString = "" Then
-            reval = "%"
+            partnerFilter = "%"
         End If
 
         ' PartnersGroupsIDList holds ids wrapped in and separated by ";". For example ";3;7;"
         ' becomes ",3,7,", then "3,7" once the first and last characters are dropped, giving " and
-        ' pg.id in (3,7)". A single space means no group filter; filtr then stays " " and only
+        ' pg.id in (3,7)". A single space means no group filter; groupFilter then stays " " and only
         ' adds a space to the query.
-        filtr = PartnersGroupsIDList
-        If filtr = " " Then
+        groupFilter = PartnersGroupsIDList
+        If groupFilter = " " Then
             PartnersGroupsList = " "
         Else
 
-            filtr = filtr.Replace(";", ",")
-            filtr = filtr.Remove(0, 1)
-            filtr = filtr.Remove(Len(filtr) - 1, 1)
-            filtr = " and pg.id in (" & filtr & ")"
+            groupFilter = groupFilter.Replace(";", ",")
+            groupFilter = groupFilter.Remove(0, 1)
+            groupFilter = groupFilter.Remove(Len(groupFilter) - 1, 1)
+            groupFilter = " and pg.id in (" & groupFilter & ")"
         End If
 
         ' Database type 0 is rejected before any query. The server stops, and the message box
@@ -444,11 +444,11 @@ Public Class WarehouseProOrdersReceived
             Else 'new Order/Поръчка, заявка, фактура
 
                 If dbType = 1 Then
-                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name,p.company FROM Operations o left join Objects ob on o.ObjectID=ob.ID left join partners p on o.PartnerID=p.id left join partnersgroups pg on p.groupid=pg.id where o.OperType=" & operation.ToString & " and p.Company like '" & EscapeSql(reval.ToString) & "' and ob.name like '" & EscapeSql(srv.ToString) & "' " & filtr.ToString & " and o.date>=getdate()-30 and o.srcdocid<>1 group by o.Acct,ob.name,p.company")
+                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name,p.company FROM Operations o left join Objects ob on o.ObjectID=ob.ID left join partners p on o.PartnerID=p.id left join partnersgroups pg on p.groupid=pg.id where o.OperType=" & operation.ToString & " and p.Company like '" & EscapeSql(partnerFilter.ToString) & "' and ob.name like '" & EscapeSql(objectFilter.ToString) & "' " & groupFilter.ToString & " and o.date>=getdate()-30 and o.srcdocid<>1 group by o.Acct,ob.name,p.company")
                 End If
 
                 If dbType = 2 Then
-                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name,p.company FROM Operations o left join Objects ob on o.ObjectID=ob.ID left join partners p on o.PartnerID=p.id left join partnersgroups pg on p.groupid=pg.id where o.OperType=" & operation.ToString & " and p.Company like '" & EscapeSql(reval.ToString) & "' and ob.name like '" & EscapeSql(srv.ToString) & "' " & filtr.ToString & " and o.date>=CURDATE()-30 and o.srcdocid<>1 group by o.Acct,ob.name,p.company")
+                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name,p.company FROM Operations o left join Objects ob on o.ObjectID=ob.ID left join partners p on o.PartnerID=p.id left join partnersgroups pg on p.groupid=pg.id where o.OperType=" & operation.ToString & " and p.Company like '" & EscapeSql(partnerFilter.ToString) & "' and ob.name like '" & EscapeSql(objectFilter.ToString) & "' " & groupFilter.ToString & " and o.date>=CURDATE()-30 and o.srcdocid<>1 group by o.Acct,ob.name,p.company")
                 End If
             End If
 
@@ -531,10 +531,10 @@ Public Class WarehouseProOrdersReceived
                 ' % added, so "ABC" also marks rows of "ABC Ltd", and "%" becomes "%%", which
                 ' matches every partner.
                 If dbType = 1 Then
-                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set operations.SrcDocID=1 from operations left join partners on operations.partnerid=partners.id where operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(reval.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
+                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set operations.SrcDocID=1 from operations left join partners on operations.partnerid=partners.id where operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(partnerFilter.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
                 End If
                 If dbType = 2 Then
-                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations,partners set operations.SrcDocID=1 where operations.partnerid=partners.id and operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(reval.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
+                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations,partners set operations.SrcDocID=1 where operations.partnerid=partners.id and operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(partnerFilter.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
                 End If
             Next
             myTimer.Start()

@@ -646,7 +646,7 @@ namespace ImportExportDMSTelnevex
         }
         private bool CompareMD5(string filePath, string decimalStringMD5)
         {
-            string recievedMD5 = "";
+            string computedMD5 = "";
 
 
 
@@ -656,11 +656,11 @@ namespace ImportExportDMSTelnevex
                 byte[] hash = md5.ComputeHash(defaultEncoding.GetBytes(new StreamReader(filePath).ReadToEnd()));
                 foreach (byte b in hash)
                 {
-                    recievedMD5 += b.ToString();
+                    computedMD5 += b.ToString();
                 }
             }
 
-            return decimalStringMD5 == recievedMD5;
+            return decimalStringMD5 == computedMD5;
         }
 
         private void AddCR(string filePath)
