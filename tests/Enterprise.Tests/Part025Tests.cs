@@ -147,7 +147,8 @@ namespace Enterprise.Tests
         }
 
         // A timer tick of the send schedule at "now" for a start time of "now" shifted by the given days: whether the export
-        // ran (if not, its timer waits on), and whether the server goes on (a one-shot schedule stops it once done; not looked at for the daily one).
+        // ran (if not, its timer waits on), and whether the server goes on (a one-shot schedule stops it once done; not
+        // looked at for the daily one).
         [Theory]
         [InlineData(StartTypes.Cycle, 0, true, true)]
         [InlineData(StartTypes.EveryDayAtExactTime, -3, true, null)]
