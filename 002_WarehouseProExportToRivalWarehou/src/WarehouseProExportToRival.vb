@@ -79,10 +79,10 @@ Public Class WarehouseProExportToRival
         Dim VatPrice As Double = 1
         Dim DatabaseType = CInt(GlobalData.WHPro.dbApp.DatabaseType)
         Dim VATSetting = GlobalData.WHPro.config.VATPrice
-        ' Only database types 0 (Access syntax below) and 1 (SQL Server syntax) go on. The
+        ' Only database types 0 (Access syntax below), 1 and 2 (SQL Server syntax) go on. The
         ' check comes before MyBase.StartWorking, so a rejected database never starts the base
         ' server.
-        If DatabaseType > 1 Then
+        If DatabaseType > 2 Then
             MsgBox("Експорта се поддържа само за база от данни тип: Access,MSDE,MS Sql Server." + vbCrLf + "За повече информация се свържете с office@vendor.example", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Внимание")
             ServerActiveState = ServerActiveState.Stopped
             StopWorking()
@@ -117,7 +117,7 @@ Public Class WarehouseProExportToRival
                     ' negated. The second half of the union takes operations whose Acct has no
                     ' Documents row and sends them with code 4 and payment 1, using the
                     ' account and the operation date in the number and date columns.
-                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT choose([d.opertype],""1"",""1"",""2"",""3""),choose([d.PaymentType],""1"",""2"",""2"",""2""),d.InvoiceNumber,format(d.invoicedate,""yyyymmdd""),sum(case d.opertype when 27 then o.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut)*-1 else O.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut) end),sum(case d.opertype when 27 then o.VatOut*o.Qtty*-1 else o.VatOut*o.Qtty end),p.Bulstat,p.TaxNo,p.Company,p.City" & _
+                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT switch(d.opertype=2,""1"",d.opertype=16,""1"",d.opertype=26,""2"",d.opertype=27,""3""),choose([d.PaymentType],""1"",""2"",""2"",""2""),d.InvoiceNumber,format(d.invoicedate,""yyyymmdd""),sum(case d.opertype when 27 then o.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut)*-1 else O.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut) end),sum(case d.opertype when 27 then o.VatOut*o.Qtty*-1 else o.VatOut*o.Qtty end),p.Bulstat,p.TaxNo,p.Company,p.City" & _
                                                        " FROM (((Documents d left join Operations o on d.Acct=o.Acct) left join Partners p on o.PartnerID=p.id) left join Objects ob on o.ObjectID=ob.id) " & _
                                                        " where d.OperType in (2,16,26,27) and d.OperType=o.opertype and d.InvoiceDate>='" + StartDate.ToString("yyyy-MM-dd") + "' and d.InvoiceDate<='" + EndDate.ToString("yyyy-MM-dd") + "' AND ob.Name LIKE '" & ServerObject.ToString.Replace("'", "''") & "%'" & _
                                                        " group by d.opertype,d.PaymentType,d.InvoiceNumber,d.InvoiceDate,p.Bulstat,p.TaxNo,p.Company,p.city" & _
@@ -156,7 +156,7 @@ Public Class WarehouseProExportToRival
                 ' row with mode 1, and when there is no such row that field is empty.
                 If AlternativeUnload = True Then
                     If DatabaseType = 0 Then
-                        ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT choose([d.opertype],""1"",""1"",""2"",""3""),d.PaymentType,d.InvoiceNumber,format(d.invoicedate,""yyyymmdd""),sum(case d.opertype when 27 then o.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut)*-1 else O.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut) end),sum(case d.opertype when 27 then o.VatOut*o.Qtty*-1 else o.VatOut*o.Qtty end),p.Bulstat,p.TaxNo,p.Company,p.City" & _
+                        ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT switch(d.opertype=2,""1"",d.opertype=16,""1"",d.opertype=26,""2"",d.opertype=27,""3""),d.PaymentType,d.InvoiceNumber,format(d.invoicedate,""yyyymmdd""),sum(case d.opertype when 27 then o.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut)*-1 else O.qtty*(o.PriceOut - (ABS(1 - " & VatPrice & ")) *o.VatOut) end),sum(case d.opertype when 27 then o.VatOut*o.Qtty*-1 else o.VatOut*o.Qtty end),p.Bulstat,p.TaxNo,p.Company,p.City" & _
                                                                                    " FROM (((Documents d left join Operations o on d.Acct=o.Acct) left join Partners p on o.PartnerID=p.id) left join Objects ob on o.ObjectID=ob.id) " & _
                                                                                    " where d.OperType in (2,16,26,27) and d.OperType=o.opertype and d.InvoiceDate>='" + StartDate.ToString("yyyy-MM-dd") + "' and d.InvoiceDate<='" + EndDate.ToString("yyyy-MM-dd") + "' AND ob.Name LIKE '" & ServerObject.ToString.Replace("'", "''") & "%'" & _
                                                                                                " group by d.opertype,d.PaymentType,d.InvoiceNumber,d.InvoiceDate,p.Bulstat,p.TaxNo,p.Company,p.city" & _
@@ -202,10 +202,10 @@ Public Class WarehouseProExportToRival
                 Next
                 oWriteFile.Close()
                 ServerActiveState = ServerActiveState.Stopped
-                Me.Started = False
-                ' Started is already False here, so StopWorking skips the base stop and the
-                ' Stopped log and only runs its final GC.Collect.
+                ' Started is still True here, so StopWorking runs the base stop and logs
+                ' Stopped before the flag is cleared.
                 StopWorking()
+                Me.Started = False
                 ' The message is shown only after the writer has been closed.
                 MsgBox("Успешен експорт в файл: " & Path, MsgBoxStyle.Information, "Информация")
             End If
