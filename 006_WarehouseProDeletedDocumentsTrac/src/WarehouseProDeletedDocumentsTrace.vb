@@ -716,14 +716,18 @@ Public Class WarehouseProDeletedDocumentsTrace
 EndOFSrverWorking:
                         Catch ex As Exception                                
                             ' Any error from the probe or the trigger statement is shown but
-                            ' not rethrown. The type rows and report steps still run.
+                            ' not rethrown. The type rows and report steps are skipped and the
+                            ' server stops with the error text in ServerMessage.
                             MsgBox("Error:" & vbCrLf & ex.Message)
+                            ServerMessage = "Error: " & vbCrLf & ex.Message
+                            StopWorking()
+                            Exit Sub
                         End Try
 
                         DS = Nothing
                         ' A count above 50 skips the insert, so running this plugin again does
                         ' not add the +200 rows a second time. It runs even when the trigger
-                        ' step was skipped or failed.
+                        ' step was skipped.
                         DS = GlobalData.WHPro.dbApp.ExecuteDataset("select count(id) from OperationType")
                         If DS.Tables.Item(0).Rows.Item(0).Item(0) > 50 Then
 
@@ -731,9 +735,9 @@ EndOFSrverWorking:
                             ' Copies every existing operation type with ID+200, so each type
                             ' the trigger writes (e.g. 2 -> 202) gets a name row.
                             ' IDENTITY_INSERT must be ON to supply explicit IDs, and the
-                            ' table's constraints are switched off first. The Bulgarian suffix
-                            ' varies by ID to match grammatical gender. Every other language
-                            ' gets one fixed suffix.
+                            ' table's constraints are switched off first; both are set back after
+                            ' the insert. The Bulgarian suffix varies by ID to match grammatical
+                            ' gender. Every other language gets one fixed suffix.
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(" ALTER TABLE OperationType NOCHECK CONSTRAINT ALL   " & _
                                                                    " SET IDENTITY_INSERT OperationType ON   " & _
                                                                    " insert into OperationType ([ID],[BG],[EN],[DE],[RU],[TR],[SQ],[SR],[RO],[GR])   " & _
@@ -769,6 +773,8 @@ EndOFSrverWorking:
                                                                    "   ,[RO] + ' - anulat'    " & _
                                                                    "   ,[GR] + ' - ακυρώθηκε'    " & _
                                                                    "FROM [OperationType]  " & _
+                                                                   " SET IDENTITY_INSERT OperationType OFF   " & _
+                                                                   " ALTER TABLE OperationType CHECK CONSTRAINT ALL   " & _
                                                                    " ")
 
                         End If

@@ -23,7 +23,8 @@
 //   UPDATE t SET t.c = x WHERE w    -> UPDATE t SET c = x WHERE w
 //   'yyyy.MM.dd' (a date literal with dots) -> 'yyyy-MM-dd'
 //   GETDATE() - n                   -> datetime('now','localtime','-n days')
-//   ALTER TABLE t NOCHECK CONSTRAINT ALL, SET IDENTITY_INSERT t ON|OFF -> dropped (SQLite takes explicit identity values)
+//   ALTER TABLE t [NO]CHECK CONSTRAINT ALL, SET IDENTITY_INSERT t ON|OFF -> dropped (SQLite takes explicit identity values)
+//   IF OBJECT_ID('name') IS NULL SELECT 'a' ELSE SELECT 'b' -> 'a' or 'b' as SQLite has an object of that name or not
 // SQLite functions added: LEN(x), YEAR(d), MONTH(d), DAY(d).
 // Values are bound to '?' placeholders in order. Integer results come back as Int32 (as from SQL Server's int).
 using System;
@@ -440,6 +441,7 @@ namespace Telbebex.Data
 			sql = dottedDateRegex.Replace(sql, "'$1-$2-$3'");
 			sql = RewriteUpdateFrom(sql);
 			sql = noCheckRegex.Replace(sql, " ");
+			sql = objectIdProbeRegex.Replace(sql, "SELECT CASE WHEN EXISTS (SELECT 1 FROM sqlite_master WHERE name = '$1') THEN $3 ELSE $2 END");
 			sql = ReplaceOutsideLiterals(sql, getDateMinusRegex, "datetime('now','localtime','-$1 days')");
 			sql = ReplaceOutsideLiterals(sql, getDateRegex, "datetime('now','localtime')");
 			sql = ReplaceOutsideLiterals(sql, isNullRegex, "IFNULL(");
@@ -484,7 +486,8 @@ namespace Telbebex.Data
 
 		private static readonly Regex dottedDateRegex = new Regex(@"'(\d{4})\.(\d{2})\.(\d{2})'");
 		private static readonly Regex getDateMinusRegex = new Regex(@"\bGETDATE\s*\(\s*\)\s*-\s*(\d+)\b", RegexOptions.IgnoreCase);
-		private static readonly Regex noCheckRegex = new Regex(@"\bALTER\s+TABLE\s+\[?\w+\]?\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\[?\w+\]?\s+(ON|OFF)\b", RegexOptions.IgnoreCase);
+		private static readonly Regex noCheckRegex = new Regex(@"\bALTER\s+TABLE\s+\[?\w+\]?\s+(NO)?CHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\[?\w+\]?\s+(ON|OFF)\b", RegexOptions.IgnoreCase);
+		private static readonly Regex objectIdProbeRegex = new Regex(@"^\s*IF\s+OBJECT_ID\s*\(\s*'(\w+)'\s*\)\s+IS\s+NULL\s+SELECT\s+('[^']*')\s+ELSE\s+SELECT\s+('[^']*')\s*$", RegexOptions.IgnoreCase);
 		private static readonly Regex updateSetRegex = new Regex(@"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s+", RegexOptions.IgnoreCase);
 		private static readonly Regex updateFromRegex = new Regex(@"^\s*UPDATE\s+(\w+)\s+SET\s+(.+?)\s+FROM\s+(\1\b.+?)\s+WHERE\s+(.+)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 

@@ -122,7 +122,8 @@ Public Class Part006Tests
         Assert.Equal("2,3,34,12", s.GetType().GetField("OperTypes", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(s))
     End Sub
 
-    ' The trigger is T-SQL that only SQL Server runs: on the stand-in its error is shown and the type names still go in.
+    ' The trigger is T-SQL that only SQL Server runs: on the stand-in its error is shown and the install stops there. A
+    ' trigger of that name already in place (its replacement declined) lets the type names go in, once.
     ' (The report template goes only into the warehouse program's folder under C:\Program Files, on Windows.)
     <Fact>
     Public Sub InstallAddsTheNamesOfDeletedTypesOnce()
@@ -133,13 +134,19 @@ Public Class Part006Tests
             s.StartWorking()
             Assert.StartsWith("Error:", d.Texts.Single())
         End Using
-        Assert.Equal("Sale - deleted", HostSetup.Scalar("SELECT EN FROM OperationType WHERE ID = 202"))
-        Assert.Equal(39, HostSetup.Scalar("SELECT COUNT(*) FROM OperationType WHERE ID > 200"))
+        Assert.StartsWith("Error:", s.ServerMessage)
+        Assert.Equal(0, HostSetup.Scalar("SELECT COUNT(*) FROM OperationType WHERE ID > 200"))
         Assert.False(s.Started)
-        Using d As New MsgBoxes()
-            s.StartWorking()
-        End Using
-        Assert.Equal(39, HostSetup.Scalar("SELECT COUNT(*) FROM OperationType WHERE ID > 200"))
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("CREATE TRIGGER DeletedDocuments AFTER DELETE ON operations BEGIN SELECT 1; END")
+        For i = 1 To 2
+            Using d As New MsgBoxes()
+                s.StartWorking()
+                Assert.Single(d.Texts)
+            End Using
+            Assert.Equal("Sale - deleted", HostSetup.Scalar("SELECT EN FROM OperationType WHERE ID = 202"))
+            Assert.Equal(39, HostSetup.Scalar("SELECT COUNT(*) FROM OperationType WHERE ID > 200"))
+            Assert.False(s.Started)
+        Next
     End Sub
 
     <Fact>
