@@ -54,9 +54,9 @@ Namespace My
     Friend Module MySettingsProperty
 
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
-        Friend ReadOnly Property Settings() As Global.WarehouseProExportToPlusMinus.WarehouseProExportToPlusMinus.My.MySettings
+        Friend ReadOnly Property Settings() As MySettings
             Get
-                Return Global.WarehouseProExportToPlusMinus.WarehouseProExportToPlusMinus.My.MySettings.Default
+                Return MySettings.Default
             End Get
         End Property
     End Module
