@@ -1021,15 +1021,15 @@ OPEN curtable
 FETCH curtable INTO @schema, @table
 WHILE @@FETCH_STATUS = 0
 BEGIN
-SET @cmd = 'ALTER INDEX ALL ON ' + @database + '.' + @schema + '.' + @table
+SET @cmd = 'ALTER INDEX ALL ON ' + QUOTENAME(@database) + '.' + QUOTENAME(@schema) + '.' + QUOTENAME(@table)
 + ' REBUILD WITH (ONLINE = ON)'
 BEGIN TRY
 EXEC sp_executesql @cmd
 END TRY
 BEGIN CATCH
 BEGIN
-SET @cmd = 'ALTER INDEX ALL ON ' + @database + '.' + @schema + '.'
-+ @table + ' REBUILD WITH (ONLINE = OFF)'
+SET @cmd = 'ALTER INDEX ALL ON ' + QUOTENAME(@database) + '.' + QUOTENAME(@schema) + '.'
++ QUOTENAME(@table) + ' REBUILD WITH (ONLINE = OFF)'
 EXEC sp_executesql @cmd
 END
 END CATCH
@@ -1047,8 +1047,11 @@ DEALLOCATE curtable"
             cmdDB.CommandTimeout = 10000000
             CS.Open()
             ' If CREATE DATABASE throws, the method ends here before any table script runs.
-            cmdDB.ExecuteNonQuery()
-            CS.Close()
+            Try
+                cmdDB.ExecuteNonQuery()
+            Finally
+                CS.Close()
+            End Try
 
             OptimizeAll.ReportProgress(20)
             Dim cmdTables As SqlCommand
@@ -1061,8 +1064,11 @@ DEALLOCATE curtable"
             ' A failure partway through leaves the database and every object created before the
             ' error. A retry with the same name then fails at CREATE DATABASE until that database
             ' is dropped.
-            cmdTables.ExecuteNonQuery()
-            CS.Close()
+            Try
+                cmdTables.ExecuteNonQuery()
+            Finally
+                CS.Close()
+            End Try
 
             OptimizeAll.ReportProgress(25)
             ' This second connection opens straight into the new database, so CREATE PROCEDURE
@@ -1070,14 +1076,19 @@ DEALLOCATE curtable"
             ' Catalog takes the raw name, because the connection string is not T-SQL and the
             ' bracket form would not match. The database has to exist already, which the first
             ' step ensures.
-            Dim VCSB As New SqlConnection("Data Source=" & Server & ";Initial Catalog=" & DBName & ";Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+            Dim VCSBBuilder As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+            VCSBBuilder.InitialCatalog = DBName
+            Dim VCSB As New SqlConnection(VCSBBuilder.ConnectionString)
             Dim ReindexCommand As SqlCommand
             ReindexCommand = VCSB.CreateCommand
             ReindexCommand.CommandText = ReindexProcedure
             ReindexCommand.CommandTimeout = 10000000
             VCSB.Open()
-            ReindexCommand.ExecuteNonQuery()
-            VCSB.Close()
+            Try
+                ReindexCommand.ExecuteNonQuery()
+            Finally
+                VCSB.Close()
+            End Try
             OptimizeAll.ReportProgress(30)
             ' DBcreated becomes True only on this path, after all three batches have succeeded.
             DBcreated = True
@@ -1657,7 +1668,7 @@ SET QUOTED_IDENTIFIER ON
  CONSTRAINT [PK_Objects] PRIMARY KEY CLUSTERED 
 (
 	[ID] ASC
-)WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes]
+)WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]
 ) ON [PRIMARY]
 CREATE NONCLUSTERED INDEX [IX_Objects] ON [dbo].[Objects] 
 (
@@ -1996,7 +2007,7 @@ CREATE TABLE [dbo].[ApplicationLog](
  CONSTRAINT [PK_ApplicationLog] PRIMARY KEY CLUSTERED 
 (
 	[ID] ASC
-)WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes]
+)WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]
 ) ON [PRIMARY]
 CREATE NONCLUSTERED INDEX [IX_ApplicationLog] ON [dbo].[ApplicationLog] 
 (
@@ -2021,15 +2032,15 @@ OPEN curtable
 FETCH curtable INTO @schema, @table
 WHILE @@FETCH_STATUS = 0
 BEGIN
-SET @cmd = 'ALTER INDEX ALL ON ' + @database + '.' + @schema + '.' + @table
+SET @cmd = 'ALTER INDEX ALL ON ' + QUOTENAME(@database) + '.' + QUOTENAME(@schema) + '.' + QUOTENAME(@table)
 + ' REBUILD WITH (ONLINE = ON)'
 BEGIN TRY
 EXEC sp_executesql @cmd
 END TRY
 BEGIN CATCH
 BEGIN
-SET @cmd = 'ALTER INDEX ALL ON ' + @database + '.' + @schema + '.'
-+ @table + ' REBUILD WITH (ONLINE = OFF)'
+SET @cmd = 'ALTER INDEX ALL ON ' + QUOTENAME(@database) + '.' + QUOTENAME(@schema) + '.'
++ QUOTENAME(@table) + ' REBUILD WITH (ONLINE = OFF)'
 EXEC sp_executesql @cmd
 END
 END CATCH
@@ -2045,8 +2056,11 @@ DEALLOCATE curtable"
                 cmdDB.CommandText = strCreateDB
                 cmdDB.CommandTimeout = 10000000
                 CS.Open()
-                cmdDB.ExecuteNonQuery()
-                CS.Close()
+                Try
+                    cmdDB.ExecuteNonQuery()
+                Finally
+                    CS.Close()
+                End Try
 
                 OptimizeAll.ReportProgress(20)
                 Dim cmdTables As SqlCommand
@@ -2054,18 +2068,26 @@ DEALLOCATE curtable"
                 cmdTables.CommandText = CreateDBAdditionalSettings & CreatePartnersGroupsIndexes & CreateObjectsTable & CreateECRReceiptsTables
                 cmdTables.CommandTimeout = 10000000
                 CS.Open()
-                cmdTables.ExecuteNonQuery()
-                CS.Close()
+                Try
+                    cmdTables.ExecuteNonQuery()
+                Finally
+                    CS.Close()
+                End Try
 
                 OptimizeAll.ReportProgress(25)
-                Dim VCSB As New SqlConnection("Data Source=" & Server & ";Initial Catalog=" & DBName & ";Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+                Dim VCSBBuilder As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+                VCSBBuilder.InitialCatalog = DBName
+                Dim VCSB As New SqlConnection(VCSBBuilder.ConnectionString)
                 Dim ReindexCommand As SqlCommand
                 ReindexCommand = VCSB.CreateCommand
                 ReindexCommand.CommandText = ReindexProcedure
                 ReindexCommand.CommandTimeout = 10000000
                 VCSB.Open()
-                ReindexCommand.ExecuteNonQuery()
-                VCSB.Close()
+                Try
+                    ReindexCommand.ExecuteNonQuery()
+                Finally
+                    VCSB.Close()
+                End Try
                 OptimizeAll.ReportProgress(30)
                 ' As in the 10 branch, True is returned only after the procedure batch succeeds.
                 DBcreated = True
