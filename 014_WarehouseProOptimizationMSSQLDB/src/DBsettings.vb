@@ -194,35 +194,41 @@ Partial Public Class DBsettings
             Dim myConn4 As New SqlConnection("Data Source=" & Server & ";" & "Initial Catalog=master;User ID=" & Login & ";Password=" & Password)
             Dim myCmd4 As SqlCommand = myConn4.CreateCommand
             myConn4.Open()
+            Try
             ' 'show advanced options' must be enabled and reconfigured first, because xp_cmdshell
             ' is an advanced option and sp_configure rejects it otherwise.
             myCmd4.CommandText = "sp_configure 'show advanced options', 1" & vbCrLf & "RECONFIGURE"
             myCmd4.ExecuteNonQuery()
             myCmd4.CommandText = "sp_configure 'xp_cmdshell', 1" & vbCrLf & "RECONFIGURE"
             myCmd4.ExecuteNonQuery()
+            Finally
             myConn4.Close()
+            End Try
 
             Dim myConn2 As New SqlConnection("Data Source=" & Server & ";" & _
             "Initial Catalog=master;" & _
             "Persist Security Info=True;" & _
             "User ID=" + Me.Login & ";Password=" + Me.Password)
             Dim myCmd2 As SqlCommand = myConn2.CreateCommand
-            ' xp_fixeddrives reports free megabytes per drive; the global temp table ##in captures
+            ' xp_fixeddrives reports free megabytes per drive; the session temp table #in captures
             ' that result so only drive C is selected, and is dropped in the same batch. If there
             ' is no C row, freespace keeps its previous value, which starts at 0.
-            myCmd2.CommandText = "create table ##in (drv varchar(1),freespace int)" & vbCrLf & _
-            "insert into ##in" & vbCrLf & _
+            myCmd2.CommandText = "create table #in (drv varchar(1),freespace int)" & vbCrLf & _
+            "insert into #in" & vbCrLf & _
             "exec master..xp_fixeddrives" & vbCrLf & _
-            "select freespace from ##in where drv='C'" & vbCrLf & _
-            "drop table ##in"
+            "select freespace from #in where drv='C'" & vbCrLf & _
+            "drop table #in"
             Dim myReader4 As SqlDataReader
             myConn2.Open()
+            Try
             myReader4 = myCmd2.ExecuteReader
             Do While myReader4.Read
                 freespace = myReader4.GetInt32(0)
             Loop
             myReader4.Close()
+            Finally
             myConn2.Close()
+            End Try
             ' The threshold is in megabytes: 10000 MB is roughly the 10GB named in the message.
             If freespace < 10000 Then
                 Dim MessageString As String = ""
@@ -262,12 +268,17 @@ Partial Public Class DBsettings
             "select cast(@version as int)"
             Dim myReader2 As SqlDataReader
             myConn3.Open()
+            Try
             myReader2 = myCmd3.ExecuteReader
             Do While myReader2.Read
-                SrvVer = myReader2.GetInt32(0)
+                If Not myReader2.IsDBNull(0) Then
+                    SrvVer = myReader2.GetInt32(0)
+                End If
             Loop
             myReader2.Close()
+            Finally
             myConn3.Close()
+            End Try
             ' Major version 9 is SQL Server 2005, the minimum named in the message.
             If SrvVer < 9 Then
                 Dim MessageString As String = ""
@@ -295,6 +306,7 @@ Partial Public Class DBsettings
                         "'ReportServerTempDB','tempdb','master','model','msdb')"
                     Dim myReader1 As SqlDataReader
                     myConn1.Open()
+                    Try
                     myReader1 = myCmd1.ExecuteReader
                     ' BeginUpdate and EndUpdate keep the list from redrawing once per added name.
                     ComboBox1.BeginUpdate()
@@ -303,7 +315,9 @@ Partial Public Class DBsettings
                     Loop
                     ComboBox1.EndUpdate()
                 myReader1.Close()
+                    Finally
                 myConn1.Close()
+                    End Try
             End If
         Else
             Dim MessageString As String = ""
