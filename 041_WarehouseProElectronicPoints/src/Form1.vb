@@ -167,8 +167,8 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Credits the same entered sum to every marked partner, one INSERT per partner, each on its
-    ''' own connection and with no transaction around them.
+    ''' Credits the same entered sum to every marked partner, one INSERT per partner, all on one
+    ''' connection inside one transaction.
     ''' </summary>
     Private Sub AddMoneyToGroup_Click(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles ButtAddMoneyToGroup.Click
@@ -191,9 +191,9 @@ Public Class Form1
             Exit Sub
 
         End If
-        ' The question is asked only when two or more marked partners already have a positive
+        ' The question is asked whenever at least one marked partner already has a positive
         ' advance.
-        If MarkedPartnersWithBalance > 1 Then
+        If MarkedPartnersWithBalance > 0 Then
             Dim MyResult = MsgBox(msgAttPartnerWithBalance, MsgBoxStyle.YesNo)
             If MyResult = MsgBoxResult.No Then
                 Exit Sub
@@ -204,8 +204,9 @@ Public Class Form1
         Dim AdvancePaymentToGroup As String = InputBox(msgEnterSumforAdd, msgEnterSumforAdd, "0.00")
         If AdvancePaymentToGroup <> "" Then
 
-            ' Zero, negative amounts and anything under 0.01 are refused.
-            If Convert.ToDouble(AdvancePaymentToGroup) < 0.01 Then
+            ' Text that is not a number, zero, negative amounts and anything under 0.01 are refused.
+            Dim EnteredAmount As Double
+            If Not Double.TryParse(AdvancePaymentToGroup, EnteredAmount) OrElse EnteredAmount < 0.01 Then
                 MsgBox(msgEnteredSumisSmallthen0, MsgBoxStyle.OkOnly)
                 Exit Sub
             End If
@@ -225,13 +226,23 @@ Public Class Form1
                 Exit Sub
             End If
 
+            Me.myConn = New SqlClient.SqlConnection("Data Source=" & Server & ";Initial Catalog=" & Database & ";Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;Workstation ID=Telbebex")
+            Dim myTran As SqlClient.SqlTransaction = Nothing
+            Try
+                myConn.Open()
+                myTran = myConn.BeginTransaction()
+            Catch ex As Exception
+                MsgBox(msgErrorWhenWritingAP & vbNewLine & ex.Message, MsgBoxStyle.Critical)
+                myConn.Close()
+                Exit Sub
+            End Try
+
             For x = 0 To DataGridView1.Rows.Count - 1
                 If DataGridView1.Rows.Item(x).Cells(0).Value = True Then
 
 
-                    Me.myConn = New SqlClient.SqlConnection("Data Source=" & Server & ";Initial Catalog=" & Database & ";Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;Workstation ID=Telbebex")
-
                     Me.myCmd = myConn.CreateCommand
+                    myCmd.Transaction = myTran
 
                     ' Acct is always 0, and UserID and ObjectID are always 1; the Objects
                     ' selection is not read. OperType 36 with Mode 1 and Sign 1 adds qtty to the
@@ -243,18 +254,26 @@ Public Class Form1
 
                     Try
 
-                        myConn.Open()
                         myCmd.ExecuteNonQuery()
                     Catch ex As Exception
+                        myTran.Rollback()
+                        myConn.Close()
                         MsgBox(msgErrorWhenWritingAP & vbNewLine & ex.Message, MsgBoxStyle.Critical)
-                        ' Rows already inserted for earlier partners stay in the database, and the
+                        ' Rows already inserted for earlier partners are rolled back, and the
                         ' remaining partners are skipped.
                         Exit Sub
                     End Try
-                    myConn.Close()
                 End If
 
             Next
+            Try
+                myTran.Commit()
+            Catch ex As Exception
+                myConn.Close()
+                MsgBox(msgErrorWhenWritingAP & vbNewLine & ex.Message, MsgBoxStyle.Critical)
+                Exit Sub
+            End Try
+            myConn.Close()
 
             MsgBox(msgSuccessfullSaving, MsgBoxStyle.Information)
             ' Only the object list is reloaded here; the grid keeps its old figures until Refresh
@@ -317,6 +336,7 @@ Public Class Form1
                     myConn.Open()
                     myCmd.ExecuteNonQuery()
                 Catch ex As Exception
+                    myConn.Close()
                     MsgBox(msgErrorWhenWritingAP & vbNewLine & ex.Message, MsgBoxStyle.Critical)
                     Exit Sub
                 End Try
@@ -369,19 +389,19 @@ Public Class Form1
         Me.myCmd = myConn.CreateCommand
 
         ' The whole settlement runs as one batch on the server and ignores the grid marks: every
-        ' partner in the group is settled. The ## prefix makes a global temp table that is shared
-        ' by name across sessions, so any leftover copy is dropped first. Payments of types 2 and
+        ' partner in the group is settled. The # prefix makes a local temp table that only this
+        ' session sees, and any leftover copy is dropped first. Payments of types 2 and
         ' 16 are grouped per Acct, partner, OperType, object and EndDate. Each group whose signed
         ' sum is below -0.005 gets one row with the negated sum, Mode 1 and Sign 1, and the same
         ' Acct, OperType, ObjectID and EndDate, so that group then nets to zero. Example: a group
         ' summing to -12.40 gets a row with qtty 12.40.
-        myCmd.CommandText = "IF object_id('tempdb..##temppayments') IS NOT NULL BEGIN DROP TABLE ##temppayments END " & _
-         "create table ##temppayments(acct int,opertype int,PartnerID int,qtty float,mode int,sign int,date smalldatetime,userid int,objectid int,Userrealtime datetime,type int,Transactionnumber nvarchar(255),Enddate smalldatetime) " & _
-         "insert into ##temppayments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate)  " & _
+        myCmd.CommandText = "IF object_id('tempdb..#temppayments') IS NOT NULL BEGIN DROP TABLE #temppayments END " & _
+         "create table #temppayments(acct int,opertype int,PartnerID int,qtty float,mode int,sign int,date smalldatetime,userid int,objectid int,Userrealtime datetime,type int,Transactionnumber nvarchar(255),Enddate smalldatetime) " & _
+         "insert into #temppayments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate)  " & _
          "SELECT Payments.Acct,Payments.opertype,Payments.PartnerID,sum(Payments.Qtty*Payments.Mode*Payments.Sign)*-1 as qtty,1,1,GETDATE(),1,Payments.objectid,GETDATE(),1,'Служебно Разплащане',Payments.EndDate FROM Payments join Partners on Payments.PartnerID=Partners.ID join PartnersGroups on Partners.GroupID=PartnersGroups.ID where PartnersGroups.code like @code + '%' and (Payments.OperType=2 or Payments.OperType=16) group by Payments.Acct,Payments.partnerid,Payments.opertype,Payments.objectid,Payments.EndDate,PartnersGroups.code having sum(Qtty*Mode*Sign)<-0.005 " & _
          "insert into payments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate) " & _
-         "select Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate from ##temppayments " & _
-         " drop table ##temppayments"
+         "select Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate from #temppayments " & _
+         " drop table #temppayments"
         ' Here the code gets '%' appended inside the SQL, so every group code starting with it
         ' matches. The refresh query uses the bare code with LIKE, so the grid and the settlement
         ' can cover different partner sets.
@@ -391,6 +411,7 @@ Public Class Form1
             myConn.Open()
             myCmd.ExecuteNonQuery()
         Catch ex As Exception
+            myConn.Close()
             MsgBox(msgErrorWhenWritingAP & vbNewLine & ex.Message, MsgBoxStyle.Critical)
             Exit Sub
         End Try
