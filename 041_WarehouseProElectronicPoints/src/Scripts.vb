@@ -342,6 +342,7 @@ Public Class Scripts
             Exit Sub
         End Try
 
+        Try
         myReader = myCmd.ExecuteReader
 
         ' GetString needs both Name and Code to be non-null character data.
@@ -361,7 +362,9 @@ Public Class Scripts
             If Len(myReader.GetString(1).ToString) = 27 Then node9 = node8.Nodes.Add(myReader.GetString(1).ToString, myReader.GetString(0).ToString)
             If Len(myReader.GetString(1).ToString) = 30 Then node10 = node9.Nodes.Add(myReader.GetString(1).ToString, myReader.GetString(0).ToString)
         End While
+        Finally
         myConn.Close()
+        End Try
     End Sub
 
     Private Sub ButtUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtUp.Click
@@ -559,7 +562,7 @@ Public Class Scripts
 LookThroughtDT:
             For i As Integer = 0 To dtScripts.Rows.Count - 1
                 If dtScripts.Rows(i)(0) = CurrentID Then
-                    dtScripts.Rows(i).Delete()
+                    dtScripts.Rows.RemoveAt(i)
                     GoTo LookThroughtDT
                 End If
             Next
@@ -575,11 +578,11 @@ LookThroughtDT:
         Next
 
         Try
-            ' A failed write is not reported. ReadScripts below reloads the file, so the rows just
+            ' A failed write is reported. ReadScripts below reloads the file, so the rows just
             ' added in memory are dropped and the previous file content is shown again.
             dtScripts.WriteXml(filename)
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical, strAttention)
         End Try
         ButtNew.Enabled = True
         ButtEdit.Enabled = True
@@ -702,8 +705,8 @@ LookThroughtDT:
                 If Language = "ro" Then DGV.Rows(RowCnt).Cells(11).Value = "Resetati sumele"
             Case 3
                 If Language = "bg" Then DGV.Rows(RowCnt).Cells(11).Value = "Разплащане на задължение"
-                If Language = "en" Then DGV.Rows(RowCnt).Cells(11).Value = "Payment of Obligations"
-                If Language = "ru" Then DGV.Rows(RowCnt).Cells(11).Value = "Погашения обязательств"
+                If Language = "en" Then DGV.Rows(RowCnt).Cells(11).Value = "Payment of obligations"
+                If Language = "ru" Then DGV.Rows(RowCnt).Cells(11).Value = "Погашение обязательств"
                 If Language = "ro" Then DGV.Rows(RowCnt).Cells(11).Value = "Plata datoriilor"
         End Select
     End Sub
@@ -748,6 +751,7 @@ LookThroughtDT:
         ButtCancel.Enabled = False
         ButtNew.Enabled = True
         ButtEdit.Enabled = True
+        ButtDelete.Enabled = True
         ButtUp.Enabled = False
         ButtDown.Enabled = False
         DGV.AllowUserToAddRows = False
@@ -779,6 +783,8 @@ LookThroughtDT:
                 ' Event and action text start empty and are filled from the codes just below.
                 DGV.Rows.Add(dtScripts.Rows(i)(0), dtScripts.Rows(i)(2), dtScripts.Rows(i)(3), dtScripts.Rows(i)(4), dtScripts.Rows(i)(5), dtScripts.Rows(i)(6), "", "", dtScripts.Rows(i)(7), dtScripts.Rows(i)(8))
                 CheckForActionEventFromOperTypes(RowCnt)
+                DGV.Rows(RowCnt).Cells(6).Value = DGV.Rows(RowCnt).Cells(10).Value
+                DGV.Rows(RowCnt).Cells(7).Value = DGV.Rows(RowCnt).Cells(11).Value
                 RowCnt = RowCnt + 1
             End If
         Next
@@ -801,16 +807,16 @@ LookThroughtDT:
 LookThroughtDT:
             For i As Integer = 0 To dtScripts.Rows.Count - 1
                 If dtScripts.Rows(i)(0) = CurrentID Then
-                    dtScripts.Rows(i).Delete()
+                    dtScripts.Rows.RemoveAt(i)
                     GoTo LookThroughtDT
                 End If
             Next
             Try
-                ' As in buttSave_Click, a failed write is not reported, and the reload below
+                ' As in buttSave_Click, a failed write is reported, and the reload below
                 ' brings back the file as it was.
                 dtScripts.WriteXml(filename)
             Catch ex As Exception
-
+                MsgBox(ex.Message, MsgBoxStyle.Critical, strAttention)
             End Try
             ReadScripts()
         End If

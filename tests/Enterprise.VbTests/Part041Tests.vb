@@ -138,6 +138,16 @@ Public Class Part041Tests
         t.ReadXml(file)
         Dim row = t.Rows(0)
         Assert.Equal({"Tuesday reset", "002", "3", "2"}, {row("ScriptName"), row("HiddenPartnersGroups"), row("Action").ToString, row("Opertype").ToString})
+        ' Saved again unchanged after Edit, the script keeps its codes; Delete takes it out of the file.
+        find("ButtEdit").PerformClick()
+        Assert.Empty(TestHost.Answer(DialogResult.OK, Sub() find("buttSave").PerformClick()))
+        t = ScriptTable()
+        t.ReadXml(file)
+        Assert.Equal({"3", "2"}, {t.Rows.Cast(Of DataRow).Single()("Action").ToString, t.Rows(0)("Opertype").ToString})
+        Assert.Single(TestHost.Answer(DialogResult.Yes, Sub() find("ButtDelete").PerformClick()))
+        t = ScriptTable()
+        t.ReadXml(file)
+        Assert.Equal(0, t.Rows.Count)
         CType(f, Form).Dispose()
     End Sub
 End Class
