@@ -19,6 +19,7 @@ Public Class WarehouseProElectronicPoints
     Private OrderNumString As String = ""
     Private FromString As String = ""
     Private WithEvents myTimer As New Timers.Timer
+    Private lastTick As DateTime
     Private ds As New DataSet
     Private ds1 As New DataSet
     Dim Culture As String = ""
@@ -154,6 +155,7 @@ Public Class WarehouseProElectronicPoints
             Errormsg = "A apărut o eroare, descriere eroare:"
             StrOfficialCharge = "official charge"
             strAttention = "Atenție!"
+            strNoScript = "No available scripts or no marked scripts to perform"
         End If
         Me.DocumentTypes = New List(Of JalreTia.MIOperation)(New MIOperation() {MIOperation.AdvancePayment, MIOperation.Order})
         Me.SupportedInterfaces = New List(Of JalreTia.Interfaces)(New Interfaces() {Interfaces.Network})
@@ -224,14 +226,21 @@ Public Class WarehouseProElectronicPoints
                 Case StartTypes.Cycle
                     WorkWithPoints()
                 Case StartTypes.EveryDayAtExactTime
-                    ' In this mode the timer ticks every second, and the run fires only when the
-                    ' clock text equals the configured time to the second, so once a day.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
+                    ' In this mode the timer ticks every second, and the run fires when the clock
+                    ' passes the configured time to the second between two ticks, so once a day.
+                    Dim nowTick As DateTime = DateTime.Now
+                    Dim target As DateTime = lastTick.Date.Add(New TimeSpan(TimeToGetData.Hour, TimeToGetData.Minute, TimeToGetData.Second))
+                    If target <= lastTick Then target = target.AddDays(1)
+                    lastTick = nowTick
+                    If nowTick >= target Then
                         WorkWithPoints()
                     End If
                 Case StartTypes.ExactDateTime
-                    ' This is the same check including the date, so the run fires at most once.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    ' This is the same check on the configured date and time, so the run fires at most once.
+                    Dim nowTick As DateTime = DateTime.Now
+                    Dim passed As Boolean = lastTick < TimeToGetData AndAlso nowTick >= TimeToGetData
+                    lastTick = nowTick
+                    If passed Then
                         WorkWithPoints()
                     End If
             End Select
@@ -408,7 +417,8 @@ Public Class WarehouseProElectronicPoints
 
                 WHPro.dbApp.CommitTransaction()
             Catch ex As Exception
-
+                JalreTia.Managers.Logger.RegisterMessage(Me, ex)
+                ServerMessage = String.Concat(Errormsg, vbNewLine, ex.Message)
                 WHPro.dbApp.RollBackTransaction()
             End Try
 
@@ -440,7 +450,8 @@ Public Class WarehouseProElectronicPoints
 
                 WHPro.dbApp.CommitTransaction()
             Catch ex As Exception
-
+                JalreTia.Managers.Logger.RegisterMessage(Me, ex)
+                ServerMessage = String.Concat(Errormsg, vbNewLine, ex.Message)
                 WHPro.dbApp.RollBackTransaction()
             End Try
 
@@ -450,20 +461,22 @@ Public Class WarehouseProElectronicPoints
     ''' Settles outstanding OperType 2 and 16 amounts of the matching groups.
     ''' </summary>
     Private Sub CheckOut(ByVal PartnersGroups As String, ByVal Sum As Double)
+        WHPro.dbApp.BeginTransaction()
         Try
             ' Sum is not used here. For OperType 2 and 16, each group of rows with the same Acct,
             ' partner, OperType, object and EndDate whose signed total is below -0.005 gets one
             ' new row carrying the negated total, so that group nets to zero. Totals within half a
             ' hundredth of zero are left alone. Example: a total of -37.40 adds a row of 37.40
-            ' with Mode 1 and Sign 1. ##temppayments is a global temporary table shared by all
-            ' connections on the server, so it is dropped first if it exists and dropped again at
+            ' with Mode 1 and Sign 1. #temppayments is a local temporary table that only this
+            ' connection sees; it is dropped first if it exists and dropped again at
             ' the end. Unlike the other two scripts, the join here uses GroupID as stored rather
             ' than its absolute value.
-            WHPro.dbApp.ExecuteNonQuery("IF object_id('tempdb..##temppayments') IS NOT NULL BEGIN DROP TABLE ##temppayments END create table ##temppayments(acct int,opertype int,PartnerID int,qtty float,mode int,sign int,date smalldatetime,userid int,objectid int,Userrealtime datetime,type int,Transactionnumber nvarchar(255),Enddate smalldatetime) insert into ##temppayments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate)  SELECT Payments.Acct,Payments.opertype,Payments.PartnerID,sum(Payments.Qtty*Payments.Mode*Payments.Sign)*-1 as qtty,1,1,GETDATE(),1,Payments.objectid,GETDATE(),1,'Служебно Разплащане',Payments.EndDate FROM Payments left join Partners on Payments.PartnerID=Partners.ID left join PartnersGroups on Partners.GroupID=PartnersGroups.ID where PartnersGroups.code like '" + Replace(PartnersGroups.ToString(), "'", "''") + "' and (Payments.OperType=2 or Payments.OperType=16) group by Payments.Acct,Payments.partnerid,Payments.opertype,Payments.objectid,Payments.EndDate,PartnersGroups.code having sum(Qtty*Mode*Sign)<-0.005 insert into payments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate) select Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate from ##temppayments  drop table ##temppayments")
+            WHPro.dbApp.ExecuteNonQuery("IF object_id('tempdb..#temppayments') IS NOT NULL BEGIN DROP TABLE #temppayments END create table #temppayments(acct int,opertype int,PartnerID int,qtty float,mode int,sign int,date smalldatetime,userid int,objectid int,Userrealtime datetime,type int,Transactionnumber nvarchar(255),Enddate smalldatetime) insert into #temppayments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate)  SELECT Payments.Acct,Payments.opertype,Payments.PartnerID,sum(Payments.Qtty*Payments.Mode*Payments.Sign)*-1 as qtty,1,1,GETDATE(),1,Payments.objectid,GETDATE(),1,'Служебно Разплащане',Payments.EndDate FROM Payments left join Partners on Payments.PartnerID=Partners.ID left join PartnersGroups on Partners.GroupID=PartnersGroups.ID where PartnersGroups.code like '" + Replace(PartnersGroups.ToString(), "'", "''") + "' and (Payments.OperType=2 or Payments.OperType=16) group by Payments.Acct,Payments.partnerid,Payments.opertype,Payments.objectid,Payments.EndDate,PartnersGroups.code having sum(Qtty*Mode*Sign)<-0.005 insert into payments(Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate) select Acct,opertype,Partnerid,qtty,mode,sign,date,userid,objectid,Userrealtime,type,Transactionnumber,Enddate from #temppayments  drop table #temppayments")
 
             WHPro.dbApp.CommitTransaction()
         Catch ex As Exception
-
+            JalreTia.Managers.Logger.RegisterMessage(Me, ex)
+            ServerMessage = String.Concat(Errormsg, vbNewLine, ex.Message)
             WHPro.dbApp.RollBackTransaction()
         End Try
     End Sub
@@ -487,17 +500,22 @@ Public Class WarehouseProElectronicPoints
                 Exit Sub
             End If
             ' With BoolOption9 off, no scripts run. The management window opens with the current
-            ' connection settings and the server stops, so the timer is not restarted.
+            ' connection settings and the server stops, so the timer is not restarted. The window
+            ' is shown on the host's window thread (its first open form), also when this run comes
+            ' from the timer's pool thread, which has no message loop.
             If BoolOption9 Then
                 RunScripts()
             Else
-                Dim frm As New Form1
-                frm.Login = JalreTia.GlobalData.WHPro.config.UserName
-                frm.Password = JalreTia.GlobalData.WHPro.config.UserPassword
-                frm.Database = JalreTia.GlobalData.WHPro.config.DatabaseName
-                frm.Server = JalreTia.GlobalData.WHPro.config.ServerName
-                frm.Language = Thread.CurrentThread.CurrentUICulture.Parent.ToString
-                frm.Show()
+                Dim lang As String = Thread.CurrentThread.CurrentUICulture.Parent.ToString
+                System.Windows.Forms.Application.OpenForms(0).BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub()
+                                        Dim frm As New Form1
+                                        frm.Login = JalreTia.GlobalData.WHPro.config.UserName
+                                        frm.Password = JalreTia.GlobalData.WHPro.config.UserPassword
+                                        frm.Database = JalreTia.GlobalData.WHPro.config.DatabaseName
+                                        frm.Server = JalreTia.GlobalData.WHPro.config.ServerName
+                                        frm.Language = lang
+                                        frm.Show()
+                                    End Sub))
                 StopWorking()
                 Exit Sub
             End If
@@ -552,12 +570,14 @@ Public Class WarehouseProElectronicPoints
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case StartTypes.EveryDayAtExactTime
-                                ' One-second ticks let the exact-second comparison in the Elapsed
-                                ' handler see the target time.
+                                ' One-second ticks let the Elapsed handler see the target time
+                                ' pass between two ticks.
+                                lastTick = DateTime.Now
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case StartTypes.ExactDateTime
+                                lastTick = DateTime.Now
                                 myTimer.Interval = 1000
                                 myTimer.Enabled = True
                                 myTimer.Start()
