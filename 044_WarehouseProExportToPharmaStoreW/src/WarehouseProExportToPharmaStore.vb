@@ -138,7 +138,7 @@ Public Class WarehouseProExportToPharmaStore
                 Dim filePath As String = Me.GlobalExchangeFolder.ToString & "\" & StringOption0 & ".S$$"
                 ' False overwrites an existing file of the same invoice; Encoding.Default is
                 ' the system ANSI code page.
-                Dim Exuprt As New StreamWriter(filePath, False, System.Text.Encoding.Default)
+                Using Exuprt As New StreamWriter(filePath, False, System.Text.Encoding.Default)
 
                 For Each dr As DataRow In ds.Tables(0).Rows
                     For Each dc As DataColumn In ds.Tables(0).Columns
@@ -150,12 +150,13 @@ Public Class WarehouseProExportToPharmaStore
                 Next
 
                 Exuprt.Close()
+                End Using
                 ds = Nothing
                 ServerActiveState = 10
-                ' Started is cleared first, so StopWorking skips its block and does not log
-                ' "Stopped".
-                Me.Started = False
+                ' Started is still True here, so StopWorking runs the base stop and logs
+                ' "Stopped" before the flag is cleared.
                 Me.StopWorking()
+                Me.Started = False
                 MsgBox("Успешен експорт в файл: " + filePath, vbOKOnly + vbInformation, "Информация")
             End If
         Catch ex As Exception
