@@ -469,8 +469,8 @@ Public Class Operation
                 AddOp.Discount = DataGridView1.Rows(i).Cells(7).Value
                 AddOp.PriceIn = DataGridView1.Rows(i).Cells(5).Value
                 AddOp.PriceOut = DataGridView1.Rows(i).Cells(6).Value
-                AddOp.VATIn = DataGridView1.Rows(i).Cells(12).Value
-                AddOp.VATOut = DataGridView1.Rows(i).Cells(12).Value
+                AddOp.VATIn = DataGridView1.Rows(i).Cells("VatIN").Value
+                AddOp.VATOut = DataGridView1.Rows(i).Cells("VatOut").Value
                 AddOp.VATValue = DataGridView1.Rows(i).Cells(12).Value
                 AddOp.CurrencyID = 1
                 AddOp.CurrencyRate = 1
