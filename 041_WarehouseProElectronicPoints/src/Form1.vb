@@ -22,12 +22,12 @@ Public Class Form1
     Public msgErrorWhenWritingAP As String = ""
     Public msgErrorNoMarkedPartnerWithSum As String = ""
     Public msgErrorNoPartnerswithObligations As String = ""
-    Public msgSuccessfullSaving As String = ""
-    Public msgSuccessfullClearing As String = ""
-    Public msgSuccessfullPaying As String = ""
+    Public msgSuccessfulSaving As String = ""
+    Public msgSuccessfulClearing As String = ""
+    Public msgSuccessfulPaying As String = ""
     Public msgAttPartnerWithBalance As String = ""
     Public msgEnterSumforAdd As String = ""
-    Public msgEnteredSumisSmallthen0 As String = ""
+    Public msgEnteredSumIsSmallerThan0 As String = ""
     Public msgCountMarkedPartners As String = ""
     Public msgTotalSumForAdd As String = ""
     Public msgAreYouSureWanttoContinue As String = ""
@@ -207,7 +207,7 @@ Public Class Form1
             ' Text that is not a number, zero, negative amounts and anything under 0.01 are refused.
             Dim EnteredAmount As Double
             If Not Double.TryParse(AdvancePaymentToGroup, EnteredAmount) OrElse EnteredAmount < 0.01 Then
-                MsgBox(msgEnteredSumisSmallthen0, MsgBoxStyle.OkOnly)
+                MsgBox(msgEnteredSumIsSmallerThan0, MsgBoxStyle.OkOnly)
                 Exit Sub
             End If
 
@@ -275,7 +275,7 @@ Public Class Form1
             End Try
             myConn.Close()
 
-            MsgBox(msgSuccessfullSaving, MsgBoxStyle.Information)
+            MsgBox(msgSuccessfulSaving, MsgBoxStyle.Information)
             ' Only the object list is reloaded here; the grid keeps its old figures until Refresh
             ' is pressed.
             readgroupsandobjects()
@@ -344,7 +344,7 @@ Public Class Form1
             End If
         Next
 
-        MsgBox(msgSuccessfullClearing, MsgBoxStyle.Information)
+        MsgBox(msgSuccessfulClearing, MsgBoxStyle.Information)
         readgroupsandobjects()
     End Sub
 
@@ -417,7 +417,7 @@ Public Class Form1
         End Try
         myConn.Close()
 
-        MsgBox(msgSuccessfullPaying, MsgBoxStyle.Information)
+        MsgBox(msgSuccessfulPaying, MsgBoxStyle.Information)
         readgroupsandobjects()
     End Sub
 
@@ -488,13 +488,13 @@ Public Class Form1
             msgErrorNoMarkedPartnerWithSum = "Внимание няма маркиран Партньор, или маркираните партньори са със салдо 0 или <0"
             msgErrorNoPartnerswithObligations = "Внимание в избраната група няма Партньор/и със задължения"
 
-            msgSuccessfullSaving = "Успешно Начисляване!"
-            msgSuccessfullClearing = "Успешно Нулиране!"
-            msgSuccessfullPaying = "Успешно Разплащане!"
+            msgSuccessfulSaving = "Успешно Начисляване!"
+            msgSuccessfulClearing = "Успешно Нулиране!"
+            msgSuccessfulPaying = "Успешно Разплащане!"
 
             msgAttPartnerWithBalance = "Внимание има маркирани партньори с Баланс>0.Избраната сума ще се добави към сумата на партньора.Желаете ли продължение!"
             msgEnterSumforAdd = "Въведете сума за начисляване"
-            msgEnteredSumisSmallthen0 = "Въведената сума е < 0.01"
+            msgEnteredSumIsSmallerThan0 = "Въведената сума е < 0.01"
             msgCountMarkedPartners = "Брой маркирани партньори: "
             msgTotalSumForAdd = ", Обща сума за начисляване: "
             msgAreYouSureWanttoContinue = "Желаете ли продължение"
@@ -539,13 +539,13 @@ Public Class Form1
             msgErrorNoPartnerswithObligations = "В выбранной группе нет партнера(ов) с задолженностями"
 
 
-            msgSuccessfullSaving = "Операция сохранена успешно!"
-            msgSuccessfullClearing = "Операция выполнена успешно!"
-            msgSuccessfullPaying = "Операция выполнена успешно!"
+            msgSuccessfulSaving = "Операция сохранена успешно!"
+            msgSuccessfulClearing = "Операция выполнена успешно!"
+            msgSuccessfulPaying = "Операция выполнена успешно!"
 
             msgAttPartnerWithBalance = "Выбраны партнеры с положительным балансом. Указанная сумма будет добавлена к балансу. Продолжить?"
             msgEnterSumforAdd = "Введите сумму для начисления"
-            msgEnteredSumisSmallthen0 = "Введенная сумма меньше < 0.01"
+            msgEnteredSumIsSmallerThan0 = "Введенная сумма меньше < 0.01"
             msgCountMarkedPartners = "Количество выбранных партнеров: "
             msgTotalSumForAdd = ", Итоговая сумма к начислению: "
             msgAreYouSureWanttoContinue = "Продолжить?"
@@ -591,13 +591,13 @@ Public Class Form1
             msgErrorNoPartnerswithObligations = "Attention in the selected group will partner/s with obligations"
 
 
-            msgSuccessfullSaving = "The operation was successful!"
-            msgSuccessfullClearing = "The operation was successful!"
-            msgSuccessfullPaying = "The operation was successful!"
+            msgSuccessfulSaving = "The operation was successful!"
+            msgSuccessfulClearing = "The operation was successful!"
+            msgSuccessfulPaying = "The operation was successful!"
 
             msgAttPartnerWithBalance = "Attention is marked with partners Balance> 0. The selected amount will be added to the sum of the partner. Do you want to continue?"
             msgEnterSumforAdd = "Enter amount"
-            msgEnteredSumisSmallthen0 = "The entered amount is <0.01"
+            msgEnteredSumIsSmallerThan0 = "The entered amount is <0.01"
             msgCountMarkedPartners = "Number marked partners: "
             msgTotalSumForAdd = ", the total amount of enrollment: "
             msgAreYouSureWanttoContinue = "Do you want to continue?"
@@ -645,13 +645,13 @@ Public Class Form1
             msgErrorNoPartnerswithObligations = "Atentie, in grupa selectat sunt parteneri cu datorii"
 
 
-            msgSuccessfullSaving = "Operatiune incheiata cu succes!"
-            msgSuccessfullClearing = "Operatiune incheiata cu succes!"
-            msgSuccessfullPaying = "Operatiune incheiata cu succes!"
+            msgSuccessfulSaving = "Operatiune incheiata cu succes!"
+            msgSuccessfulClearing = "Operatiune incheiata cu succes!"
+            msgSuccessfulPaying = "Operatiune incheiata cu succes!"
 
             msgAttPartnerWithBalance = "Atentie, sunt selectati parteneri cu sold>0. Suma va fi adaugata in contul partenerului. Doriti sa continuati?"
             msgEnterSumforAdd = "Introduceti suma"
-            msgEnteredSumisSmallthen0 = "Suma introdusa este <0.01"
+            msgEnteredSumIsSmallerThan0 = "Suma introdusa este <0.01"
             msgCountMarkedPartners = "Parteneri selectati: "
             msgTotalSumForAdd = ", suma totala inregistrata:: "
             msgAreYouSureWanttoContinue = "Doriti sa continuati?"

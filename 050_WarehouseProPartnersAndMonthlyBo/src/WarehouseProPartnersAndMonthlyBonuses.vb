@@ -23,7 +23,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
     Dim MsgNoSupportServer As String = ""
     Dim MsgError As String = ""
     Dim MsgNoChoosedOpertype As String = ""
-    Dim Successfull As String = ""
+    Dim Successful As String = ""
     ''' <summary>
     ''' 1 = fixed sum per tier, 2 = percent of the partner's turnover, 0 = no choice found.
     ''' CheckForOpertypesFromList never resets it, so a value set by an earlier run survives if
@@ -298,7 +298,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
             MsgNoSupportServer = "Тази функция работи само с бази данни тип MSDE и MS SQL Server"
             MsgError = "Възникнала е грешка, описание на грешката:"
             MsgNoChoosedOpertype = "Не е избран тип на начисляването"
-            Successfull = "Успешно начисляване на бонусите за избрания период"
+            Successful = "Успешно начисляване на бонусите за избрания период"
         End If
 
         If System.Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "en" Then
@@ -306,7 +306,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
             MsgNoSupportServer = "This function work only with database type MSDE,MS SQL Server"
             MsgError = "An error has occurred, a description of the error:"
             MsgNoChoosedOpertype = "Charge type is not selected"
-            Successfull = "Successfully added bonuses for selected period"
+            Successful = "Successfully added bonuses for selected period"
         End If
 
         If System.Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "ru" Then
@@ -314,7 +314,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
             MsgNoSupportServer = "Эта функция работает только с базами данных  MSDE и MS SQL Server"
             MsgError = "Произошла ошибка, описание ошибки:"
             MsgNoChoosedOpertype = "Не выбран тип начисления"
-            Successfull = "Успешно начислены бонусы за выбранный период"
+            Successful = "Успешно начислены бонусы за выбранный период"
         End If
 
         If System.Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "ro" Then
@@ -322,7 +322,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
             MsgNoSupportServer = "Această caracteristică funcționează numai cu baze de date MSDE si MS SQL Server"
             MsgError = "A apărut o eroare, descriere eroare:"
             MsgNoChoosedOpertype = "Tipul de cost nu este selectat"
-            Successfull = "Succes bonusuri acumulate pentru perioada selectată"
+            Successful = "Succes bonusuri acumulate pentru perioada selectată"
         End If
         DocumentTypes = New List(Of MIOperation) _
          ({MIOperation.DiscountPercent, _
@@ -570,7 +570,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                     End If
                 Next
                 sr.Close()
-                ServerMessage = Successfull
+                ServerMessage = Successful
                 MyBase.StopWorking()
                 Me.StopWorking()
                 myTimer.Stop()
