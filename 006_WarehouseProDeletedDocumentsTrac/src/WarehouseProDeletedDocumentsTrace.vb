@@ -689,7 +689,7 @@ Public Class WarehouseProDeletedDocumentsTrace
                                     ' separated when concatenated into the statement.
                                     SQLExecuteString = " Alter "
                                 Else
-                                    GoTo EndOFSrverWorking
+                                    GoTo EndOfServerWorking
                                 End If                                    
                             End If
                             ' Creates or replaces the AFTER DELETE trigger on Operations. Only
@@ -713,7 +713,7 @@ Public Class WarehouseProDeletedDocumentsTrace
                    " isnull((select max(o.srcdocid)+1 from operations o where o.opertype=d.opertype+200 and o.acct=d.acct),1),d.UserID,getdate()  from deleted d   END ")
 ' The label sits inside the Try block so the GoTo above stays legal. Execution continues after End
 ' Try either way.
-EndOFSrverWorking:
+EndOfServerWorking:
                         Catch ex As Exception                                
                             ' Any error from the probe or the trigger statement is shown but
                             ' not rethrown. The type rows and report steps are skipped and the

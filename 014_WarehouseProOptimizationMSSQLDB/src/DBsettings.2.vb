@@ -1076,18 +1076,18 @@ DEALLOCATE curtable"
             ' Catalog takes the raw name, because the connection string is not T-SQL and the
             ' bracket form would not match. The database has to exist already, which the first
             ' step ensures.
-            Dim VCSBBuilder As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
-            VCSBBuilder.InitialCatalog = DBName
-            Dim VCSB As New SqlConnection(VCSBBuilder.ConnectionString)
+            Dim ReindexConnectionString As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+            ReindexConnectionString.InitialCatalog = DBName
+            Dim ReindexConnection As New SqlConnection(ReindexConnectionString.ConnectionString)
             Dim ReindexCommand As SqlCommand
-            ReindexCommand = VCSB.CreateCommand
+            ReindexCommand = ReindexConnection.CreateCommand
             ReindexCommand.CommandText = ReindexProcedure
             ReindexCommand.CommandTimeout = 10000000
-            VCSB.Open()
+            ReindexConnection.Open()
             Try
                 ReindexCommand.ExecuteNonQuery()
             Finally
-                VCSB.Close()
+                ReindexConnection.Close()
             End Try
             OptimizeAll.ReportProgress(30)
             ' DBcreated becomes True only on this path, after all three batches have succeeded.
@@ -2075,18 +2075,18 @@ DEALLOCATE curtable"
                 End Try
 
                 OptimizeAll.ReportProgress(25)
-                Dim VCSBBuilder As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
-                VCSBBuilder.InitialCatalog = DBName
-                Dim VCSB As New SqlConnection(VCSBBuilder.ConnectionString)
+                Dim ReindexConnectionString As New SqlConnectionStringBuilder("Data Source=" & Server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & Login & ";Password=" & Password & ";Packet Size=4096;")
+                ReindexConnectionString.InitialCatalog = DBName
+                Dim ReindexConnection As New SqlConnection(ReindexConnectionString.ConnectionString)
                 Dim ReindexCommand As SqlCommand
-                ReindexCommand = VCSB.CreateCommand
+                ReindexCommand = ReindexConnection.CreateCommand
                 ReindexCommand.CommandText = ReindexProcedure
                 ReindexCommand.CommandTimeout = 10000000
-                VCSB.Open()
+                ReindexConnection.Open()
                 Try
                     ReindexCommand.ExecuteNonQuery()
                 Finally
-                    VCSB.Close()
+                    ReindexConnection.Close()
                 End Try
                 OptimizeAll.ReportProgress(30)
                 ' As in the 10 branch, True is returned only after the procedure batch succeeds.

@@ -559,11 +559,11 @@ Public Class Scripts
 ' Editing replaces a script wholesale. Every table row with CurrentID is removed here, and the
 ' grid rows are appended below under the same ID. Appending keeps one script's rows contiguous,
 ' which GetScripts relies on.
-LookThroughtDT:
+LookThroughDT:
             For i As Integer = 0 To dtScripts.Rows.Count - 1
                 If dtScripts.Rows(i)(0) = CurrentID Then
                     dtScripts.Rows.RemoveAt(i)
-                    GoTo LookThroughtDT
+                    GoTo LookThroughDT
                 End If
             Next
         End If
@@ -804,11 +804,11 @@ LookThroughtDT:
         CurrentID = CbScripts.SelectedValue
         result = MsgBox(strAreYouSure & vbNewLine & CbScripts.Text, MsgBoxStyle.YesNo, strAttention)
         If result = MsgBoxResult.Yes Then
-LookThroughtDT:
+LookThroughDT:
             For i As Integer = 0 To dtScripts.Rows.Count - 1
                 If dtScripts.Rows(i)(0) = CurrentID Then
                     dtScripts.Rows.RemoveAt(i)
-                    GoTo LookThroughtDT
+                    GoTo LookThroughDT
                 End If
             Next
             Try

@@ -138,18 +138,18 @@ Public Class WarehouseProExportToPharmaStore
                 Dim filePath As String = Me.GlobalExchangeFolder.ToString & "\" & StringOption0 & ".S$$"
                 ' False overwrites an existing file of the same invoice; Encoding.Default is
                 ' the system ANSI code page.
-                Using Exuprt As New StreamWriter(filePath, False, System.Text.Encoding.Default)
+                Using ExportWriter As New StreamWriter(filePath, False, System.Text.Encoding.Default)
 
                 For Each dr As DataRow In ds.Tables(0).Rows
                     For Each dc As DataColumn In ds.Tables(0).Columns
                         ' Every field, the last included, ends with a caret.
-                        Exuprt.Write(dr(dc).ToString & "^")
+                        ExportWriter.Write(dr(dc).ToString & "^")
                     Next
                     ' One text line per operation row; no rows leave an empty file.
-                    Exuprt.Write(vbNewLine)
+                    ExportWriter.Write(vbNewLine)
                 Next
 
-                Exuprt.Close()
+                ExportWriter.Close()
                 End Using
                 ds = Nothing
                 ServerActiveState = 10
