@@ -152,7 +152,7 @@ Public Class WarehouseProExportToPharmaStore
                 ExportWriter.Close()
                 End Using
                 ds = Nothing
-                ServerActiveState = 10
+                ServerActiveState = ServerActiveState.Stopped
                 ' Started is still True here, so StopWorking runs the base stop and logs
                 ' "Stopped" before the flag is cleared.
                 Me.StopWorking()
@@ -161,7 +161,7 @@ Public Class WarehouseProExportToPharmaStore
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
-            Me.ServerActiveState = 10
+            Me.ServerActiveState = ServerActiveState.Stopped
             Me.StopWorking()
             Me.Started = False
             Exit Sub
@@ -177,7 +177,7 @@ Public Class WarehouseProExportToPharmaStore
                 GC.Collect()
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                Me.ServerActiveState = 10
+                Me.ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Throw
