@@ -191,43 +191,43 @@ Partial Public Class DBsettings
         ' Any DatabaseType other than 1 gets the same version message and the form closes without
         ' listing databases.
         If DatabaseType = 1 Then
-            Dim myConn4 As New SqlConnection("Data Source=" & Server & ";" & "Initial Catalog=master;User ID=" & Login & ";Password=" & Password)
-            Dim myCmd4 As SqlCommand = myConn4.CreateCommand
-            myConn4.Open()
+            Dim ConfigureConnection As New SqlConnection("Data Source=" & Server & ";" & "Initial Catalog=master;User ID=" & Login & ";Password=" & Password)
+            Dim ConfigureCommand As SqlCommand = ConfigureConnection.CreateCommand
+            ConfigureConnection.Open()
             Try
             ' 'show advanced options' must be enabled and reconfigured first, because xp_cmdshell
             ' is an advanced option and sp_configure rejects it otherwise.
-            myCmd4.CommandText = "sp_configure 'show advanced options', 1" & vbCrLf & "RECONFIGURE"
-            myCmd4.ExecuteNonQuery()
-            myCmd4.CommandText = "sp_configure 'xp_cmdshell', 1" & vbCrLf & "RECONFIGURE"
-            myCmd4.ExecuteNonQuery()
+            ConfigureCommand.CommandText = "sp_configure 'show advanced options', 1" & vbCrLf & "RECONFIGURE"
+            ConfigureCommand.ExecuteNonQuery()
+            ConfigureCommand.CommandText = "sp_configure 'xp_cmdshell', 1" & vbCrLf & "RECONFIGURE"
+            ConfigureCommand.ExecuteNonQuery()
             Finally
-            myConn4.Close()
+            ConfigureConnection.Close()
             End Try
 
-            Dim myConn2 As New SqlConnection("Data Source=" & Server & ";" & _
+            Dim FreeSpaceConnection As New SqlConnection("Data Source=" & Server & ";" & _
             "Initial Catalog=master;" & _
             "Persist Security Info=True;" & _
             "User ID=" + Me.Login & ";Password=" + Me.Password)
-            Dim myCmd2 As SqlCommand = myConn2.CreateCommand
+            Dim FreeSpaceCommand As SqlCommand = FreeSpaceConnection.CreateCommand
             ' xp_fixeddrives reports free megabytes per drive; the session temp table #in captures
             ' that result so only drive C is selected, and is dropped in the same batch. If there
             ' is no C row, freespace keeps its previous value, which starts at 0.
-            myCmd2.CommandText = "create table #in (drv varchar(1),freespace int)" & vbCrLf & _
+            FreeSpaceCommand.CommandText = "create table #in (drv varchar(1),freespace int)" & vbCrLf & _
             "insert into #in" & vbCrLf & _
             "exec master..xp_fixeddrives" & vbCrLf & _
             "select freespace from #in where drv='C'" & vbCrLf & _
             "drop table #in"
-            Dim myReader4 As SqlDataReader
-            myConn2.Open()
+            Dim FreeSpaceReader As SqlDataReader
+            FreeSpaceConnection.Open()
             Try
-            myReader4 = myCmd2.ExecuteReader
-            Do While myReader4.Read
-                freespace = myReader4.GetInt32(0)
+            FreeSpaceReader = FreeSpaceCommand.ExecuteReader
+            Do While FreeSpaceReader.Read
+                freespace = FreeSpaceReader.GetInt32(0)
             Loop
-            myReader4.Close()
+            FreeSpaceReader.Close()
             Finally
-            myConn2.Close()
+            FreeSpaceConnection.Close()
             End Try
             ' The threshold is in megabytes: 10000 MB is roughly the 10GB named in the message.
             If freespace < 10000 Then
@@ -249,14 +249,14 @@ Partial Public Class DBsettings
                 ' below still run after a low-space message.
                 Me.Close()
             End If
-            Dim myConn3 As New SqlConnection("Data Source=" & Server & ";" & _
+            Dim VersionConnection As New SqlConnection("Data Source=" & Server & ";" & _
             "Initial Catalog=master;" & _
             "Persist Security Info=True;" & _
             "User ID=" + Me.Login + ";Password=" + Me.Password)
-            Dim myCmd3 As SqlCommand = myConn3.CreateCommand
+            Dim VersionCommand As SqlCommand = VersionConnection.CreateCommand
             ' PARSENAME(..., 4) takes the leftmost part of the product version, for example
             ' '10.50.1600.1' gives 10 and '9.00.5000.00' gives 9. Only 9 and 10 assign @version.
-            myCmd3.CommandText = "declare @version as int" & vbCrLf & _
+            VersionCommand.CommandText = "declare @version as int" & vbCrLf & _
             "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 10" & vbCrLf & _
             "begin" & vbCrLf & _
             "set @version = 10" & vbCrLf & _
@@ -266,18 +266,18 @@ Partial Public Class DBsettings
             "set @version = 9" & vbCrLf & _
             "end" & vbCrLf & _
             "select cast(@version as int)"
-            Dim myReader2 As SqlDataReader
-            myConn3.Open()
+            Dim VersionReader As SqlDataReader
+            VersionConnection.Open()
             Try
-            myReader2 = myCmd3.ExecuteReader
-            Do While myReader2.Read
-                If Not myReader2.IsDBNull(0) Then
-                    SrvVer = myReader2.GetInt32(0)
+            VersionReader = VersionCommand.ExecuteReader
+            Do While VersionReader.Read
+                If Not VersionReader.IsDBNull(0) Then
+                    SrvVer = VersionReader.GetInt32(0)
                 End If
             Loop
-            myReader2.Close()
+            VersionReader.Close()
             Finally
-            myConn3.Close()
+            VersionConnection.Close()
             End Try
             ' Major version 9 is SQL Server 2005, the minimum named in the message.
             If SrvVer < 9 Then
@@ -295,28 +295,28 @@ Partial Public Class DBsettings
                 Me.Close()
             Else
                 Dim DatabaseList As String = ""
-                    Dim myConn1 As New SqlConnection("Data Source=" & Server & ";" & _
+                    Dim DatabaseListConnection As New SqlConnection("Data Source=" & Server & ";" & _
                     "Initial Catalog=master;" & _
                     "Persist Security Info=True;" & _
                     "User ID=" + Me.Login + ";Password=" + Me.Password + ";Packet Size=4096;")
-                    Dim myCmd1 As SqlCommand = myConn1.CreateCommand
+                    Dim DatabaseListCommand As SqlCommand = DatabaseListConnection.CreateCommand
                     ' System and reporting databases are excluded, so the list holds only user
                     ' databases that can be chosen as the old database.
-                    myCmd1.CommandText = "SELECT name FROM dbo.sysdatabases where name not in ('distribution','ReportServer'," & _
+                    DatabaseListCommand.CommandText = "SELECT name FROM dbo.sysdatabases where name not in ('distribution','ReportServer'," & _
                         "'ReportServerTempDB','tempdb','master','model','msdb')"
-                    Dim myReader1 As SqlDataReader
-                    myConn1.Open()
+                    Dim DatabaseListReader As SqlDataReader
+                    DatabaseListConnection.Open()
                     Try
-                    myReader1 = myCmd1.ExecuteReader
+                    DatabaseListReader = DatabaseListCommand.ExecuteReader
                     ' BeginUpdate and EndUpdate keep the list from redrawing once per added name.
                     ComboBox1.BeginUpdate()
-                    Do While myReader1.Read
-                        ComboBox1.Items.Add(myReader1.GetString(0))
+                    Do While DatabaseListReader.Read
+                        ComboBox1.Items.Add(DatabaseListReader.GetString(0))
                     Loop
                     ComboBox1.EndUpdate()
-                myReader1.Close()
+                DatabaseListReader.Close()
                     Finally
-                myConn1.Close()
+                DatabaseListConnection.Close()
                     End Try
             End If
         Else
