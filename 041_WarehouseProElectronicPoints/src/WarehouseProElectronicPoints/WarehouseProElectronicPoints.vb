@@ -236,7 +236,8 @@ Public Class WarehouseProElectronicPoints
                         WorkWithPoints()
                     End If
                 Case StartTypes.ExactDateTime
-                    ' This is the same check on the configured date and time, so the run fires at most once.
+                    ' This is the same check on the configured date and time, so the run fires at
+                    ' most once.
                     Dim nowTick As DateTime = DateTime.Now
                     Dim passed As Boolean = lastTick < TimeToGetData AndAlso nowTick >= TimeToGetData
                     lastTick = nowTick
