@@ -113,8 +113,8 @@ Public Class WarehouseProBarcodeGenerator
             End Select
         Catch ex As Exception
             Managers.Logger.RegisterMessage(Me, ex.Message)
-            MyBase.Started = False
             StopWorking()
+            MyBase.Started = False
             myTimer.Stop()
             MyBase.ServerMessage = Errormsg & vbCrLf & ex.Message
             MyBase.ServerActiveState = ServerActiveState.Stopped
@@ -234,11 +234,12 @@ Public Class WarehouseProBarcodeGenerator
         End Select
 
 
-        ' Reported as Stopped after each run even though the timer is restarted for the next one.
+        ' Reported as Stopped after each run even though the timer is restarted for the next one,
+        ' unless the server was stopped during the run.
         MyBase.ServerActiveState = ServerActiveState.Stopped
         MyBase.ServerMessage = Now.ToString & "," & rrows.ToString & BarodesSTR  ' All barcode(s) generated successfully
         Managers.Logger.RegisterMessage(Me, Rebuildtype & Now.ToString & "," & rrows.ToString & " Row(s) affected")
-        Me.myTimer.Start()
+        If MyBase.Started Then Me.myTimer.Start()
         GC.Collect()
 
     End Sub

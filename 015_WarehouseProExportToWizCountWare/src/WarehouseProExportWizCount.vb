@@ -442,7 +442,7 @@ Public Class WarehouseProExportWizCount
         Me.ServerMessage = "Exportare cu succes " + OperCount.ToString + " document(e) "
         Me.ServerActiveState = JalreTia.ServerActiveState.Idle
 
-        myTimer.Start()
+        If Me.Started Then myTimer.Start()
         GC.Collect()
 
     End Sub

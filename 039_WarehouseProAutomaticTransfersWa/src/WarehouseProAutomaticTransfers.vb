@@ -568,8 +568,9 @@ Public Class WarehouseProAutomaticTransfers
                     End If
 skop:
                 Next
-                ' The timer is restarted only after every document has been handled.
-                myTimer.Start()
+                ' The timer is restarted only after every document has been handled, while the
+                ' server is still started.
+                If Me.Started Then myTimer.Start()
                 GC.Collect()
 
             Catch ex As Exception

@@ -560,7 +560,7 @@ Public Class WarehouseProFileScheduler
 #End Region
 
             ServerActiveState = ServerActiveState.Idle
-            myTimer.Start()
+            If Started Then myTimer.Start()
             GC.Collect()
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)

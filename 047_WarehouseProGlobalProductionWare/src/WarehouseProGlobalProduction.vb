@@ -160,8 +160,8 @@ Public Class WarehouseProGlobalProduction
             End Select
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             StopWorking()
+            Started = False
             ServerMessage = "Error: " & vbCrLf & ex.Message
         End Try
 
@@ -307,7 +307,7 @@ Public Class WarehouseProGlobalProduction
                 Continue Do
             End If
 
-            myTimer.Start()
+            If Started Then myTimer.Start()
             ServerActiveState = ServerActiveState.Idle
             Exit Do
         Loop

@@ -666,7 +666,7 @@ Public Class WarehouseProLightAdvertising
             Using sw As StreamWriter = New StreamWriter(GlobalExchangeFolder + "\file7.txt", False, Encoding.Default)
                 sw.WriteLine(CheckScripts(NewStringOption7, dtrows, cnt))
             End Using
-            myTimer.Start()
+            If Started Then myTimer.Start()
             ServerActiveState = Idle
             GC.Collect()
         Catch ex As Exception

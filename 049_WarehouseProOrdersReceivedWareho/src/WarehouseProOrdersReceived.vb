@@ -321,7 +321,7 @@ Public Class WarehouseProOrdersReceived
         ' The timer is stopped for the whole pass. System.Timers.Timer raises Elapsed on pool
         ' threads, so a long pass or an open message box would otherwise let a second pass run
         ' over the same unmarked documents. It is restarted only at the end of a pass that did not
-        ' throw.
+        ' throw, while the server is still started.
         myTimer.Stop()
         Dim dbType As Integer = GlobalData.WHPro.dbApp.DatabaseType
         Dim ds As New DataSet
@@ -537,7 +537,7 @@ Public Class WarehouseProOrdersReceived
                     GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations,partners set operations.SrcDocID=1 where operations.partnerid=partners.id and operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(partnerFilter.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
                 End If
             Next
-            myTimer.Start()
+            If Me.Started Then myTimer.Start()
 
             Me.ServerActiveState = ServerActiveState.Idle
             GC.Collect()

@@ -92,7 +92,14 @@ Public Class Part003Tests
         WaitFor(Function() Barcode(a) <> " ", 10)
         Dim b = AddGood("B", " ")
         WaitFor(Function() Barcode(b) <> " ", 10)
+        ' stopped while a run writes 400 codes: the run ends and the timer stays stopped
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 400) INSERT INTO goods (Code, Name, BarCode1, GroupID) SELECT 'M' || i, 'M', ' ', 1 FROM n")
+        Dim last = CInt(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT MAX(ID) FROM goods"))
+        WaitFor(Function() Barcode(last - 399) <> " ", 10)
         s.StopWorking()
+        WaitFor(Function() Barcode(last) <> " ", 30)
+        Thread.Sleep(500)
+        Assert.False(timer.Enabled)
         Assert.Equal("2000000000022", Barcode(a))
         Assert.Equal("2000000000039", Barcode(b))
     End Sub
