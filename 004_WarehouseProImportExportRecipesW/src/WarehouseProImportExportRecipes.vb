@@ -115,8 +115,8 @@ Public Class WarehouseProImportExportRecipes
             End Select
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             StopWorking()
+            Started = False
             ServerMessage = "Error rebuilding. Error: " & vbNewLine & ex.Message
         End Try
     End Sub
@@ -527,8 +527,8 @@ DoWeNeedExport:
     End Sub
 
     ''' <summary>
-    ''' Keeps one opertype 21 row per GoodID and deletes the rest. This runs before the import
-    ''' and again after it.
+    ''' Keeps one opertype 21 row per GoodID and deletes the rest, with their opertype 20 rows.
+    ''' This runs before the import and again after it.
     ''' </summary>
     Private Sub CheckForDublicatedRecipes()
         Dim PresentData As DataSet = New DataSet()
@@ -548,6 +548,7 @@ DoWeNeedExport:
                     AllIDs = AllIDs & "," & AllData.Tables(0).Rows(J).Item(0).ToString
                 End If
             Next
+            GlobalData.WHPro.dbApp.ExecuteDataset("Delete From Operations where OperType = 20 and Acct in (Select Acct From Operations where ID in (" & AllIDs & "))")
             GlobalData.WHPro.dbApp.ExecuteDataset("Delete From Operations where ID in (" & AllIDs & ")")
             DublicatedRecipes = DublicatedRecipes + AllData.Tables(0).Rows.Count - 1
         Next

@@ -249,8 +249,8 @@ Public Class WarehouseProDeletedDocumentsTrace
 
         Catch ex As Exception
             Managers.Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             StopWorking()
+            Started = False
             ServerMessage = "Error: " & vbCrLf & ex.Message
         End Try
     End Sub

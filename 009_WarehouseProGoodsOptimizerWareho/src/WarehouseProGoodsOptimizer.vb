@@ -251,8 +251,8 @@ Public Class WarehouseProGoodsOptimizer
       ' Any failure stops the server and shows the error as its status, rather than retrying on
       ' the next tick.
       Logger.RegisterMessage(Me, ex.Message)
-      Me.Started = False
       Me.StopWorking()
+      Me.Started = False
       Me.ServerMessage = "Error: " & vbNewLine & ex.Message
     End Try
 

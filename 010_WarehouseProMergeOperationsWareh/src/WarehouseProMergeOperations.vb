@@ -283,8 +283,8 @@ Public Class WarehouseProMergeOperations
             ' shown. The timer stays stopped, because MergeOperations restarts it only after a
             ' full run.
             JalreTia.Managers.Logger.RegisterMessage(Me, ex.Message)
-            Me.Started = False
             Me.StopWorking()
+            Me.Started = False
             Me.ServerMessage = "Error: " & vbCrLf & ex.Message
         End Try
     End Sub
@@ -476,10 +476,10 @@ Public Class WarehouseProMergeOperations
                 ' Profit*Sign keeps the day's total.
                 If CDbl(dr("sum")) > 0 Then
                     db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & _
-                                    MsgDescription & "',7,1," & CDbl(dr("sum")).ToString & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
+                                    MsgDescription & "',7,1," & CDbl(dr("sum")).ToString(Globalization.CultureInfo.InvariantCulture) & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
                 Else
                     db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & _
-                                    MsgDescription & "',5,-1," & (-CDbl(dr("sum"))).ToString & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
+                                    MsgDescription & "',5,-1," & (-CDbl(dr("sum"))).ToString(Globalization.CultureInfo.InvariantCulture) & ",1,Getdate()," & CInt(dr.Item("ObjectID")).ToString & ")")
 
                 End If
             Next

@@ -121,7 +121,7 @@ Public Class Part004Tests
         AddRecipes()
         Dim cake = CInt(Db.ExecuteScalar("SELECT ID FROM goods WHERE Code = 'R1'"))
         Dim bread = CInt(Db.ExecuteScalar("SELECT ID FROM goods WHERE Code = 'R2'"))
-        AddRow(21, 7, cake, 1) : AddRow(21, 8, cake, 1) : AddRow(21, 9, bread, 1)
+        AddRow(21, 7, cake, 1) : AddRow(21, 8, cake, 1) : AddRow(21, 9, bread, 1) : AddRow(20, 7, bread, 2)
         Dim messages As New List(Of String)
         Dim s = NewServer(NewFolder())
         AddHandler s.ServerMessageChanged, Sub(sender, e) messages.Add(s.ServerMessage)
@@ -130,6 +130,7 @@ Public Class Part004Tests
         Assert.Equal(2, headers.Count)
         Assert.Equal(5, headers(0)("Acct"))
         Assert.Equal(6, headers(1)("Acct"))
+        Assert.Equal(3, Rows("SELECT ID FROM operations WHERE OperType = 20").Count)   ' acct 7's component went with it
         Assert.Contains("3 deleted duplicate recipes", messages)
     End Sub
 End Class

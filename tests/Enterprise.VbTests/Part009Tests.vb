@@ -130,4 +130,21 @@ Public Class Part009Tests
         s.StopWorking()
         Assert.Equal({0, -1, 0, 7, 7}, Flags("Deleted"))
     End Sub
+
+    <Fact>
+    Public Sub AnErrorInATimedRunStopsTheServerAndItsTimer()
+        NewDatabase()
+        Db.ExecuteNonQuery("DROP TABLE goodsgroups")
+        Dim s = NewServer(Deleted, StartTypes.EveryDayAtExactTime)
+        s.TimeToSendData = DateTime.Now.AddSeconds(2)
+        s.StartWorking()
+        Dim until = DateTime.Now.AddSeconds(8)
+        While Not If(s.ServerMessage, "").StartsWith("Error:") AndAlso DateTime.Now < until
+            Thread.Sleep(200)
+        End While
+        Dim timer = CType(s.GetType().GetField("_myTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(s), Timers.Timer)
+        Assert.StartsWith("Error:", s.ServerMessage)
+        Assert.False(timer.Enabled)
+        Assert.Equal(ServerActiveState.Stopped, s.ServerActiveState)
+    End Sub
 End Class

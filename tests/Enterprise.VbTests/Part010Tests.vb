@@ -99,6 +99,15 @@ Public Class Part010Tests
         Assert.Equal(4, Rows("SELECT ID FROM cashbook").Length)
         Run("Sale;Cashbook;")
         Assert.Equal({"1 7 1 70", "2 5 -1 30"}, Rows("SELECT ObjectID, OperType, Sign, Profit FROM cashbook WHERE [Date] = ? ORDER BY ObjectID", Day))
+        ' a fractional total on a thread of a decimal-comma culture
+        Db.ExecuteNonQuery("INSERT INTO cashbook ([Date], [Desc], OperType, Sign, Profit, UserID, ObjectID) VALUES (?, 'x', 7, 1, 0.5, 1, 1)", Day)
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("bg-BG")
+        Try
+            Run("Sale;Cashbook;")
+        Finally
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        End Try
+        Assert.Equal({"1 7 1 70.5", "2 5 -1 30"}, Rows("SELECT ObjectID, OperType, Sign, Profit FROM cashbook WHERE [Date] = ? ORDER BY ObjectID", Day))
     End Sub
 
     <Fact>

@@ -79,8 +79,8 @@ Public Class WarehouseProOptimzationMSSQLDB
             End Select
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex.Message)
-            Me.Started = False
             StopWorking()
+            Me.Started = False
             myTimer.Stop()
             ServerMessage = "Error while Optimazing Database. Description: " & vbNewLine & ex.Message
             ServerActiveState = JalreTia.ServerActiveState.ServerError
