@@ -362,17 +362,7 @@ namespace ImportExportERPHellenic
                         break;
                     case StartTypes.EveryDayAtExactTime:
                         if (System.DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
-                        {
-                            if (!(bool)SendDataTimer.Tag)
-                            {                              
-                                SendDataToERP();
-                                SendDataTimer.Tag = true;
-                            }
-                            else
-                            {
-                                SendDataTimer.Tag = false;
-                            }
-                        }
+                            SendDataToERP();
                         SendDataTimer.Start();
                         break;
                     case StartTypes.ExactDateTime:
@@ -416,17 +406,7 @@ namespace ImportExportERPHellenic
                         break;
                     case StartTypes.EveryDayAtExactTime:
                         if (System.DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
-                        {
-                            if (!(bool)GetDataTimer.Tag)
-                            {
-                                GetDataFromERP();
-                                GetDataTimer.Tag = true;
-                            }
-                            else
-                            {
-                                GetDataTimer.Tag = false;
-                            }
-                        }
+                            GetDataFromERP();
                         GetDataTimer.Start();
                         break;
                     case StartTypes.ExactDateTime:

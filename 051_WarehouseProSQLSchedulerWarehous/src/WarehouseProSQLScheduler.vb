@@ -14,6 +14,8 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
 #Region "Таймер"
     Dim WithEvents myTimer As New Timers.Timer
     Dim ds As New DataSet
+    ' The second of the last timed run, so the two ticks of one second run the batch once.
+    Dim lastRun As String
 #End Region
 #End Region
 #Region "Процедуры"
@@ -31,14 +33,16 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
             Case StartTypes.EveryDayAtExactTime
                 ' Only the time of day to the second is compared and the date is ignored, so
                 ' this mode fires once a day at that second for as long as the server runs.
-                If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") AndAlso lastRun <> DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    lastRun = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss")
                     Maintaince()
                 End If
             Case StartTypes.ExactDateTime
                 ' The date is part of the comparison, so this mode can fire only during one
                 ' second in total. Both sides use the same format and culture, so the date
                 ' separator cannot cause a mismatch.
-                If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") AndAlso lastRun <> DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    lastRun = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss")
                     Maintaince()
                 End If
         End Select
@@ -185,11 +189,11 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Select
         ' Only StartByRestart ends here without restarting the timer and leaves the state at
         ' Work; StartWorking then calls StopWorking. Every other mode goes back to Wait and
-        ' re-arms the timer for the next tick.
+        ' re-arms the timer for the next tick, unless the server was stopped meanwhile.
         If EndByLastFile Then
         Else
             ServerActiveState = ServerActiveState.Idle
-            myTimer.Start()
+            If Started Then myTimer.Start()
             GC.Collect()
         End If
     End Sub

@@ -147,11 +147,10 @@ namespace Enterprise.Tests
         }
 
         // A timer tick of the send schedule at "now" for a start time of "now" shifted by the given days: whether the export
-        // ran (if not, its timer waits on), and whether the server goes on (a one-shot schedule stops it once done; not
-        // looked at for the daily one).
+        // ran (if not, its timer waits on), and whether the server goes on (a one-shot schedule stops it once done).
         [Theory]
         [InlineData(StartTypes.Cycle, 0, true, true)]
-        [InlineData(StartTypes.EveryDayAtExactTime, -3, true, null)]
+        [InlineData(StartTypes.EveryDayAtExactTime, -3, true, true)]
         [InlineData(StartTypes.ExactDateTime, 0, true, false)]
         [InlineData(StartTypes.ExactDateTime, 1, false, true)]
         public void ScheduledSendRunsOnItsTick(StartTypes type, int days, bool runs, bool? goesOn)
@@ -169,8 +168,7 @@ namespace Enterprise.Tests
             if (!runs) Assert.True(timer.Enabled);
             if (goesOn != false)
             {
-                Thread.Sleep(1500);
-                Application.DoEvents();
+                for (DateTime end = DateTime.Now.AddSeconds(2); DateTime.Now < end; Thread.Sleep(10)) Application.DoEvents();
                 if (goesOn == true) Assert.True(s.Started);
                 s.StopWorking();
             }

@@ -87,7 +87,7 @@ Public Class Part051Tests
             Thread.Sleep(1000)
             Assert.Equal(0, Count("SELECT COUNT(*) FROM goodsgroups WHERE Code = '007'"))
             Thread.Sleep(2500)
-            Assert.True(Count("SELECT COUNT(*) FROM goodsgroups WHERE Code = '007'") >= 1)
+            Assert.Equal(1, Count("SELECT COUNT(*) FROM goodsgroups WHERE Code = '007'"))   ' once, though two ticks fall in that second
             Assert.True(s.Started)
             s.StopWorking()
         Next

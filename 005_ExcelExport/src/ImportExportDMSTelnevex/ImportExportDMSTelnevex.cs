@@ -510,17 +510,7 @@ namespace ImportExportDMSTelnevex
                         break;
                     case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToSendData.ToString("HH:mm"))
-                        {
-                            if (!(bool)SendDataTimer.Tag)
-                            {
-                                SendDataToERP();
-                                SendDataTimer.Tag = true;
-                            }
-                            else
-                            {
-                                SendDataTimer.Tag = false;
-                            }
-                        }
+                            SendDataToERP();
                         SendDataTimer.Start();
                         break;
                     case StartTypes.ExactDateTime:
@@ -564,17 +554,7 @@ namespace ImportExportDMSTelnevex
                         break;
                     case StartTypes.EveryDayAtExactTime:
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
-                        {
-                            if (!(bool)GetDataTimer.Tag)
-                            {
-                                GetDataFromERP();
-                                GetDataTimer.Tag = true;
-                            }
-                            else
-                            {
-                                GetDataTimer.Tag = false;
-                            }
-                        }
+                            GetDataFromERP();
                         GetDataTimer.Start();
                         break;
                     case StartTypes.ExactDateTime:
