@@ -2499,7 +2499,11 @@ namespace OneSDataExchange77
                      }
                  }
             
-             xoBody = new XMLObject(__xmlWriter);
+             // The document is written apart and copied to the file only once whole, so a document
+             // that fails part-way leaves no open element behind it.
+             var documentText = new StringBuilder();
+             XmlWriter documentWriter = XmlWriter.Create(documentText, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment, Indent = true, IndentChars = "\t" });
+             xoBody = new XMLObject(documentWriter);
 
              xoBody.WriteObjectStartElement((++LinkNumber).ToString(),
                  OperationLink[document.DocType], ExchangeRules[OperationLink[document.DocType]]);
@@ -2850,6 +2854,8 @@ namespace OneSDataExchange77
                  xoBody.WriteObjectEndElement();
              }
              /// Stop
+             documentWriter.Flush();
+             __xmlWriter.WriteRaw(documentText.ToString());
              }
                 catch(Exception ex)
              {

@@ -2332,7 +2332,11 @@ namespace OneSDataExchange81
 
 
 
-            XMLObject xmlObj = new XMLObject(__xmlWriter);
+            // The document is written apart and copied to the file only once whole, so a document
+            // that fails part-way leaves no open element behind it.
+            var documentText = new StringBuilder();
+            XmlWriter documentWriter = XmlWriter.Create(documentText, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment, Indent = true, IndentChars = "\t" });
+            XMLObject xmlObj = new XMLObject(documentWriter);
 
             try
             {
@@ -2886,6 +2890,8 @@ namespace OneSDataExchange81
 
                     xmlObj.WriteObjectEndElement();
                 }
+                documentWriter.Flush();
+                __xmlWriter.WriteRaw(documentText.ToString());
             }
             catch (Exception ex)
             {

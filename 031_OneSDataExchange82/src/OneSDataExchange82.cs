@@ -2066,7 +2066,11 @@ namespace OneSDataExchange82
                 }
             }
             if (document.DocType == MIOperation.ComplexProduction2) document.DocType = MIOperation.Production2;
-            XMLObject object1C = new XMLObject(__xmlWriter);
+            // The document is written apart and copied to the file only once whole, so a document
+            // that fails part-way leaves no open element behind it.
+            var documentText = new StringBuilder();
+            XmlWriter documentWriter = XmlWriter.Create(documentText, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment, Indent = true, IndentChars = "\t" });
+            XMLObject object1C = new XMLObject(documentWriter);
 
             try
             {
@@ -2562,6 +2566,8 @@ namespace OneSDataExchange82
                 }
 
                 #endregion
+                documentWriter.Flush();
+                __xmlWriter.WriteRaw(documentText.ToString());
             }
             catch (Exception ex)
             {

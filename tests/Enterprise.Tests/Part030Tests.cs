@@ -41,6 +41,19 @@ namespace Enterprise.Tests
                 .Descendants("Запись").Single().Element("Свойство").Attribute("Тип"));
         }
 
+        // Invoices chosen without the documents they are drawn from can't name them: each is left out whole, and no object
+        // written after it lands inside it.
+        [Fact]
+        public void AnInvoiceWithoutItsBaseDocumentIsLeftOutWhole()
+        {
+            dynamic s = AccountingExport.Server(Dll, "Received Invoices;Issued Invoices;Production;");
+            AccountingExport.Run(s);
+            XElement f = AccountingExport.File1();
+            Assert.Equal(0, AccountingExport.Count(f, "ДокументСсылка.СчетФактураВыданный") + AccountingExport.Count(f, "ДокументСсылка.СчетФактураПолученный"));
+            Assert.Equal(2, AccountingExport.Count(f, "ДокументСсылка.КомплектацияНоменклатуры"));
+            Assert.Empty(f.Elements("Объект").Elements("Объект"));
+        }
+
         // With the Z-report choice (CDR) the receipts' sales go into the retail report only; without it they are plain sales.
         // (The retail report is written when point of sale is chosen too.)
         [Theory]

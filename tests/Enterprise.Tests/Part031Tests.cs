@@ -44,10 +44,12 @@ namespace Enterprise.Tests
                 .Descendants("Запись").Single().Element("Свойство").Attribute("Тип"));
         }
 
-        // Each invoice kind is exported when it alone is chosen.
+        // Each invoice kind is exported when it is chosen with the documents it is drawn from; chosen alone it can't name
+        // them and is left out whole, and no object written after it lands inside it.
         [Theory]
-        [InlineData("Issued Invoices;", 1, 0)]
-        [InlineData("Received Invoices;", 0, 1)]
+        [InlineData("Sale;Issued Invoices;", 1, 0)]
+        [InlineData("Purchase;Received Invoices;", 0, 1)]
+        [InlineData("Issued Invoices;Received Invoices;Production;", 0, 0)]
         public void InvoiceKindIsExportedWhenChosen(string types, int issued, int received)
         {
             dynamic s = AccountingExport.Server(Dll, types);
@@ -55,6 +57,7 @@ namespace Enterprise.Tests
             XElement f = AccountingExport.File1();
             Assert.Equal(issued, AccountingExport.Count(f, "ДокументСсылка.СчетФактураВыданный"));
             Assert.Equal(received, AccountingExport.Count(f, "ДокументСсылка.СчетФактураПолученный"));
+            Assert.Empty(f.Elements("Объект").Elements("Объект"));
         }
 
         [Theory]

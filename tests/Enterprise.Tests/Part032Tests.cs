@@ -94,6 +94,27 @@ namespace Enterprise.Tests
             Assert.Equal(sum("ДокументСсылка.РеализацияТоваровУслуг"), sum("ДокументСсылка.СчетФактураВыданный"));
         }
 
+        // No object lands inside another: the 8.2 exchange can't name the documents of invoices chosen without them, and
+        // leaves each out whole; the 8.3 stock-taking writes the line both booked and counted, not the one booked only.
+        [Theory]
+        [InlineData("OneSDataExchange82.OneSDataExchange82KZ")]
+        [InlineData("OneSDataExchange83KZ.OneSDataExchange83KZ")]
+        public void NoObjectIsWrittenInsideAnother(string cls)
+        {
+            XElement f = XDocument.Parse(Export(cls, StartTypes.WithServerStart, "Received Invoices;Issued Invoices;Stock-taking;", () =>
+            {
+                Op(4, 3, 10, 7, 2, 3, 1); Op(4, 3, 11, 7, 2, 2, 1);
+                X("UPDATE operations SET SrcDocID = 1 WHERE OperType = 4");
+                Op(4, 3, 10, 7, 2, 4, 1);
+                X("UPDATE operations SET SrcDocID = 2 WHERE OperType = 4 AND SrcDocID = 0");
+            })).Root;
+            Assert.Empty(f.Elements("Объект").Elements("Объект"));
+            if (cls.EndsWith("83KZ"))
+                Assert.Single(f.Elements("Объект").Single(o => (string)o.Attribute("Тип") == "ДокументСсылка.ИнвентаризацияТоваровНаСкладе").Descendants("Запись"));
+            else
+                Assert.Empty(f.Elements("Объект").Where(o => ((string)o.Attribute("Тип")).StartsWith("ДокументСсылка.СчетФактура")));
+        }
+
         // A payment whose type is missing from the payment types is written as another type of payment.
         [Fact]
         public void PaymentOfAnUnknownTypeIsWritten()

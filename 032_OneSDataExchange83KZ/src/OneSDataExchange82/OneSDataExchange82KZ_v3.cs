@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Text;
+using System.Xml;
 using JalreTia;
 using JalreTia.Managers;
 
@@ -91,7 +93,11 @@ namespace OneSDataExchange82
         document.DocType = MIOperation.Production2;
       if (document.DocType == MIOperation.RefundToSupplier)
         document.DocType = MIOperation.Waste; // Возврат товаров поставщику  = Списание
-      XMLObject myXml = new XMLObject(__xmlWriter);
+      // The document is written apart and copied to the file only once whole, so a document
+      // that fails part-way leaves no open element behind it.
+      var documentText = new StringBuilder();
+      XmlWriter documentWriter = XmlWriter.Create(documentText, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment, Indent = true, IndentChars = "\t" });
+      XMLObject myXml = new XMLObject(documentWriter);
       string strOut = "";
       try
       {
@@ -744,6 +750,8 @@ namespace OneSDataExchange82
           myXml.WriteTablePartEndElement();
           myXml.WriteObjectEndElement();
         }
+        documentWriter.Flush();
+        __xmlWriter.WriteRaw(documentText.ToString());
       }
       catch (Exception ex)
       {

@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using JalreTia;
 using JalreTia.Managers;
 using System.Linq;
+using System.Text;
+using System.Xml;
 namespace OneSDataExchange83KZ
 {
     public partial class OneSDataExchange83KZ : DeviceServer
@@ -97,7 +99,11 @@ namespace OneSDataExchange83KZ
             if (document.DocType == MIOperation.NoOperation)
                 return;
 
-            var documentObject = new XMLObject(__xmlWriter);
+            // The document is written apart and copied to the file only once whole, so a document
+            // that fails part-way leaves no open element behind it.
+            var documentText = new StringBuilder();
+            XmlWriter documentWriter = XmlWriter.Create(documentText, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment, Indent = true, IndentChars = "\t" });
+            var documentObject = new XMLObject(documentWriter);
             try
             {
                 documentObject.WriteObjectStartElement((++LinkNumber).ToString(), OperationLink[document.DocType], ExchangeRules[OperationLink[document.DocType]]);
@@ -239,7 +245,7 @@ namespace OneSDataExchange83KZ
                         {
                             DocumentItem oldItem = oldItems[i];
                             DocumentItem newItem = document.Items.Find(item => item.SourceDocId == "2" && item.Code == oldItem.Code);
-                            if (!newItem.Equals(null))
+                            if (newItem.Code != null)
                             {
                                 newItem.ContAccount = oldItem.Qtty;
                                 newItems.Add(newItem);
@@ -630,6 +636,8 @@ namespace OneSDataExchange83KZ
                 if (document.Items.Count > 0)
                     documentObject.WriteTablePartEndElement();
                 documentObject.WriteObjectEndElement();
+                documentWriter.Flush();
+                __xmlWriter.WriteRaw(documentText.ToString());
             }
             catch (Exception exp)
             {
