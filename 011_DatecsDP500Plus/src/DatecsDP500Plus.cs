@@ -1369,7 +1369,7 @@ namespace DatecsDP500Plus
 			{
 				Application.DoEvents();
 				recLen += socket.Receive(buff, recLen, Math.Min(socket.Available, Size - recLen), SocketFlags.None);
-				dataLoaded = recLen >= buff[0];
+				dataLoaded = recLen > 0 && recLen >= buff[0];
 			}
 
 			return ProcessPacket(new PacketObject(buff));
@@ -1605,7 +1605,7 @@ namespace DatecsDP500Plus
 				case Cop.CloseReceipt:
 					{
 						_packet.ParseCloseReceiptInfo();
-						if (receipt.Number == _packet.ReceiptNumber && receipt.POSNumber == _packet.ECRID)
+						if (receipt != null && receipt.Number == _packet.ReceiptNumber && receipt.POSNumber == _packet.ECRID)
 						{
 							receipt.POSNumber = GetECRID();
 							CreateReceipt(receipt);

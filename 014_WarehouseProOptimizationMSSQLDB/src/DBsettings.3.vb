@@ -34,7 +34,7 @@ Partial Public Class DBsettings
             ' and must go through QuoteExecIdentifier. Each target table is emptied before the
             ' insert, so running this again replaces the rows instead of duplicating them. NOCHECK
             ' CONSTRAINT ALL lets tables load in whatever order sys.tables returns despite foreign
-            ' keys. IDENTITY_INSERT keeps the old identity values, and it requires the explicit
+            ' keys; CHECK CONSTRAINT ALL turns them on again after the insert. IDENTITY_INSERT keeps the old identity values, and it requires the explicit
             ' column list built from syscolumns. LEFT/LEN drops the trailing comma, so "[a],[b],"
             ' becomes "[a],[b]". Network is never copied. System is copied without IDENTITY_INSERT
             ' or NOCHECK.
@@ -59,6 +59,7 @@ WHILE @@FETCH_STATUS = 0
     exec('SET IDENTITY_INSERT [" + QuoteExecIdentifier(newdata) + "].[dbo].['+ @name + '] ON;' + 
     'insert into [" + QuoteExecIdentifier(newdata) + "].[dbo].['+@name+'] ('+@coll+') ' + 
     'select '+@coll +' from [" + QuoteExecIdentifier(olddata) + "].[dbo].['+@name+']'); 
+    exec('ALTER TABLE [" + QuoteExecIdentifier(newdata) + "].[dbo].['+ @name + '] CHECK CONSTRAINT ALL'); 
 	 end 
     if ( ('['+@name+']')='[System]')
     Begin
@@ -265,7 +266,12 @@ ALTER DATABASE [" + QuoteIdentifier(database) + "] SET RECOVERY FULL;"
         If Language = "ru" Then
             completedTitle = "Информация"
         End If
-        MsgBox(completedMessage, MsgBoxStyle.Information, completedTitle)
+        ' A failure on the worker thread is shown in place of the success message.
+        If e.Error IsNot Nothing Then
+            MsgBox(e.Error.Message, MsgBoxStyle.Critical)
+        Else
+            MsgBox(completedMessage, MsgBoxStyle.Information, completedTitle)
+        End If
         ' Closing the form ends the run. The controls disabled before the worker started are never
         ' enabled again.
         Me.Close()

@@ -212,12 +212,14 @@ Partial Public Class DBsettings
             Dim FreeSpaceCommand As SqlCommand = FreeSpaceConnection.CreateCommand
             ' xp_fixeddrives reports free megabytes per drive; the session temp table #in captures
             ' that result so only drive C is selected, and is dropped in the same batch. If there
-            ' is no C row, freespace keeps its previous value, which starts at 0.
+            ' is no C row, freespace keeps its previous value, which starts at 0. xp_cmdshell is
+            ' switched off again in the same batch.
             FreeSpaceCommand.CommandText = "create table #in (drv varchar(1),freespace int)" & vbCrLf & _
             "insert into #in" & vbCrLf & _
             "exec master..xp_fixeddrives" & vbCrLf & _
             "select freespace from #in where drv='C'" & vbCrLf & _
-            "drop table #in"
+            "drop table #in" & vbCrLf & _
+            "exec sp_configure 'xp_cmdshell', 0" & vbCrLf & "RECONFIGURE"
             Dim FreeSpaceReader As SqlDataReader
             FreeSpaceConnection.Open()
             Try

@@ -302,7 +302,7 @@ namespace SerialReader
                             s.dcb.xoff_lim = 2048;
 
                             var test = s.dcb.flags;
-                            s.dcb.flags = s.dcb.flags - (int)Math.Pow(2, 10);
+                            s.dcb.flags = s.dcb.flags & ~(int)Math.Pow(2, 10);
                             s.SetAttributes();
 
                             s.SetMask(509);
