@@ -153,7 +153,7 @@ namespace Enterprise.Tests
         [InlineData(StartTypes.EveryDayAtExactTime, -3, true, true)]
         [InlineData(StartTypes.ExactDateTime, 0, true, false)]
         [InlineData(StartTypes.ExactDateTime, 1, false, true)]
-        public void ScheduledSendRunsOnItsTick(StartTypes type, int days, bool runs, bool? goesOn)
+        public void ScheduledSendRunsOnItsTick(StartTypes type, int days, bool runs, bool goesOn)
         {
             Seed();
             dynamic s = Server(type, StartTypes.DoNotStart);
@@ -166,10 +166,10 @@ namespace Enterprise.Tests
             server.GetType().GetMethod("SendDataTimerTick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(server, new object[] { timer, EventArgs.Empty });
             Assert.Equal(runs, Directory.GetFiles(s.GlobalExchangeFolder + "/OUT", "HEL_PRODUCTS_*.xml").Length == 1);
             if (!runs) Assert.True(timer.Enabled);
-            if (goesOn != false)
+            if (goesOn)
             {
                 for (DateTime end = DateTime.Now.AddSeconds(2); DateTime.Now < end; Thread.Sleep(10)) Application.DoEvents();
-                if (goesOn == true) Assert.True(s.Started);
+                Assert.True(s.Started);
                 s.StopWorking();
             }
             else WaitStopped(s);
