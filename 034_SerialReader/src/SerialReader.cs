@@ -461,7 +461,7 @@ namespace SerialReader
                     byte[] ReadBytes;
                     var cardData = new StringBuilder();
                     ReadBytes = ReadBlock(Convert.ToByte(MifareBlockNumber));
-                    if (ReadBytes[0] == 0x63)
+                    if (ReadBytes == null || ReadBytes[0] == 0x63)
                     {
                         continue;
 
@@ -475,6 +475,7 @@ namespace SerialReader
                     Thread.Sleep(2000);
                 }
             }
+            ModWinsCard.SCardReleaseContext(HContext);
 
         }
 
@@ -863,7 +864,7 @@ namespace SerialReader
             buf.Send.AddRange(new byte[] { 0x00, blockNumber, blockSize });
 
             int code = ModWinsCard.SCardTransmit(HCard, ref pioSendRequest, ref buf.Send.ToArray()[0], buf.Send.Count, ref pioSendRequest, ref buf.Receive[0], ref buf.ReceiveLength);
-            return buf.Receive;
+            return code == ModWinsCard.SCARD_S_SUCCESS ? buf.Receive : null;
         }
 
         private void HaltTag()

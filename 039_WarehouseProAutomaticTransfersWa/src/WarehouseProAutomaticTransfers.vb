@@ -407,16 +407,16 @@ Public Class WarehouseProAutomaticTransfers
                             ' off, every line is added whatever the stock.
                             If dr1(4) > dr1(1) Then
                                 Transfer.AddByID(dr1(0), dr1(1))
+                                counterT = counterT + 1
                             End If
                         Else
                             Transfer.AddByID(dr1(0), dr1(1))
+                            counterT = counterT + 1
                         End If
-                        ' This counts every line read, including those skipped by the stock
-                        ' check, so it stays zero only when the document returned no lines at
-                        ' all.
-                        counterT = counterT + 1
                     Next
 
+                    ' counterT counts the lines added, so it stays zero when the stock check
+                    ' skipped every line: nothing is saved and the order stays unmarked.
                     If counterT = 0 Then ' 0 reda 
                         GoTo skop
                     End If

@@ -180,7 +180,10 @@ Public Class WarehouseProExportToFSD
             For Each row As DataRow In dt.Rows
                For Each column As DataColumn In dt.Columns
 
-                  tmpStr = tmpStr & row(column).ToString & ","
+                  ' A field holding a comma is quoted, its quotes doubled.
+                  Dim field As String = row(column).ToString
+                  If field.Contains(",") Then field = """" & field.Replace("""", """""") & """"
+                  tmpStr = tmpStr & field & ","
 
                Next
 

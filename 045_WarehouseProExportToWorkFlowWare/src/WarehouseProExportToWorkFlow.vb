@@ -255,7 +255,7 @@ Public Class WarehouseProExportToWorkFlow
                                                                  + " when 27 then round((o.priceout-o.vatout*" + CStr(vatIncluded) + "),2)*-1" _
                                                                  + " when 37 then round((o.pricein-o.vatin*" + CStr(vatIncluded) + "),2)*-1" _
                                                                  + " when 38 then round((o.pricein-o.vatin*" + CStr(vatIncluded) + "),2) " _
-                                                                 + " else 0 end) as [Ед. Цена],o.Qtty as [К-во]" _
+                                                                 + " else 0 end) as [Ед. Цена],SUM(o.Qtty) as [К-во]" _
                                                                  + " from Operations o" _
                                                                  + " left join Goods g on o.GoodID=g.id" _
                                                                  + " left join Documents d on o.Acct=d.Acct" _

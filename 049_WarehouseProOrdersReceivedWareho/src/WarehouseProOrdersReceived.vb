@@ -435,11 +435,11 @@ Public Class WarehouseProOrdersReceived
             ' both branches must be changed together.
             If operation = 7 Then 'Получено перемещение/Incomming Movement
                 If dbType = 1 Then
-                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name FROM Operations o left join Objects ob on o.ObjectID=ob.ID where o.OperType = 7 and ob.name like '" & EscapeSql(ServerObject.ToString) & "' and date>=getdate()-30 and srcdocid<>1 group by o.Acct,ob.name ")
+                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name FROM Operations o left join Objects ob on o.ObjectID=ob.ID where o.OperType = 7 and ob.name like '" & EscapeSql(objectFilter.ToString) & "' and date>=getdate()-30 and srcdocid<>1 group by o.Acct,ob.name ")
                 End If
 
                 If dbType = 2 Then
-                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name FROM Operations o left join Objects ob on o.ObjectID=ob.ID where o.OperType = 7 and ob.name like '" & EscapeSql(ServerObject.ToString) & "' and date>=CURDATE()-30 and srcdocid<>1 group by o.Acct,ob.name ")
+                    ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.Acct,ob.name FROM Operations o left join Objects ob on o.ObjectID=ob.ID where o.OperType = 7 and ob.name like '" & EscapeSql(objectFilter.ToString) & "' and date>=CURDATE()-30 and srcdocid<>1 group by o.Acct,ob.name ")
                 End If
             Else 'new Order/Поръчка, заявка, фактура
 
@@ -529,12 +529,13 @@ Public Class WarehouseProOrdersReceived
                 ' throws, the document stays unmarked. It is then reported again on a later run,
                 ' while it is still within the 30-day window. The partner pattern gets a trailing
                 ' % added, so "ABC" also marks rows of "ABC Ltd", and "%" becomes "%%", which
-                ' matches every partner.
+                ' matches every partner. Transfers are listed whatever their partner, so they are
+                ' marked whatever it is too.
                 If dbType = 1 Then
-                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set operations.SrcDocID=1 from operations left join partners on operations.partnerid=partners.id where operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(partnerFilter.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
+                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set operations.SrcDocID=1 from operations left join partners on operations.partnerid=partners.id where operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(If(operation = 7, "%", partnerFilter.ToString)) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
                 End If
                 If dbType = 2 Then
-                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations,partners set operations.SrcDocID=1 where operations.partnerid=partners.id and operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(partnerFilter.ToString) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
+                    GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations,partners set operations.SrcDocID=1 where operations.partnerid=partners.id and operations.Opertype=" & operation.ToString & " and partners.company like '" & EscapeSql(If(operation = 7, "%", partnerFilter.ToString)) & "%' and operations.srcdocid<>1 and operations.acct like '" & EscapeSql(acct.ToString) & "'")
                 End If
             Next
             If Me.Started Then myTimer.Start()

@@ -566,7 +566,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                         ' One payment row per partner, with OperType 36, the bonus as Qtty and
                         ' today's date as EndDate. Each insert runs on its own, so an
                         ' exception part way leaves the earlier payments recorded.
-                        GlobalData.WHPro.dbApp.ExecuteNonQuery("insert into payments (Acct,OperType,PartnerID,Qtty,Mode,[Sign],[Date],UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate) values (0,36," + dr.Item(2).ToString + "," + dr.Item(3).ToString + ",1,1,getdate(),1,1,getdate(),1,'Месечни бонуси','" + DateIns + "')")
+                        GlobalData.WHPro.dbApp.ExecuteNonQuery("insert into payments (Acct,OperType,PartnerID,Qtty,Mode,[Sign],[Date],UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate) values (0,36," + dr.Item(2).ToString + "," + Convert.ToString(dr.Item(3), Globalization.CultureInfo.InvariantCulture) + ",1,1,getdate(),1,1,getdate(),1,'Месечни бонуси','" + DateIns + "')")
                     End If
                 Next
                 sr.Close()

@@ -59,10 +59,10 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
             ' Len returns 0 for Nothing, so an empty or unset option is skipped. So is any
             ' text of three characters or fewer.
             If Len(StringOption0) > 3 Then
-                ' The test is case-sensitive and matches "select" anywhere in the text. A
+                ' The test ignores case and matches "select" anywhere in the text. A
                 ' statement containing it is exported to CSV, and any other statement runs
                 ' through ExecuteNonQuery with its result ignored.
-                If StringOption0.Contains("select") Then
+                If StringOption0.ToLower.Contains("select") Then
                     WriteCsv(StringOption0.ToString, "Query1")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption0.ToString)
@@ -76,7 +76,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption1) > 3 Then
-                If StringOption1.Contains("select") Then
+                If StringOption1.ToLower.Contains("select") Then
                     WriteCsv(StringOption1.ToString, "Query2")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption1.ToString)
@@ -88,7 +88,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption2) > 3 Then
-                If StringOption2.Contains("select") Then
+                If StringOption2.ToLower.Contains("select") Then
                     WriteCsv(StringOption2.ToString, "Query3")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption2.ToString)
@@ -100,7 +100,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption3) > 3 Then
-                If StringOption3.Contains("select") Then
+                If StringOption3.ToLower.Contains("select") Then
                     WriteCsv(StringOption3.ToString, "Query4")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption3.ToString)
@@ -112,7 +112,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption4) > 3 Then
-                If StringOption4.Contains("select") Then
+                If StringOption4.ToLower.Contains("select") Then
                     WriteCsv(StringOption4.ToString, "Query5")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption4.ToString)
@@ -124,7 +124,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption5) > 3 Then
-                If StringOption5.Contains("select") Then
+                If StringOption5.ToLower.Contains("select") Then
                     WriteCsv(StringOption5.ToString, "Query6")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption5.ToString)
@@ -136,7 +136,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption6) > 3 Then
-                If StringOption6.Contains("select") Then
+                If StringOption6.ToLower.Contains("select") Then
                     WriteCsv(StringOption6.ToString, "Query7")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption6.ToString)
@@ -148,7 +148,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption7) > 3 Then
-                If StringOption7.Contains("select") Then
+                If StringOption7.ToLower.Contains("select") Then
                     WriteCsv(StringOption7.ToString, "Query8")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption7.ToString)
@@ -160,7 +160,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption8) > 3 Then
-                If StringOption8.Contains("select") Then
+                If StringOption8.ToLower.Contains("select") Then
                     WriteCsv(StringOption8.ToString, "Query9")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption8.ToString)
@@ -172,7 +172,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         End Try
         Try
             If Len(StringOption9) > 3 Then
-                If StringOption9.Contains("select") Then
+                If StringOption9.ToLower.Contains("select") Then
                     WriteCsv(StringOption9.ToString, "Query10")
                 Else
                     GlobalData.WHPro.dbApp.ExecuteNonQuery(StringOption9.ToString)

@@ -115,6 +115,21 @@ namespace Enterprise.Tests
                 Assert.Empty(f.Elements("Объект").Where(o => ((string)o.Attribute("Тип")).StartsWith("ДокументСсылка.СчетФактура")));
         }
 
+        // With the cashier's daily report chosen, sale 1, rung up on register E1 before its daily report, is written as a
+        // retail sale whose lines each hold their good, closed in turn.
+        [Fact]
+        public void ARetailSaleIsWrittenLineByLine()
+        {
+            XElement f = XDocument.Parse(Export("OneSDataExchange83KZ.OneSDataExchange83KZ", StartTypes.WithServerStart, "Cashier Dayly Report;Point of sale;", () =>
+            {
+                X("INSERT INTO ecrreceipts (OperType, Acct, ReceiptID, ReceiptDate, ReceiptType, ECRID, Total, UserID) VALUES (2, 1, 1, '2024-03-05 10:00:00', 1, 'E1', 7, 1)");
+                X("INSERT INTO ecrreceipts (OperType, Acct, ReceiptID, ReceiptDate, ReceiptType, ECRID, Total, UserID) VALUES (0, 0, 2, '2024-03-05 20:00:00', 6, 'E1', 7, 1)");
+            })).Root;
+            XElement sale = f.Elements("Объект").Single(o => (string)o.Attribute("Тип") == "ДокументСсылка.ОтчетОРозничныхПродажах");
+            Assert.Equal(2, sale.Descendants("Запись").Count(r => r.Elements("Свойство").Any(p => (string)p.Attribute("Имя") == "Номенклатура")));
+            Assert.Empty(sale.Descendants("Запись").Descendants("Запись"));
+        }
+
         // A payment whose type is missing from the payment types is written as another type of payment.
         [Fact]
         public void PaymentOfAnUnknownTypeIsWritten()

@@ -15,7 +15,8 @@ Public Class Part038Tests
 
     ' Company '999'; producer 2 (code PRD1), supplier 3 with a licence, brewery 4; goods: vodka 0.5 l (200), beer 0.5 l
     ' (500), flagged as alcohol in Catalog3; lots 1 and 2 from PRD1. 2015: 6 vodka before Q3; in Q3 20 vodka bought
-    ' from supplier 3 and 5 sold, 40 beer bought and 10 sold. Sub-unit: object 1; object 2 "Shop 2" is not one.
+    ' from supplier 3, 5 sold and 2 written off (11), 40 beer bought and 10 sold. Sub-unit: object 1; object 2
+    ' "Shop 2" is not one.
     Private Shared Function Start(exportFolder As String) As Form
         TestHost.NewDatabase()
         Dim db = GlobalData.WHPro.dbApp
@@ -26,7 +27,7 @@ Public Class Part038Tests
         db.ExecuteNonQuery("INSERT INTO lots (ID, Location) VALUES (1, ?), (2, ?)", "PRD1".PadRight(15) & "TTN-1".PadRight(15) & "GTD-1", "PRD1".PadRight(15) & "TTN-2".PadRight(15) & "GTD-2")
         db.ExecuteNonQuery("INSERT INTO objects (ID, Code, Name, Deleted) VALUES (2, '2', 'Shop 2', 0)")
         db.ExecuteNonQuery("INSERT INTO ObjectsAlko (ObjectID, Address, KPP) VALUES (1, '643^Moscow^101000^76^C^Moscow^Arbat^1^2^3^A', '770102001')")
-        For Each r In {"1,2,3,6,1,2015-04-10,1", "1,2,3,20,1,2015-07-05,1", "2,2,1,5,-1,2015-08-10,1", "1,3,4,40,1,2015-08-01,2", "2,3,1,10,-1,2015-09-20,2"}
+        For Each r In {"1,2,3,6,1,2015-04-10,1", "1,2,3,20,1,2015-07-05,1", "2,2,1,5,-1,2015-08-10,1", "11,2,1,2,-1,2015-09-01,1", "1,3,4,40,1,2015-08-01,2", "2,3,1,10,-1,2015-09-20,2"}
             Dim v = r.Split(","c)
             db.ExecuteNonQuery("INSERT INTO operations (OperType, GoodID, PartnerID, Qtty, Sign, Date, LotID, ObjectID, Acct) VALUES (?, ?, ?, ?, ?, ?, ?, 1, 1)", v(0), v(1), v(2), v(3), v(4), v(5), v(6))
         Next
@@ -96,9 +97,10 @@ Public Class Part038Tests
         Dim f = Folder()
         Dim pages = Declaration(f, 0)
         Assert.Equal(4, pages.Length)
-        ' Page 2: opening balance 3 l, bought 10 l, sold 2.5 l of vodka; page 3: the purchase, 10 l, with the supplier's licence.
+        ' Page 2: opening balance 3 l, bought 10 l, sold 2.5 l, written off 1 l (no return) of vodka; page 3: the purchase,
+        ' 10 l, with the supplier's licence.
         Assert.Contains("Distillery" & vbTab & "501" & vbTab & "5011" & vbTab & "3" & vbTab & "1" & vbTab & "Водка" & vbTab & "200", pages(2))
-        Assert.Contains(vbTab & "10" & vbTab & "2.5" & vbTab, pages(2))
+        Assert.Contains(vbTab & "10" & vbTab & "2.5" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab, pages(2))
         Assert.Contains("AB,123456" & vbTab & "01.01.2014" & vbTab & "31.12.2016" & vbTab & "FSRAR" & vbTab & "05.07.2015" & vbTab & "TTN-1" & vbTab & "GTD-1" & vbTab & "10" & vbTab, pages(3))
         Dim xml = File.ReadAllText(Directory.GetFiles(f, "*.XML")(0), Text.Encoding.GetEncoding(1251))
         Assert.Contains("НомФорм=""11-о"" ПризПериодОтч=""9"" ПризФОтч=""3"" ГодПериодОтч=""2015""", xml)

@@ -87,6 +87,13 @@ Public Class Part039Tests
         Assert.Contains("Shop B", note)
         Assert.Contains(vbTab & "Cola" & vbTab, note)
         Assert.DoesNotContain("Beer", note)
+        ' An order of which no line is in stock: nothing is saved or printed, and it stays unmarked.
+        Row(19, 4, 3, 3, 50, 0)
+        Using d As New MsgBoxes()
+            s.StartWorking()
+        End Using
+        Assert.Equal(2, Directory.GetFiles(Path.Combine("Documents", "Printed")).Length)
+        Assert.Equal(0, HostSetup.Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 19 AND Acct = 4 AND Note LIKE 'Marked%'"))
     End Sub
 
     <Fact>

@@ -52,7 +52,8 @@ Public Class Part042Tests
     <Fact>
     Public Sub ExportsTheObjectsInvoicesAndReceiptsOfTheRange()
         Dim s = NewServer(Folder(), "Shop")
-        Assert.Equal({"101,05.12.2026,BG111,Alfa,40,8,48,1,2", "4,09.12.2026,,Default,20,4,24,1,1"}, Export(s))
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE partners SET Company = 'Alfa, Ltd' WHERE ID = 2")
+        Assert.Equal({"101,05.12.2026,BG111,""Alfa, Ltd"",40,8,48,1,2", "4,09.12.2026,,Default,20,4,24,1,1"}, Export(s))
         Assert.Equal(ServerActiveState.Stopped, s.ServerActiveState)
     End Sub
 

@@ -9,14 +9,14 @@ Imports Xunit
 ' ExportWF_<short date>.txt, code page 1251, tab-terminated fields: each document's header line, then its good lines.
 Public Class Part045Tests
 
-    ' Acct 1 sale (invoice 101, 3 x 12 with VAT 2 and 2 x 6 with VAT 1), 2 credit note 102 to invoice 101,
+    ' Acct 1 sale (invoice 101, 3 x 12 with VAT 2 and 2 x 6 with VAT 1), 2 credit note 102 to invoice 101 (two like lines),
     ' 3 purchase 5001 (10 x 8 with VAT 1.6; sold at 12 with VAT 2), 4 a sale before the range.
     Private Shared Function NewServer() As DeviceServer
         TestHost.NewDatabase()
         Dim db = GlobalData.WHPro.dbApp
         db.ExecuteNonQuery("INSERT INTO partners (ID, Code, Company, Bulstat, TaxNo, GroupID) VALUES (2, '2', 'Alfa', '111', 'BG111', 1), (3, '3', 'Beta', '222', 'BG222', 1)")
         db.ExecuteNonQuery("INSERT INTO goods (ID, Code, Name, Measure1, Catalog1, GroupID, TaxGroup) VALUES (2, 'A1', 'Aspirin', 'box', 'U', 1, 1), (3, 'V1', 'Vitamin', 'pcs', '', 1, 1)")
-        For Each r In {"2,1,2,2,3,0,0,12,2", "2,1,2,3,2,0,0,6,1", "27,2,2,3,1,0,0,6,1", "1,3,3,2,10,8,1.6,12,2", "2,4,2,2,1,0,0,12,2"}
+        For Each r In {"2,1,2,2,3,0,0,12,2", "2,1,2,3,2,0,0,6,1", "27,2,2,3,1,0,0,6,1", "27,2,2,3,1,0,0,6,1", "1,3,3,2,10,8,1.6,12,2", "2,4,2,2,1,0,0,12,2"}
             Dim v = r.Split(","c)
             db.ExecuteNonQuery("INSERT INTO operations (OperType, Acct, PartnerID, GoodID, Qtty, PriceIn, VATIn, PriceOut, VATOut, Date, ObjectID, Sign, Note) " &
                                "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, '2026-12-05', 1, 1, '')", v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8))
@@ -48,8 +48,8 @@ Public Class Part045Tests
         Assert.Equal({"101|1|101|05.12.2026|40|8|48|Alfa|111|BG111|ФАКТУРА|ПР|в брой||||ФАКТУРА|",
                       "101|2|30|Aspirin|box|U|10|3|",
                       "101|2|10|Vitamin|pcs|M|5|2|",
-                      "102|1|102|08.12.2026|-5|-1|-6|Alfa|111|BG111|КРЕДИТНО ИЗВЕСТИЕ|ПР|по сметка|101|05.12.2026|Return|КРЕДИТНО ИЗВЕСТИЕ|",
-                      "102|2|-5|Vitamin|pcs|M|-5|1|",
+                      "102|1|102|08.12.2026|-10|-2|-12|Alfa|111|BG111|КРЕДИТНО ИЗВЕСТИЕ|ПР|по сметка|101|05.12.2026|Return|КРЕДИТНО ИЗВЕСТИЕ|",
+                      "102|2|-10|Vitamin|pcs|M|-5|2|",
                       "5001|1|5001|03.12.2026|64|16|80|Beta|222|BG222|ФАКТУРА|П|по сметка||||ФАКТУРА|",
                       "5001|2|64|Aspirin|box|U|6.4|10|"}, Export(s))
     End Sub

@@ -83,6 +83,23 @@ Public Class Part049Tests
         Assert.Equal("", s.ServerMessage)
     End Sub
 
+    ' Transfer 3 of partner 1 into Shop B, with no object and another partner set: announced once, and marked.
+    <Fact>
+    Public Sub ATransferIsAnnouncedOnceWhateverItsObjectAndPartner()
+        Dim s As DeviceServer = Start()
+        Part039Tests.Row(7, 3, 1, 1, 2, -1) : Part039Tests.Row(8, 3, 2, 1, 2, 1)
+        s.DocumentType = MIOperation.Transfer
+        s.ServerPartner = "Other"
+        For Each message As String In {"Received transfer №3 from Shop B", ""}
+            s.ServerMessage = ""
+            Using d As New MsgBoxes()
+                s.StartWorking()
+            End Using
+            Assert.Equal(message, s.ServerMessage)
+        Next
+        Assert.Equal(1, HostSetup.Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 7 AND SrcDocID = 1"))
+    End Sub
+
     <Fact>
     Public Sub RefusesADatabaseThatIsNotSqlServerOrMySql()
         Dim s As DeviceServer = Start("Access")

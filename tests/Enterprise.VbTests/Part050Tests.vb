@@ -69,14 +69,21 @@ Public Class Part050Tests
         Assert.Equal("Successfully added bonuses for selected period", s.ServerMessage)
     End Sub
 
+    ' Run under a decimal comma: the fractional bonus of C (12.5) is paid all the same.
     <Fact>
     Public Sub PercentModePaysThatShareOfTheTurnoverFromAnExistingTierFile()
         Dim s = NewServer(StartTypes.WithServerStart, "0.01-400,400.01-2000")
         s.OptionList = "Percent from turnover;"
-        s.StringOption1 = "5" : s.StringOption2 = "2.5"
+        s.StringOption1 = "5" : s.StringOption2 = "2,5"
         Assert.True(s._StringOption2)
         Assert.False(s._StringOption3)
-        s.StartWorking()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("bg-BG")
+        Try
+            s.StartWorking()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal("0.01-400,400.01-2000", File.ReadAllText(Path.Combine(folder, "Bonuses.txt")))
         Assert.Equal("2,15,1,1,0,Месечни бонуси;3,30,1,1,0,Месечни бонуси;4,12.5,1,1,0,Месечни бонуси", Bonuses())
     End Sub

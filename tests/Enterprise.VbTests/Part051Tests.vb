@@ -5,7 +5,7 @@ Imports Enterprise.Tests
 Imports JalreTia
 Imports Xunit
 
-' Part 051, SQL scheduler: the statements in StringOption0..9 run on schedule; one holding "select" is written
+' Part 051, SQL scheduler: the statements in StringOption0..9 run on schedule; one holding "select" (any case) is written
 ' to <current folder>\Query<N>_<date>.csv (code page 1251), any other is executed.
 Public Class Part051Tests
 
@@ -41,7 +41,7 @@ Public Class Part051Tests
     Public Sub AtStartRunsTheStatementsInOrderWritesSelectsToCsvAndStops()
         Dim s = NewServer(StartTypes.WithServerStart)
         s.StringOption0 = "insert into goodsgroups (Name, Code) values ('Drinks', '002')"
-        s.StringOption1 = "select ID, Name from goodsgroups order by ID"
+        s.StringOption1 = "SELECT ID, Name from goodsgroups order by ID"   ' in any case
         s.StringOption2 = "abc"                       ' three characters or fewer: skipped
         s.StringOption5 = "delete from nosuchtable"   ' fails; the rest still run
         s.StringOption9 = "update goodsgroups set Name = 'Тест' where Code = '002'"

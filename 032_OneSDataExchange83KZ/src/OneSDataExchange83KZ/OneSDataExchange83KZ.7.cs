@@ -579,6 +579,13 @@ namespace OneSDataExchange83KZ
                             break;
                         case MIOperation.PointOfSale:
                             documentObject.WriteRecordStartElement();
+                            documentObject.WritePropertyRaw("Номенклатура", Guides["Nomenclature"], DictItems[docItem.Code]);
+                            documentObject.WriteProperty("СуммаНДС", "Число", docItem.VATOut);
+                            documentObject.WriteProperty("Количество", "Число", docItem.Qtty);
+                            documentObject.WritePropertyRaw("СтавкаНДС", Guides["VAT"], DictVAT[docItem.VAT]);
+                            documentObject.WriteProperty("Сумма", "Число", docItem.SumOut);
+                            documentObject.WriteProperty("Цена", "Число", docItem.PriceOut);
+                            documentObject.WriteRecordEndElement();
         					break;
                         case MIOperation.WriteOff:
                             documentObject.WriteRecordStartElement();
