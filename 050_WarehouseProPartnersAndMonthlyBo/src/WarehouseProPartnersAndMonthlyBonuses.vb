@@ -562,7 +562,7 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                     ' Only partners with a positive bonus are written and paid. Partners
                     ' matching no tier keep the 0.0 placeholder.
                     If dr.Item(3) > 0 Then
-                        sr.WriteLine(dr.Item(0).ToString + "," + dr.Item(1).ToString + "," + dr.Item(4).ToString + "," + dr.Item(3).ToString)
+                        sr.WriteLine(Convert.ToString(dr.Item(0), Globalization.CultureInfo.InvariantCulture) + "," + dr.Item(1).ToString + "," + dr.Item(4).ToString + "," + Convert.ToString(dr.Item(3), Globalization.CultureInfo.InvariantCulture))
                         ' One payment row per partner, with OperType 36, the bonus as Qtty and
                         ' today's date as EndDate. Each insert runs on its own, so an
                         ' exception part way leaves the earlier payments recorded.

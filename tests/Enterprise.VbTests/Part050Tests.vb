@@ -69,7 +69,7 @@ Public Class Part050Tests
         Assert.Equal("Successfully added bonuses for selected period", s.ServerMessage)
     End Sub
 
-    ' Run under a decimal comma: the fractional bonus of C (12.5) is paid all the same.
+    ' Run under a decimal comma: the fractional bonus of C (12.5) is paid and reported all the same.
     <Fact>
     Public Sub PercentModePaysThatShareOfTheTurnoverFromAnExistingTierFile()
         Dim s = NewServer(StartTypes.WithServerStart, "0.01-400,400.01-2000")
@@ -86,6 +86,7 @@ Public Class Part050Tests
         End Try
         Assert.Equal("0.01-400,400.01-2000", File.ReadAllText(Path.Combine(folder, "Bonuses.txt")))
         Assert.Equal("2,15,1,1,0,Месечни бонуси;3,30,1,1,0,Месечни бонуси;4,12.5,1,1,0,Месечни бонуси", Bonuses())
+        Assert.Contains("500,C,333,12.5", File.ReadAllLines(Directory.GetFiles(folder, "AddedBonuses_*.txt").Single()))
     End Sub
 
     <Fact>
