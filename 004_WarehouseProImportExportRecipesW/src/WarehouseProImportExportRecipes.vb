@@ -217,7 +217,7 @@ Public Class WarehouseProImportExportRecipes
                 ' an earlier file are matched by later ones. Goods added during this file are
                 ' not in the snapshot.
                 ExistingRecipesDataset = GlobalData.WHPro.dbApp.ExecuteDataset("select * from operations where (opertype=20 or opertype=21) order by acct,opertype desc")
-                ExistingGoodsDataset = GlobalData.WHPro.dbApp.ExecuteDataset("select * from goods where id in (select goodid from operations where opertype=20 or opertype=21)")
+                ExistingGoodsDataset = GlobalData.WHPro.dbApp.ExecuteDataset("select * from goods")
 
                 GroupID = 0
 

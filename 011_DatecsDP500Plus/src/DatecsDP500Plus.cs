@@ -1039,9 +1039,13 @@ namespace DatecsDP500Plus
 			catch (Exception ex)
 			{
 				Logger.RegisterMessage(this, ex.Message);
-				DisconnectECR();
-				if (socket != null)
-					socket.Disconnect(true);
+				try
+				{
+					DisconnectECR();
+					if (socket != null)
+						socket.Disconnect(true);
+				}
+				catch (Exception) { }
 				socket = null;
 				if (_scanPacket != null)
 					_scanPacket.Start();

@@ -202,8 +202,7 @@ Public Class WarehouseProExportWizCount
         Else
             ' In this mode only type 34 is limited to the StartDate to EndDate range. Types 1, 2,
             ' 16, 26 and 27 are taken whatever their date, until their note contains "Marked". A
-            ' NULL note never passes NOT LIKE, so documents without a note are never selected
-            ' here.
+            ' NULL note counts as empty, so documents without a note are selected too.
             ds = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.OperType AS StockReceiptType, o.Acct AS StockReceiptNoDatabase, ' ' AS StockReceiptNo, " _
                                                        & "o.Date AS StockReceiptDateDatabase, ' ' AS StockReceiptDate, d.InvoiceNumber AS InvoiceNo, " _
                                                        & "d.InvoiceDate AS InvoiceDateDatabase, ' ' AS InvoiceDate," _
@@ -243,7 +242,7 @@ Public Class WarehouseProExportWizCount
                                                        & "FROM ((((((SELECT OperType, Acct,CurrencyRate,CurrencyID, [Date], PartnerID, ObjectID, [Note] FROM operations GROUP BY OperType, Acct, [Date], PartnerID,CurrencyID ,ObjectID,CurrencyRate, [Note]) o " _
                                                        & "LEFT JOIN documents d ON (o.OperType = d.OperType " _
                                                        & "AND o.Acct = d.Acct)) LEFT JOIN partners p ON o.PartnerID = p.ID) LEFT JOIN PartnersGroups PG on abs(p.groupid)=abs(pg.id)) LEFT JOIN Currencies on o.CurrencyID=Currencies.id) LEFT JOIN Objects ob on o.objectid=ob.id) " _
-                                                       & "WHERE o.Note not like '%Marked%' and ((o.OperType = 1 ) " _
+                                                       & "WHERE ISNULL(o.Note,'') not like '%Marked%' and ((o.OperType = 1 ) " _
                                                        & "OR (o.OperType = 1 AND d.InvoiceNumber IS NULL) " _
                                                        & "OR (o.OperType = 34 AND d.InvoiceNumber IS NULL AND o.Date " _
                                                        & "BETWEEN '" & Me.StartDate.ToString("yyyy-MM-dd") & "' AND '" & Me.EndDate.ToString("yyyy-MM-dd") & "') " _
@@ -295,7 +294,7 @@ Public Class WarehouseProExportWizCount
                                                        & "FROM ((((((SELECT OperType, Acct,CurrencyRate,CurrencyID, [Date], PartnerID, ObjectID, [Note] FROM operations GROUP BY OperType, Acct, [Date], PartnerID,CurrencyID ,ObjectID,CurrencyRate, [Note]) o " _
                                                        & "LEFT JOIN documents d ON (o.OperType = d.OperType " _
                                                        & "AND o.Acct = d.Acct)) LEFT JOIN partners p ON o.PartnerID = p.ID) LEFT JOIN PartnersGroups PG on abs(p.groupid)=abs(pg.id)) LEFT JOIN Currencies on o.CurrencyID=Currencies.id) LEFT JOIN Objects ob on o.objectid=ob.id) " _
-                                                       & "WHERE o.Note not like '%Marked%' and ((o.OperType = 1 ) " _
+                                                       & "WHERE ISNULL(o.Note,'') not like '%Marked%' and ((o.OperType = 1 ) " _
                                                        & "OR (o.OperType = 1 AND d.InvoiceNumber IS NULL) " _
                                                        & "OR (o.OperType = 34 AND d.InvoiceNumber IS NULL AND o.Date " _
                                                        & "BETWEEN '" & Me.StartDate.ToString("yyyy-MM-dd") & "' AND '" & Me.EndDate.ToString("yyyy-MM-dd") & "') " _
@@ -322,7 +321,7 @@ Public Class WarehouseProExportWizCount
                 ' This prefix on Note is the only record of what was exported, and the query above
                 ' skips any note containing "Marked". It runs before the XML file is written, so
                 ' if writing fails these documents stay marked and are not selected again.
-                GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set note='Marked'+note where " & whereOperList & " ")
+                GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set note='Marked'+ISNULL(note,'') where " & whereOperList & " ")
 
             End If
         End If

@@ -754,7 +754,7 @@ namespace ImportExportEDINAV
                 if (CheckFTP())
                 {
                     ftp.ChangeDir("in");
-                    foreach (string file in filesList)
+                    foreach (string file in Directory.GetFiles(folderToWrite))
                     {
                         Application.DoEvents();
                         string filename = Path.GetFileName(file);

@@ -954,7 +954,7 @@ namespace ImportExportERPHellenic
                     filesList = new List<string>(); filesList.Add(System.IO.Path.GetFileName(workingFile));
                     XmlDocument xmlDoc = new XmlDocument();
                     xmlDoc.Load(workingFile);
-                    orders = null; ordersDetails = null;
+                    orders = null; ordersDetails = new List<OrderDetailRecord>();
                     foreach (XmlNode node in xmlDoc.ChildNodes) 
                     {
                         foreach (XmlNode node2 in node.ChildNodes) ParseNode(node2);

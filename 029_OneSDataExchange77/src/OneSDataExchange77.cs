@@ -2551,8 +2551,8 @@ namespace OneSDataExchange77
                  case MIOperation.Transfer:
                  case MIOperation.Transfer2:
                      xoBody.WriteProperty("Комментарий", "Строка", document.Comments);
-                     xoBody.WritePropertyRaw("Склад", Guides["Object"], DictObjects[document.PartnerID]);
-                     xoBody.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
+                     xoBody.WritePropertyRaw("Склад", Guides["Object"], DictObjects[document.ObjectID]);
+                     xoBody.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.PartnerID]);
                      xoBody.WriteProperty("ВидПеремещения", "Число", "9");
                      break;
                  case MIOperation.Refund:

@@ -2410,8 +2410,8 @@ namespace OneSDataExchange81
                         xmlObj.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийПеремещениеТоваров", "ТоварыПродукция");
                         xmlObj.WriteProperty("ПометкаУдаления", "Булево", "");
                         xmlObj.WriteProperty("ОтражатьВНалоговомУчете", "Булево", "true");
-                        xmlObj.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.PartnerID]);
-                        xmlObj.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
+                        xmlObj.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.ObjectID]);
+                        xmlObj.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.PartnerID]);
                         break;
                     #endregion Transfer
                     #region Refund

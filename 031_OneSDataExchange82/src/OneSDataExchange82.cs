@@ -2260,8 +2260,8 @@ namespace OneSDataExchange82
                         object1C.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         object1C.WriteProperty("ВидОперации", "ПеречислениеСсылка.ВидыОперацийПеремещениеТоваров", "ТоварыПродукция");
                         object1C.WriteProperty("ПометкаУдаления", "Булево", "");
-                        object1C.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.PartnerID]);
-                        object1C.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
+                        object1C.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.ObjectID]);
+                        object1C.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.PartnerID]);
                         break;
 
                     case MIOperation.StockTaking:
@@ -2882,6 +2882,7 @@ namespace OneSDataExchange82
                 this._xmlWriter.WriteStartElement(XMLObject.OBJECT);
                 this._xmlWriter.WriteAttributeString(XMLObject.ORDINAL, ordinal);
                 this._xmlWriter.WriteAttributeString(XMLObject.TYPE, type);
+                this._xmlWriter.WriteAttributeString(XMLObject.RULENAME, rule);
             }
 
             public void WriteObjectEndElement()

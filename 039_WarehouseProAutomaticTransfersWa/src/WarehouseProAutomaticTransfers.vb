@@ -341,7 +341,7 @@ Public Class WarehouseProAutomaticTransfers
                                             "left join Objects ob on o.ObjectID=ob.ID " & _
                                             "left join partners p on o.PartnerID=p.id " & _
                                             "where o.partnerid<>0 " & _
-                                            "and o.OperType=" & operationType.ToString & " and o.date>=CURDATE()-30 and o.note not like '%Marked%' group by o.objectid,o.Acct,ob.name,p.company")
+                                            "and o.OperType=" & operationType.ToString & " and o.date>=CURDATE() - INTERVAL 30 DAY and o.note not like '%Marked%' group by o.objectid,o.Acct,ob.name,p.company")
 
                 End If
 

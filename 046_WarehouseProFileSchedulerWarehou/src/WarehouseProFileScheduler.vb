@@ -337,10 +337,10 @@ Public Class WarehouseProFileScheduler
                     Try
                         reqStream = req.GetRequestStream()
                     Catch ex As Exception
-                        MsgBox("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message)
+                        Throw New Exception("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message, ex)
                     End Try
-                    ' If the connection above failed, reqStream is still Nothing and the first
-                    ' Write throws; the outer handler then stops the server.
+                    ' If the connection above failed, its error goes to the outer handler, which
+                    ' stops the server.
                     Dim fiFile As New FileStream(fiFileName, FileMode.Open, FileAccess.Read)
                     Dim iMaxSize As Integer
                     iMaxSize = 1024
@@ -431,7 +431,7 @@ Public Class WarehouseProFileScheduler
                     Try
                         reqStream = req.GetRequestStream()
                     Catch ex As Exception
-                        MsgBox("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message)
+                        Throw New Exception("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message, ex)
                     End Try
                     Dim fiFile As New FileStream(fiFileName, FileMode.Open, FileAccess.Read)
                     Dim iMaxSize As Integer
@@ -514,7 +514,7 @@ Public Class WarehouseProFileScheduler
                     Try
                         reqStream = req.GetRequestStream()
                     Catch ex As Exception
-                        MsgBox("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message)
+                        Throw New Exception("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & vbCrLf & vbCrLf & ex.Message, ex)
                     End Try
                     Dim fiFile As New FileStream(fiFileName, FileMode.Open, FileAccess.Read)
                     Dim iMaxSize As Integer

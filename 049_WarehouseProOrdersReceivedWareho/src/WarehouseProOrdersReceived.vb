@@ -93,7 +93,7 @@ Public Class WarehouseProOrdersReceived
         LicenseRequired = True
 
         ' The parent name of the UI culture picks the message language. For any culture other than
-        ' bg, en, ru or ro, these strings and Culture stay empty.
+        ' bg, en, ru or ro, these strings and Culture stay empty, and the English report is installed.
         If System.Threading.Thread.CurrentThread.CurrentUICulture.Parent.ToString = "bg" Then
             FromString = " от "
             Culture = "bg"
@@ -233,7 +233,7 @@ Public Class WarehouseProOrdersReceived
             ' An existing PrintDoc.rpt is never overwritten, so an edited report survives restarts
             ' and a changed resource does not replace it.
             If Not System.IO.File.Exists(dir & "\PrintDoc.rpt") Then
-                Dim tmp_bytes() As Byte
+                Dim tmp_bytes() As Byte = My.Resources.PrintDocEN
                 If Culture = "bg" Then
 
                     tmp_bytes = My.Resources.PrintDocBG

@@ -526,6 +526,9 @@ Public Class WarehouseProPartnersAndMonthlyBonuses
                     If i = 7 Then
                         dsTableInfo.Rows(7).Item(2) = Convert.ToDouble(Me.StringOption8)
                     End If
+                    If i = 8 Then
+                        dsTableInfo.Rows(8).Item(2) = Convert.ToDouble(Me.StringOption9)
+                    End If
 
                 Next
                 For Each dr As DataRow In dsb.Tables(0).Rows

@@ -157,7 +157,10 @@ namespace Enterprise.Tests
                 string[] kept = Directory.GetFiles(GlobalData.AppWorkingFolder + "Exchange/IN", Ours);
                 Assert.Equal(3, kept.Length);
                 Assert.Equal(3, Directory.GetFiles(root + "/in").Length);
-                foreach (string f in kept) File.Delete(f);
+                // The next send uploads them with its own.
+                Run(Server(StartTypes.WithServerStart, StartTypes.DoNotStart, Interfaces.FTP));
+                Assert.Empty(Directory.GetFiles(GlobalData.AppWorkingFolder + "Exchange/IN", Ours));
+                Assert.Contains(";78;", File.ReadAllText(Directory.GetFiles(root + "/in", "SI*_01.csv").Single(), Cp1251));
             }
             finally
             {

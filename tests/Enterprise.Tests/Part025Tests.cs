@@ -129,15 +129,20 @@ namespace Enterprise.Tests
         {
             Seed();
             Op(19, 50, 11, 7, 2, 1, "2024-06-01", "Electronic Order 503");
-            string folder = Run(s => File.WriteAllText(s.GlobalExchangeFolder + "/IN/orders.xml",
-                "<?xml version=\"1.0\"?><ORDERS>" +
-                "<ORDER><TRANUM>501</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>C7</WS_OUTLET_NUMBER></ORDER>" +
-                "<DETAIL><TRANUM>501</TRANUM><UNI>2</UNI><SUU>1</SUU><WS_ART_NUM>A1</WS_ART_NUM></DETAIL>" +
-                "<DETAIL><TRANUM>501</TRANUM><UNI>3</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL>" +
-                "<ORDER><TRANUM>502</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>NOPE</WS_OUTLET_NUMBER></ORDER>" +
-                "<DETAIL><TRANUM>502</TRANUM><UNI>1</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL>" +
-                "<ORDER><TRANUM>503</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>C7</WS_OUTLET_NUMBER></ORDER>" +
-                "<DETAIL><TRANUM>503</TRANUM><UNI>9</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL></ORDERS>"));
+            string folder = Run(s =>
+            {
+                File.WriteAllText(s.GlobalExchangeFolder + "/IN/headers.xml",      // a file of an order without lines
+                    "<ORDERS><ORDER><TRANUM>504</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>C7</WS_OUTLET_NUMBER></ORDER></ORDERS>");
+                File.WriteAllText(s.GlobalExchangeFolder + "/IN/orders.xml",
+                    "<?xml version=\"1.0\"?><ORDERS>" +
+                    "<ORDER><TRANUM>501</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>C7</WS_OUTLET_NUMBER></ORDER>" +
+                    "<DETAIL><TRANUM>501</TRANUM><UNI>2</UNI><SUU>1</SUU><WS_ART_NUM>A1</WS_ART_NUM></DETAIL>" +
+                    "<DETAIL><TRANUM>501</TRANUM><UNI>3</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL>" +
+                    "<ORDER><TRANUM>502</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>NOPE</WS_OUTLET_NUMBER></ORDER>" +
+                    "<DETAIL><TRANUM>502</TRANUM><UNI>1</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL>" +
+                    "<ORDER><TRANUM>503</TRANUM><DELDAT>2024-06-20</DELDAT><ACTGRINUM>W100000001</ACTGRINUM><WS_OUTLET_NUMBER>C7</WS_OUTLET_NUMBER></ORDER>" +
+                    "<DETAIL><TRANUM>503</TRANUM><UNI>9</UNI><SUU>0</SUU><WS_ART_NUM>A2</WS_ART_NUM></DETAIL></ORDERS>");
+            });
 
             Assert.Equal(25, N("SELECT Qtty FROM operations WHERE OperType = 19 AND GoodID = 10 AND PartnerID = 7 AND ObjectID = 2 AND Note = 'Electronic Order 501' AND Date LIKE '2024-06-20%'"));
             Assert.Equal(3, N("SELECT Qtty FROM operations WHERE OperType = 19 AND GoodID = 11 AND Note = 'Electronic Order 501'"));

@@ -103,6 +103,10 @@ namespace Enterprise.Tests
 
         public static int Count(XElement root, string type) => Of(root, type).Count;
 
+        // The text of the named property of the first object of a type (of a reference, the texts of its values).
+        public static string Property(XElement root, string type, string name) =>
+            Of(root, type)[0].Descendants("Свойство").First(p => (string)p.Attribute("Имя") == name).Value;
+
         // The start type decides whether a timer tick exports and whether the server goes on: the tick is given at
         // the set time (or two hours before it); gives the number of files and whether the server still runs.
         public static Tuple<int, bool> Tick(string dll, StartTypes type, int hoursAhead)
@@ -149,6 +153,9 @@ namespace Enterprise.Tests
                 n("ДокументСсылка.ИнвентаризацияТМЦ"), n("ДокументСсылка.ПеремещениеТоваров"), n("ДокументСсылка.БухгалтерскаяСправка"),
                 n("ДокументСсылка.ПродажаВРозницу"), n("ДокументСсылка.ПриходныйОрдер"), n("ДокументСсылка.РасходныйОрдер") });
             Assert.Equal(2, AccountingExport.Of(f, "ДокументСсылка.ПродажаВРозницу")[0].Descendants("Запись").Count());
+            // the transfer leaves the depot
+            Assert.Contains("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "Склад"));
+            Assert.DoesNotContain("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладПолучатель"));
             // write-off: the line and its VAT; production: two materials and the product; complex: one material and the product
             Assert.Equal(new[] { 2, 3, 2 }, AccountingExport.Of(f, "ДокументСсылка.БухгалтерскаяСправка").Select(o => o.Descendants("Запись").Count()));
             Assert.DoesNotContain("not present", AccountingExport.Log());

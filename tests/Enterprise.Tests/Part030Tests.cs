@@ -34,6 +34,9 @@ namespace Enterprise.Tests
                 n("ДокументСсылка.РасходныйКассовыйОрдер"), n("ДокументСсылка.КомплектацияНоменклатуры"), n("ДокументСсылка.СчетФактураПолученный"),
                 n("ДокументСсылка.СчетФактураВыданный") });
             Assert.Equal(2, AccountingExport.Of(f, "ДокументСсылка.ОтчетОРозничныхПродажах")[0].Descendants("Запись").Count());
+            // the transfer leaves the depot
+            Assert.Contains("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладОтправитель"));
+            Assert.DoesNotContain("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладПолучатель"));
             // an issued invoice is based on the sale, a received one on the purchase
             Assert.Equal("ДокументСсылка.РеализацияТоваровУслуг", (string)AccountingExport.Of(f, "ДокументСсылка.СчетФактураВыданный")[0]
                 .Descendants("Запись").Single().Element("Свойство").Attribute("Тип"));

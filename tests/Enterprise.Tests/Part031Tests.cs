@@ -40,6 +40,10 @@ namespace Enterprise.Tests
             XElement stock = AccountingExport.Of(f, "ДокументСсылка.ИнвентаризацияТоваровНаСкладе")[0];
             Assert.Equal(new[] { "-5.0000", "4.0000" }, Values(stock, "КоличествоУчет").Concat(Values(stock, "Количество")));
             Assert.Equal(new[] { "ВыручкаЕНВД", "ВыручкаЕНВД" }, Values(AccountingExport.Of(f, "ДокументСсылка.РеализацияТоваровУслуг")[0], "СчетДоходов"));
+            // the transfer leaves the depot; each object names the rule it is loaded by
+            Assert.Contains("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладОтправитель"));
+            Assert.DoesNotContain("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладПолучатель"));
+            Assert.All(AccountingExport.Of(f, "СправочникСсылка.Контрагенты"), o => Assert.Equal("Контрагенты", (string)o.Attribute("ИмяПравила")));
             Assert.Equal("ДокументСсылка.РеализацияТоваровУслуг", (string)AccountingExport.Of(f, "ДокументСсылка.СчетФактураВыданный")[0]
                 .Descendants("Запись").Single().Element("Свойство").Attribute("Тип"));
         }

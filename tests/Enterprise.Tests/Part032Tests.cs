@@ -94,6 +94,30 @@ namespace Enterprise.Tests
             Assert.Equal(sum("ДокументСсылка.РеализацияТоваровУслуг"), sum("ДокументСсылка.СчетФактураВыданный"));
         }
 
+        // A transfer leaves the depot for the default warehouse; in the 8.3 exchange a sale line's VAT is its own (0.5 a
+        // unit) and an incoming bank payment names the bank accounts as references.
+        [Theory]
+        [InlineData("OneSDataExchange82.OneSDataExchange82KZ")]
+        [InlineData("OneSDataExchange83KZ.OneSDataExchange83KZ")]
+        public void DocumentsNameTheirWarehousesAccountsAndVat(string cls)
+        {
+            XElement f = XDocument.Parse(Export(cls, StartTypes.WithServerStart, "", () =>
+            {
+                Op(7, 3, 10, 1, 2, 1, 2); Op(8, 3, 10, 1, 1, 1, 2);
+                X("UPDATE operations SET VATOut = 0.5 WHERE OperType = 2");
+                X("INSERT INTO payments (Acct, OperType, PartnerID, Qtty, Mode, Sign, Date, UserID, ObjectID, UserRealTime, Type, TransactionNumber, EndDate) " +
+                  "VALUES (1, 2, 7, 14, 1, 1, '2024-03-05', 1, 2, '2024-03-05 10:00:00', 2, 't2', '2024-03-05')");
+            })).Root;
+            Assert.Contains("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладОтправитель"));
+            Assert.DoesNotContain("W1", AccountingExport.Property(f, "ДокументСсылка.ПеремещениеТоваров", "СкладПолучатель"));
+            if (cls.EndsWith("83KZ"))
+            {
+                Assert.Equal("1.5000", AccountingExport.Property(f, "ДокументСсылка.РеализацияТоваровУслуг", "СуммаНДС"));
+                Assert.NotNull(AccountingExport.Of(f, "ДокументСсылка.ПлатежноеПоручениеВходящее")[0].Descendants("Свойство")
+                    .First(p => (string)p.Attribute("Имя") == "СчетОрганизации").Element("Ссылка"));
+            }
+        }
+
         // No object lands inside another: the 8.2 exchange can't name the documents of invoices chosen without them, and
         // leaves each out whole; the 8.3 stock-taking writes the line both booked and counted, not the one booked only.
         [Theory]

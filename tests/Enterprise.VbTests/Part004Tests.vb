@@ -90,6 +90,7 @@ Public Class Part004Tests
         Dim flour = AddGood("M1", "Flour", False)
         Dim cake = AddGood("R1", "Cake", True)
         AddRow(21, 1, cake, 1) : AddRow(20, 1, flour, 0.5)           ' cake is here already
+        AddGood("M2", "Sugar", False)                                ' and sugar, in no recipe
         Dim folder = NewFolder()
         Directory.CreateDirectory(folder & "\IN\")
         IO.File.Copy(file, folder & "\IN\" & Path.GetFileName(file))
@@ -100,7 +101,7 @@ Public Class Part004Tests
         Assert.Empty(Directory.GetFiles(folder & "\OUT\"))             ' no export after an import
         Dim groupId = CInt(Db.ExecuteScalar("SELECT ID FROM goodsgroups WHERE Name = 'New Recipes'"))
         Dim added = Rows("SELECT ID, Name, IsRecipe, GroupID, TaxGroup FROM goods WHERE GroupID = ? ORDER BY ID", groupId)
-        Assert.Equal(2, added.Count)                                 ' bread and sugar; flour and cake matched
+        Assert.Equal(1, added.Count)                                 ' bread; flour, cake and sugar matched
         Dim bread = added.Cast(Of DataRow).Single(Function(r) r("Name").ToString() = "Bread")
         Assert.Equal(-1, bread("IsRecipe"))
         Dim recipe = Rows("SELECT OperType, GoodID, Qtty, PriceIn FROM operations WHERE Acct = 2 ORDER BY OperType DESC")
@@ -111,7 +112,7 @@ Public Class Part004Tests
         Assert.Equal(1.25, recipe(1)("PriceIn"))
         Assert.Equal(1, Rows("SELECT ID FROM operations WHERE OperType = 21 AND GoodID = ?", cake).Count)
         Assert.Equal(1, Rows("SELECT ID FROM nextacct WHERE NextAcct = 'RCI2'").Count)
-        Assert.Contains("2 new goods added", s.ServerMessage)
+        Assert.Contains("1 new goods added", s.ServerMessage)
         Assert.Contains("1 new recipes", s.ServerMessage)
     End Sub
 

@@ -46,9 +46,9 @@ Public Class Part007Tests
         Assert.Equal({"Информация"}, seen)
         Assert.False(s.Started)
         Dim written = File.ReadAllText(Path.Combine(s.GlobalExchangeFolder, "PMExport" & Today.ToShortDateString() & ".txt"), Text.Encoding.GetEncoding(1251))
-        Assert.Equal("1|05122026|101|Alfa|111|BG111|Default|Default||Aspirin|10|30|10|30|лв.|3|box|B|30|0|0|2|2|36|10|" & vbCrLf &
-                     "1|05122026|101|Alfa|111|BG111|Default|Default||Vitamin|5|10|5|10|лв.|2|pcs|B|10|0|0|1|1|12|5|" & vbCrLf &
-                     "21|03122026|5001|Alfa|111|BG111|Default|Default||Aspirin|6.4|64|6.4|64|лв.|10|box|N|64|0|0|1.6|1.6|80|6.4|" & vbCrLf, written)
+        Assert.Equal("1|05122026|101|Alfa|111|BG111|Default|Default||Aspirin|10|30|10|30|лв.|3|box|B|30|0|0|6|6|36|10|" & vbCrLf &
+                     "1|05122026|101|Alfa|111|BG111|Default|Default||Vitamin|5|10|5|10|лв.|2|pcs|B|10|0|0|2|2|12|5|" & vbCrLf &
+                     "21|03122026|5001|Alfa|111|BG111|Default|Default||Aspirin|6.4|64|6.4|64|лв.|10|box|N|64|0|0|16|16|80|6.4|" & vbCrLf, written)
     End Sub
 
     <Fact>

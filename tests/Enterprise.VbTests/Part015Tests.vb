@@ -61,6 +61,7 @@ Public Class Part015Tests
     <Fact>
     Public Sub AtStartExportsTheUnmarkedDocumentsOnceAndMarksThem()
         Dim s = NewServer(StartTypes.WithServerStart)
+        GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE operations SET Note = NULL WHERE Acct = 4")    ' saved without a note
         s.StartWorking()
         Assert.False(s.Started)
         Assert.Equal({"1/0000000002/1/5001/80/13.33/0/0/Alfa", "2/0000000001/1/101/48/8/48/1/Alfa", "2/0000000004/1/100/12/2/0/0/Alfa"}, Exported(s))

@@ -149,6 +149,22 @@ Public Class Part046Tests
         Assert.Equal(3, Directory.GetFiles(dir).Length)
     End Sub
 
+    ' No server at the address: the run stops with the connection's error, waiting on no message box, and keeps the files.
+    <Fact>
+    Public Sub AnUnreachableWebDavServerStopsTheRunWithItsError()
+        Dim dir = NewFolder()
+        Dim s = NewServer(Interfaces.YandexDisk, dir)
+        Dim seen As List(Of String) = Nothing
+        WithDav(dir, Sub()
+                         GlobalData.UpdateProperty("FileSchedulerYandexDiskPort", (DavPort + 1).ToString())
+                         seen = TestHost.Answer(Windows.Forms.DialogResult.OK, Sub() s.StartWorking())
+                     End Sub)
+        Assert.Empty(seen)
+        Assert.False(s.Started)
+        Assert.Contains("attempting to connect", s.ServerMessage)
+        Assert.Equal(3, Directory.GetFiles(dir).Length)
+    End Sub
+
     <Fact>
     Public Sub CycleSendsWhatArrivesOnTheShownInterval()
         Dim dir = NewFolder(), remote = Path.Combine(Path.GetTempPath(), Path.GetFileName(dir) & "dav")

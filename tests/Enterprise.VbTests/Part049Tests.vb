@@ -60,6 +60,17 @@ Public Class Part049Tests
         File.WriteAllText(template, "edited")
         HostSetup.Plugin(Dll, Name)
         Assert.Equal("edited", File.ReadAllText(template))
+        ' Under a language the part has no report of (the host's threads take it), the English one is installed.
+        Dim ui = Globalization.CultureInfo.DefaultThreadCurrentUICulture, own = Threading.Thread.CurrentThread.CurrentUICulture
+        Globalization.CultureInfo.DefaultThreadCurrentUICulture = New Globalization.CultureInfo("de-DE")
+        Try
+            HostSetup.InFolder()
+            HostSetup.Plugin(Dll, Name)
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentUICulture = ui
+            Threading.Thread.CurrentThread.CurrentUICulture = own
+        End Try
+        Assert.True(File.Exists(template))
     End Sub
 
     <Fact>

@@ -89,6 +89,15 @@ Public Class Part050Tests
         Assert.Contains("500,C,333,12.5", File.ReadAllLines(Directory.GetFiles(folder, "AddedBonuses_*.txt").Single()))
     End Sub
 
+    ' A tier file of nine ranges: A's turnover lies in the ninth, which pays its own value.
+    <Fact>
+    Public Sub TheNinthTierPaysItsValue()
+        Dim s = NewServer(StartTypes.WithServerStart, "0.01-1,1.01-2,2.01-3,3.01-4,4.01-5,5.01-6,6.01-7,7.01-8,8.01-400")
+        s.StringOption9 = "90"
+        s.StartWorking()
+        Assert.Equal("2,90,1,1,0,Месечни бонуси", Bonuses())
+    End Sub
+
     <Fact>
     Public Sub TheChargeTypeListOffersSumAndPercent()
         Dim s = NewServer(StartTypes.WithServerStart)

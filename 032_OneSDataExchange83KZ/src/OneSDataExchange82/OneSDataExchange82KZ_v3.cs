@@ -176,8 +176,8 @@ namespace OneSDataExchange82
           case MIOperation.Transfer2:
             myXml.WriteProperty("Комментарий", "Строка", document.Comments); // Основание 
             myXml.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
-            myXml.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.PartnerID]);
-            myXml.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
+            myXml.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.ObjectID]);
+            myXml.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.PartnerID]);
             myXml.WriteProperty("УчитыватьКПН", "Булево", "true");
             break;
 

@@ -258,8 +258,8 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("ПометкаУдаления", "Булево", "");
-                        documentObject.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.PartnerID]);
-                        documentObject.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.ObjectID]);
+                        documentObject.WritePropertyRaw("СкладОтправитель", Guides["Object"], DictObjects[document.ObjectID]);
+                        documentObject.WritePropertyRaw("СкладПолучатель", Guides["Object"], DictObjects[document.PartnerID]);
                         documentObject.WriteProperty("УчитыватьКПН", "Булево", "true");
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
                         break;
@@ -363,8 +363,8 @@ namespace OneSDataExchange83KZ
                         documentObject.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("СуммаДокумента", "Число", document.Sum);
-                        documentObject.WriteProperty("СчетОрганизации", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
-                        documentObject.WriteProperty("СчетКонтрагента", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
+                        documentObject.WritePropertyRaw("СчетОрганизации", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
+                        documentObject.WritePropertyRaw("СчетКонтрагента", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
                         break;
                     case MIOperation.MoneyOut:
@@ -398,8 +398,8 @@ namespace OneSDataExchange83KZ
                         documentObject.WriteProperty("Комментарий", "Строка", document.Comments);
                         documentObject.WriteProperty("НазначениеПлатежа", "Строка", document.Comments);
                         documentObject.WritePropertyRaw("Контрагент", Guides["Partner"], DictPartners[document.PartnerID]);
-                        documentObject.WriteProperty("СчетОрганизации", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
-                        documentObject.WriteProperty("СчетКонтрагента", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
+                        documentObject.WritePropertyRaw("СчетОрганизации", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
+                        documentObject.WritePropertyRaw("СчетКонтрагента", "СправочникСсылка.БанковскиеСчета", @"<Ссылка Нпп=""" + (++LinkNumber) + @"""><Свойство Имя=""Наименование"" Тип=""Строка""><Значение>Расчетный счет</Значение></Свойство></Ссылка>");
                         documentObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                         documentObject.WriteProperty("СуммаДокумента", "Число", document.Sum);
                         documentObject.WriteProperty("ВидУчетаНУ", "СправочникСсылка.ВидыУчетаНУ", "000000001");
@@ -491,7 +491,7 @@ namespace OneSDataExchange83KZ
                             documentObject.WriteProperty("Цена", "Число", docItem.PriceOut);
                             documentObject.WriteProperty("Сумма", "Число", docItem.SumOut);
                             documentObject.WritePropertyRaw("СтавкаНДС", Guides["VAT"], DictVAT[docItem.VAT]);
-                            documentObject.WriteProperty("СуммаНДС", "Число", (Convert.ToDouble(docItem.SumOut) * 0.12).ToString("0.00"));
+                            documentObject.WriteProperty("СуммаНДС", "Число", docItem.VATOut);
                             documentObject.WriteProperty("НДСВидОперацииРеализации", "СправочникСсылка.ВидыРеализации", "РеализацияТМЗ");
                             documentObject.WriteProperty("СчетУчетаНДСПоРеализации", "ПланСчетовСсылка.Типовой", "НалогНаДобавленнуюСтоимость");
                             documentObject.WriteProperty("СчетУчетаБУ", "ПланСчетовСсылка.Типовой", "Товары");

@@ -729,6 +729,7 @@ namespace Warehouse.SummerCartSynchronization.Data.Adapters
                 WHPro.partners.Partner = p;
                 if (!WHPro.partners.Add())
                 {
+                    throw new InvalidOperationException("The partner " + p.Company + " could not be added");
                 }
             }
             else {
