@@ -164,6 +164,7 @@ namespace Enterprise.Tests
             }
             finally
             {
+                foreach (string f in Directory.GetFiles(GlobalData.AppWorkingFolder + "Exchange/IN", Ours)) File.Delete(f);
                 ftp.Kill();
                 ftp.WaitForExit();
             }
