@@ -174,15 +174,23 @@ ALTER DATABASE [" + QuoteIdentifier(database) + "] SET RECOVERY FULL;"
                     sqlconn = New SqlConnection("Data Source=" + Server + ";Initial Catalog=" + OldDBName + ";Persist Security Info=True;User ID=" + Login + ";Password=" + Password)
                     sqlcom = sqlconn.CreateCommand
                     sqlcom.CommandText = "select [version] from [system]"
-                    sqlconn.Open()
-                    sqlread = sqlcom.ExecuteReader
-                    ' Only the last row read is kept. If [system] has no rows, DatabaseVer keeps
-                    ' its earlier value.
-                    While sqlread.Read
-                        DatabaseVer = sqlread.GetString(0)
-                    End While
-                    sqlread.Close()
-                    sqlconn.Close()
+                    ' A database that can't be read (no [system] table, no connection) is
+                    ' reported, and the connection is closed either way.
+                    Try
+                        sqlconn.Open()
+                        sqlread = sqlcom.ExecuteReader
+                        ' Only the last row read is kept. If [system] has no rows, DatabaseVer keeps
+                        ' its earlier value.
+                        While sqlread.Read
+                            DatabaseVer = sqlread.GetString(0)
+                        End While
+                        sqlread.Close()
+                    Catch ex As Exception
+                        MsgBox(ex.Message, MsgBoxStyle.Critical, errormsgtitle)
+                        Exit Sub
+                    Finally
+                        sqlconn.Close()
+                    End Try
                     ' Any value other than exactly "3.07" is rejected before anything is created.
                     If DatabaseVer = "3.07" Then
                         ' The controls stay disabled until the form closes. Calling RunWorkerAsync

@@ -1843,7 +1843,7 @@ namespace OneSDataExchange77
             Group grp;
 
             DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset(
-                "SELECT ID+100000 AS ID,Name,Code FROM goodsgroups", "goodsgroups");
+                "SELECT ID+100000 AS ID,Name,Code FROM goodsgroups ORDER BY CODE ASC", "goodsgroups");
 
             Dictionary<string, string> dict = new Dictionary<string, string>();
             dict.Add("", "");
@@ -1889,7 +1889,7 @@ namespace OneSDataExchange77
             Group grp;
 
             DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset(
-                "SELECT ID+100000 AS ID,Name,Code FROM partnersgroups", "goodsgroups");
+                "SELECT ID+100000 AS ID,Name,Code FROM partnersgroups ORDER BY CODE ASC", "goodsgroups");
 
             Dictionary<string, string> dict = new Dictionary<string, string>();
             dict.Add("", "");

@@ -2973,7 +2973,8 @@ namespace OneSDataExchange81
             (10000000 + operTypeNum).ToString("00000000") + ((int)operType).ToString("00") :
             (1000000000 + (int)operType).ToString("0000000000");
             string contract = "";
-            bool exists = DictContracts.TryGetValue(contractId, out contract);
+            // A partner without a numeric code shares the contract code with the others, so the partner keys its contract too.
+            bool exists = DictContracts.TryGetValue(contrAgent + contractId, out contract);
             if (!exists)
             {
                 LinkNumber++;
@@ -3010,7 +3011,7 @@ namespace OneSDataExchange81
                     + "<Значение>" + operTypeName + "</Значение>"
                     + "</Свойство>"
                     + "</Ссылка>";
-                DictContracts.Add(contractId, contract);
+                DictContracts.Add(contrAgent + contractId, contract);
             }
             return contract;
         }

@@ -2655,7 +2655,8 @@ namespace OneSDataExchange82
             string str = "";
             try
             {
-                if (!DictContracts.TryGetValue(newKey, out str))
+                // A partner without a numeric code shares the contract code with the others, so the partner keys its contract too.
+                if (!DictContracts.TryGetValue(contrAgent + newKey, out str))
                 {
                     LinkNumber++;
                     intColdKey = LinkNumber;
@@ -2667,7 +2668,7 @@ namespace OneSDataExchange82
                             "<Свойство Имя=\"Организация\" Тип=\"СправочникСсылка.Организации\">" + DictFirm[firm] + "</Свойство><Свойство " +
                             "Имя=\"ВидДоговора\" Тип=\"ПеречислениеСсылка.ВидыДоговоровКонтрагентов\"><Значение>" + contrType +
                             "</Значение></Свойство></Ссылка>";
-                    DictContracts.Add(newKey, str);
+                    DictContracts.Add(contrAgent + newKey, str);
                 }
             }
             catch (Exception e)

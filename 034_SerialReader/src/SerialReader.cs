@@ -374,6 +374,7 @@ namespace SerialReader
             {
                 keyboardHook = true;
                 recentKeys = new List<Byte>();
+                if (_scanKeyboard != null) _scanKeyboard.Stop(); // this loop takes over the timer's scan
                 _scanKeyboard = null;
                 StartHook();
 
@@ -527,19 +528,25 @@ namespace SerialReader
         #region DataReceived Methods
         private void PortDataReceived(object sender, SerialDataReceivedEventArgs e)
         {
-            if (_port.BytesToRead == 0) return;
-            var bytes = new byte[1024];
-            var countReceived = _port.Read(bytes, 0, bytes.Length);
-            for (int i = 0; i < countReceived; i++)
-                _received += FilteredSymbol((char)bytes[i]);
+            lock (_port) // the port's thread reads and appends while the tick forwards and clears
+            {
+                if (_port.BytesToRead == 0) return;
+                var bytes = new byte[1024];
+                var countReceived = _port.Read(bytes, 0, bytes.Length);
+                for (int i = 0; i < countReceived; i++)
+                    _received += FilteredSymbol((char)bytes[i]);
+            }
         }
 
         private void ScanPacketTick(object sender, EventArgs e)
         {
             PortDataReceived(_port, null); // Mono raises no DataReceived: each tick takes in what has come
-            if (!String.IsNullOrEmpty(_received))
-                SetTextToActiveControl(_received);
-            _received = "";
+            lock (_port)
+            {
+                if (!String.IsNullOrEmpty(_received))
+                    SetTextToActiveControl(_received);
+                _received = "";
+            }
         }
 
         private void ScanPacketKeyboard(Object sender, EventArgs e)

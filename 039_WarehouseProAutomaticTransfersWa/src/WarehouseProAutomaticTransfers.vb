@@ -552,6 +552,10 @@ Public Class WarehouseProAutomaticTransfers
                         CRV.ReportSource = CRPTDocument
                         'PRINT
                         CRPTDocument.PrintToPrinter(1, True, 0, 0)
+                        ' Each transfer's report and viewer are released once printed.
+                        CRPTDocument.Close()
+                        CRPTDocument.Dispose()
+                        CRV.Dispose()
                     End If
 
                     ' Marking runs last, after the save and any printing. A document drops out

@@ -279,9 +279,8 @@ Public Class WarehouseProOrdersReceived
                     WorkWithOrders()
                 Case StartTypes.EveryDayAtExactTime
                     Dim dt As Date = Date.Now
-                    ' The timer ticks every 60 seconds, so this fires only when a tick lands in
-                    ' the same second as TimeToSendData. A tick at 09:30:17 does not match
-                    ' 09:30:00.
+                    ' The timer ticks every second in this mode, so a tick lands in the second of
+                    ' TimeToSendData.
                     If dt.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
                         WorkWithOrders()
                     End If
@@ -522,6 +521,9 @@ Public Class WarehouseProOrdersReceived
                         printOptions.PrinterName = vals.GetValue(i).ToString
                         printController.PrintReport(printOptions)
                     Next
+                    ' The document's report is released once it is printed on every printer.
+                    report.Close()
+                    report.Dispose()
                 End If
 
                 ' Setting SrcDocID to 1 keeps this document out of the next listing, which selects
@@ -571,10 +573,10 @@ Public Class WarehouseProOrdersReceived
                 GlobalData.WHProInit(True)
                 If StartTypeSendData = StartTypes.Cycle Then
                     ' SendDataInterval is in minutes; 5 gives 300000 ms. All other modes tick
-                    ' every minute, and the Elapsed handler decides whether to run.
+                    ' every second, and the Elapsed handler decides whether to run.
                     myTimer.Interval = SendDataInterval * 60000
                 Else
-                    myTimer.Interval = 60000
+                    myTimer.Interval = 1000
                 End If
                 myTimer.Enabled = True
                 myTimer.Start()

@@ -224,12 +224,14 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         sw.Write(vbCrLf)
         For Each dr As DataRow In ds.Tables(0).Rows
             For Each dc As DataColumn In ds.Tables(0).Columns
+                ' A field holding a comma, a quote or a line break is quoted, its quotes doubled.
+                ' A database NULL comes through as DBNull, whose ToString gives an empty field.
+                Dim field As String = dr(dc).ToString
+                If field.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then field = """" & field.Replace("""", """""") & """"
                 If I = 0 Then
-                    ' Field values are written as-is, without quotes or escaping. A database
-                    ' NULL comes through as DBNull, whose ToString gives an empty field.
-                    sw.Write(dr(dc).ToString)
+                    sw.Write(field)
                 Else
-                    sw.Write("," & dr(dc).ToString)
+                    sw.Write("," & field)
                 End If
                 I += 1
             Next

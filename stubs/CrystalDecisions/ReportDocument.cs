@@ -28,7 +28,7 @@ namespace CrystalDecisions.CrystalReports.Engine
 		public string PrinterName { get; set; } = "";
 	}
 
-	public class ReportDocument
+	public class ReportDocument : System.ComponentModel.Component
 	{
 		private static int jobs;
 
@@ -52,6 +52,13 @@ namespace CrystalDecisions.CrystalReports.Engine
 			if (!File.Exists(path))
 				throw new LoadSaveReportException("Load report failed: " + filename);
 			FileName = Path.GetFullPath(path);
+		}
+
+		/// <summary>Closes the template; the document prints nothing until it is loaded again.</summary>
+		public void Close()
+		{
+			FileName = null;
+			DataSource = null;
 		}
 
 		public void SetDataSource(DataTable dataTable)
@@ -107,7 +114,7 @@ namespace CrystalDecisions.CrystalReports.Engine
 namespace CrystalDecisions.Windows.Forms
 {
 	/// <summary>The report viewer: holds the report it would show.</summary>
-	public class CrystalReportViewer
+	public class CrystalReportViewer : System.ComponentModel.Component
 	{
 		public object ReportSource { get; set; }
 	}

@@ -16,7 +16,7 @@ namespace Enterprise.Tests
         static void X(string sql) => GlobalData.WHPro.dbApp.ExecuteNonQuery(sql);
         static int N(string sql) => Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar(sql));
 
-        // Goods of group Drinks (a carton of 12, a bottle, a promo pack made of 4 cups), two customers, an agent, a
+        // Goods of group Drinks (a carton of 12, a bottle, a promo pack made of 4 cartons of cups), two customers, an agent, a
         // warehouse with stock; a sale, a refund, a promo sale and a sale already processed.
         static void Seed()
         {
@@ -25,7 +25,7 @@ namespace Enterprise.Tests
             X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, PriceOut2, GroupID, TaxGroup) VALUES (10, 'A1', 'Cola', 'кашон', 12, 1.5, 2, 1)");
             X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, PriceOut2, GroupID, TaxGroup) VALUES (11, 'A2', 'Water', 'pcs', 1, 0.8, 2, 1)");
             X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, GroupID, TaxGroup) VALUES (12, 'PROMO1', 'Promo pack', 'pcs', 1, 2, 1)");
-            X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, GroupID, TaxGroup) VALUES (13, 'C1', 'Cup', 'pcs', 1, 1, 1)");
+            X("INSERT INTO goods (ID, Code, Name, Measure1, Ratio, GroupID, TaxGroup) VALUES (13, 'C1', 'Cup', 'кашон', 1, 1, 1)");
             X("INSERT INTO partners (ID, Code, Company, Bulstat, Address, City, CardNumber, GroupID, Deleted) VALUES (7, '7', 'Shop Plovdiv', '111', 'Main 1', 'Пловдив, 4000', 'K7', 1, 0)");
             X("INSERT INTO partners (ID, Code, Company, Bulstat, Address, City, CardNumber, GroupID, Deleted) VALUES (8, 'ABC', 'Village Shop', '222', 'Square 2', 'Бистрица, София Област, 1444', '', 1, 0)");
             X("INSERT INTO users (ID, Code, Name, UserLevel, Deleted) VALUES (5, 'S5', 'Agent Five', 0, 0)");
@@ -93,7 +93,7 @@ namespace Enterprise.Tests
                 "1,0000000000,BR,S5,2,20240306,A2,1,PZ,0.8,0.8,0,1",
                 "1,0000000007,FA,S5,1,20240305,A1,24,CT,1.5,1.5,3.6,1",
                 "1,0000000007,FA,S5,1,20240305,A2,3,PZ,0.8,0.8,0,2",
-                "1,0000000007,FA,S5,3,20240307,C1,8,PZ,0,0,0,1",
+                "1,0000000007,FA,S5,3,20240307,C1,8,CT,0,0,0,1",
             }, Lines(folder, "sell-out.csv"));
             Assert.Equal(0, N("SELECT COUNT(*) FROM operations WHERE OperType IN (2, 34) AND Note NOT LIKE 'Processed %'"));
             Assert.Equal(0, N("SELECT COUNT(*) FROM operations WHERE Note LIKE 'Processed Processed%'"));

@@ -161,6 +161,18 @@ namespace Enterprise.Tests
             Assert.DoesNotContain("not present", AccountingExport.Log());
         }
 
+        // A group made before its parent group (a lower ID) is still written after the parent, under it.
+        [Fact]
+        public void AGroupIsWrittenUnderItsParentWhateverTheirOrder()
+        {
+            dynamic s = AccountingExport.Server(Dll, "Purchase;");
+            AccountingExport.X("UPDATE goodsgroups SET Code = '002001' WHERE ID = 2");
+            AccountingExport.X("INSERT INTO goodsgroups (ID, Name, Code) VALUES (3, 'Beverages', '002')");
+            AccountingExport.Run(s);
+            XElement drinks = AccountingExport.Of(AccountingExport.File1(), "СправочникСсылка.Номенклатура").Single(o => o.Elements("Свойство").Any(p => p.Value == "Drinks"));
+            Assert.Equal("100003", drinks.Elements("Свойство").Single(p => (string)p.Attribute("Имя") == "Родитель").Value);
+        }
+
         [Fact]
         public void PriceTypeCommentAndUnitCodes()
         {

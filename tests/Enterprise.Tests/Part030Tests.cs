@@ -44,6 +44,22 @@ namespace Enterprise.Tests
                 .Descendants("Запись").Single().Element("Свойство").Attribute("Тип"));
         }
 
+        // Two purchases from partners whose codes are not numbers: each contract is the purchase's own partner's (8.1 and 8.2).
+        [Theory]
+        [InlineData(Dll)]
+        [InlineData("OneSDataExchange82.dll")]
+        public void EachPartnerHasItsOwnContract(string dll)
+        {
+            dynamic s = AccountingExport.Server(dll, "Purchase;");
+            AccountingExport.X("UPDATE operations SET ObjectID = 2, PartnerID = 7 WHERE OperType = 1 AND Acct = 9");
+            AccountingExport.Run(s);
+            Func<XElement, string, XElement> property = (e, name) => e.Elements("Свойство").First(p => (string)p.Attribute("Имя") == name);
+            var purchases = AccountingExport.Of(AccountingExport.File1(), "ДокументСсылка.ПоступлениеТоваровУслуг");
+            Assert.Equal(new[] { "S8", "C7" }, purchases.Select(p => property(p, "Контрагент").Value));
+            foreach (XElement purchase in purchases)
+                Assert.Equal(property(purchase, "Контрагент").Value, property(property(purchase, "ДоговорКонтрагента").Element("Ссылка"), "Владелец").Value);
+        }
+
         // Invoices chosen without the documents they are drawn from can't name them: each is left out whole, and no object
         // written after it lands inside it.
         [Fact]

@@ -59,6 +59,11 @@ Public Class Part014Tests
             Assert.Equal({"You must choose an old database to continue with the optimization!!!!",
                           "You should write the name of the new database to continue with the optimization!!!!",
                           "Choose different name for each database!!!!!"}, d.Texts)
+            ' An old database that can't be read is reported, not thrown out of the click.
+            f.Server = "127.0.0.1,40140"
+            f.TextBox1.Text = "optimized"
+            click.Invoke(f, New Object() {Nothing, EventArgs.Empty})
+            Assert.Equal(4, d.Texts.Count)
         End Using
         f.Dispose()
     End Sub

@@ -94,6 +94,23 @@ Public Class Part049Tests
         Assert.Equal("", s.ServerMessage)
     End Sub
 
+    ' Every day at a set time: the timer polls each second, so that second is met.
+    <Fact>
+    Public Sub AtTheSetTimeTheNewDocumentsAreAnnounced()
+        Dim s As DeviceServer = Start()
+        s.StartTypeSendData = StartTypes.EveryDayAtExactTime
+        s.TimeToSendData = DateTime.Now.AddSeconds(2)
+        Using d As New MsgBoxes()
+            s.StartWorking()
+            Dim until As DateTime = DateTime.Now.AddSeconds(6)
+            While HostSetup.Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 12 AND SrcDocID = 1") < 4 AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(100)
+            End While
+        End Using
+        s.StopWorking()
+        Assert.Equal("Received request №2 from Shop B", s.ServerMessage)
+    End Sub
+
     ' Transfer 3 of partner 1 into Shop B, with no object and another partner set: announced once, and marked.
     <Fact>
     Public Sub ATransferIsAnnouncedOnceWhateverItsObjectAndPartner()

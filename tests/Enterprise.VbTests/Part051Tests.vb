@@ -45,12 +45,15 @@ Public Class Part051Tests
         s.StringOption2 = "abc"                       ' three characters or fewer: skipped
         s.StringOption5 = "delete from nosuchtable"   ' fails; the rest still run
         s.StringOption9 = "update goodsgroups set Name = 'Тест' where Code = '002'"
+        s.StringOption8 = "select Name, Code from goodsgroups where ID = 1 union all select 'Wine, ""red""' || char(13) || char(10) || 'dry', '003'"
         Dim dir = InFolder(Sub() s.StartWorking())
         Assert.False(s.Started)
         Dim csv = Path.Combine(dir, "Query2_" & Today.ToString("dd.MM.yyyy") & ".csv")
         Assert.True(File.Exists(csv), String.Join(",", Directory.GetFiles(dir)))
         Assert.Equal("ID,Name" & vbCrLf & "1,Default" & vbCrLf & "2,Drinks" & vbCrLf, File.ReadAllText(csv, Text.Encoding.GetEncoding(1251)))
-        Assert.Single(Directory.GetFiles(dir))
+        Assert.Equal("Name,Code" & vbCrLf & "Default,001" & vbCrLf & """Wine, """"red""""" & vbCrLf & "dry"",003" & vbCrLf,
+                     File.ReadAllText(Path.Combine(dir, "Query9_" & Today.ToString("dd.MM.yyyy") & ".csv"), Text.Encoding.GetEncoding(1251)))
+        Assert.Equal(2, Directory.GetFiles(dir).Length)
         Assert.Equal(1, Count("SELECT COUNT(*) FROM goodsgroups WHERE Name = 'Тест'"))
         Assert.StartsWith("Error: delete from nosuchtable, ", s.ServerMessage)
     End Sub

@@ -924,7 +924,7 @@ namespace ImportExportDMSTelnevex
                         DataRow newRow = resultTable.NewRow();
                         newRow.ItemArray = row.ItemArray;
                         newRow["ProductCode"] = ((DataRow)rowItem)["ProductCode"];
-                        newRow["Measure"] = (row["Measure"].ToString().ToLower().Contains("кашон")) ? "CT" : "PZ";
+                        newRow["Measure"] = (((DataRow)rowItem)["Measure"].ToString().ToLower().Contains("кашон")) ? "CT" : "PZ";
                         newRow["ProductQuantity"] = Math.Round(Convert.ToDouble(row["ProductQuantity"]) * Convert.ToDouble(((DataRow)rowItem)["ProductQuantity"]), 3);
                         newRow["ProductSum"] = 0;
                         newRow["ProductPrice"] = 0;

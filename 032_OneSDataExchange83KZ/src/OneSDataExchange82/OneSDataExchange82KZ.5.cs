@@ -416,7 +416,8 @@ namespace OneSDataExchange82 {
 
 			string s = "";
 			try {
-				if (!DictContracts.TryGetValue(id3, out s)) {
+				// A partner without a numeric code shares the contract code with the others, so the partner keys its contract too.
+				if (!DictContracts.TryGetValue(contrAgent + id3, out s)) {
 					LinkNumber++;
 					id2 = LinkNumber;
 					s = "<Ссылка Нпп=\"" + id3 +
@@ -429,7 +430,7 @@ namespace OneSDataExchange82 {
 							"<Свойство Имя=\"Организация\" Тип=\"СправочникСсылка.Организации\">" + DictFirm[firm] + "</Свойство>" +
 							"<Свойство Имя=\"ВидДоговора\" Тип=\"ПеречислениеСсылка.ВидыДоговоровКонтрагентов\"><Значение>" + s1 + "</Значение></Свойство></Ссылка>";
 
-					DictContracts.Add(id3, s);
+					DictContracts.Add(contrAgent + id3, s);
 				}
 			}
 			catch (Exception e) {

@@ -403,7 +403,8 @@ namespace OneSDataExchange83KZ
             string contractXML = "";
             try
             {
-                if (!DictContracts.TryGetValue(defContractCode, out contractXML))
+                // A partner without a numeric code shares the contract code with the others, so the partner keys its contract too.
+                if (!DictContracts.TryGetValue(contrAgent + defContractCode, out contractXML))
                 {
                     LinkNumber++;
                     intPartnerCode = LinkNumber;
@@ -417,7 +418,7 @@ namespace OneSDataExchange83KZ
                     + "<Свойство Имя=\"Организация\" Тип=\"СправочникСсылка.Организации\">" + DictFirm[firm] + "</Свойство>"
                     + "<Свойство Имя=\"ВидДоговора\" Тип=\"ПеречислениеСсылка.ВидыДоговоровКонтрагентов\"><Значение>" + opertypeDef + "</Значение></Свойство>"
                     + "</Ссылка>";
-                    DictContracts.Add(defContractCode, contractXML);
+                    DictContracts.Add(contrAgent + defContractCode, contractXML);
                 }
             }
             catch (Exception e)
