@@ -94,6 +94,22 @@ namespace Enterprise.Tests
             Assert.Equal(sum("ДокументСсылка.РеализацияТоваровУслуг"), sum("ДокументСсылка.СчетФактураВыданный"));
         }
 
+        // Purchases from two partners whose codes are not numbers: each names a contract of its own partner, a reference
+        // of its own.
+        [Theory]
+        [InlineData("OneSDataExchange82.OneSDataExchange82KZ")]
+        [InlineData("OneSDataExchange83KZ.OneSDataExchange83KZ")]
+        public void EachPartnerHasItsOwnContract(string cls)
+        {
+            XElement f = XDocument.Parse(Export(cls, StartTypes.WithServerStart, "Purchase;", () => Op(1, 3, 10, 7, 2, 5, 1))).Root;
+            Func<XElement, string, XElement> property = (e, name) => e.Elements("Свойство").First(p => (string)p.Attribute("Имя") == name);
+            var purchases = AccountingExport.Of(f, "ДокументСсылка.ПоступлениеТоваровУслуг");
+            Assert.Equal(new[] { "S8", "C7" }, purchases.Select(p => property(p, "Контрагент").Value));
+            var contracts = purchases.Select(p => property(p, "ДоговорКонтрагента").Element("Ссылка")).ToList();
+            Assert.Equal(new[] { "S8", "C7" }, contracts.Select(c => property(c, "Владелец").Value));
+            Assert.NotEqual((string)contracts[0].Attribute("Нпп"), (string)contracts[1].Attribute("Нпп"));
+        }
+
         // A transfer leaves the depot for the default warehouse; in the 8.3 exchange a sale line's VAT is its own (0.5 a
         // unit) and an incoming bank payment names the bank accounts as references.
         [Theory]

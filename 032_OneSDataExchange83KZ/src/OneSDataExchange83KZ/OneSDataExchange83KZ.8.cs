@@ -408,7 +408,7 @@ namespace OneSDataExchange83KZ
                 {
                     LinkNumber++;
                     intPartnerCode = LinkNumber;
-                    contractXML = "<Ссылка Нпп=\"" + defContractCode + "\">"
+                    contractXML = "<Ссылка Нпп=\"" + intPartnerCode + "\">"
                     + "<Свойство Имя=\"Код\" Тип=\"Строка\"><Значение>" + defContractCode.Substring(1) + "</Значение></Свойство> "
                     + "<Свойство Имя=\"Наименование\" Тип=\"Строка\"><Значение>" + defContractName + "</Значение></Свойство> "
                     + "<Свойство Имя=\"НомерДоговора\" Тип=\"Строка\"><Значение>" + defContractCode + "</Значение></Свойство>"
